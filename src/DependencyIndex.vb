@@ -1,0 +1,32 @@
+Friend Module DependencyIndex
+  Friend Chunks As New List(Of ChildRef)()
+  Friend ChunkIds As New List(Of ULong)()
+  Friend PendingChunks As New List(Of ChildRef)()
+  Friend ChunkLinks As New PartitionedDictionary(Of ULong, List(Of Wide128))()
+  Friend ForwardLinks As New PartitionedDictionary(Of Wide128, List(Of Wide128))()
+  Friend BackLinks As New PartitionedDictionary(Of Wide128, List(Of Wide128))()
+
+  ''' <summary>
+  ''' Sorts by fpm descending, then by foq.chp and foq.cho ascending.
+  ''' </summary>
+  Private Function CompareContainers(ByVal a As Catalog.Container, ByVal b As Catalog.Container) As Integer
+    Dim result As Integer = -a.fpm.CompareTo(b.fpm)
+    If result <> 0 Then Return result
+    result = a.foq.chp.CompareTo(b.foq.chp)
+    If result <> 0 Then Return result
+    result = a.foq.cho.CompareTo(b.foq.cho)
+    Return result
+  End Function
+
+  ''' <summary>
+  ''' Orders Wide128 values from largest to smallest.
+  ''' </summary>
+  Friend NotInheritable Class ReverseComparer
+    Implements IComparer(Of Wide128)
+
+    Public Function Compare(ByVal a As Wide128, ByVal b As Wide128) As Integer Implements IComparer(Of Wide128).Compare
+      Return -a.CompareTo(b)
+    End Function
+  End Class
+
+End Module

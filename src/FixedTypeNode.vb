@@ -1,0 +1,22 @@
+Friend MustInherit Class FixedTypeNode
+  Inherits DiskImage
+
+  ''' <summary>
+  ''' The name is fixed; setting it always throws NotSupportedException.
+  ''' </summary>
+  Public Overrides Property DisplayName As String
+    Get
+      Return StringTable.bea(2078616693)
+    End Get
+    Set(ByVal value As String)
+      Throw New NotSupportedException()
+    End Set
+  End Property
+
+  Friend Overrides ReadOnly Property Kind As NativeMethods2.MediaKind
+    Get
+      Return NativeMethods2.MediaKind.Fixed
+    End Get
+  End Property
+
+End Class

@@ -1,0 +1,701 @@
+Partial Public Class MainForm
+    Inherits System.Windows.Forms.Form
+
+
+    '''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
+    ' Methods
+    '''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
+
+
+    ' Update the checkbox state of this node and all child nodes
+    Private Sub UpdateNodeCheckStates(ByVal treeNode As TreeNode)
+        ' A node without a Tag is skipped together with its whole subtree.
+        If treeNode.Tag Is Nothing Then Return
+        Dim item As Catalog.ArchiveItem = CType(treeNode.Tag, Catalog.ArchiveItem)
+        ' The state image index is the item's check state value, so the image list order must
+        ' follow CheckStateValue.
+        treeNode.StateImageIndex = item.GetNode()
+        For Each childNode As TreeNode In treeNode.Nodes
+            UpdateNodeCheckStates(childNode)
+        Next
+    End Sub
+
+    Private Sub OnNodeMouseClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs)
+        ResourceCache.GetStore().bbq(ResourceCache.GetResourceStream(), "gtpoF1tgSY", New Object() {Me, sender, e})
+    End Sub
+
+    Private Sub UpdateTotalSize()
+        _totalBytes = 0
+
+        For itemIndex As Integer = 0 To Catalog.fdd.Count - 1
+            Dim item As Catalog.ArchiveItem = CType(Catalog.fdd(itemIndex), Catalog.ArchiveItem)
+            _totalBytes += item.GetSize()
+        Next
+        ' A zero total gets its own text instead of a formatted size. _totalBytes also decides
+        ' whether the save menu item is enabled.
+        If _totalBytes = 0 Then
+            GetSecondaryLabel().Text = StringTable.bea(2078607678)
+        Else
+            GetSecondaryLabel().Text = String.Format(StringTable.bea(2078607654), Formatter.cmf(_totalBytes))
+        End If
+        GetItemList().Refresh()
+        bnl()
+
+    End Sub
+
+    Private Sub RefreshProgressBars(ByVal sender As Object, ByVal e As EventArgs)
+        _transferManager.dlm(GetEtaLabel(), Nothing)
+        Dim overallRatio As Double
+        Dim fileRatio As Double
+        Dim primaryRatio As Double
+        Dim verifiedRatio As Double
+        Dim repairedRatio As Double
+        Dim bar As ProgressBar
+        Dim barRatio As Double
+        Dim tip As ToolTip
+        Dim barValue As Integer
+        Dim percent As Double
+        Dim tipText As String
+        Dim textLabel As Label
+        Dim labelText As String
+        Dim copiedSizes As List(Of Long) = Progress.dwc
+        Dim index As Integer
+        Dim totalSize As Long
+        Dim relCopied As Double = 1.0
+        Dim ratio As Double
+        Dim copiedSize As Long
+
+        ' Overall copy ratio is the smallest copied/total fraction over all items, so the bar
+        ' shows the slowest item. If the per-item list and Catalog.fbi differ in length, the ratio
+        ' is 0 and the bar below keeps its previous value. Two empty lists leave the ratio at 1.0.
+        If copiedSizes.Count <> Catalog.fbi.Count Then
+            ratio = 0.0
+        Else
+            For index = 0 To copiedSizes.Count - 1
+                copiedSize = copiedSizes(index)
+                totalSize = Catalog.fbi(index).ccu()
+                ' A positive AppSettings.dde caps each item's total at that many GiB (1073741824
+                ' bytes each). With dde = 2, a 5 GiB item counts as complete once 2147483648 bytes
+                ' are copied.
+                If AppSettings.dde > 0 Then
+                    totalSize = Math.Min(totalSize, AppSettings.dde * 1073741824L)
+                End If
+                ' An item whose copied size has reached its total never lowers the minimum, so
+                ' finished items do not hold the bar back.
+                If copiedSize < totalSize Then
+                    relCopied = Math.Min(relCopied, copiedSize / totalSize)
+                End If
+            Next
+            ratio = relCopied
+        End If
+        overallRatio = ratio
+        ' Bars and labels are only touched for a positive ratio. A zero ratio, including a length
+        ' mismatch, leaves the last shown value in place.
+        If overallRatio > 0.0 Then
+            bar = GetOverallProgress()
+            tip = GetToolTip()
+            barRatio = overallRatio
+            ' Maps the ratio onto the bar's range. With Minimum 0, Maximum 1000 and ratio 0.25
+            ' this gives 250; values outside the range are clamped, and Value is only written when
+            ' it changes, so the bar is not redrawn on every tick.
+            barValue = CInt((bar.Maximum - bar.Minimum) * barRatio + bar.Minimum)
+            If barValue > bar.Maximum Then barValue = bar.Maximum
+            If barValue < bar.Minimum Then barValue = bar.Minimum
+            If bar.Value <> barValue Then bar.Value = barValue
+            If tip IsNot Nothing Then
+                percent = barRatio * 100.0
+                tipText = percent.ToString(StringTable.bea(2078615176)) & StringTable.bea(2078615169)
+                If tip.GetToolTip(bar) <> tipText Then tip.SetToolTip(bar, tipText)
+            End If
+            textLabel = GetSpeedLabel()
+            labelText = overallRatio.ToString(StringTable.bea(2078607625))
+            If textLabel.Text <> labelText Then textLabel.Text = labelText
+        End If
+
+        ' Same minimum-fraction rule as above, applied to Progress.dwd for the second bar.
+        ' relCopied must be reset to 1.0 first, or the first pass's minimum would carry over.
+        copiedSizes = Progress.dwd
+        relCopied = 1.0
+        If copiedSizes.Count <> Catalog.fbi.Count Then
+            ratio = 0.0
+        Else
+            For index = 0 To copiedSizes.Count - 1
+                copiedSize = copiedSizes(index)
+                totalSize = Catalog.fbi(index).ccu()
+                If AppSettings.dde > 0 Then
+                    totalSize = Math.Min(totalSize, AppSettings.dde * 1073741824L)
+                End If
+                If copiedSize < totalSize Then
+                    relCopied = Math.Min(relCopied, copiedSize / totalSize)
+                End If
+            Next
+            ratio = relCopied
+        End If
+        fileRatio = ratio
+        If fileRatio > 0.0 Then
+            bar = bvq()
+            tip = GetToolTip()
+            barRatio = fileRatio
+            barValue = CInt((bar.Maximum - bar.Minimum) * barRatio + bar.Minimum)
+            If barValue > bar.Maximum Then barValue = bar.Maximum
+            If barValue < bar.Minimum Then barValue = bar.Minimum
+            If bar.Value <> barValue Then bar.Value = barValue
+            If tip IsNot Nothing Then
+                percent = barRatio * 100.0
+                tipText = percent.ToString(StringTable.bea(2078615176)) & StringTable.bea(2078615169)
+                If tip.GetToolTip(bar) <> tipText Then tip.SetToolTip(bar, tipText)
+            End If
+            textLabel = bvs()
+            labelText = fileRatio.ToString(StringTable.bea(2078607625))
+            If textLabel.Text <> labelText Then textLabel.Text = labelText
+        End If
+
+        ' Runs only when both copy ratios are exactly 1.0. The file bar is filled when Catalog.fdx
+        ' is positive; otherwise it switches to marquee style.
+        If overallRatio = 1.0 AndAlso fileRatio = 1.0 Then
+            If Catalog.fdx > 0 Then
+                GetFileProgress().Style = ProgressBarStyle.Continuous
+                bar = GetFileProgress()
+                tip = GetToolTip()
+                barRatio = 1.0
+                barValue = CInt((bar.Maximum - bar.Minimum) * barRatio + bar.Minimum)
+                If barValue > bar.Maximum Then barValue = bar.Maximum
+                If barValue < bar.Minimum Then barValue = bar.Minimum
+                If bar.Value <> barValue Then bar.Value = barValue
+                If tip IsNot Nothing Then
+                    percent = barRatio * 100.0
+                    tipText = percent.ToString(StringTable.bea(2078615176)) & StringTable.bea(2078615169)
+                    If tip.GetToolTip(bar) <> tipText Then tip.SetToolTip(bar, tipText)
+                End If
+                textLabel = GetTimeLabel()
+                labelText = StringTable.bea(2078607618)
+                If textLabel.Text <> labelText Then textLabel.Text = labelText
+            Else
+                GetFileProgress().Style = ProgressBarStyle.Marquee
+                textLabel = GetTimeLabel()
+                labelText = StringTable.bea(2078607741)
+                If textLabel.Text <> labelText Then textLabel.Text = labelText
+            End If
+        End If
+
+        ' Guarded only on the numerator. The ratio is dwf / dwe as a Double.
+        If Progress.dwf > 0 Then
+            primaryRatio = Progress.dwf / Progress.dwe
+            bar = GetPrimaryProgress()
+            tip = GetToolTip()
+            barRatio = primaryRatio
+            barValue = CInt((bar.Maximum - bar.Minimum) * barRatio + bar.Minimum)
+            If barValue > bar.Maximum Then barValue = bar.Maximum
+            If barValue < bar.Minimum Then barValue = bar.Minimum
+            If bar.Value <> barValue Then bar.Value = barValue
+            If tip IsNot Nothing Then
+                percent = barRatio * 100.0
+                tipText = percent.ToString(StringTable.bea(2078615176)) & StringTable.bea(2078615169)
+                If tip.GetToolTip(bar) <> tipText Then tip.SetToolTip(bar, tipText)
+            End If
+        End If
+        ' Both counts must be positive before dividing fdx by dwg.
+        If Catalog.fdx > 0 AndAlso Progress.dwg > 0 Then
+            verifiedRatio = Catalog.fdx / Progress.dwg
+            bar = bwq()
+            tip = GetToolTip()
+            barRatio = verifiedRatio
+            barValue = CInt((bar.Maximum - bar.Minimum) * barRatio + bar.Minimum)
+            If barValue > bar.Maximum Then barValue = bar.Maximum
+            If barValue < bar.Minimum Then barValue = bar.Minimum
+            If bar.Value <> barValue Then bar.Value = barValue
+            If tip IsNot Nothing Then
+                percent = barRatio * 100.0
+                tipText = percent.ToString(StringTable.bea(2078615176)) & StringTable.bea(2078615169)
+                If tip.GetToolTip(bar) <> tipText Then tip.SetToolTip(bar, tipText)
+            End If
+            textLabel = bwo()
+            labelText = verifiedRatio.ToString(StringTable.bea(2078607625))
+            If textLabel.Text <> labelText Then textLabel.Text = labelText
+        End If
+
+        If Progress.dwi > 0 Then
+            repairedRatio = Progress.dwi / Progress.dwh
+            bar = GetSecondaryProgress()
+            tip = GetToolTip()
+            barRatio = repairedRatio
+            barValue = CInt((bar.Maximum - bar.Minimum) * barRatio + bar.Minimum)
+            If barValue > bar.Maximum Then barValue = bar.Maximum
+            If barValue < bar.Minimum Then barValue = bar.Minimum
+            If bar.Value <> barValue Then bar.Value = barValue
+            If tip IsNot Nothing Then
+                percent = barRatio * 100.0
+                tipText = percent.ToString(StringTable.bea(2078615176)) & StringTable.bea(2078615169)
+                If tip.GetToolTip(bar) <> tipText Then tip.SetToolTip(bar, tipText)
+            End If
+            textLabel = GetElapsedLabel()
+            labelText = repairedRatio.ToString(StringTable.bea(2078607625))
+            If textLabel.Text <> labelText Then textLabel.Text = labelText
+        End If
+
+    End Sub
+
+    Private Sub OnFormShown(ByVal sender As Object, ByVal e As EventArgs)
+        ResourceCache.GetStore().bbq(ResourceCache.GetResourceStream(), "gtpoFX4c3+", New Object() {Me, sender, e})
+    End Sub
+
+    Private Sub OnFormLoad()
+        ' Every entry is set to cst before the list refresh and total recomputation.
+        For itemIndex As Integer = 0 To Catalog.fdd.Count - 1
+            Dim item As Catalog.ArchiveItem = CType(Catalog.fdd(itemIndex), Catalog.ArchiveItem)
+            item.Attach(Catalog.CheckStateValue.cst, False)
+        Next
+        GetFileListView().Refresh()
+
+        UpdateTotalSize()
+        bnj()
+    End Sub
+
+    Private Sub OnFormClosed()
+        ' Every entry is set to csw before the list refresh and total recomputation.
+        For itemIndex As Integer = 0 To Catalog.fdd.Count - 1
+            Dim item As Catalog.ArchiveItem = CType(Catalog.fdd(itemIndex), Catalog.ArchiveItem)
+            item.Attach(Catalog.CheckStateValue.csw, False)
+        Next
+        GetFileListView().Refresh()
+
+        UpdateTotalSize()
+        bnj()
+    End Sub
+
+    Private Sub OnFolderSelectionChanged(ByVal sender As Object, ByVal e As EventArgs)
+        ' EndUpdate sits in Finally so the early Return on no selection still ends the update.
+        ' Tree and item list are cleared first, so no selection leaves both empty. Only the first
+        ' selected row is shown.
+        GetFolderTree().BeginUpdate()
+        Try
+            GetFolderTree().Nodes.Clear()
+            GetItemList().Items.Clear()
+
+            If GetFileListView().SelectedIndices.Count = 0 Then Return
+
+            Dim entry As CacheEntry = CType(GetFileListView().Items(GetFileListView().SelectedIndices(0)).Tag, CacheEntry)
+            Dim rootNode As New TreeNode
+            bng(rootNode, entry.GetPrimary())
+
+            GetFolderTree().Nodes.Add(rootNode)
+            rootNode.Expand()
+        Finally
+            GetFolderTree().EndUpdate()
+        End Try
+
+    End Sub
+
+    Private Sub OnListItemMouseDown(ByVal sender As Object, ByVal e As MouseEventArgs)
+        If e.Button = MouseButtons.Left Then
+
+            Dim hitInfo As ListViewHitTestInfo = GetFileListView().HitTest(e.Location)
+            ' Only a left click on the state image toggles the check state; clicks elsewhere on
+            ' the row do nothing here.
+            If hitInfo.Item IsNot Nothing AndAlso hitInfo.Location = ListViewHitTestLocations.StateImage Then
+
+                Dim listItem As ListViewItem = hitInfo.Item
+
+                Dim item As Catalog.ArchiveItem = CType(listItem.Tag, Catalog.ArchiveItem)
+                ' cst becomes csw; csw and csx both become cst. Any other state throws.
+                Select Case item.GetNode()
+                    Case Catalog.CheckStateValue.cst
+                        item.Attach(Catalog.CheckStateValue.csw, True)
+                    Case Catalog.CheckStateValue.csw, Catalog.CheckStateValue.csx
+                        item.Attach(Catalog.CheckStateValue.cst, True)
+                    Case Else
+                        Throw New Utilities.UnsupportedPlatformException
+                End Select
+                listItem.StateImageIndex = item.GetNode()
+
+                ' The folder tree shows the selected entry only, so it is refreshed only when the
+                ' clicked row is selected.
+                If listItem.Selected AndAlso GetFolderTree().Nodes.Count > 0 Then UpdateNodeCheckStates(GetFolderTree().Nodes(0))
+
+                UpdateTotalSize()
+                bnj()
+                GetFileListView().Refresh()
+            End If
+        End If
+    End Sub
+
+    Private Sub OnEditTrackersClick(ByVal sender As Object, ByVal e As EventArgs)
+        Using dlg As FormTenType = New FormTenType
+            dlg.Text = StringTable.bea(2078608033)
+            ' The dialog gets the defaults plus the current list. The current list is replaced,
+            ' and OnTrackersChanged run, only on OK; a cancel leaves it as it was.
+            dlg.cle.AddRange(_defaultTrackers)
+            dlg.cld.AddRange(_trackerList)
+            If dlg.ShowDialog() = DialogResult.OK Then
+                _trackerList.Clear()
+                _trackerList.AddRange(dlg.cld)
+                OnTrackersChanged()
+            End If
+        End Using
+
+        GetFileListView().Refresh()
+    End Sub
+
+    Private Sub OnTrackersChanged()
+        ResourceCache.GetStore().bbq(ResourceCache.GetResourceStream(), "gu$uG&)#\8", New Object() {Me})
+    End Sub
+
+    Private Sub OnBeforeSaveMenuOpening(ByVal sender As Object, ByVal e As EventArgs)
+        ' Saving is offered only when the summed size is positive.
+        GetSaveMenuItem().Enabled = _totalBytes > 0
+        Utilities.ShowMenuBelow(GetCancelButton(), GetContextMenu())
+    End Sub
+
+
+    Private Sub WriteNodeReport(ByVal file As IO.StreamWriter, ByVal directory As String, ByVal addDate As ULong, ByVal node As Catalog.CatalogNode, ByVal relPath As String, ByVal forDatasetFile As Boolean)
+        ' Each level prefixes a separator, so paths of top-level entries start with the separator
+        ' character.
+        Dim nodePath As String = relPath & System.IO.Path.DirectorySeparatorChar & node.fmv()
+
+        ' Subfolders are written before the folder's own files, depth first. For the checked-only
+        ' export, subfolders in csw state are skipped with their whole subtree, and files only
+        ' where flu is true.
+        For i As Integer = 0 To node.flr.Count - 1
+            If Not forDatasetFile OrElse node.flr(i).GetNode() <> Catalog.CheckStateValue.csw Then WriteNodeReport(file, directory, addDate, node.flr(i), nodePath, forDatasetFile)
+        Next
+        For index = 0 To node.fls.Count - 1
+            If Not forDatasetFile OrElse node.flu(index) Then
+                Dim obj As CacheRecord = CacheRecord.Pool(node.fls(index))
+                Dim objSize As Long = obj.Offset
+                Dim objModifDate As ULong = obj.Length
+                Dim objHash As ULong = obj.Checksum
+                Dim objBirthTxg As Integer = obj.Slot
+                ' Length and Checksum are read as tick counts for the two dates written in the
+                ' line.
+                Dim modifDate As DateTime = New DateTime(CLng(objModifDate))
+                Dim addD As DateTime = New DateTime(CLng(objHash))
+                file.WriteLine(StringTable.bea(2078608097), node.fls(index), directory, nodePath, node.fnk(index), objSize, modifDate.ToString(StringTable.bea(2078605855)), addD.ToString(StringTable.bea(2078605855)), objBirthTxg, addDate)
+            End If
+        Next
+    End Sub
+
+    Private Sub ExportReport(ByVal forDatasetFile As Boolean)
+        If GetSaveDialog().ShowDialog(Me) = Windows.Forms.DialogResult.OK Then
+            Dim file As IO.StreamWriter
+            Try
+                ' The file is created new or overwritten, as UTF-8. If it cannot be opened, an
+                ' error is shown and nothing is written.
+                file = New System.IO.StreamWriter(GetSaveDialog().FileName, False, System.Text.Encoding.UTF8)
+            Catch
+                MessageBox.Show(Me, StringTable.bea(2078607927), StringTable.bea(2078621656), MessageBoxButtons.OK, MessageBoxIcon.Error)
+                Exit Sub
+            End Try
+            ' Header line first, then one recursive pass per row of the file list, in list order.
+            file.WriteLine(StringTable.bea(2078607891))
+            For listIdx As Integer = 0 To GetFileListView().Items.Count - 1
+                Dim dataset = DirectCast(GetFileListView().Items(listIdx).Tag, CacheEntry)
+                Dim datasetPath As String = dataset.GetDisplayName()
+                WriteNodeReport(file, datasetPath, dataset.Meta.fpm, dataset.GetPrimary(), String.Empty, forDatasetFile)
+            Next
+
+            file.Close()
+        End If
+    End Sub
+
+
+    Private Sub OnExportAllClick(ByVal sender As Object, ByVal e As EventArgs)
+        ExportReport(False)
+    End Sub
+
+    Private Sub OnExportCheckedClick(ByVal sender As Object, ByVal e As EventArgs)
+        ExportReport(True)
+    End Sub
+
+
+    Private Sub OnKeyPress(ByVal sender As Object, ByVal e As KeyPressEventArgs)
+        ResourceCache.GetStore().bbq(ResourceCache.GetResourceStream(), "gtCQA'%ttB", New Object() {Me, sender, e})
+    End Sub
+
+    Private Sub OnSearchKeyPress(ByVal sender As Object, ByVal e As Windows.Forms.KeyPressEventArgs)
+        ResourceCache.GetStore().bbq(ResourceCache.GetResourceStream(), "gtgiEkh4[2", New Object() {Me, sender, e})
+    End Sub
+
+    Private Sub OnAbortClick(ByVal sender As Object, ByVal e As EventArgs)
+        ' Sets the Catalog.fbp flag and disables the retry button.
+        DiagnosticLogger.LogMessage(StringTable.bea(2078607939), Nothing, Nothing)
+        GetRetryButton().Enabled = False
+        Catalog.fbp = True
+    End Sub
+
+    Private Sub OnOptionsClick(ByVal sender As Object, ByVal e As EventArgs)
+        Using dlg As FormSevenType = New FormSevenType
+            dlg.ShowDialog()
+        End Using
+        ' The refresh is wrapped in BeginUpdate/EndUpdate so option changes redraw the list once.
+        GetFileListView().BeginUpdate()
+        GetFileListView().Refresh()
+        GetFileListView().EndUpdate()
+
+        bnj()
+    End Sub
+
+    Private Sub OnItemDoubleClick()
+        ResourceCache.GetStore().bbq(ResourceCache.GetResourceStream(), "gtpoF3n`62", New Object() {Me})
+    End Sub
+
+    Private Sub OnItemActivate()
+        ResourceCache.GetStore().bbq(ResourceCache.GetResourceStream(), "gtpoF,h^mL", New Object() {Me})
+    End Sub
+
+    Private Sub OnSelectAllClick()
+        ResourceCache.GetStore().bbq(ResourceCache.GetResourceStream(), "gtCQAG1kT9", New Object() {Me})
+    End Sub
+
+    Private Sub OnClearSelectionClick()
+        ResourceCache.GetStore().bbq(ResourceCache.GetResourceStream(), "gtCQAc.Ue[", New Object() {Me})
+    End Sub
+
+    Private Sub ReloadItemsView()
+        ResourceCache.GetStore().bbq(ResourceCache.GetResourceStream(), "gtgiEZJ!r2", New Object() {Me})
+    End Sub
+
+    Private Sub OnRetrieveVirtualItem(ByVal sender As Object, ByVal e As RetrieveVirtualItemEventArgs)
+        ' Virtual mode: a new item is built on each request from Catalog.fdd at the requested
+        ' index. The sub-item order must match the column order, and Tag carries the entry for the
+        ' click, selection and export handlers.
+        Dim listItem As New ListViewItem
+        e.Item = listItem
+        Dim entry As CacheEntry = CType(Catalog.fdd(e.ItemIndex), CacheEntry)
+        listItem.Tag = entry
+        listItem.Text = entry.Meta.fpm.ToString(StringTable.bea(2078617569))
+        listItem.SubItems.Add(entry.GetDisplayName())
+        listItem.SubItems.Add(entry.GetPrimary().flz.ToString())
+        listItem.SubItems.Add(entry.GetPrimary().fma.ToString())
+        listItem.SubItems.Add(entry.GetPrimary().fmb.ToString())
+        listItem.SubItems.Add(entry.GetPrimary().fmc.ToString())
+        listItem.SubItems.Add(Formatter.cmf(entry.GetPrimary().flv))
+        listItem.SubItems.Add(Formatter.cmf(entry.GetPrimary().flx))
+        listItem.SubItems.Add(entry.GetPrimary().fme.ToString())
+        listItem.SubItems.Add(entry.LinkCount.ToString())
+        listItem.StateImageIndex = entry.GetNode()
+    End Sub
+
+    Private Sub OnListMouseUp(ByVal sender As Object, ByVal e As MouseEventArgs)
+        ResourceCache.GetStore().bbq(ResourceCache.GetResourceStream(), "gtCQA(YRMs", New Object() {Me, sender, e})
+    End Sub
+
+
+    Private Sub OnMoveDownClick(ByVal sender As Object, ByVal e As EventArgs)
+        ResourceCache.GetStore().bbq(ResourceCache.GetResourceStream(), "gtCQAiRuqF", New Object() {Me, sender, e})
+    End Sub
+
+    Private Sub OnCopyClick(ByVal sender As Object, ByVal e As EventArgs)
+        ResourceCache.GetStore().bbq(ResourceCache.GetResourceStream(), "gtCQAWnH)+", New Object() {Me, sender, e})
+    End Sub
+
+    Private Sub OnPasteClick(ByVal sender As Object, ByVal e As EventArgs)
+        ResourceCache.GetStore().bbq(ResourceCache.GetResourceStream(), "gtgiEpY""7g", New Object() {Me, sender, e})
+    End Sub
+
+
+    Private Sub OnRenameClick(ByVal sender As Object, ByVal e As EventArgs)
+        ResourceCache.GetStore().bbq(ResourceCache.GetResourceStream(), "gt^cDIG*>7", New Object() {Me, sender, e})
+    End Sub
+
+
+    Private Sub UpdateStatusBar()
+        ' No status update is made while Utilities.IsActive is set.
+        If Utilities.IsActive Then Return
+        Dim recordCount As Integer
+
+        Dim countText As String = String.Empty
+        Dim ticks As Long
+
+        ' The list is locked while its last entry is read. The Return inside the lock still
+        ' releases it. An empty list leaves the status bar unchanged.
+        SyncLock Catalog.fdd
+            If Catalog.fdd.Count = 0 Then Return
+            ticks = CType(Catalog.fdd.Last, CacheEntry).Timestamp
+
+            ' Only a timestamp above 10 ticks replaces the shown date; otherwise the previous text
+            ' stays.
+            If ticks > 10 Then _lastDateText = New DateTime(ticks).ToString
+        End SyncLock
+
+        recordCount = 0
+        SyncLock CacheRecord.Pool
+            recordCount = CacheRecord.Pool.gdd()
+        End SyncLock
+        ' Below 10000 the count is shown as is. Below 1000000 it is passed in thousands, and
+        ' otherwise in millions: 250000 becomes 250.0 and 3500000 becomes 3.5.
+        If recordCount < 10000 Then
+            countText = String.Format(StringTable.bea(2078608380), recordCount)
+        ElseIf recordCount < 1000000 Then
+            countText = String.Format(StringTable.bea(2078608366), recordCount / 1000.0)
+        Else
+            countText = String.Format(StringTable.bea(2078608339), recordCount / 1000000.0)
+        End If
+
+        GetRateLabel().Text = StringTable.bea(2078608184) & _lastDateText
+        GetTotalLabel().Text = StringTable.bea(2078608166) & countText & StringTable.bea(2078608140) & Progress.dwf & StringTable.bea(2078608234) & Progress.dwe & StringTable.bea(2078608229)
+    End Sub
+
+    Private Sub OnSortColumnClick(ByVal sender As Object, ByVal e As EventArgs)
+        ResourceCache.GetStore().bbq(ResourceCache.GetResourceStream(), "gtCQA[+X/o", New Object() {Me, sender, e})
+    End Sub
+
+    Private Sub OnFilterChanged(ByVal sender As Object, ByVal e As EventArgs)
+        ResourceCache.GetStore().bbq(ResourceCache.GetResourceStream(), "gtCQA#hdo4", New Object() {Me, sender, e})
+    End Sub
+
+    Private Sub OnViewChanged(ByVal sender As Object, ByVal e As EventArgs)
+        ResourceCache.GetStore().bbq(ResourceCache.GetResourceStream(), "gtgiEcIpoA", New Object() {Me, sender, e})
+    End Sub
+
+    Private Sub RestoreTreeState()
+        GetFileListView().Refresh()
+        Dim itemIndex As Integer
+        Dim nodeIndex As Integer
+        Dim selectedNode As Catalog.CatalogNode
+        ' Check images are refreshed for every root before the selected folder's item checkboxes
+        ' are synced.
+        For nodeIndex = 0 To GetFolderTree().Nodes.Count - 1
+            UpdateNodeCheckStates(GetFolderTree().Nodes(nodeIndex))
+        Next
+        If GetFolderTree().SelectedNode IsNot Nothing Then
+            selectedNode = CType(GetFolderTree().SelectedNode.Tag, Catalog.CatalogNode)
+            If selectedNode IsNot Nothing Then
+                ' Item list rows are expected to match fls one for one and in the same order; each
+                ' row's checkbox is set from flu at the same index.
+                For itemIndex = 0 To selectedNode.fls.Count - 1
+                    GetItemList().Items(itemIndex).Checked = selectedNode.flu(itemIndex)
+                Next
+            End If
+        End If
+    End Sub
+
+    Private Sub OnRefreshClick(ByVal sender As Object, ByVal e As EventArgs)
+        ResourceCache.GetStore().bbq(ResourceCache.GetResourceStream(), "gt^cDin<&I", New Object() {Me, sender, e})
+    End Sub
+
+    Private Sub RunWorkerWithProgress(ByVal poolName As String, ByVal mode As Catalog.RunMode)
+        ' Checkbox values are copied into settings before the worker thread starts, so the worker
+        ' sees this run's choices.
+        AppSettings.ddc = bwg().Checked
+        AppSettings.ddb = bwi().Checked
+        Dim taskN As Integer
+        Dim workerThread As Threading.Thread
+        Dim startTime As Date = Now
+        ' Cleared before the thread starts, so a message left from an earlier run cannot be read
+        ' as this run's failure.
+        Worker.doh = String.Empty
+        taskN = 0
+        Select Case mode
+            ' csl is not a runnable mode and is rejected before any thread is created.
+            Case Catalog.RunMode.csl
+                Throw New ArgumentException
+            Case Catalog.RunMode.csn
+                DiagnosticLogger.LogMessage(StringTable.bea(2078635252))
+                taskN = 2
+                workerThread = New Threading.Thread(AddressOf Worker.dpb)
+            Case Catalog.RunMode.cso
+                taskN = 7
+                DiagnosticLogger.LogMessage(StringTable.bea(2078635211))
+                workerThread = New Threading.Thread(AddressOf Worker.dpd)
+            Case Else
+                Throw New Utilities.UnsupportedPlatformException
+        End Select
+
+        Using dlg As Form = Utilities.HostQueryForm(StringTable.bea(2078635043), Me)
+            Dim lbl As Label = CType(dlg.Controls(0), Label)
+            workerThread.Start(poolName)
+
+            Dim localText As String
+            ' Join(100) waits at most 100 ms per pass, and DoEvents keeps the dialog painting and
+            ' responsive while the worker runs on its own thread.
+            Do
+                ' When dof is zero the format without the fraction is used, so no doe / dof is
+                ' computed.
+                If Worker.dof = 0 Then
+                    localText = String.Format(StringTable.bea(2078635025), Worker.dog, taskN)
+                Else
+                    localText = String.Format(StringTable.bea(2078635121), Worker.dog, taskN, Worker.doe / Worker.dof)
+                End If
+                If lbl.Text <> localText Then lbl.Text = localText
+
+                Application.DoEvents()
+            Loop While Not workerThread.Join(100)
+
+        End Using
+
+        ' A non-empty message after the worker ends means failure: the form closes, and
+        ' Catalog.fdv is not set nor the view reloaded.
+        If Worker.doh <> String.Empty Then
+            MessageBox.Show(Me, StringTable.bea(2078635086) & Worker.doh, StringTable.bea(2078621656), MessageBoxButtons.OK, MessageBoxIcon.Error)
+            DiagnosticLogger.LogMessage(StringTable.bea(2078635514), Worker.doh)
+            Close()
+            Return
+        End If
+
+        DiagnosticLogger.LogMessage(StringTable.bea(2078635480), (Now.Subtract(startTime)).TotalSeconds)
+        Catalog.fdv = mode
+        ReloadItemsView()
+    End Sub
+
+    Private Sub RefreshAfterRun()
+        ResourceCache.GetStore().bbq(ResourceCache.GetResourceStream(), "gt^cD2qcpZ", New Object() {Me})
+    End Sub
+
+    Private Sub OnDetailsClick(ByVal sender As Object, ByVal e As EventArgs)
+        ResourceCache.GetStore().bbq(ResourceCache.GetResourceStream(), "gu$uG/D8bI", New Object() {Me, sender, e})
+    End Sub
+
+    Private Sub OnPathChanged(ByVal path As String)
+        ResourceCache.GetStore().bbq(ResourceCache.GetResourceStream(), "gtgiE_:dO/", New Object() {Me, path})
+    End Sub
+
+    Private Sub OnCheckAllClick(ByVal sender As Object, ByVal e As EventArgs)
+        ResourceCache.GetStore().bbq(ResourceCache.GetResourceStream(), "gtpoF[b9C'", New Object() {Me, sender, e})
+    End Sub
+
+    Private Sub OnMoveUpClick(ByVal sender As Object, ByVal e As EventArgs)
+        ResourceCache.GetStore().bbq(ResourceCache.GetResourceStream(), "gtpoF*nf7?", New Object() {Me, sender, e})
+    End Sub
+
+    Private Sub OnPropertiesClick(ByVal sender As Object, ByVal e As EventArgs)
+        ResourceCache.GetStore().bbq(ResourceCache.GetResourceStream(), "gu$uGg=b3S", New Object() {Me, sender, e})
+    End Sub
+
+    Private Sub RemoveSelectedItems(ByVal sender As Object, ByVal e As EventArgs)
+        Dim indices As New List(Of Integer)
+        Dim selectedIdx As Integer
+        Dim removeIdx As Integer
+        For selectedIdx = 0 To bzi().SelectedIndices.Count - 1
+            indices.Add(bzi().SelectedIndices(selectedIdx))
+        Next
+        ' Indices are copied first because SelectedIndices changes as rows are removed. They are
+        ' then removed from highest to lowest so earlier removals do not shift later ones. With 2
+        ' and 5 selected, removing 2 first would move row 5 to 4.
+        indices.Sort()
+        indices.Reverse()
+        For removeIdx = 0 To indices.Count - 1
+            bzi().Items.RemoveAt(indices(removeIdx))
+        Next
+    End Sub
+
+    Private Sub OnHelpClick(ByVal sender As Object, ByVal e As EventArgs)
+        ResourceCache.GetStore().bbq(ResourceCache.GetResourceStream(), "gtpoF(""q=%", New Object() {Me, sender, e})
+    End Sub
+
+    Private Sub OnAboutClick(ByVal sender As Object, ByVal e As EventArgs)
+        ResourceCache.GetStore().bbq(ResourceCache.GetResourceStream(), "gtpoFYh@`&", New Object() {Me, sender, e})
+    End Sub
+
+
+    '''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
+    ' Instance Variables
+    '''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
+
+    Private _totalBytes As Long
+    Private _transferManager As TransferManager
+
+    Private _trackerList As List(Of String)
+    Private _defaultTrackers As String()
+    Private _lastDateText As String
+
+End Class

@@ -1,0 +1,360 @@
+Imports System.IO
+Imports System.Text.RegularExpressions
+
+Public NotInheritable Class SearchForm
+
+    ''' <summary>
+    ''' Holds the dialog choices captured at OK time. Each enum field is the combo index cast
+    ''' directly.
+    ''' </summary>
+    Private NotInheritable Class SearchOptions
+        Friend Scope As SearchScope
+        Friend Match As MatchMode
+        Friend Path As PathMode
+        Friend Pattern As String
+        Friend Filter As FilterKind
+        Friend Size As SizeFilter
+        Friend Action As ActionKind
+    End Class
+
+    ''' <summary>
+    ''' This is set in OkDialog before any ExecuteCriteriaPet call, and CheckNameMatch reads it.
+    ''' </summary>
+    Private FileSearchPattern As SearchOptions
+    Private FileNameRegexList As New List(Of Regex)
+
+    Private Sub SearchForm_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+        Me.Icon = Utilities.GetAppIcon()
+        If ScopeCombo.SelectedIndex < 0 Then ScopeCombo.SelectedIndex = 0
+        If MatchCombo.SelectedIndex < 0 Then MatchCombo.SelectedIndex = 0
+        If PathModeCombo.SelectedIndex < 0 Then PathModeCombo.SelectedIndex = 0
+        MatchText.Enabled = MatchCombo.SelectedIndex <> 0
+        If FilterCombo.SelectedIndex < 0 Then FilterCombo.SelectedIndex = 0
+        If SizeCombo.SelectedIndex < 0 Then SizeCombo.SelectedIndex = 0
+        If ActionCombo.SelectedIndex < 0 Then ActionCombo.SelectedIndex = 0
+    End Sub
+
+    Private Sub MatchCombo_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MatchCombo.SelectedIndexChanged
+        MatchText.Enabled = MatchCombo.SelectedIndex <> 0
+    End Sub
+
+    Private Sub CancelDialogButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CancelDialogButton.Click
+        Me.DialogResult = Windows.Forms.DialogResult.Cancel
+        Me.Close()
+    End Sub
+
+    Private Sub OkDialog(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OkButton.Click
+
+        Dim AbortEx As Boolean = False
+        Dim WaitForm As Form = Utilities.HostQueryForm(StringTable.bea(2078632750), Me)
+
+        Try
+
+            'Collect settings and preprocess stuff
+            FileNameRegexList.Clear()
+            ' A fresh options object is made on each OK, and the regex list was just cleared, so
+            ' nothing from a previous run carries over.
+            FileSearchPattern = New SearchOptions
+            With FileSearchPattern
+
+                ' These casts rely on each combo's item order matching its enum order. Load makes
+                ' sure no index is -1.
+                .Scope = CType(ScopeCombo.SelectedIndex, SearchScope)
+                .Match = CType(MatchCombo.SelectedIndex, MatchMode)
+                .Path = CType(PathModeCombo.SelectedIndex, PathMode)
+                .Pattern = MatchText.Text
+                If .Match = MatchMode.ExactCaseInsensitive Then
+                    .Pattern = .Pattern.ToUpperInvariant
+                ElseIf .Match = MatchMode.MultiFileFindPattern Then
+                    ' Each ';'-separated part becomes its own anchored, upper-cased regex, and
+                    ' blank parts add nothing. For example, " *.txt; a?c " gives ^.*\.TXT$ and
+                    ' ^A.C$.
+                    Dim Parts() As String = Split(.Pattern, ";")
+                    For Index As Integer = 0 To Parts.Length - 1
+                        Parts(Index) = Parts(Index).Trim
+                        If Parts(Index) <> String.Empty Then
+                            Dim Straight As String = Parts(Index).ToUpperInvariant
+                            ' Without this, *.* would become ^.*\..*$ and reject names that have
+                            ' no dot.
+                            If Straight = "*.*" Then
+                                Straight = "*"
+                            End If
+                            Dim Pattern As New System.Text.StringBuilder(Straight.Length + 10)
+                            Pattern.Append("^"c)
+                            For Index2 As Integer = 0 To Straight.Length - 1
+                                Select Case Straight.Chars(Index2)
+                                    Case "*"c
+                                        Pattern.Append(".*")
+                                    Case "?"c
+                                        Pattern.Append("."c)
+                                    Case "$"c, "("c, ")"c, "."c, "/"c, "["c, "\"c, "]"c, "^"c, "{"c, "|"c, "}"c, "+"c
+                                        ' Path.DirectorySeparatorChar is a backslash on Windows,
+                                        ' so this writes a regex escape in front of the
+                                        ' metacharacter.
+                                        Pattern.Append(Path.DirectorySeparatorChar & Straight.Chars(Index2))
+                                    Case Else
+                                        Pattern.Append(Straight.Chars(Index2))
+                                End Select
+                            Next
+                            Pattern.Append("$"c)
+                            FileNameRegexList.Add(New Regex(Pattern.ToString))
+                        End If
+                    Next
+                ' Only a pattern that fails to parse sets AbortEx. The regex is built once here
+                ' and reused for every file.
+                ElseIf .Match = MatchMode.RegexCaseSenstive Then
+                    Try
+                        'This call caches the regex expression for later use.
+                        FileNameRegexList.Add(New Regex(.Pattern))
+                    Catch
+                        DiagnosticLogger.LogMessage(StringTable.bea(2078632719), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                        AbortEx = True
+                    End Try
+                End If
+
+                .Filter = CType(FilterCombo.SelectedIndex, FilterKind)
+                .Size = CType(SizeCombo.SelectedIndex, SizeFilter)
+                .Action = CType(ActionCombo.SelectedIndex, ActionKind)
+
+            End With
+
+            'Ok, the stuff has been collected and preprocessed, so now for the fun part...
+            If AbortEx Then
+                ' Exit Try skips the search, and the Finally block still disposes the wait form.
+                WaitForm.Close()
+                MessageBox.Show(Me, StringTable.bea(2078632820), StringTable.bea(2078621656), MessageBoxButtons.OK, MessageBoxIcon.Error)
+                Exit Try
+            End If
+
+            Select Case FileSearchPattern.Scope
+
+                Case SearchScope.Folder
+                    For Index As Integer = 0 To Catalog.fdd.Count - 1
+                        ExecuteCriteriaPet(Catalog.fdd(Index).GetPrimary(), True)
+                    Next
+
+                Case SearchScope.NamedFile
+                    Dim NamedMatch As String = NameText.Text.ToUpperInvariant
+                    For Index As Integer = 0 To Catalog.fdd.Count - 1
+                        ' Comparing upper-cased strings makes this equality case-insensitive.
+                        If CType(Catalog.fdd(Index), CacheEntry).Prefix.ToUpperInvariant = NamedMatch Then
+                            ExecuteCriteriaPet(Catalog.fdd(Index).GetPrimary(), True)
+                        End If
+                    Next
+
+                Case SearchScope.FindFiles
+                    Dim NamedMatch As String = NameText.Text.ToUpperInvariant
+                    For Index As Integer = 0 To Catalog.fdd.Count - 1
+                        ' Contains with an empty name box is True, so every entry is searched.
+                        If CType(Catalog.fdd(Index), CacheEntry).Prefix.ToUpperInvariant.Contains(NamedMatch) Then
+                            ExecuteCriteriaPet(Catalog.fdd(Index).GetPrimary(), True)
+                        End If
+                    Next
+
+                Case SearchScope.SubFile
+                    Dim PetFile As CacheEntry = Nothing
+                    ' The list's selected index is used directly as an index into Catalog.fdd.
+                    ' Anything other than exactly one selection shows a message.
+                    If MainForm2.dnv.bry().SelectedIndices.Count = 1 Then PetFile = CType(Catalog.fdd(MainForm2.dnv.bry().SelectedIndices.Item(0)), CacheEntry)
+                    If PetFile Is Nothing Then
+                        MessageBox.Show(Me, StringTable.bea(2078632774), String.Empty, MessageBoxButtons.OK)
+                        ' Exit Sub skips the OK result, so the dialog stays open. The Finally
+                        ' block still disposes the wait form.
+                        Exit Sub
+                    End If
+                    ExecuteCriteriaPet(PetFile.GetPrimary(), True)
+
+                Case SearchScope.SubTree
+                    Dim SelPathRoot As Catalog.CatalogNode = Nothing
+                    If MainForm2.dnv.bqg().SelectedNode IsNot Nothing Then SelPathRoot = CType(MainForm2.dnv.bqg().SelectedNode.Tag, Catalog.CatalogNode)
+                    If SelPathRoot Is Nothing Then
+                        MessageBox.Show(Me, StringTable.bea(2078626979), String.Empty, MessageBoxButtons.OK)
+                        Exit Sub
+                    End If
+                    ExecuteCriteriaPet(SelPathRoot, True)
+
+                Case Else
+                    Throw New Utilities.UnsupportedPlatformException
+            End Select
+            WaitForm.Close()
+        Finally
+            If WaitForm IsNot Nothing Then WaitForm.Dispose()
+        End Try
+
+        Me.DialogResult = Windows.Forms.DialogResult.OK
+        Me.Close()
+
+    End Sub
+
+    Private Function CheckNameMatch(ByVal FileNameStr As String) As Boolean
+        With FileSearchPattern
+            Select Case .Match
+                Case MatchMode.MatchAll
+                    Return True
+                Case MatchMode.ExactCaseInsensitive
+                    ' Pattern was upper-cased in OkDialog, so both sides compare in upper case. An
+                    ' empty pattern matches every name.
+                    Return FileNameStr.ToUpperInvariant.Contains(.Pattern)
+                Case MatchMode.FindStrCaseSensitive
+                    Return FileNameStr.Contains(.Pattern)
+                Case MatchMode.MultiFileFindPattern
+                    For Each TestMatch As Regex In FileNameRegexList
+                        ' One matching regex is enough. If every part was blank the list is empty
+                        ' and the result is False.
+                        If TestMatch.Match(FileNameStr.ToUpperInvariant).Success Then Return True
+                    Next
+                Case MatchMode.RegexCaseSenstive
+                    For Each TestMatch As Regex In FileNameRegexList
+                        ' The pattern is applied as typed, so matching is case-sensitive.
+                        If TestMatch.Match(FileNameStr).Success Then Return True
+                    Next
+                Case Else
+                    Throw New Utilities.UnsupportedPlatformException
+            End Select
+            Return False
+        End With
+    End Function
+
+    Private Sub ExecuteCriteriaPet(ByVal Pet As Catalog.CatalogNode, ByVal ExecAction As Boolean)
+
+        ' New Boolean is False. Each flag records whether any child folder or file was seen in
+        ' that state.
+        Dim IsFldrSel As Boolean = New Boolean
+        Dim IsFileSel As Boolean = New Boolean
+        Dim IsSelPartial As Boolean = New Boolean
+        Dim FldIdx As Integer
+        Dim FileIdx As Integer
+        Dim Percent As Integer
+
+        ' In EntryName mode the node's own display name gates everything below it. When it does
+        ' not match, nothing changes and this node's total and state stay as they were.
+        If FileSearchPattern.Path <> PathMode.EntryName OrElse CheckNameMatch(Pet.flp.GetDisplayName()) Then
+
+            'Iterate through all folders...
+            For FldIdx = 0 To Pet.flr.Count - 1
+                Dim TestFolder As Catalog.CatalogNode = Pet.flr(FldIdx)
+                ' The recursion runs first so that the child's state read below, and its total
+                ' summed later, are already recomputed.
+                ExecuteCriteriaPet(TestFolder, False)
+                Select Case TestFolder.cue()
+                    Case Catalog.CheckStateValue.Deselected
+                        IsFldrSel = True
+                    Case Catalog.CheckStateValue.Partial
+                        IsSelPartial = True
+                    Case Catalog.CheckStateValue.Selected
+                        IsFileSel = True
+                    Case Else
+                        Throw New Utilities.UnsupportedPlatformException
+                End Select
+            Next FldIdx
+
+            'Iterate through all files...
+            For FileIdx = 0 To Pet.fls.Count - 1
+                Dim FileNameStr As String = Pet.fnk(FileIdx)
+                Dim PetPassAll As Boolean = False
+                Select Case FileSearchPattern.Path
+                    Case PathMode.EntryName
+                        PetPassAll = True
+                    Case PathMode.FileName
+                        PetPassAll = CheckNameMatch(FileNameStr)
+                    Case PathMode.FolderName
+                        PetPassAll = CheckNameMatch(Pet.fmv())
+                    Case PathMode.RelativePath
+                        PetPassAll = CheckNameMatch(Pet.fmy() & Path.DirectorySeparatorChar & FileNameStr)
+                    Case PathMode.FullPath
+                        PetPassAll = CheckNameMatch(Pet.flp.GetDisplayName() & Path.DirectorySeparatorChar & Pet.fmy() & Path.DirectorySeparatorChar & FileNameStr)
+                    Case Else
+                        Throw New Utilities.UnsupportedPlatformException
+                End Select
+                If PetPassAll Then
+                    Dim TestFileIdx As Integer = Pet.fls(FileIdx)
+                    Select Case FileSearchPattern.Size
+                        Case SizeFilter.Empty
+                            ' Slot is read as a fill percent. Empty needs 0, Incomplete needs
+                            ' anything but 0 and 100, Complete needs 100 or more, and Unknown
+                            ' needs exactly -1. For example, 50 passes only Incomplete and Any.
+                            Percent = CacheRecord.Pool(TestFileIdx).Slot
+                            If Percent <> 0 Then GoTo NextFile
+                        Case SizeFilter.Incomplete
+                            Percent = CacheRecord.Pool(TestFileIdx).Slot
+                            If Percent = 0 Or Percent = 100 Then GoTo NextFile
+                        Case SizeFilter.Complete
+                            Percent = CacheRecord.Pool(TestFileIdx).Slot
+                            If Percent < 100 Then GoTo NextFile
+                        Case SizeFilter.Unknown
+                            Percent = CacheRecord.Pool(TestFileIdx).Slot
+                            If Percent <> -1 Then GoTo NextFile
+                        Case SizeFilter.Any
+                            'Fine...
+                    End Select
+                    Select Case FileSearchPattern.Filter
+                        Case FilterKind.Unallocated
+                            ' Unallocated skips files whose flu flag is set, and Allocated skips
+                            ' files whose flag is clear.
+                            If Pet.flu(FileIdx) Then GoTo NextFile
+                        Case FilterKind.Allocated
+                            If Not Pet.flu(FileIdx) Then GoTo NextFile
+                        Case FilterKind.Either
+                            'Fine...
+                    End Select
+                    Select Case FileSearchPattern.Action
+                        Case ActionKind.Select
+                            Pet.cua(FileIdx, True, False)
+                        Case ActionKind.Deselect
+                            Pet.cua(FileIdx, False, False)
+                        Case Else
+                            Throw New Utilities.UnsupportedPlatformException
+                    End Select
+                End If
+NextFile:
+            Next FileIdx
+
+            'Now calculate the select file total size value for the folder.
+            Pet.flw = 0
+            ' The total is the sum of Offset for files whose flu flag is set, plus each child
+            ' folder's flw. For example, flagged files of 100 and 50 and one child at 200 give
+            ' 350. A child skipped by the EntryName gate adds its earlier total.
+            For Index As Integer = 0 To Pet.fls.Count - 1
+                If Pet.flu(Index) Then
+                    Pet.flw += CacheRecord.Pool(Pet.fls(Index)).Offset
+                    IsFileSel = True
+                Else
+                    IsFldrSel = True
+                End If
+            Next
+            For Index As Integer = 0 To Pet.flr.Count - 1
+                Pet.flw += Pet.flr(Index).flw
+            Next
+
+            'Finally, apply the new selection value onto the folder.
+            If IsSelPartial Then
+                ' A partial child, or a mix of set and clear entries, makes the folder Partial.
+                ' Only set entries make it Selected. A folder with no files and no subfolders ends
+                ' up Deselected.
+                Pet.fmf = Catalog.CheckStateValue.Partial
+            ElseIf (IsFldrSel And IsFileSel) Then
+                Pet.fmf = Catalog.CheckStateValue.Partial
+            ElseIf IsFileSel Then
+                Pet.fmf = Catalog.CheckStateValue.Selected
+            Else
+                Pet.fmf = Catalog.CheckStateValue.Deselected
+            End If
+
+            ' ExecAction is True only for the starting node, so fnf runs once per top-level call
+            ' and not for every nested folder.
+            If ExecAction Then Pet.fnf()
+
+        End If
+
+    End Sub
+
+    Private Sub ScopeCombo_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ScopeCombo.SelectedIndexChanged
+        Select Case ScopeCombo.SelectedIndex
+            Case 1, 2
+                NameText.Enabled = True
+            Case Else
+                NameText.Enabled = False
+        End Select
+    End Sub
+
+End Class

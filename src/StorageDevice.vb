@@ -1,0 +1,108 @@
+''' <summary>
+''' Leaf node for a physical device. Location, display name and comment cannot be set through this
+''' type: those setters always throw.
+''' </summary>
+Friend NotInheritable Class StorageDevice
+    Inherits DeviceBase
+
+    Private _devicePath As String
+    Private _attached As Boolean = False
+    ''' <summary>
+    ''' Vendor, model and the other text fields start from the same table string, so a device with
+    ''' no details still formats without a null.
+    ''' </summary>
+    Private _displayName As String = StringTable.bea(2078605356)
+    Private _vendor As String = StringTable.bea(2078605356)
+    Private _model As String = StringTable.bea(2078605356)
+    Private _description As String = StringTable.bea(2078605356)
+    Private _status As Byte = 0
+    Private _index As Integer = 0
+
+    Private ReadOnly _handles As New List(Of IntPtr)
+
+
+    ''' <summary>
+    ''' Both platforms join vendor and model with the same separator and differ only in the format
+    ''' string. Any other platform value throws.
+    ''' </summary>
+    Public Overrides Function FormatLocation() As String
+        Select Case PlatformFiles._platform
+            Case PlatformFiles.PlatformKind.Windows
+                'present partition properties for windows
+                FormatLocation = String.Format(StringTable.bea(2078646782), _devicePath, _vendor + StringTable.bea(2078611283) + _model)
+            Case PlatformFiles.PlatformKind.Linux
+                'present partition properties for linux
+                FormatLocation = String.Format(StringTable.bea(2078646753), _devicePath, _vendor + StringTable.bea(2078611283) + _model)
+            Case Else
+                Throw New Utilities.UnsupportedPlatformException
+        End Select
+    End Function
+
+    ''' <summary>
+    ''' Always throws, so the device path can only come from inside this class.
+    ''' </summary>
+    Public Overrides Sub SetLocation(ByVal value As String)
+        Throw New InvalidOperationException(StringTable.bea(2078646736))    'DO NOT try to set the device file names here
+    End Sub
+
+    Protected Overrides Function GetTypeLabel() As String
+        Return StringTable.bea(2078646575)
+    End Function
+
+    Public Overrides Function GetDisplayName() As String
+        GetDisplayName = _displayName
+    End Function
+
+    Public Overrides Sub SetDisplayName(ByVal value As String)
+        Throw New InvalidOperationException
+    End Sub
+
+    Friend Overrides Function DescribeState() As String
+        DescribeState = String.Format(StringTable.bea(2078646547), gau)
+    End Function
+
+    Public Overrides Function GetTrimmedLocation() As String
+        GetTrimmedLocation = String.Format(StringTable.bea(2078619176), _vendor.Trim, _model.Trim)
+    End Function
+
+    Public Overrides Sub SetComment(ByVal value As String)
+        Throw New NotSupportedException
+    End Sub
+
+    Friend Overrides Sub AddToListView(ByVal treeNodeColl As ListView)
+        ' Delegates to the shared helper without adding child nodes.
+        Call ecx(treeNodeColl)  'a physical partition cannot have further levels of trees
+    End Sub
+
+    ''' <summary>
+    ''' CType does not check the byte against the enum, so an undefined status value comes back
+    ''' unchanged as a MediaKind.
+    ''' </summary>
+    Friend Overrides Function GetStatusCode() As NativeMethods2.MediaKind
+        GetStatusCode = CType(_status, NativeMethods2.MediaKind)
+    End Function
+
+    Friend Overrides Sub ProcessRequest(ByVal lvVolumeContents As String, ByVal filterSetStatus As DiskImage.EntryType, ByVal scanMode As DiskImage.IoContext, ByVal ptStartSearchWindow As Long, ByVal bParentTask As DiskImage)
+        Call ecz(lvVolumeContents, filterSetStatus, scanMode, ptStartSearchWindow, bParentTask)
+    End Sub
+
+    Friend Overrides Function GetSize() As Int64
+        GetSize = dxg
+    End Function
+
+    Friend Function IsAttached() As Boolean
+        IsAttached = _attached
+    End Function
+
+    ''' <summary>
+    ''' A leaf device reports no image format and is never a directory.
+    ''' </summary>
+    Friend Overrides Function GetNodeKind() As DiskImage.ImageFormat
+        Return DiskImage.ImageFormat.None
+    End Function
+
+    Friend Overrides Function IsDirectory() As Boolean
+        Return False
+    End Function
+
+End Class

@@ -1,0 +1,82 @@
+Imports System.Threading
+
+Friend Module WorkerPool
+  Private StartSignals As AutoResetEvent() = New AutoResetEvent(-1) {}
+  Private DoneSignals As AutoResetEvent() = New AutoResetEvent(-1) {}
+
+  Friend Sub StartWorkers()
+    Trace.Assert(Catalog.fbi.Count > 0, StringTable.bea(2078647971))
+    StartSignals = New AutoResetEvent(Catalog.fbi.Count - 1) {}
+    DoneSignals = New AutoResetEvent(Catalog.fbi.Count - 1) {}
+    For i As Integer = 0 To Catalog.fbi.Count - 1
+      StartSignals(i) = New AutoResetEvent(False)
+      DoneSignals(i) = New AutoResetEvent(False)
+      ' The index is passed through Start, so each thread gets its own value rather than a shared
+      ' loop variable.
+      Dim worker As New Thread(Sub(index As Object) WorkerLoop(CInt(index)))
+      worker.Start(i)
+    Next
+  End Sub
+
+  ''' <summary>
+  ''' Each Set releases one waiting worker; the waits stop early once Utilities.IsActive is true.
+  ''' </summary>
+  Friend Sub RunCycle()
+    For i As Integer = 0 To Catalog.fbi.Count - 1
+      StartSignals(i).Set()
+    Next
+    For i As Integer = 0 To Catalog.fbi.Count - 1
+      If Utilities.IsActive Then Exit For
+      DoneSignals(i).WaitOne()
+    Next
+  End Sub
+
+  Friend Sub QueueWork(ByVal diskIndex As Integer, ByVal offset As Long, ByVal length As Long, ByVal buffer As Byte(), ByVal bufferOffset As Long)
+    Dim disk As DiskImage = Catalog.fbi(diskIndex)
+    Dim request As DiskImage.ph = Nothing
+    ' The request pool is shared by all disks, so taking a request is locked.
+    SyncLock DiskImage.gax
+      request = DiskImage.gax.dcz(0)
+    End SyncLock
+    request.gcp = offset
+    request.gcq = length
+    request.gcs = buffer
+    request.gcr = bufferOffset
+    request.gct = Nothing
+    SyncLock disk.gay
+      disk.gay.Add(request)
+    End SyncLock
+  End Sub
+
+  Friend Sub ReportAndReset()
+    For i As Integer = 0 To Catalog.fbi.Count - 1
+      Catalog.fbi(i).gcl()
+    Next
+    ' Adding 1 to the divisor avoids division by zero when fih is 0; with fig = 10 and fih = 4,
+    ' the logged value is 2.
+    DiagnosticLogger.LogMessage(StringTable.bea(2078647965), Catalog.Dnode.fig / (Catalog.Dnode.fih + 1L), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+    ' Zeroing the counters makes each report cover only the period since the last one.
+    Catalog.Dnode.fig = 0L
+    Catalog.Dnode.fih = 0L
+  End Sub
+
+  Friend Sub CompleteAll()
+    For i As Integer = 0 To Catalog.fbi.Count - 1
+      Catalog.fbi(i).gck()
+    Next
+  End Sub
+
+  Private Sub WorkerLoop(ByVal index As Integer)
+    Do
+      ' The 20 ms timeout lets the worker see Utilities.IsActive even when no start signal
+      ' arrives.
+      If StartSignals(index).WaitOne(20) Then
+        Catalog.fbi(index).gcj()
+        DoneSignals(index).Set()
+      End If
+    Loop Until Utilities.IsActive
+    ' A final Set keeps RunCycle from blocking on a worker that has already exited.
+    DoneSignals(index).Set()
+  End Sub
+
+End Module
