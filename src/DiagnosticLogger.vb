@@ -208,7 +208,7 @@ Friend Module DiagnosticLogger
 
   ''' <summary>Emit trace output, passing format arguments</summary>
   ''' <param name="Format">Format string</param>
-  Friend Sub LogMessage(Format As String, Arg0 As Object, Arg1 As Object, Arg2 As Object, Arg3 As Object, Arg4 As Object, Arg5 As Object, Arg6 As Object, Arg7 As Object, Arg8 As Object, Arg9 As Object)
+  Friend Sub LogMessage(Format As String, Optional Arg0 As Object = Nothing, Optional Arg1 As Object = Nothing, Optional Arg2 As Object = Nothing, Optional Arg3 As Object = Nothing, Optional Arg4 As Object = Nothing, Optional Arg5 As Object = Nothing, Optional Arg6 As Object = Nothing, Optional Arg7 As Object = Nothing, Optional Arg8 As Object = Nothing, Optional Arg9 As Object = Nothing)
     '   Prepend time stamp, and emit message
     Dim Signature As String = FormatTraceLine(Format, Arg0, Arg1, Arg2, Arg3, Arg4, Arg5, Arg6, Arg7, Arg8, Arg9)
     Try

@@ -22,7 +22,7 @@ Partial Class MainForm
     Friend WithEvents PrimaryJob As CellTable
     Friend WithEvents PauseButton As System.Windows.Forms.Button
     Friend WithEvents FolderDialog As System.Windows.Forms.FolderBrowserDialog
-    Friend WithEvents ProgressTracker As ProgressTracker
+    Friend WithEvents ProgressTracker As ProgressLabel
     Friend WithEvents PrimaryProgress As System.Windows.Forms.ProgressBar
     Friend WithEvents PrimaryLabel As System.Windows.Forms.Label
     Friend WithEvents SecondaryProgress As System.Windows.Forms.ProgressBar
@@ -76,6 +76,226 @@ Partial Class MainForm
     Friend WithEvents UpdateTimer As System.Windows.Forms.Timer
     Friend WithEvents StatusText As System.Windows.Forms.Label
     Friend WithEvents FooterLabel As System.Windows.Forms.Label
+    Friend WithEvents toolStripSeparator9 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents miTransfer As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents miTransferCancel As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents miTransferDebugLog As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents toolStripSeparator8 As System.Windows.Forms.ToolStripSeparator
+    Friend WithEvents miDestMountPointEdit As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents SaveImageDialog As System.Windows.Forms.SaveFileDialog
+    Friend WithEvents cmsPartition As System.Windows.Forms.ContextMenuStrip
+    Friend WithEvents miContainedDrives As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents miChildrenDetails As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents OpenImageDialog As System.Windows.Forms.OpenFileDialog
+    Friend WithEvents cmsDrive As System.Windows.Forms.ContextMenuStrip
+    Friend WithEvents miPropertiesDrive As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents miEditDrive As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents miCloneDrive As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents cmsImage As System.Windows.Forms.ContextMenuStrip
+    Friend WithEvents miProperties As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents miBrowseImageVdev As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents SelectImageDialog As System.Windows.Forms.OpenFileDialog
+    Friend WithEvents tlpCreateDestinationDirectory As CellTable
+    Friend WithEvents lblCreateDestinationDirectory As System.Windows.Forms.Label
+    Friend WithEvents pnlDestinationParameterAndGroup As System.Windows.Forms.Panel
+    Friend WithEvents tlpDestinationParameterAndGroup As System.Windows.Forms.TableLayoutPanel
+    Friend WithEvents grpDestinationParameters As System.Windows.Forms.GroupBox
+    Friend WithEvents tlpDestinationParameter As CellTable
+    Friend WithEvents chkAllowDestinationOverwrite As System.Windows.Forms.CheckBox
+    Friend WithEvents chkAllowDestinationErrased As System.Windows.Forms.CheckBox
+    Friend WithEvents grpDestinationCipher As System.Windows.Forms.GroupBox
+    Friend WithEvents grpDestinationContainer As System.Windows.Forms.GroupBox
+    Friend WithEvents tlpContainer As System.Windows.Forms.TableLayoutPanel
+    Friend WithEvents btnSelectContainerFile As System.Windows.Forms.Button
+    Friend WithEvents btnCreateContainerFile As System.Windows.Forms.Button
+    Friend WithEvents lblContainer As System.Windows.Forms.Label
+    Friend WithEvents grpDestinationHash As System.Windows.Forms.GroupBox
+    Friend WithEvents tlpHash As CellTable
+    Friend WithEvents lvHash As System.Windows.Forms.ListView
+    Friend WithEvents FirstHashColumn As System.Windows.Forms.ColumnHeader
+    Friend WithEvents SecondHashColumn As System.Windows.Forms.ColumnHeader
+    Friend WithEvents btnDestinationAddHash As System.Windows.Forms.Button
+    Friend WithEvents btnDestinationRemoveHash As System.Windows.Forms.Button
+    Friend WithEvents grpDestinationSiphonType As System.Windows.Forms.GroupBox
+    Friend WithEvents cmbDestinationSiphonType As System.Windows.Forms.ComboBox
+    Friend WithEvents grpDestinationApp As System.Windows.Forms.GroupBox
+    Friend WithEvents tlpDestinationApp As System.Windows.Forms.TableLayoutPanel
+    Friend WithEvents chkDestinationUseUserThread As System.Windows.Forms.CheckBox
+    Friend WithEvents btnCreateZpool As System.Windows.Forms.Button
+    Friend WithEvents trbReservedSpace As System.Windows.Forms.ProgressBar
+    Friend WithEvents lblReservedAmount As System.Windows.Forms.Label
+    Friend WithEvents sp1 As System.Windows.Forms.Panel
+    Friend WithEvents sp4 As System.Windows.Forms.Panel
+    Friend WithEvents sp9 As System.Windows.Forms.Panel
+    Friend WithEvents sp2 As System.Windows.Forms.Panel
+    Friend WithEvents lblVirtualFactorMultiplyer As System.Windows.Forms.Label
+    Friend WithEvents btnVirtualFactor As System.Windows.Forms.Button
+    Friend WithEvents lblReadonlyEntries As System.Windows.Forms.ProgressBar
+    Friend WithEvents lblDirtyReadonlyAmount As System.Windows.Forms.Label
+    Friend WithEvents sp5 As System.Windows.Forms.Panel
+    Friend WithEvents cmbDestinationCipher As System.Windows.Forms.ComboBox
+
+    Public Sub New()
+        InitializeComponent()
+    End Sub
+
+    ''' <summary>
+    ''' Shows a message on the window's thread; the restore thread calls it through Invoke.
+    ''' </summary>
+    Friend ReadOnly bhm As Action(Of String) = Sub(text As String) MessageBox.Show(Me, text, Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
+
+    ''' <summary>
+    ''' Fills a tree node from an item: its name, the item in Tag and its check image. A node whose
+    ''' item has children gets one empty child, so the tree shows it as expandable and
+    ''' BeforeExpand builds the real children.
+    ''' </summary>
+    Private Sub bng(ByVal node As TreeNode, ByVal item As Catalog.ArchiveItem)
+        node.Text = item.GetDisplayName()
+        node.Tag = item
+        node.StateImageIndex = item.GetNode()
+        node.Nodes.Clear()
+        If item.cuc().Any() Then node.Nodes.Add(New TreeNode())
+    End Sub
+
+    ''' <summary>
+    ''' Shows one page of the window and hides the others.
+    ''' </summary>
+    Private Sub bnd(ByVal page As CellTable)
+        For Each other As Control In New Control() {Job, SourceJob, AuditJob, tlpCreateDestinationDirectory, VerifyJob}
+            other.Visible = other Is page
+        Next
+        page.Dock = DockStyle.Fill
+    End Sub
+
+    ''' <summary>
+    ''' Brings the folder tree and the file checkboxes in line with the check states.
+    ''' </summary>
+    Private Sub bnj()
+        RestoreTreeState()
+    End Sub
+
+    ''' <summary>
+    ''' Saving is offered only while something is selected.
+    ''' </summary>
+    Private Sub bnl()
+        GetSaveMenuItem().Enabled = _totalBytes > 0
+    End Sub
+
+    Friend Function GetFileListView() As FileListPanel
+        Return FileListView
+    End Function
+
+    Friend Function GetFolderTree() As System.Windows.Forms.TreeView
+        Return FolderTree
+    End Function
+
+    Friend Function GetItemList() As System.Windows.Forms.ListView
+        Return ItemList
+    End Function
+
+    Friend Function GetSecondaryLabel() As System.Windows.Forms.Label
+        Return SecondaryLabel
+    End Function
+
+    Friend Function GetEtaLabel() As System.Windows.Forms.Label
+        Return EtaLabel
+    End Function
+
+    Friend Function GetOverallProgress() As System.Windows.Forms.ProgressBar
+        Return OverallProgress
+    End Function
+
+    Friend Function GetToolTip() As System.Windows.Forms.ToolTip
+        Return ToolTip
+    End Function
+
+    Friend Function GetSpeedLabel() As System.Windows.Forms.Label
+        Return SpeedLabel
+    End Function
+
+    Friend Function bvq() As System.Windows.Forms.ProgressBar
+        Return trbReservedSpace
+    End Function
+
+    Friend Function bvs() As System.Windows.Forms.Label
+        Return lblReservedAmount
+    End Function
+
+    Friend Function GetFileProgress() As System.Windows.Forms.ProgressBar
+        Return FileProgress
+    End Function
+
+    Friend Function GetTimeLabel() As System.Windows.Forms.Label
+        Return TimeLabel
+    End Function
+
+    Friend Function GetPrimaryProgress() As System.Windows.Forms.ProgressBar
+        Return PrimaryProgress
+    End Function
+
+    Friend Function bwq() As System.Windows.Forms.ProgressBar
+        Return lblReadonlyEntries
+    End Function
+
+    Friend Function bwo() As System.Windows.Forms.Label
+        Return lblDirtyReadonlyAmount
+    End Function
+
+    Friend Function GetSecondaryProgress() As System.Windows.Forms.ProgressBar
+        Return SecondaryProgress
+    End Function
+
+    Friend Function GetElapsedLabel() As System.Windows.Forms.Label
+        Return ElapsedLabel
+    End Function
+
+    Friend Function GetSaveMenuItem() As System.Windows.Forms.ToolStripMenuItem
+        Return SaveMenuItem
+    End Function
+
+    Friend Function GetCancelButton() As System.Windows.Forms.Button
+        Return CancelActionButton
+    End Function
+
+    Friend Function GetContextMenu() As System.Windows.Forms.ContextMenuStrip
+        Return MainContextMenu
+    End Function
+
+    Friend Function GetSaveDialog() As System.Windows.Forms.SaveFileDialog
+        Return SaveDialog
+    End Function
+
+    Friend Function GetRetryButton() As System.Windows.Forms.Button
+        Return RetryButton
+    End Function
+
+    Friend Function GetRateLabel() As System.Windows.Forms.Label
+        Return RateLabel
+    End Function
+
+    Friend Function GetTotalLabel() As System.Windows.Forms.Label
+        Return TotalLabel
+    End Function
+
+    Friend Function bwg() As System.Windows.Forms.CheckBox
+        Return chkAllowDestinationOverwrite
+    End Function
+
+    Friend Function bwi() As System.Windows.Forms.CheckBox
+        Return chkAllowDestinationErrased
+    End Function
+
+    Friend Function GetIncludeListView() As System.Windows.Forms.ListView
+        Return lvHash
+    End Function
+
+    Friend Function GetCheckMenuItem() As System.Windows.Forms.ToolStripMenuItem
+        Return miProperties
+    End Function
+
+    Friend Function GetUncheckMenuItem() As System.Windows.Forms.ToolStripMenuItem
+        Return miBrowseImageVdev
+    End Function
 
     ''' <summary>
     ''' Child nodes are rebuilt from the ArchiveItem in the node's Tag on every expand, so each

@@ -11,7 +11,7 @@ Partial Public NotInheritable Class MainForm
         Me.RefreshTimer = New System.Windows.Forms.Timer(Me._components)
         Me.ToolTip = New System.Windows.Forms.ToolTip(Me._components)
         Me.FolderDialog = New System.Windows.Forms.FolderBrowserDialog()
-        Me.ContextMenu = New System.Windows.Forms.ContextMenuStrip(Me._components)
+        Me.MainContextMenu = New System.Windows.Forms.ContextMenuStrip(Me._components)
         Me.OpenMenuItem = New System.Windows.Forms.ToolStripMenuItem()
         Me.SaveMenuItem = New System.Windows.Forms.ToolStripMenuItem()
         Me.toolStripSeparator9 = New System.Windows.Forms.ToolStripSeparator()
@@ -44,7 +44,7 @@ Partial Public NotInheritable Class MainForm
         Me.SecondaryLabel = New System.Windows.Forms.Label()
         Me.MinimizeButton = New System.Windows.Forms.Button()
         Me.PauseButton = New System.Windows.Forms.Button()
-        Me.CancelButton = New System.Windows.Forms.Button()
+        Me.CancelActionButton = New System.Windows.Forms.Button()
         Me.SkipButton = New System.Windows.Forms.Button()
         Me.DetailsButton = New System.Windows.Forms.Button()
         Me.DetailSplitter = New System.Windows.Forms.SplitContainer()
@@ -69,8 +69,8 @@ Partial Public NotInheritable Class MainForm
         Me.Session = New CopySession()
         Me.RecoveryJob = New CellTable()
         Me.StartButton = New System.Windows.Forms.Button()
-        Me.HelpButton = New System.Windows.Forms.Button()
-        Me.ProgressTracker = New ProgressTracker()
+        Me.HelpActionButton = New System.Windows.Forms.Button()
+        Me.ProgressTracker = New ProgressLabel()
         Me.AuditJob = New CellTable()
         Me.SummaryLabel = New System.Windows.Forms.Label()
         Me.DetailLabel = New System.Windows.Forms.Label()
@@ -140,7 +140,7 @@ Partial Public NotInheritable Class MainForm
         Me.SummaryPage = New System.Windows.Forms.TabPage()
         Me.Reporter = New StatusPanel()
         Me.cmbDestinationCipher = New System.Windows.Forms.ComboBox()
-        Me.ContextMenu.SuspendLayout()
+        Me.MainContextMenu.SuspendLayout()
         Me.ListContextMenu.SuspendLayout()
         Me.cmsPartition.SuspendLayout()
         Me.cmsDrive.SuspendLayout()
@@ -191,9 +191,9 @@ Partial Public NotInheritable Class MainForm
         '
         'ContextMenu
         '
-        Me.ContextMenu.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.OpenMenuItem, Me.SaveMenuItem, Me.toolStripSeparator9, Me.miTransfer, Me.toolStripSeparator8, Me.miDestMountPointEdit})
-        Me.ContextMenu.Name = "cmsMountPoint"
-        Me.ContextMenu.Size = New System.Drawing.Size(268, 104)
+        Me.MainContextMenu.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.OpenMenuItem, Me.SaveMenuItem, Me.toolStripSeparator9, Me.miTransfer, Me.toolStripSeparator8, Me.miDestMountPointEdit})
+        Me.MainContextMenu.Name = "cmsMountPoint"
+        Me.MainContextMenu.Size = New System.Drawing.Size(268, 104)
         '
         'OpenMenuItem
         '
@@ -381,7 +381,7 @@ Partial Public NotInheritable Class MainForm
         Me.PrimaryJob.Controls.Add(Me.SecondaryLabel, 0, 0)
         Me.PrimaryJob.Controls.Add(Me.MinimizeButton, 0, 1)
         Me.PrimaryJob.Controls.Add(Me.PauseButton, 4, 1)
-        Me.PrimaryJob.Controls.Add(Me.CancelButton, 3, 1)
+        Me.PrimaryJob.Controls.Add(Me.CancelActionButton, 3, 1)
         Me.PrimaryJob.Controls.Add(Me.SkipButton, 2, 1)
         Me.PrimaryJob.Controls.Add(Me.DetailsButton, 1, 1)
         Me.PrimaryJob.Dock = System.Windows.Forms.DockStyle.Fill
@@ -439,18 +439,18 @@ Partial Public NotInheritable Class MainForm
         '
         'CancelButton
         '
-        Me.CancelButton.Anchor = System.Windows.Forms.AnchorStyles.None
-        Me.CancelButton.AutoSize = True
-        Me.CancelButton.AutoSizeMode = System.Windows.Forms.AutoSizeMode.GrowAndShrink
-        Me.CancelButton.Location = New System.Drawing.Point(608, 43)
-        Me.CancelButton.Margin = New System.Windows.Forms.Padding(10)
-        Me.CancelButton.MinimumSize = New System.Drawing.Size(10, 35)
-        Me.CancelButton.Name = "btnWizardCancel"
-        Me.CancelButton.Padding = New System.Windows.Forms.Padding(30, 0, 30, 0)
-        Me.CancelButton.Size = New System.Drawing.Size(110, 35)
-        Me.CancelButton.TabIndex = 2
-        Me.CancelButton.Text = "Cancel"
-        Me.CancelButton.UseVisualStyleBackColor = True
+        Me.CancelActionButton.Anchor = System.Windows.Forms.AnchorStyles.None
+        Me.CancelActionButton.AutoSize = True
+        Me.CancelActionButton.AutoSizeMode = System.Windows.Forms.AutoSizeMode.GrowAndShrink
+        Me.CancelActionButton.Location = New System.Drawing.Point(608, 43)
+        Me.CancelActionButton.Margin = New System.Windows.Forms.Padding(10)
+        Me.CancelActionButton.MinimumSize = New System.Drawing.Size(10, 35)
+        Me.CancelActionButton.Name = "btnWizardCancel"
+        Me.CancelActionButton.Padding = New System.Windows.Forms.Padding(30, 0, 30, 0)
+        Me.CancelActionButton.Size = New System.Drawing.Size(110, 35)
+        Me.CancelActionButton.TabIndex = 2
+        Me.CancelActionButton.Text = "Cancel"
+        Me.CancelActionButton.UseVisualStyleBackColor = True
         '
         'SkipButton
         '
@@ -672,7 +672,7 @@ Partial Public NotInheritable Class MainForm
         Me.RecoveryJob.ColumnStyles.Add(New System.Windows.Forms.ColumnStyle(System.Windows.Forms.SizeType.Percent, 100.0!))
         Me.RecoveryJob.ColumnStyles.Add(New System.Windows.Forms.ColumnStyle())
         Me.RecoveryJob.Controls.Add(Me.StartButton, 1, 0)
-        Me.RecoveryJob.Controls.Add(Me.HelpButton, 0, 0)
+        Me.RecoveryJob.Controls.Add(Me.HelpActionButton, 0, 0)
         Me.RecoveryJob.Dock = System.Windows.Forms.DockStyle.Fill
         Me.RecoveryJob.Location = New System.Drawing.Point(190, 182)
         Me.RecoveryJob.Name = "tlpCreateDestinationContainer"
@@ -695,15 +695,15 @@ Partial Public NotInheritable Class MainForm
         '
         'HelpButton
         '
-        Me.HelpButton.Anchor = System.Windows.Forms.AnchorStyles.Right
-        Me.HelpButton.Enabled = False
-        Me.HelpButton.Location = New System.Drawing.Point(10, 10)
-        Me.HelpButton.Margin = New System.Windows.Forms.Padding(10)
-        Me.HelpButton.Name = "btnSelectDestinationContainer"
-        Me.HelpButton.Size = New System.Drawing.Size(158, 34)
-        Me.HelpButton.TabIndex = 4
-        Me.HelpButton.Text = "Select"
-        Me.HelpButton.UseVisualStyleBackColor = True
+        Me.HelpActionButton.Anchor = System.Windows.Forms.AnchorStyles.Right
+        Me.HelpActionButton.Enabled = False
+        Me.HelpActionButton.Location = New System.Drawing.Point(10, 10)
+        Me.HelpActionButton.Margin = New System.Windows.Forms.Padding(10)
+        Me.HelpActionButton.Name = "btnSelectDestinationContainer"
+        Me.HelpActionButton.Size = New System.Drawing.Size(158, 34)
+        Me.HelpActionButton.TabIndex = 4
+        Me.HelpActionButton.Text = "Select"
+        Me.HelpActionButton.UseVisualStyleBackColor = True
         '
         'ProgressTracker
         '
@@ -1623,7 +1623,7 @@ Partial Public NotInheritable Class MainForm
         Me.Name = "MainForm"
         Me.StartPosition = System.Windows.Forms.FormStartPosition.CenterScreen
         Me.Text = "MainForm"
-        Me.ContextMenu.ResumeLayout(False)
+        Me.MainContextMenu.ResumeLayout(False)
         Me.ListContextMenu.ResumeLayout(False)
         Me.cmsPartition.ResumeLayout(False)
         Me.cmsDrive.ResumeLayout(False)

@@ -665,8 +665,8 @@ Partial Public Class MainForm
         Dim indices As New List(Of Integer)
         Dim selectedIdx As Integer
         Dim removeIdx As Integer
-        For selectedIdx = 0 To bzi().SelectedIndices.Count - 1
-            indices.Add(bzi().SelectedIndices(selectedIdx))
+        For selectedIdx = 0 To GetIncludeListView().SelectedIndices.Count - 1
+            indices.Add(GetIncludeListView().SelectedIndices(selectedIdx))
         Next
         ' Indices are copied first because SelectedIndices changes as rows are removed. They are
         ' then removed from highest to lowest so earlier removals do not shift later ones. With 2
@@ -674,7 +674,7 @@ Partial Public Class MainForm
         indices.Sort()
         indices.Reverse()
         For removeIdx = 0 To indices.Count - 1
-            bzi().Items.RemoveAt(indices(removeIdx))
+            GetIncludeListView().Items.RemoveAt(indices(removeIdx))
         Next
     End Sub
 
