@@ -77,8 +77,8 @@ Friend Module ArchiveWriter
         ' Files mode gives each item its own subfolder under the root. MergeObjectSets puts every
         ' item straight into the root.
         Select Case mode
-          Case FormTwoType.MergeMode.Files
-            restorePath = CurrentJob.DestinationRoot & Utilities.HostQueryLabel(Utilities.SanitizeFileName(item.cud()))
+          Case FormTwoType.MergeMode.SeparateObjectSets
+            restorePath = CurrentJob.DestinationRoot & Utilities.HostQueryLabel(Utilities.SanitizeFileName(item.GetDisplayName()))
           Case FormTwoType.MergeMode.MergeObjectSets
             restorePath = CurrentJob.DestinationRoot
           Case Else
@@ -173,17 +173,17 @@ Friend Module ArchiveWriter
     Dim remaining, offset As Long
     Dim damaged As Boolean = False
 
-    size = CInt(block.cmo)
+    size = CInt(block.Length)
     ' Both buffers are sized to the larger of the logical and physical block size, so either read
     ' fits.
-    If block.cml IsNot Nothing Then size = CInt(Math.Max(size, block.cml.GetPhysicalSize()))
+    If block.Pointer IsNot Nothing Then size = CInt(Math.Max(size, block.Pointer.GetPhysicalSize()))
     If _VerifyBuffer.Length < size Then _VerifyBuffer = New Byte(size - 1) {}
     If _ReadBuffer.Length < size Then _ReadBuffer = New Byte(size - 1) {}
 
     ' ReadWorker reads these fields, so they must be set before the action is queued.
     _ReadStream = stream
-    _ReadOffset = block.cmn
-    _ReadLength = block.cmo
+    _ReadOffset = block.Offset
+    _ReadLength = block.Length
 
     _ReadDone.Reset()
 
@@ -192,27 +192,27 @@ Friend Module ArchiveWriter
     ParallelLoop.QueueAction(StringTable.bea(2078612224), AddressOf ReadWorker)
 
     Dim pattern As Byte()
-    If block.cml Is Nothing Then
+    If block.Pointer Is Nothing Then
       _ReadDone.WaitOne()
-      If block.cmm = Catalog.BlockStatus.Bad Then
+      If block.Status = Catalog.BlockStatus.Bad Then
         damaged = True
       End If
     Else
       Dim valid As Boolean
-      Trace.Assert(block.cml IsNot Nothing, StringTable.bea(2078640272))
-      valid = block.cml.TryReadValidated(_VerifyBuffer)
+      Trace.Assert(block.Pointer IsNot Nothing, StringTable.bea(2078640272))
+      valid = block.Pointer.TryReadValidated(_VerifyBuffer)
       ' Only an Unknown status is replaced. A status that is already Good or Bad stays as it is,
       ' even if this validation disagrees.
-      If block.cmm = Catalog.BlockStatus.Unknown Then
+      If block.Status = Catalog.BlockStatus.Unknown Then
         If valid Then
-          block.cmm = Catalog.BlockStatus.Good
+          block.Status = Catalog.BlockStatus.Good
         Else
-          block.cmm = Catalog.BlockStatus.Bad
+          block.Status = Catalog.BlockStatus.Bad
         End If
       End If
       If valid Then
         _ReadDone.WaitOne()
-        Return NativeMethods.Compare(_VerifyBuffer, _ReadBuffer, New IntPtr(block.cmo)) = 0
+        Return NativeMethods.Compare(_VerifyBuffer, _ReadBuffer, New IntPtr(block.Length)) = 0
       End If
       _ReadDone.WaitOne()
       damaged = True
@@ -225,8 +225,8 @@ Friend Module ArchiveWriter
       pattern = DamagedBuffer
     End If
 
-    remaining = block.cmo
-    offset = block.cmn
+    remaining = block.Length
+    offset = block.Offset
     Do While remaining > 0
       chunk = Math.Min(pattern.Length, remaining)
       ' A seek that lands elsewhere, or a short read, counts as a mismatch.
@@ -256,17 +256,17 @@ Friend Module ArchiveWriter
 
           ' The last block is clipped to the container length. For example, a length of 1000 with
           ' a block at 896 of size 256 leaves 104 bytes.
-          If _CurrentBlock.cmn + _CurrentBlock.cmo > container.fpj Then
-            _CurrentBlock.cmo = container.fpj - _CurrentBlock.cmn
+          If _CurrentBlock.Offset + _CurrentBlock.Length > container.CreateTxg Then
+            _CurrentBlock.Length = container.CreateTxg - _CurrentBlock.Offset
           End If
 
           ' Blocks that start at or past the end end up with a non-positive length and are
           ' skipped.
-          If _CurrentBlock.cmo > 0 Then
+          If _CurrentBlock.Length > 0 Then
             Select Case mode
               Case FormTwoType.VerifyLevel.NameSizeTail
                 ' NameSizeTail compares only the block that reaches the end of the file.
-                If _CurrentBlock.cmo + _CurrentBlock.cmn >= container.fpj AndAlso Not CompareBlock(stream, _CurrentBlock) Then
+                If _CurrentBlock.Length + _CurrentBlock.Offset >= container.CreateTxg AndAlso Not CompareBlock(stream, _CurrentBlock) Then
                   DiagnosticLogger.LogMessage(StringTable.bea(2078612327), _CurrentBlock)
                   Return False
                 End If
@@ -329,7 +329,7 @@ Friend Module ArchiveWriter
         extension = String.Empty
       End If
 
-      sourceName = record.Source.cud() & Path.DirectorySeparatorChar & record.Range.fmy() & Path.DirectorySeparatorChar & fileName
+      sourceName = record.Source.GetDisplayName() & Path.DirectorySeparatorChar & record.Range.fmy() & Path.DirectorySeparatorChar & fileName
 
       name = fileName
       action = CurrentJob.ExistingAction
@@ -343,15 +343,15 @@ Friend Module ArchiveWriter
             Case FormTwoType.VerifyLevel.NameOnly
               note = StringTable.bea(2078606529)
             Case FormTwoType.VerifyLevel.NameSize
-              If container.fpj <> existingLength Then
+              If container.CreateTxg <> existingLength Then
                 action = CurrentJob.FailedAction
-                DiagnosticLogger.LogMessage(StringTable.bea(2078606376), container.fpj, existingLength, name)
+                DiagnosticLogger.LogMessage(StringTable.bea(2078606376), container.CreateTxg, existingLength, name)
                 note = StringTable.bea(2078606338)
               End If
             Case FormTwoType.VerifyLevel.NameSizeTail, FormTwoType.VerifyLevel.All
-              If container.fpj <> existingLength Then
+              If container.CreateTxg <> existingLength Then
                 action = CurrentJob.FailedAction
-                DiagnosticLogger.LogMessage(StringTable.bea(2078606376), container.fpj, existingLength, name)
+                DiagnosticLogger.LogMessage(StringTable.bea(2078606376), container.CreateTxg, existingLength, name)
                 note = StringTable.bea(2078606338)
               ElseIf Not VerifyExistingFile(folder & name, container, CurrentJob.VerifyMode) Then
                 action = CurrentJob.FailedAction
@@ -466,7 +466,7 @@ Friend Module ArchiveWriter
       totalBytes += _PendingFiles(i).Entry.Offset
     Next
 
-    DiagnosticLogger.LogMessage(StringTable.bea(2078606677), _PendingFiles.Count, Formatter.cmf(totalBytes))
+    DiagnosticLogger.LogMessage(StringTable.bea(2078606677), _PendingFiles.Count, Formatter.FormatSize(totalBytes))
 
     If _PendingFiles.Count > 0 Then
       For i = 0 To _PendingFiles.Count - 1
@@ -485,12 +485,12 @@ Friend Module ArchiveWriter
         pending = _PendingFiles(i)
         For j = 0 To pending.Blocks.Count - 1
           block = pending.Blocks(j)
-          If block.cml Is Nothing Then
+          If block.Pointer Is Nothing Then
             ' A Nothing entry keeps Checksums index-aligned with Blocks. WritePendingFiles reads
             ' Checksums(j) for Blocks(j).
             pending.Checksums.Add(Nothing)
           Else
-            pending.Checksums.Add(block.cml.PrepareRead())
+            pending.Checksums.Add(block.Pointer.PrepareRead())
           End If
         Next
       Next
@@ -503,7 +503,7 @@ Friend Module ArchiveWriter
       For i = 0 To _PendingFiles.Count - 1
         pending = _PendingFiles(i)
         For j = 0 To pending.Blocks.Count - 1
-          If pending.Blocks(j).cml IsNot Nothing Then
+          If pending.Blocks(j).Pointer IsNot Nothing Then
             _VerifyBlocks.Add(pending.Blocks(j))
             _VerifyChecksums.Add(pending.Checksums(j))
           End If
@@ -517,10 +517,10 @@ Friend Module ArchiveWriter
           ' The block is marked Good if its data comes from the cache or can be repaired from a
           ' mirror; otherwise it is marked Bad.
           If BlockPointer.TryReadFromCache(verifyChecksum, blockIndex) OrElse BlockPointer.TryRepairFromMirror(verifyChecksum, blockIndex) Then
-            verifyBlock.cmm = Catalog.BlockStatus.Good
+            verifyBlock.Status = Catalog.BlockStatus.Good
             Return
           End If
-          verifyBlock.cmm = Catalog.BlockStatus.Bad
+          verifyBlock.Status = Catalog.BlockStatus.Bad
         End Sub)
 
       _VerifyBlocks.Clear()
@@ -534,7 +534,7 @@ Friend Module ArchiveWriter
     _WriterIdle.WaitOne()
     waitSeconds = Now.Subtract(started).TotalSeconds
 
-    DiagnosticLogger.LogMessage(StringTable.bea(2078607019), _PendingFiles.Count, Formatter.cmf(totalBytes), prepareSeconds, waitSeconds)
+    DiagnosticLogger.LogMessage(StringTable.bea(2078607019), _PendingFiles.Count, Formatter.FormatSize(totalBytes), prepareSeconds, waitSeconds)
 
     Trace.Assert(_WritingFiles.Count = 0)
     Utilities.Swap(_PendingFiles, _WritingFiles)
@@ -556,7 +556,7 @@ Friend Module ArchiveWriter
       totalBytes += _WritingFiles(i).Entry.Offset
     Next
 
-    DiagnosticLogger.LogMessage(StringTable.bea(2078607048), _WritingFiles.Count, Formatter.cmf(totalBytes))
+    DiagnosticLogger.LogMessage(StringTable.bea(2078607048), _WritingFiles.Count, Formatter.FormatSize(totalBytes))
 
     _WriterIdle.Reset()
     Try
@@ -570,8 +570,8 @@ Friend Module ArchiveWriter
             Dim block As BlockRecord = pending.Blocks(j)
             ' Blocks are clipped so that no more than the file's length (Entry.Offset) is written.
             ' Any blocks left after that length is reached are ignored.
-            _WriteLength = Math.Min(block.cmo, remaining)
-            If block.cmm = Catalog.BlockStatus.Bad Then
+            _WriteLength = Math.Min(block.Length, remaining)
+            If block.Status = Catalog.BlockStatus.Bad Then
               Select Case CurrentJob.PaddingStyle
                 Case FormTwoType.PaddingMode.Zeros
                   WriteFill(_OutputStream, ZeroBuffer, _WriteLength)
@@ -580,11 +580,11 @@ Friend Module ArchiveWriter
                 Case Else
                   Throw New Utilities.UnsupportedPlatformException()
               End Select
-            ElseIf pending.Checksums(j) Is Nothing OrElse pending.Checksums(j).frb Is Nothing Then
+            ElseIf pending.Checksums(j) Is Nothing OrElse pending.Checksums(j).Pointer Is Nothing Then
               WriteFill(_OutputStream, ZeroBuffer, _WriteLength)
             Else
-              Trace.Assert(pending.Checksums(j).frb IsNot Nothing, StringTable.bea(2078606894))
-              WriteFill(_OutputStream, pending.Checksums(j).fri, _WriteLength)
+              Trace.Assert(pending.Checksums(j).Pointer IsNot Nothing, StringTable.bea(2078606894))
+              WriteFill(_OutputStream, pending.Checksums(j).Data, _WriteLength)
             End If
 
             Catalog.ReleaseResidual(pending.Checksums(j))
@@ -617,7 +617,7 @@ Friend Module ArchiveWriter
         End Try
       Next
     Finally
-      DiagnosticLogger.LogMessage(StringTable.bea(2078606962), _WritingFiles.Count, Formatter.cmf(totalBytes), Now.Subtract(started).TotalSeconds)
+      DiagnosticLogger.LogMessage(StringTable.bea(2078606962), _WritingFiles.Count, Formatter.FormatSize(totalBytes), Now.Subtract(started).TotalSeconds)
       _WritingFiles.Clear()
       _WriterIdle.Set()
     End Try
@@ -670,7 +670,7 @@ Friend Module ArchiveWriter
         WriteFill(_OutputStream, ZeroBuffer, chunk.Length)
       Else
         Try
-          _OutputStream.Write(chunk.Checksum.fri, 0, CInt(chunk.Length))
+          _OutputStream.Write(chunk.Checksum.Data, 0, CInt(chunk.Length))
         Catch
         End Try
       End If
@@ -679,12 +679,12 @@ Friend Module ArchiveWriter
         Catalog.ReleaseResidual(chunk.Checksum)
       End If
 
-      Dim pool As ObjectPool(Of BlockRecord) = BlockRecord.cmp
+      Dim pool As ObjectPool(Of BlockRecord) = BlockRecord.Pool
       Dim block As BlockRecord = chunk.Block
       If block IsNot Nothing Then
-        SyncLock pool.ejr
-          ' This returns to the pool the block that WriteDirect took with ejz.
-          pool.ekb(block)
+        SyncLock pool.SyncRoot
+          ' This returns to the pool the block that WriteDirect took with Rent.
+          pool.Release(block)
         End SyncLock
       End If
     Next
@@ -707,16 +707,16 @@ Friend Module ArchiveWriter
 
       Do While remaining > 0
         chunk = New WriteChunk()
-        chunk.Block = BlockRecord.cmp.ejz()
+        chunk.Block = BlockRecord.Pool.Rent()
         If Not _BlockReader.fom(chunk.Block) Then Exit Do
 
-        chunk.Length = Math.Min(chunk.Block.cmo, remaining)
-        If chunk.Block.cml Is Nothing Then
-          chunk.Damaged = Not (chunk.Block.cmm = Catalog.BlockStatus.Good)
+        chunk.Length = Math.Min(chunk.Block.Length, remaining)
+        If chunk.Block.Pointer Is Nothing Then
+          chunk.Damaged = Not (chunk.Block.Status = Catalog.BlockStatus.Good)
           chunk.Checksum = Nothing
         Else
           chunk.Damaged = False
-          chunk.Checksum = chunk.Block.cml.PrepareRead()
+          chunk.Checksum = chunk.Block.Pointer.PrepareRead()
         End If
 
         remaining -= chunk.Length

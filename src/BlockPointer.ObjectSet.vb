@@ -24,6 +24,11 @@ Friend NotInheritable Class BlockPointer
    Friend Salt As UInt64
    Friend Iv As UInt64
    Friend FolderedChecksum As UInt64
+   ''' <summary>
+   ''' The four checksum words of the block's data (0x60 to 0x7F; word 1 is PhysicalBirth's), which
+   ''' Catalog.Dnode.Validate compares.
+   ''' </summary>
+   Friend DataChecksum() As UInt64
 
    ''' <summary>
    ''' Indices of the 8-byte words that carry embedded payload. Words 6 and 10 (byte offsets 0x30
@@ -233,6 +238,8 @@ Friend NotInheritable Class BlockPointer
          PhysicalSizeUnits += 1
 
          PhysicalBirth = ReadUInt64LE(data, CInt(offset + &H68))
+         DataChecksum = New UInt64() {ReadUInt64LE(data, CInt(offset + &H60)), PhysicalBirth, _
+            ReadUInt64LE(data, CInt(offset + &H70)), ReadUInt64LE(data, CInt(offset + &H78))}
 
          If Security <> Catalog.DataSecurity.Plain Then
 

@@ -24,7 +24,7 @@ Friend NotInheritable Class CacheRecord
   Friend Shared ReadOnly Registrations As New List(Of BlockRecord)()
   Friend Shared LastIndex As Long = -1L
   Friend Shared EmptyBytes As Byte() = New Byte(-1) {}
-  Friend Shared ChunkBuffers As Byte()() = New Byte(-1)() {}
+  Friend Shared ChunkBuffers As Byte()() = New Byte()() {New Byte(-1) {}}
   ''' <summary>
   ''' The seed is a one-element array whose only element is Nothing.
   ''' </summary>

@@ -39,9 +39,9 @@ Public MustInherit Class CompositeStorage
         Else
             ' Seeding with the first child keeps the minimum real. For child sizes 300, 100 and
             ' 200 the result is 100.
-            Dim smallest As Int64 = GetChildren(0).ccu
+            Dim smallest As Int64 = GetChildren(0).UncompressedSize
             For i As Integer = 1 To Me.GetChildren.Count - 1
-                smallest = Math.Min(smallest, GetChildren(i).ccu) 'make the size the smallest encountered
+                smallest = Math.Min(smallest, GetChildren(i).UncompressedSize) 'make the size the smallest encountered
             Next
             GetSmallestSize = smallest
         End If

@@ -7,14 +7,14 @@ Friend Module DependencyIndex
   Friend BackLinks As New PartitionedDictionary(Of Wide128, List(Of Wide128))()
 
   ''' <summary>
-  ''' Sorts by fpm descending, then by foq.chp and foq.cho ascending.
+  ''' Sorts by Txg descending, then by Reference.chp and Reference.cho ascending.
   ''' </summary>
   Private Function CompareContainers(ByVal a As Catalog.Container, ByVal b As Catalog.Container) As Integer
-    Dim result As Integer = -a.fpm.CompareTo(b.fpm)
+    Dim result As Integer = -a.Txg.CompareTo(b.Txg)
     If result <> 0 Then Return result
-    result = a.foq.chp.CompareTo(b.foq.chp)
+    result = a.Reference.chp.CompareTo(b.Reference.chp)
     If result <> 0 Then Return result
-    result = a.foq.cho.CompareTo(b.foq.cho)
+    result = a.Reference.cho.CompareTo(b.Reference.cho)
     Return result
   End Function
 

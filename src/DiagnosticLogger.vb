@@ -383,7 +383,7 @@ Friend Module DiagnosticLogger
     Try
       ' Commas inside the values are turned into underscores, so each value adds no commas of its
       ' own to the line.
-      Dim str As String = Header & String.Format(StringTable.bea(2078624573), ProductBitness, ProductName.Replace(","c, "_"c), ProcessorCount, Formatter.cmf(PlatformFiles.MemoryInfo.GetTotalMemory()), OsNameAndVersion.Trim().Replace(","c, "_"c), LocaleInfo.Replace(","c, "_"c))
+      Dim str As String = Header & String.Format(StringTable.bea(2078624573), ProductBitness, ProductName.Replace(","c, "_"c), ProcessorCount, Formatter.FormatSize(PlatformFiles.MemoryInfo.GetTotalMemory()), OsNameAndVersion.Trim().Replace(","c, "_"c), LocaleInfo.Replace(","c, "_"c))
       LogMessage(StringTable.bea(2078624524), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
       LogMessage(str, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
       ' Logged only when a log file is open.

@@ -4,7 +4,7 @@ Friend MustInherit Class FixedTypeNode
   ''' <summary>
   ''' The name is fixed; setting it always throws NotSupportedException.
   ''' </summary>
-  Public Overrides Property DisplayName As String
+  Public Overrides Property KindName As String
     Get
       Return StringTable.bea(2078616693)
     End Get
@@ -13,7 +13,7 @@ Friend MustInherit Class FixedTypeNode
     End Set
   End Property
 
-  Friend Overrides ReadOnly Property Kind As NativeMethods2.MediaKind
+  Friend Overrides ReadOnly Property ImageType As NativeMethods2.MediaKind
     Get
       Return NativeMethods2.MediaKind.Fixed
     End Get

@@ -85,7 +85,7 @@ Friend Module PlatformFiles
                 Dim firstFile As IntPtr = NativeMethods2.eab(lookingForFileName, aVictim)
                 ' If the handle equals the failure sentinel, the dictionary stays empty and no
                 ' handle is closed.
-                If firstFile.ToInt64 <> NativeMethods2.dys.ToInt64 Then
+                If firstFile.ToInt64 <> NativeMethods2.InvalidHandleValue.ToInt64 Then
 
                     Dim fileSize As Int64
                     Do

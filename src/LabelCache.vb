@@ -32,14 +32,14 @@ Friend Module LabelCache
         ' Holds one slot per chunk so that the chunk positions stored in locationIndex can index
         ' it directly. It is sized only while empty; a later change in chunk count does not resize
         ' it.
-        If Catalog.fdc.Count = 0 Then
+        If Catalog.DatasetLabels.Count = 0 Then
             For i = 0 To DependencyIndex.Chunks.Count - 1
-                Catalog.fdc.Add(Nothing)
+                Catalog.DatasetLabels.Add(Nothing)
             Next
         End If
 
         ' Maps each link of each chunk to that chunk's position, the same position used for
-        ' Catalog.fdc.
+        ' Catalog.DatasetLabels.
         locationIndex.Clear()
         For chunk = 0 To DependencyIndex.Chunks.Count - 1
             Dim chunkId As ULong = DependencyIndex.ChunkIds(chunk)
@@ -72,13 +72,13 @@ Friend Module LabelCache
 
         tracker.Complete()
 
-        For index = 0 To Catalog.fdd.Count - 1
-            If Catalog.fdd(index) IsNot Nothing Then
-                Dim entry As CacheEntry = CType(Catalog.fdd(index), CacheEntry)
+        For index = 0 To Catalog.Archives.Count - 1
+            If Catalog.Archives(index) IsNot Nothing Then
+                Dim entry As CacheEntry = CType(Catalog.Archives(index), CacheEntry)
                 Dim labelIndex As Integer = entry.ParseIndex()
-                ' labelIndex must lie within the chunk count used to size Catalog.fdc.
-                If Catalog.fdc(labelIndex) IsNot Nothing Then
-                    Dim location As LocationEntry = Catalog.fdc(labelIndex)
+                ' labelIndex must lie within the chunk count used to size Catalog.DatasetLabels.
+                If Catalog.DatasetLabels(labelIndex) IsNot Nothing Then
+                    Dim location As LocationEntry = Catalog.DatasetLabels(labelIndex)
                     DiagnosticLogger.LogMessage(StringTable.bea(2078650617), location.NameOffset, labelIndex, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
                     Dim name As String
@@ -87,7 +87,7 @@ Friend Module LabelCache
                     If location.NameOffset = -1 Then
                         name = String.Empty
                     Else
-                        Dim packed As ULong = NameTable.gdy(location.NameOffset)
+                        Dim packed As ULong = NameTable.Entries(location.NameOffset)
                         If packed = 0 Then
                             name = String.Empty
                         Else
@@ -98,7 +98,7 @@ Friend Module LabelCache
                             Dim offset As ULong = packed And &HFFFFFFFFUL
                             Dim page As ULong = (packed >> 32) And &HFFFFUL
                             Dim length As ULong = (packed >> 48) And &HFFFUL
-                            name = Encoding.UTF8.GetString(NameTable.gdx(CInt(page)), CInt(offset), CInt(length))
+                            name = Encoding.UTF8.GetString(NameTable.Pages(CInt(page)), CInt(offset), CInt(length))
                         End If
                     End If
 
@@ -133,7 +133,7 @@ Friend Module LabelCache
             For i = 0 To blockList.Count - 1
                 ' Any block over 1048576 bytes (1 MiB) abandons the whole container. The Finally
                 ' block still hands the records back.
-                If blockList(i).cmo > 1048576L Then
+                If blockList(i).Length > 1048576L Then
                     Return
                 End If
             Next
@@ -166,7 +166,7 @@ Friend Module LabelCache
                 If attrName = StringTable.bea(2078650391) OrElse attrName = StringTable.bea(2078650495) Then
                     Dim child As Catalog.Container = ObjectScanner.FindObjectAt(CInt(values(attr)), 512, blockList, Nothing)
                     ' Only children of type DMU_OT_UNKNOWN_1 have their attributes dumped.
-                    If child IsNot Nothing AndAlso child.fos = Catalog.ObjectType.DMU_OT_UNKNOWN_1 Then
+                    If child IsNot Nothing AndAlso child.Kind = Catalog.ObjectType.DMU_OT_UNKNOWN_1 Then
                         childNames.Clear()
                         childValues.Clear()
                         childBytes.Clear()
@@ -198,21 +198,21 @@ Friend Module LabelCache
 
             For b = 0 To blockList.Count - 1
                 Dim block As BlockRecord = blockList(b)
-                If block.cml IsNot Nothing AndAlso block.cmm <> Catalog.BlockStatus.Bad Then
+                If block.Pointer IsNot Nothing AndAlso block.Status <> Catalog.BlockStatus.Bad Then
                     ' cmn and cmo are byte values turned into 512-byte sector numbers. For
                     ' example, cmn = 4096 and cmo = 2048 scan sectors 8 to 11. A partial trailing
                     ' sector is not scanned.
-                    Dim sectorCount As Integer = CInt(block.cmo \ 512L)
-                    Dim firstSector As Integer = CInt(block.cmn \ 512L)
+                    Dim sectorCount As Integer = CInt(block.Length \ 512L)
+                    Dim firstSector As Integer = CInt(block.Offset \ 512L)
                     For sector = firstSector To firstSector + sectorCount - 1
                         ' FindObjectAt reads the sector into the shared sectorBuffer. The
                         ' following ReadStructOffset calls depend on that content, so no other
                         ' lookup may come between them.
                         Dim obj As Catalog.Container = ObjectScanner.FindObjectAt(sector, 512, blockList, sectorBuffer)
                         If obj IsNot Nothing Then
-                            DiagnosticLogger.LogMessage(StringTable.bea(2078650878), sector, obj.fos, obj.fow, Formatter.cmf(obj.fpr()), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                            DiagnosticLogger.LogMessage(StringTable.bea(2078650878), sector, obj.Kind, obj.fow, Formatter.FormatSize(obj.GetEndOffset()), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
-                            Select Case obj.fos
+                            Select Case obj.Kind
                                 Case Catalog.ObjectType.DMU_OT_OBJSET_SNAP_MAP
 
                                 Case Catalog.ObjectType.DMU_OT_OBJECT_DIRECTORY
@@ -290,10 +290,10 @@ Friend Module LabelCache
                     If dirObj Is Nothing Then
                         DiagnosticLogger.LogMessage(StringTable.bea(2078650734), DiagnosticLogger.FormatHexDump(sectorBuffer), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                     Else
-                        DiagnosticLogger.LogMessage(StringTable.bea(2078650703), objectId, dirObj.fos, dirObj.fow, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                        DiagnosticLogger.LogMessage(StringTable.bea(2078650703), objectId, dirObj.Kind, dirObj.fow, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
                         Dim propsId As Long = -1L
-                        Dim kind As Catalog.ObjectType = dirObj.fos
+                        Dim kind As Catalog.ObjectType = dirObj.Kind
                         ' Only DSL_DATASET and DMU_OT_UNKNOWN_1 objects go on. The latter also
                         ' supplies the props object number from one of its attributes, and every
                         ' other kind is skipped.
@@ -370,27 +370,27 @@ Friend Module LabelCache
                             If headObj Is Nothing Then
                                 DiagnosticLogger.LogMessage(StringTable.bea(2078651316), headId, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                             Else
-                                Select Case headObj.fos
+                                Select Case headObj.Kind
                                     Case Catalog.ObjectType.DMU_OT_DSL_OBJSET, Catalog.ObjectType.DMU_OT_UNKNOWN_1
                                         ' The head pointer starts 128 bytes past the head object's
                                         ' start in sectorBuffer.
                                         headPointer.Populate(sectorBuffer, headObj.fpf + 128, False, True)
 
                                         Dim location As New LocationEntry()
-                                        location.NameOffset = NameTable.ged(objectName)
+                                        location.NameOffset = NameTable.Intern(objectName)
                                         location.TimeTicks = createdTicks
 
                                         Dim children As New List(Of ChildRef)()
                                         For addressIndex = 0 To headPointer.GetAddressCount() - 1
                                             Dim address As Catalog.DiskAddress = headPointer.GetAddress(addressIndex)
                                             ' Addresses with a zero fqy or a zero fqw are skipped.
-                                            If address.fqy <> 0 AndAlso address.fqw <> 0L Then
+                                            If address.AllocatedSize <> 0 AndAlso address.Offset <> 0L Then
                                                 Dim device As Catalog.Dnode = Nothing
-                                                If Catalog.fdb.TryGetValue(CLng(address.fqx), device) Then
+                                                If Catalog.Devices.TryGetValue(CLng(address.DeviceId), device) Then
                                                     ' fqw counts 512-byte sectors, so multiplying by 512
                                                     ' gives a byte offset. For example, fqw = 100 gives
                                                     ' 51200.
-                                                    Dim slots As List(Of Catalog.ObjectSlot) = Catalog.ffg(address.fqw * 512L, headPointer.GetLogicalSize(), device.fic, device.fib, device.fiz())
+                                                    Dim slots As List(Of Catalog.ObjectSlot) = Catalog.ffg(address.Offset * 512L, headPointer.GetLogicalSize(), device.fic, device.fib, device.fiz())
 
                                                     ' A slot whose fkv is 0 counts as primary. With
                                                     ' exactly one primary, every slot is used and slots
@@ -457,13 +457,13 @@ Friend Module LabelCache
                                                 ' One LocationEntry instance is stored for every
                                                 ' chunk this dataset reaches. A later dataset that
                                                 ' reaches the same chunk replaces it.
-                                                Catalog.fdc(labelIndex) = location
+                                                Catalog.DatasetLabels(labelIndex) = location
 
                                                 Dim labelName As String
                                                 If location.NameOffset = -1 Then
                                                     labelName = String.Empty
                                                 Else
-                                                    Dim packed As ULong = NameTable.gdy(location.NameOffset)
+                                                    Dim packed As ULong = NameTable.Entries(location.NameOffset)
                                                     If packed = 0 Then
                                                         labelName = String.Empty
                                                     Else
@@ -473,7 +473,7 @@ Friend Module LabelCache
                                                         Dim offset As ULong = packed And &HFFFFFFFFUL
                                                         Dim page As ULong = (packed >> 32) And &HFFFFUL
                                                         Dim length As ULong = (packed >> 48) And &HFFFUL
-                                                        labelName = Encoding.UTF8.GetString(NameTable.gdx(CInt(page)), CInt(offset), CInt(length))
+                                                        labelName = Encoding.UTF8.GetString(NameTable.Pages(CInt(page)), CInt(offset), CInt(length))
                                                     End If
                                                 End If
 
@@ -482,7 +482,7 @@ Friend Module LabelCache
                                         Next
 
                                     Case Else
-                                        DiagnosticLogger.LogMessage(StringTable.bea(2078651266), headObj.fos, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                                        DiagnosticLogger.LogMessage(StringTable.bea(2078651266), headObj.Kind, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                                 End Select
                             End If
                         End If
@@ -490,15 +490,15 @@ Friend Module LabelCache
                 End If
             Next
         Finally
-            ' Runs on every exit path. It returns records to the shared pool only until pool.ejx()
-            ' reaches pool.ejw(), then clears blockList so the next container starts empty.
-            Dim pool As ObjectPool(Of BlockRecord) = BlockRecord.cmp
+            ' Runs on every exit path. It returns records to the shared pool only until pool.CachedCount()
+            ' reaches pool.MaxCount(), then clears blockList so the next container starts empty.
+            Dim pool As ObjectPool(Of BlockRecord) = BlockRecord.Pool
             Dim records As List(Of BlockRecord) = blockList
             If records IsNot Nothing Then
-                SyncLock pool.ejr
+                SyncLock pool.SyncRoot
                     For r = 0 To records.Count - 1
-                        pool.ekb(records(r))
-                        If pool.ejx() >= pool.ejw() Then
+                        pool.Release(records(r))
+                        If pool.CachedCount() >= pool.MaxCount() Then
                             Exit For
                         End If
                     Next

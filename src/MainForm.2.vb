@@ -200,7 +200,7 @@ Partial Public NotInheritable Class MainForm
 
                         ' An id with no node is skipped silently. A node that exists but does not
                         ' list the id aborts the import.
-                        Dim index As Integer = rec.Matches.IndexOf(uid)
+                        Dim index As Integer = rec.RecordIds.IndexOf(uid)
 
                         If index < 0 Then
                             Throw New InvalidDataException(String.Format(StringTable.GetString(2078637095), lineNo))

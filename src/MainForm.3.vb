@@ -152,7 +152,7 @@ Partial Class MainForm
     Private Sub bng(ByVal node As TreeNode, ByVal item As Catalog.ArchiveItem)
         node.Text = item.GetDisplayName()
         node.Tag = item
-        node.StateImageIndex = item.GetNode()
+        node.StateImageIndex = item.GetCheckState()
         node.Nodes.Clear()
         If item.cuc().Any() Then node.Nodes.Add(New TreeNode())
     End Sub
@@ -345,7 +345,7 @@ Partial Class MainForm
                         tip.SetToolTip(bar, tipText)
                     End If
                 End If
-                .Options.eng(.ProgressBytes, .TotalBytes, String.Empty)
+                .Options.Report(.ProgressBytes, .TotalBytes, String.Empty)
 
                 Dim target As System.Windows.Forms.Label = StatusText
                 Dim newText As String = .Label
@@ -380,7 +380,7 @@ Partial Class MainForm
 
                 target = SummaryLabel
                 ' The summary shows bytes copied, total bytes and the chosen modes in one line.
-                newText = StringTable.bea(2078634162) & Formatter.cmf(.ProgressBytes) & StringTable.bea(2078608234) & Formatter.cmf(.TotalBytes) & StringTable.bea(2078619174) & mode
+                newText = StringTable.bea(2078634162) & Formatter.FormatSize(.ProgressBytes) & StringTable.bea(2078608234) & Formatter.FormatSize(.TotalBytes) & StringTable.bea(2078619174) & mode
                 If target.Text <> newText Then
                     target.Text = newText
                 End If
@@ -388,7 +388,7 @@ Partial Class MainForm
                 ' Stopping UpdateTimer inside this handler makes the finish steps run on only one
                 ' tick.
                 If .Finished Then
-                    .Options.enh()
+                    .Options.Complete()
                     LogWriter.StopRefresh()
                     UpdateTimer.Stop()
                     bnd(SourceJob)

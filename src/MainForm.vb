@@ -14,7 +14,7 @@ Partial Public Class MainForm
         Dim item As Catalog.ArchiveItem = CType(treeNode.Tag, Catalog.ArchiveItem)
         ' The state image index is the item's check state value, so the image list order must
         ' follow CheckStateValue.
-        treeNode.StateImageIndex = item.GetNode()
+        treeNode.StateImageIndex = item.GetCheckState()
         For Each childNode As TreeNode In treeNode.Nodes
             UpdateNodeCheckStates(childNode)
         Next
@@ -27,8 +27,8 @@ Partial Public Class MainForm
     Private Sub UpdateTotalSize()
         _totalBytes = 0
 
-        For itemIndex As Integer = 0 To Catalog.fdd.Count - 1
-            Dim item As Catalog.ArchiveItem = CType(Catalog.fdd(itemIndex), Catalog.ArchiveItem)
+        For itemIndex As Integer = 0 To Catalog.Archives.Count - 1
+            Dim item As Catalog.ArchiveItem = CType(Catalog.Archives(itemIndex), Catalog.ArchiveItem)
             _totalBytes += item.GetSize()
         Next
         ' A zero total gets its own text instead of a formatted size. _totalBytes also decides
@@ -36,7 +36,7 @@ Partial Public Class MainForm
         If _totalBytes = 0 Then
             GetSecondaryLabel().Text = StringTable.bea(2078607678)
         Else
-            GetSecondaryLabel().Text = String.Format(StringTable.bea(2078607654), Formatter.cmf(_totalBytes))
+            GetSecondaryLabel().Text = String.Format(StringTable.bea(2078607654), Formatter.FormatSize(_totalBytes))
         End If
         GetItemList().Refresh()
         bnl()
@@ -73,7 +73,7 @@ Partial Public Class MainForm
         Else
             For index = 0 To copiedSizes.Count - 1
                 copiedSize = copiedSizes(index)
-                totalSize = Catalog.fbi(index).ccu()
+                totalSize = Catalog.fbi(index).UncompressedSize()
                 ' A positive AppSettings.dde caps each item's total at that many GiB (1073741824
                 ' bytes each). With dde = 2, a 5 GiB item counts as complete once 2147483648 bytes
                 ' are copied.
@@ -121,7 +121,7 @@ Partial Public Class MainForm
         Else
             For index = 0 To copiedSizes.Count - 1
                 copiedSize = copiedSizes(index)
-                totalSize = Catalog.fbi(index).ccu()
+                totalSize = Catalog.fbi(index).UncompressedSize()
                 If AppSettings.dde > 0 Then
                     totalSize = Math.Min(totalSize, AppSettings.dde * 1073741824L)
                 End If
@@ -240,10 +240,10 @@ Partial Public Class MainForm
     End Sub
 
     Private Sub OnFormLoad()
-        ' Every entry is set to cst before the list refresh and total recomputation.
-        For itemIndex As Integer = 0 To Catalog.fdd.Count - 1
-            Dim item As Catalog.ArchiveItem = CType(Catalog.fdd(itemIndex), Catalog.ArchiveItem)
-            item.Attach(Catalog.CheckStateValue.cst, False)
+        ' Every entry is set to Checked before the list refresh and total recomputation.
+        For itemIndex As Integer = 0 To Catalog.Archives.Count - 1
+            Dim item As Catalog.ArchiveItem = CType(Catalog.Archives(itemIndex), Catalog.ArchiveItem)
+            item.SetCheckState(Catalog.CheckStateValue.Checked, False)
         Next
         GetFileListView().Refresh()
 
@@ -252,10 +252,10 @@ Partial Public Class MainForm
     End Sub
 
     Private Sub OnFormClosed()
-        ' Every entry is set to csw before the list refresh and total recomputation.
-        For itemIndex As Integer = 0 To Catalog.fdd.Count - 1
-            Dim item As Catalog.ArchiveItem = CType(Catalog.fdd(itemIndex), Catalog.ArchiveItem)
-            item.Attach(Catalog.CheckStateValue.csw, False)
+        ' Every entry is set to Unchecked before the list refresh and total recomputation.
+        For itemIndex As Integer = 0 To Catalog.Archives.Count - 1
+            Dim item As Catalog.ArchiveItem = CType(Catalog.Archives(itemIndex), Catalog.ArchiveItem)
+            item.SetCheckState(Catalog.CheckStateValue.Unchecked, False)
         Next
         GetFileListView().Refresh()
 
@@ -297,16 +297,16 @@ Partial Public Class MainForm
                 Dim listItem As ListViewItem = hitInfo.Item
 
                 Dim item As Catalog.ArchiveItem = CType(listItem.Tag, Catalog.ArchiveItem)
-                ' cst becomes csw; csw and csx both become cst. Any other state throws.
-                Select Case item.GetNode()
-                    Case Catalog.CheckStateValue.cst
-                        item.Attach(Catalog.CheckStateValue.csw, True)
-                    Case Catalog.CheckStateValue.csw, Catalog.CheckStateValue.csx
-                        item.Attach(Catalog.CheckStateValue.cst, True)
+                ' Checked becomes Unchecked; Unchecked and Indeterminate both become Checked. Any other state throws.
+                Select Case item.GetCheckState()
+                    Case Catalog.CheckStateValue.Checked
+                        item.SetCheckState(Catalog.CheckStateValue.Unchecked, True)
+                    Case Catalog.CheckStateValue.Unchecked, Catalog.CheckStateValue.Indeterminate
+                        item.SetCheckState(Catalog.CheckStateValue.Checked, True)
                     Case Else
                         Throw New Utilities.UnsupportedPlatformException
                 End Select
-                listItem.StateImageIndex = item.GetNode()
+                listItem.StateImageIndex = item.GetCheckState()
 
                 ' The folder tree shows the selected entry only, so it is refreshed only when the
                 ' clicked row is selected.
@@ -350,17 +350,17 @@ Partial Public Class MainForm
     Private Sub WriteNodeReport(ByVal file As IO.StreamWriter, ByVal directory As String, ByVal addDate As ULong, ByVal node As Catalog.CatalogNode, ByVal relPath As String, ByVal forDatasetFile As Boolean)
         ' Each level prefixes a separator, so paths of top-level entries start with the separator
         ' character.
-        Dim nodePath As String = relPath & System.IO.Path.DirectorySeparatorChar & node.fmv()
+        Dim nodePath As String = relPath & System.IO.Path.DirectorySeparatorChar & node.GetDisplayName()
 
         ' Subfolders are written before the folder's own files, depth first. For the checked-only
-        ' export, subfolders in csw state are skipped with their whole subtree, and files only
+        ' export, subfolders in Unchecked state are skipped with their whole subtree, and files only
         ' where flu is true.
-        For i As Integer = 0 To node.flr.Count - 1
-            If Not forDatasetFile OrElse node.flr(i).GetNode() <> Catalog.CheckStateValue.csw Then WriteNodeReport(file, directory, addDate, node.flr(i), nodePath, forDatasetFile)
+        For i As Integer = 0 To node.Children.Count - 1
+            If Not forDatasetFile OrElse node.Children(i).GetCheckState() <> Catalog.CheckStateValue.Unchecked Then WriteNodeReport(file, directory, addDate, node.Children(i), nodePath, forDatasetFile)
         Next
-        For index = 0 To node.fls.Count - 1
+        For index = 0 To node.RecordIds.Count - 1
             If Not forDatasetFile OrElse node.flu(index) Then
-                Dim obj As CacheRecord = CacheRecord.Pool(node.fls(index))
+                Dim obj As CacheRecord = CacheRecord.Pool(node.RecordIds(index))
                 Dim objSize As Long = obj.Offset
                 Dim objModifDate As ULong = obj.Length
                 Dim objHash As ULong = obj.Checksum
@@ -369,7 +369,7 @@ Partial Public Class MainForm
                 ' line.
                 Dim modifDate As DateTime = New DateTime(CLng(objModifDate))
                 Dim addD As DateTime = New DateTime(CLng(objHash))
-                file.WriteLine(StringTable.bea(2078608097), node.fls(index), directory, nodePath, node.fnk(index), objSize, modifDate.ToString(StringTable.bea(2078605855)), addD.ToString(StringTable.bea(2078605855)), objBirthTxg, addDate)
+                file.WriteLine(StringTable.bea(2078608097), node.RecordIds(index), directory, nodePath, node.fnk(index), objSize, modifDate.ToString(StringTable.bea(2078605855)), addD.ToString(StringTable.bea(2078605855)), objBirthTxg, addDate)
             End If
         Next
     End Sub
@@ -390,7 +390,7 @@ Partial Public Class MainForm
             For listIdx As Integer = 0 To GetFileListView().Items.Count - 1
                 Dim dataset = DirectCast(GetFileListView().Items(listIdx).Tag, CacheEntry)
                 Dim datasetPath As String = dataset.GetDisplayName()
-                WriteNodeReport(file, datasetPath, dataset.Meta.fpm, dataset.GetPrimary(), String.Empty, forDatasetFile)
+                WriteNodeReport(file, datasetPath, dataset.Meta.Txg, dataset.GetPrimary(), String.Empty, forDatasetFile)
             Next
 
             file.Close()
@@ -455,24 +455,24 @@ Partial Public Class MainForm
     End Sub
 
     Private Sub OnRetrieveVirtualItem(ByVal sender As Object, ByVal e As RetrieveVirtualItemEventArgs)
-        ' Virtual mode: a new item is built on each request from Catalog.fdd at the requested
+        ' Virtual mode: a new item is built on each request from Catalog.Archives at the requested
         ' index. The sub-item order must match the column order, and Tag carries the entry for the
         ' click, selection and export handlers.
         Dim listItem As New ListViewItem
         e.Item = listItem
-        Dim entry As CacheEntry = CType(Catalog.fdd(e.ItemIndex), CacheEntry)
+        Dim entry As CacheEntry = CType(Catalog.Archives(e.ItemIndex), CacheEntry)
         listItem.Tag = entry
-        listItem.Text = entry.Meta.fpm.ToString(StringTable.bea(2078617569))
+        listItem.Text = entry.Meta.Txg.ToString(StringTable.bea(2078617569))
         listItem.SubItems.Add(entry.GetDisplayName())
         listItem.SubItems.Add(entry.GetPrimary().flz.ToString())
         listItem.SubItems.Add(entry.GetPrimary().fma.ToString())
         listItem.SubItems.Add(entry.GetPrimary().fmb.ToString())
         listItem.SubItems.Add(entry.GetPrimary().fmc.ToString())
-        listItem.SubItems.Add(Formatter.cmf(entry.GetPrimary().flv))
-        listItem.SubItems.Add(Formatter.cmf(entry.GetPrimary().flx))
+        listItem.SubItems.Add(Formatter.FormatSize(entry.GetPrimary().flv))
+        listItem.SubItems.Add(Formatter.FormatSize(entry.GetPrimary().flx))
         listItem.SubItems.Add(entry.GetPrimary().fme.ToString())
         listItem.SubItems.Add(entry.LinkCount.ToString())
-        listItem.StateImageIndex = entry.GetNode()
+        listItem.StateImageIndex = entry.GetCheckState()
     End Sub
 
     Private Sub OnListMouseUp(ByVal sender As Object, ByVal e As MouseEventArgs)
@@ -508,9 +508,9 @@ Partial Public Class MainForm
 
         ' The list is locked while its last entry is read. The Return inside the lock still
         ' releases it. An empty list leaves the status bar unchanged.
-        SyncLock Catalog.fdd
-            If Catalog.fdd.Count = 0 Then Return
-            ticks = CType(Catalog.fdd.Last, CacheEntry).Timestamp
+        SyncLock Catalog.Archives
+            If Catalog.Archives.Count = 0 Then Return
+            ticks = CType(Catalog.Archives.Last, CacheEntry).Timestamp
 
             ' Only a timestamp above 10 ticks replaces the shown date; otherwise the previous text
             ' stays.
@@ -519,7 +519,7 @@ Partial Public Class MainForm
 
         recordCount = 0
         SyncLock CacheRecord.Pool
-            recordCount = CacheRecord.Pool.gdd()
+            recordCount = CacheRecord.Pool.GetCount()
         End SyncLock
         ' Below 10000 the count is shown as is. Below 1000000 it is passed in thousands, and
         ' otherwise in millions: 250000 becomes 250.0 and 3500000 becomes 3.5.
@@ -562,7 +562,7 @@ Partial Public Class MainForm
             If selectedNode IsNot Nothing Then
                 ' Item list rows are expected to match fls one for one and in the same order; each
                 ' row's checkbox is set from flu at the same index.
-                For itemIndex = 0 To selectedNode.fls.Count - 1
+                For itemIndex = 0 To selectedNode.RecordIds.Count - 1
                     GetItemList().Items(itemIndex).Checked = selectedNode.flu(itemIndex)
                 Next
             End If

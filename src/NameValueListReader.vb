@@ -90,9 +90,9 @@ Public NotInheritable Class NameValueListReader
 		Dim offset As Integer
 
 		Dim disk As DiskImage = Catalog.fbi(diskIndex)
-		WriteLog(StringTable.bea(2078617563), disk.cco())
+		WriteLog(StringTable.bea(2078617563), disk.Summary())
 		buffer = New Byte(131071) {}
-		disk.cdd(131072L, buffer, buffer.Length, 0, 0)
+		disk.ReadSectors(131072L, buffer, buffer.Length, 0, 0)
 
 		For offset = 0 To buffer.Length - 1 Step 1024
 			Dim magic As ULong = ReadUInt64LE(buffer, offset)
@@ -107,7 +107,7 @@ Public NotInheritable Class NameValueListReader
 			End If
 		Next
 		buffer = New Byte(114687) {}
-		disk.cdd(16384L, buffer, buffer.Length, 0, 0)
+		disk.ReadSectors(16384L, buffer, buffer.Length, 0, 0)
 		Dim position As UInteger = 4UI
 		ParseList(buffer, position, 1)
 	End Sub
@@ -280,13 +280,14 @@ Public NotInheritable Class NameValueListReader
 				End If
 				node.fid(c) = -1L
 			Next
-			Catalog.fdb(CLng(entry.Guid)) = node
+			Catalog.Devices(CLng(entry.Guid)) = node
 		Next
 
-		For Each pair As KeyValuePair(Of Long, Catalog.Dnode) In Catalog.fdb
+		For Each pair As KeyValuePair(Of Long, Catalog.Dnode) In Catalog.Devices
 			WriteLog(StringTable.bea(2078615967), pair.Key, pair.Value)
 		Next
 
+		Catalog.fbs = New Long(Catalog.fbi.Count - 1) {}
 		For i As Integer = 0 To Catalog.fbi.Count - 1
 			Catalog.fbs(i) = 4194304L
 		Next

@@ -438,7 +438,7 @@ Partial Module ObjectScanner
         Dim block As BlockRecord
         Dim bytesRead As Long
         Dim label As String
-        Dim counterAtStart As Long = DiskImage.GetCounter(Catalog.BytesReadCounter)
+        Dim counterAtStart As Long = DiskImage.GetCounter(Catalog.fbi)
         bytesRead = 0
         Dim startTime As Date = Now
         node = root
@@ -448,7 +448,7 @@ Partial Module ObjectScanner
             label = LookupName(Catalog.DatasetLabels(datasetIndex).NameOffset)
         End If
 
-        DiagnosticLogger.LogMessage(StringTable.Get(2078652901), label, node.Reference, node.Kind, Formatter.FormatValue(node.GetEndOffset()), node.Txg, datasetIndex)
+        DiagnosticLogger.LogMessage(StringTable.Get(2078652901), label, node.Reference, node.Kind, Formatter.FormatSize(node.GetEndOffset()), node.Txg, datasetIndex)
 
         node = Nothing
 
@@ -625,7 +625,7 @@ Partial Module ObjectScanner
                 Next
             End Sub)
 
-        DiagnosticLogger.LogMessage(StringTable.Get(2078653044), datasetIndex, snapshot.GetDisplayName(), 0, Now.Subtract(startTime).TotalSeconds, Formatter.FormatValue(DiskImage.GetCounter(Catalog.BytesReadCounter) - counterAtStart), Formatter.FormatValue(bytesRead), ActiveSnapshots.Count, CDbl(ProcessedCount) / CDbl(BlockCount))
+        DiagnosticLogger.LogMessage(StringTable.Get(2078653044), datasetIndex, snapshot.GetDisplayName(), 0, Now.Subtract(startTime).TotalSeconds, Formatter.FormatSize(DiskImage.GetCounter(Catalog.fbi) - counterAtStart), Formatter.FormatSize(bytesRead), ActiveSnapshots.Count, CDbl(ProcessedCount) / CDbl(BlockCount))
 
         If Catalog.DatasetLabels(datasetIndex) IsNot Nothing Then
             Dim location As LabelCache.LocationEntry = Catalog.DatasetLabels(datasetIndex)
@@ -755,7 +755,7 @@ Partial Module ObjectScanner
             Dim recordId As Integer = RegisterRecord(block.Offset + 512, volume, ObjectChecksums(1))
             RecordEntries.Add(1L << 32 Or recordId)
             ParentEntries.Add(1L << 32 Or RootObjectId)
-            Dim label As String = StringTable.Get(2078653242) & Formatter.FormatValue(createTxg).Replace(" "c, "_"c)
+            Dim label As String = StringTable.Get(2078653242) & Formatter.FormatSize(createTxg).Replace(" "c, "_"c)
             NameEntries.Add(1L << 32 Or NameTable.Intern(label))
         End If
     End Sub
@@ -1595,7 +1595,7 @@ Partial Module ObjectScanner
     ''' result is not checked.
     ''' </summary>
     Friend Function TryLoadObject(ByVal root As Catalog.Container) As Boolean
-        DiagnosticLogger.LogMessage(StringTable.Get(2078647330), Catalog.CurrentPool, root.Reference, root.Kind, Formatter.FormatValue(root.GetEndOffset()), root.Txg)
+        DiagnosticLogger.LogMessage(StringTable.Get(2078647330), Catalog.CurrentPool, root.Reference, root.Kind, Formatter.FormatSize(root.GetEndOffset()), root.Txg)
 
         If root.GetEndOffset() > 17592186044416L Then
             DiagnosticLogger.LogMessage(StringTable.Get(2078647379))
@@ -1605,7 +1605,7 @@ Partial Module ObjectScanner
         Dim description As String = String.Empty
         Try
             ReleaseBlocks(FallbackBlocks)
-            description = String.Format(StringTable.Get(2078647367), root.Reference, root.Kind, Formatter.FormatValue(root.GetEndOffset()), root.Txg)
+            description = String.Format(StringTable.Get(2078647367), root.Reference, root.Kind, Formatter.FormatSize(root.GetEndOffset()), root.Txg)
 
             If AppSettings.IgnoreChecksumErrors = True Then
                 TreeSolver.SolveRoot(root, FallbackBlocks, False)
@@ -1642,6 +1642,18 @@ Partial Module ObjectScanner
     Private Function PrepareScan() As Boolean
         Try
             ProcessedCount = 0
+
+            ' The per-slot lists and maps hold one entry per processor slot, made on the first scan.
+            If PerThreadNodeMaps.Length <> Utilities.ProcessorCount Then
+                ReDim ReadyIdsPerSlot(Utilities.ProcessorCount - 1)
+                ReDim DeferredBlockIds(Utilities.ProcessorCount - 1)
+                ReDim PerThreadNodeMaps(Utilities.ProcessorCount - 1)
+                For i As Integer = 0 To Utilities.ProcessorCount - 1
+                    ReadyIdsPerSlot(i) = New List(Of Integer)
+                    DeferredBlockIds(i) = New List(Of Integer)
+                    PerThreadNodeMaps(i) = New Dictionary(Of Integer, Catalog.CatalogNode)
+                Next
+            End If
 
             BlockCount = AllBlocks.Count
             SwapBuffers()

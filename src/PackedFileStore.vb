@@ -31,25 +31,25 @@ Partial Friend NotInheritable Class PackedFileStore
     Private ReadOnly sectionHeader As New ChunkHeader With {.Type = "ZFS_REC_DS_01"}
     Private sectionPosition As Long
 
-    Friend Overrides ReadOnly Property DisplayName As String
+    Friend Overrides ReadOnly Property Summary As String
         Get
             Return String.Format("Raw ZFS VDEV file ""{0}""", mainFile)
         End Get
     End Property
 
-    Protected Overrides ReadOnly Property FormatName As String
+    Protected Overrides ReadOnly Property ShortKindName As String
         Get
             Return "RawZfsVdev"
         End Get
     End Property
 
-    Friend Overrides ReadOnly Property IsSupported As Boolean
+    Friend Overrides ReadOnly Property IsAvailable As Boolean
         Get
             Return True
         End Get
     End Property
 
-    Public Overrides ReadOnly Property Description As String
+    Public Overrides Property Details As String
         Get
             Dim cat As String
 
@@ -66,9 +66,6 @@ Partial Friend NotInheritable Class PackedFileStore
 
             Return String.Format("{0}: ""{1}""", cat, mainFile)
         End Get
-    End Property
-
-    Public Overrides WriteOnly Property SourceLocation As String
         Set(value As String)
             Throw New InvalidOperationException("The location of this source cannot be changed.")
         End Set
@@ -135,7 +132,7 @@ Partial Friend NotInheritable Class PackedFileStore
                      position,
                      header.ToString)
 
-            ranges.fuo(position + 76, header.NextOffset - position - 76)
+            ranges.Include(position + 76, header.NextOffset - position - 76)
 
             Select Case header.Type
                 Case "ZFS_REC_BLS_03",
@@ -174,7 +171,7 @@ Partial Friend NotInheritable Class PackedFileStore
                      header.ToString)
 
             Select Case header.Type
-                Case "ZFS_REC_DS_RAW_00"
+                Case "ZFS_REC_DS_RAW"
 
                     '
                     ' First UInt32 = uint16_t
@@ -280,7 +277,7 @@ Partial Friend NotInheritable Class PackedFileStore
                          chunkFiles(chunk),
                          chunkOffsets(chunk),
                          chunkLengths(chunk),
-                         Formatter.cmf(chunkLengths(chunk)),
+                         Formatter.FormatSize(chunkLengths(chunk)),
                          chunkCompressed(chunk))
             End If
 
@@ -409,7 +406,7 @@ Partial Friend NotInheritable Class PackedFileStore
 
             WriteLog("Making room for {0} ({1}) after header",
                      size,
-                     Formatter.cmf(size))
+                     Formatter.FormatSize(size))
 
         Else
             '
@@ -440,7 +437,7 @@ Partial Friend NotInheritable Class PackedFileStore
         End Select
     End Sub
 
-    Friend Overrides Sub Close2()
+    Friend Overrides Sub Unmount()
         Select Case openMode
             Case DiskImage.EntryType.Source
                 For Each stream As System.IO.FileStream In sourceFiles
@@ -460,11 +457,11 @@ Partial Friend NotInheritable Class PackedFileStore
         End Select
     End Sub
 
-    Friend Overrides Sub Commit()
+    Friend Overrides Sub Mount()
         Throw New NotImplementedException()
     End Sub
 
-    Friend Overrides Function ReadBlock(offset As Long, buffer As Byte(), count As Long, bufferOffset As Integer, options As Integer) As Boolean
+    Friend Overrides Function ReadSectors(offset As Long, buffer As Byte(), count As Long, bufferOffset As Integer, options As Integer) As Boolean
         Dim chunkIndex As Long
         Dim transfer As Long
         Dim remaining As Long
@@ -532,7 +529,7 @@ Partial Friend NotInheritable Class PackedFileStore
                     offset += transfer
                     remaining -= transfer
 
-                    System.Threading.Interlocked.Add(gbl,
+                    System.Threading.Interlocked.Add(_perf_TotalBytesRead,
                                                      transfer)
                 End While
 
@@ -541,16 +538,16 @@ Partial Friend NotInheritable Class PackedFileStore
                 Dim elapsed As TimeSpan = DateTime.Now.Subtract(started)
                 Dim milliseconds As Long
 
-                SyncLock gbq
-                    gbj = gbj.Add(elapsed)
+                SyncLock _perf_Lock
+                    _perf_TotalElapsed = _perf_TotalElapsed.Add(elapsed)
                     milliseconds = CLng(elapsed.TotalMilliseconds)
-                    If milliseconds > gbi Then
-                        gbi = CULng(milliseconds)
+                    If milliseconds > _perf_MaximumElapsedMs Then
+                        _perf_MaximumElapsedMs = CULng(milliseconds)
                     End If
                     If milliseconds > 750 Then
-                        gbp += 1
+                        _perf_NumSlowResponses += 1
                     End If
-                    gbk += 1
+                    _perf_NumReads += 1
                 End SyncLock
             End Try
         End SyncLock
@@ -598,7 +595,7 @@ Partial Friend NotInheritable Class PackedFileStore
                   table.Length - 4)
 
         Dim tableHeader As New ChunkHeader
-        tableHeader.Type = "ZFS_REC_DS_RAW_00"
+        tableHeader.Type = "ZFS_REC_DS_RAW"
         tableHeader.DataSize = table.Length
         tableHeader.NextOffset = targetStream.Length + table.Length + 76
 
@@ -695,7 +692,7 @@ Partial Friend NotInheritable Class PackedFileStore
         Return True
     End Function
 
-    Friend Overrides Function WriteBlock(offset As Long, buffer As Byte(), count As Long, bufferOffset As Integer, options As Integer) As Boolean
+    Friend Overrides Function WriteSectors(offset As Long, buffer As Byte(), count As Long, bufferOffset As Integer, options As Integer) As Boolean
         While count > 0
             AppendToBuffer(offset, buffer, count, bufferOffset)
         End While
@@ -703,19 +700,19 @@ Partial Friend NotInheritable Class PackedFileStore
         Return True
     End Function
 
-    Friend Overrides Function SupportsAppend() As Boolean
+    Friend Overrides Function CanSeek() As Boolean
         Return True
     End Function
 
-    Friend Overrides Sub FillInfoList(list As System.Windows.Forms.ListView)
-        MyBase.FillInfoList(list)
+    Friend Overrides Sub FillDetailsView(list As System.Windows.Forms.ListView)
+        MyBase.FillDetailsView(list)
 
-        gbx(list, 0, "Main data file", gau, String.Empty)
-        gbx(list, 0, "Native volume size", Formatter.cmf(UncompressedSize), String.Empty)
+        gbx(list, 0, "Main data file", thePath, String.Empty)
+        gbx(list, 0, "Native volume size", Formatter.FormatSize(UncompressedSize), String.Empty)
         gbx(list, 1, "Native volume size (bytes)", UncompressedSize.ToString, String.Empty)
-        gbx(list, 0, "Native volume alignment", Formatter.cmf(CompressedSize), String.Empty)
+        gbx(list, 0, "Native volume alignment", Formatter.FormatSize(CompressedSize), String.Empty)
         gbx(list, 1, "Native volume alignment (bytes)", CompressedSize.ToString, String.Empty)
-        gbx(list, 0, "Overall data", Formatter.cmf(blockSize), String.Empty)
+        gbx(list, 0, "Overall data", Formatter.FormatSize(blockSize), String.Empty)
         gbx(list, 1, "Overall data (bytes)", blockSize.ToString, String.Empty)
     End Sub
 
@@ -765,16 +762,16 @@ Partial Friend NotInheritable Class PackedFileStore
     End Sub
 
     Private Shared Function FindRange(ranges As RangeIndex, offset As Long) As RangeIndex.SegmentRange
-        If ranges.ful.Count = 0 Then
+        If ranges.Bounds.Count = 0 Then
             Return Nothing
         End If
 
-        Dim found As Integer = ranges.ful.BinarySearch(offset)
+        Dim found As Integer = ranges.Bounds.BinarySearch(offset)
         If found >= 0 Then
             If found Mod 2 = 0 Then
-                Return New RangeIndex.SegmentRange(ranges.ful(found), ranges.ful(found + 1) - ranges.ful(found))
+                Return New RangeIndex.SegmentRange(ranges.Bounds(found), ranges.Bounds(found + 1) - ranges.Bounds(found))
             Else
-                Return New RangeIndex.SegmentRange(ranges.ful(found - 1), ranges.ful(found) - ranges.ful(found - 1))
+                Return New RangeIndex.SegmentRange(ranges.Bounds(found - 1), ranges.Bounds(found) - ranges.Bounds(found - 1))
             End If
         End If
 
@@ -783,7 +780,7 @@ Partial Friend NotInheritable Class PackedFileStore
             Return Nothing
         End If
 
-        Return New RangeIndex.SegmentRange(ranges.ful(found - 1), ranges.ful(found) - ranges.ful(found - 1) - 1)
+        Return New RangeIndex.SegmentRange(ranges.Bounds(found - 1), ranges.Bounds(found) - ranges.Bounds(found - 1) - 1)
     End Function
 
     Private Shared Function Adler32(data As Byte(), offset As Integer, count As Integer) As UInteger
@@ -897,7 +894,7 @@ Partial Friend NotInheritable Class PackedFileStore
                                  [Type],
                                  NextOffset,
                                  DataSize,
-                                 Formatter.cmf(DataSize))
+                                 Formatter.FormatSize(DataSize))
         End Function
     End Class
 
@@ -971,7 +968,7 @@ Partial Friend NotInheritable Class PackedFileStore
                                  SlotsPerBlock,
                                  SlotSize,
                                  SlotTotal,
-                                 Formatter.cmf(CLng(SlotTotal) * CLng(SlotSize)))
+                                 Formatter.FormatSize(CLng(SlotTotal) * CLng(SlotSize)))
         End Function
     End Class
 End Class

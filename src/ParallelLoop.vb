@@ -13,6 +13,7 @@ Friend NotInheritable Class ParallelLoop
     ''' always wins, and Parallel runs only when both ask for it.
     ''' </summary>
     Friend Enum ExecutionMode As Integer
+        [Default] = 0
         Parallel = 0
         RoundRobin = 1
         SingleThread = 2

@@ -87,7 +87,7 @@ Public NotInheritable Class Partition
     End Property
 
     Public Function FormatStartOffset() As String
-        Return Formatter.cmf(Me.StartOffset)
+        Return Formatter.FormatSize(Me.StartOffset)
     End Function
 
     Public Sub AssignLabel(label As String)
@@ -117,7 +117,7 @@ Public NotInheritable Class Partition
             Select Case Me.Kind
                 Case PartitionKind.Area
                     Return String.Format("{0} region of {1}",
-                                         Formatter.cmf(Me.Length),
+                                         Formatter.FormatSize(Me.Length),
                                          Me.GetChildren()(0).Details)
                 Case PartitionKind.Primary,
                      PartitionKind.Extended,
@@ -134,19 +134,19 @@ Public NotInheritable Class Partition
         End Set
     End Property
 
-    Friend Overrides ReadOnly Property Size As Long
+    Friend Overrides ReadOnly Property UncompressedSize As Long
         Get
             Return Me.Length
         End Get
     End Property
 
-    Friend Overrides ReadOnly Property DataOffset As Long
+    Friend Overrides ReadOnly Property CompressedSize As Long
         Get
-            Return Me.GetChildren()(0).DataOffset
+            Return Me.GetChildren()(0).CompressedSize
         End Get
     End Property
 
-    Friend Overrides ReadOnly Property ContentKind As DiskImage.ImageFormat
+    Friend Overrides ReadOnly Property FormatKind As DiskImage.ImageFormat
         Get
             Return DiskImage.ImageFormat.Partition
         End Get
@@ -161,10 +161,10 @@ Public NotInheritable Class Partition
         ' Sector counts always divide by 512, whatever sector size was detected. An offset of
         ' 1048576 shows as 2048.
         gbx(lvPartitions, 1, "Offset in sectors:", (Me.StartOffset \ 512).ToString(), String.Empty)
-        gbx(lvPartitions, 0, "Size in bytes:", Formatter.cmf(Me.Length), String.Empty)
+        gbx(lvPartitions, 0, "Size in bytes:", Formatter.FormatSize(Me.Length), String.Empty)
         gbx(lvPartitions, 1, "Size in sectors:", (Me.Length \ 512).ToString(), String.Empty)
-        gbx(lvPartitions, 0, "Read speed:", CStr(Me.gbz()), String.Empty)
-        gbx(lvPartitions, 0, "Write speed:", CStr(Me.gby()), String.Empty)
+        gbx(lvPartitions, 0, "Read speed:", CStr(Me.gaq), String.Empty)
+        gbx(lvPartitions, 0, "Write speed:", CStr(Me.gap), String.Empty)
         gbx(lvPartitions, 0, "Contents:", String.Empty, String.Empty)
         Me.GetChildren()(0).FillDetailsView(lvPartitions)
     End Sub
@@ -177,9 +177,9 @@ Public NotInheritable Class Partition
         Me.GetChildren()(0).Unmount()
     End Sub
 
-    Friend Overrides Function CanReadRange(offset As Long, count As Long) As Boolean
+    Friend Overrides Function IsRangeZero(offset As Long, count As Long) As Boolean
         ' Offsets passed in are relative to the partition start.
-        Return Me.GetChildren()(0).CanReadRange(offset + Me.StartOffset, count)
+        Return Me.GetChildren()(0).IsRangeZero(offset + Me.StartOffset, count)
     End Function
 
     Friend Overrides Function ReadSectors(offset As Long, buffer() As Byte, count As Long, flags As Integer, reserved As Integer) As Boolean
@@ -189,21 +189,21 @@ Public NotInheritable Class Partition
         Finally
             ' This sits in Finally so failed or throwing reads still count. The byte total uses
             ' the requested count, not what was actually read.
-            Interlocked.Add(Me.gbl, count)
+            Interlocked.Add(Me._perf_TotalBytesRead, count)
             Dim e2 As DateTime = DateTime.Now
             Dim ts As TimeSpan = e2.Subtract(s)
             ' The lock covers the four counters: gbj is the total duration, gbi the longest single
             ' read in ms, gbp the reads over 750 ms, and gbk the number of reads.
-            SyncLock Me.gbq
-                Me.gbj = Me.gbj.Add(ts)
+            SyncLock Me._perf_Lock
+                Me._perf_TotalElapsed = Me._perf_TotalElapsed.Add(ts)
                 Dim ms As Long = CLng(ts.TotalMilliseconds)
-                If ms > Me.gbi Then
-                    Me.gbi = CULng(ms)
+                If ms > Me._perf_MaximumElapsedMs Then
+                    Me._perf_MaximumElapsedMs = CULng(ms)
                 End If
                 If ms > 750 Then
-                    Me.gbp += 1
+                    Me._perf_NumSlowResponses += 1
                 End If
-                Me.gbk += 1
+                Me._perf_NumReads += 1
             End SyncLock
         End Try
     End Function
@@ -212,8 +212,8 @@ Public NotInheritable Class Partition
         Return Me.GetChildren()(0).WriteSectors(offset + Me.StartOffset, buffer, count, flags, reserved)
     End Function
 
-    Friend Overrides Function IsWritable() As Boolean
-        Return Me.GetChildren()(0).IsWritable()
+    Friend Overrides Function CanSeek() As Boolean
+        Return Me.GetChildren()(0).CanSeek()
     End Function
 
     Private Shared Function ComparePartitions(left As Partition, right As Partition) As Integer
@@ -226,7 +226,7 @@ Public NotInheritable Class Partition
     ''' </summary>
     Friend Shared Function Create(offset As Long, size As Long, disk As DiskImage, isParsedFromPartitionTable As Boolean) As Partition
         Dim result = New Partition()
-        result.gau = String.Empty
+        result.thePath = String.Empty
         result.StartOffset = offset
         result.Length = size
         If isParsedFromPartitionTable Then
@@ -246,20 +246,20 @@ Public NotInheritable Class Partition
 
         Try
             ' The Finally block still signals finished on this early return and on exceptions.
-            If disk.Size = 0 Then
+            If disk.UncompressedSize = 0 Then
                 Return
             End If
 
-            Dim sectorSizeInBytes = CInt(disk.gby())
+            Dim sectorSizeInBytes = CInt(disk.gap)
             Dim partitions As New List(Of Partition)()
             Dim head As Byte() = New Byte(1048575) {}
             Dim tail As Byte() = New Byte(1048575) {}
             ' Disks under 1 MiB skip the GPT scan entirely, but the MBR scan always runs.
-            If disk.Size >= head.Length Then
+            If disk.UncompressedSize >= head.Length Then
                 Dim headOffset As Long = 0
                 ' The tail buffer covers the last MiB, where GPT keeps its backup header and
                 ' entries.
-                Dim tailOffset As Long = Formatter.cmh(disk.Size - tail.Length, 512L)
+                Dim tailOffset As Long = Formatter.cmh(disk.UncompressedSize - tail.Length, 512L)
                 disk.ReadSectors(headOffset, head, head.Length, 0, 0)
                 disk.ReadSectors(tailOffset, tail, tail.Length, 0, 0)
                 ' The head area is parsed last on purpose. Each call resets the sector size and
@@ -344,7 +344,7 @@ Public NotInheritable Class Partition
                 ' outer extended partition.
                 Dim mbrElement = Create(lba + contentOffsetFromDisk, mbrSizeInSectors, disk, writeToDisk)
                 mbrElement.gap = contentSectorSizeInBytes
-                mbrElement.gaq = disk.gbz()
+                mbrElement.gaq = disk.gaq
                 mbrElement.gam = MbrPartitionTypes(partitionType)
                 ' Entries at depth 0 are primary; any found through an extended chain are marked
                 ' Extended.
@@ -362,7 +362,7 @@ Public NotInheritable Class Partition
     Private Shared Sub ParseGptArea(disk As DiskImage, bufferOffset As Long, buffer As Byte(), mbrElements As List(Of Partition), ByRef contentSectorSizeInBytes As Long, writeToDisk As Boolean)
         ' This is reset first, so a buffer with no acceptable header leaves the disk's own sector
         ' size.
-        contentSectorSizeInBytes = disk.gby()
+        contentSectorSizeInBytes = disk.gap
         ' Headers are only looked for on 512-byte boundaries of the buffer.
         For j As Long = 0 To buffer.Length - 1L Step 512
             ' The single-byte check avoids the string comparison for most sectors.
@@ -407,7 +407,7 @@ Public NotInheritable Class Partition
             ' and length 104857600.
             Dim mbrElement = Create(gpte.FirstLba * contentSectorSizeInBytes, gpte.SectorCount() * contentSectorSizeInBytes, disk, writeToDisk)
             mbrElement.gap = contentSectorSizeInBytes
-            mbrElement.gaq = disk.gbz()
+            mbrElement.gaq = disk.gaq
             ' The lookup cannot miss because IsKnownType already required the key.
             mbrElement.gam = GptPartitionTypes(gpte.TypeGuidText())
 
@@ -429,7 +429,7 @@ Public NotInheritable Class Partition
         Return String.Format("{0} of {1} on {2}: {3}, {4} bytes, starting at {5}",
                              Me.ShortKindName,
                              ls,
-                             Formatter.cmf(Me.Length),
+                             Formatter.FormatSize(Me.Length),
                              Me.Length,
                              Me.StartOffset.ToString("N0"),
                              Me.GetChildren()(0).Details)

@@ -30,7 +30,7 @@ Partial Friend NotInheritable Class PartitionedDictionary(Of TKey, TValue)
         End Get
     End Property
 
-    Public Property Item(ByVal key As TKey) As TValue Implements Generic.IDictionary(Of TKey, TValue).Item
+    Default Public Property Item(ByVal key As TKey) As TValue Implements Generic.IDictionary(Of TKey, TValue).Item
         Get
             If key Is Nothing Then Throw New ArgumentNullException(StringTable.bea(2078620047))
             Dim value As TValue = Nothing
@@ -82,6 +82,11 @@ Partial Friend NotInheritable Class PartitionedDictionary(Of TKey, TValue)
     Public Sub Add(ByVal item As Generic.KeyValuePair(Of TKey, TValue)) Implements Generic.ICollection(Of Generic.KeyValuePair(Of TKey, TValue)).Add
         Add(item.Key, item.Value)
     End Sub
+
+    Public Function Contains(ByVal item As Generic.KeyValuePair(Of TKey, TValue)) As Boolean Implements Generic.ICollection(Of Generic.KeyValuePair(Of TKey, TValue)).Contains
+        Dim value As TValue = Nothing
+        Return TryGetValue(item.Key, value) AndAlso Generic.EqualityComparer(Of TValue).Default.Equals(value, item.Value)
+    End Function
 
 #End Region
 

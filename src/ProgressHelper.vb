@@ -63,7 +63,7 @@ Friend Module ProgressHelper
         ''' </summary>
         Private Sub mia(ByVal newProgressCntrs As List(Of DiskImage))
             perfSelectedConts = newProgressCntrs
-            samplerSumReadBytes = DiskImage.gcm(perfSelectedConts)
+            samplerSumReadBytes = DiskImage.GetCounter(perfSelectedConts)
             attemptCPU = DiskImage.gcn(perfSelectedConts)
         End Sub
 
@@ -115,7 +115,7 @@ Friend Module ProgressHelper
                     ' never logged. Its bytes and time count toward the next sample.
                     If attemptDurationSeconds < 1 Then Return
 
-                    Dim diffReadBytes As Int64 = DiskImage.gcm(perfSelectedConts) - samplerSumReadBytes
+                    Dim diffReadBytes As Int64 = DiskImage.GetCounter(perfSelectedConts) - samplerSumReadBytes
                     samplerSamplingDuration = DiskImage.gcn(perfSelectedConts).Subtract(attemptCPU)
                     Dim diffCpuDuration As Double = samplerSamplingDuration.TotalSeconds
                     samplerSamplingDuration = Process.GetCurrentProcess.TotalProcessorTime
@@ -133,11 +133,11 @@ Friend Module ProgressHelper
                         thisCpu = diffThisCpu / attemptDurationSeconds
                     Catch 'NaN oder MinValue oder .. führen zu Overflow
                     End Try
-                    Dim dis As String = String.Format(StringTable.bea(2078649749), Formatter.cmf(readRate), cpuPercent, thisCpu) 'Progress mit Geschwindigkeit ausgeben
+                    Dim dis As String = String.Format(StringTable.bea(2078649749), Formatter.FormatSize(readRate), cpuPercent, thisCpu) 'Progress mit Geschwindigkeit ausgeben
                     ' Baselines reset only after a logged sample, so each rate spans exactly one
                     ' logged interval.
                     dieseRunde = Date.Now
-                    samplerSumReadBytes = DiskImage.gcm(perfSelectedConts)
+                    samplerSumReadBytes = DiskImage.GetCounter(perfSelectedConts)
                     attemptCPU = DiskImage.gcn(perfSelectedConts)
                     perfOldSum = Process.GetCurrentProcess.TotalProcessorTime
                     ' A Nothing parameter compares equal to String.Empty in VB, so it takes the

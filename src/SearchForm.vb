@@ -88,10 +88,9 @@ Public NotInheritable Class SearchForm
                                     Case "?"c
                                         Pattern.Append("."c)
                                     Case "$"c, "("c, ")"c, "."c, "/"c, "["c, "\"c, "]"c, "^"c, "{"c, "|"c, "}"c, "+"c
-                                        ' Path.DirectorySeparatorChar is a backslash on Windows,
-                                        ' so this writes a regex escape in front of the
-                                        ' metacharacter.
-                                        Pattern.Append(Path.DirectorySeparatorChar & Straight.Chars(Index2))
+                                        ' This writes a regex escape (a backslash) in front of
+                                        ' the metacharacter, on every platform.
+                                        Pattern.Append("\" & Straight.Chars(Index2))
                                     Case Else
                                         Pattern.Append(Straight.Chars(Index2))
                                 End Select
@@ -129,33 +128,33 @@ Public NotInheritable Class SearchForm
             Select Case FileSearchPattern.Scope
 
                 Case SearchScope.Folder
-                    For Index As Integer = 0 To Catalog.fdd.Count - 1
-                        ExecuteCriteriaPet(Catalog.fdd(Index).GetPrimary(), True)
+                    For Index As Integer = 0 To Catalog.Archives.Count - 1
+                        ExecuteCriteriaPet(Catalog.Archives(Index).GetPrimary(), True)
                     Next
 
                 Case SearchScope.NamedFile
                     Dim NamedMatch As String = NameText.Text.ToUpperInvariant
-                    For Index As Integer = 0 To Catalog.fdd.Count - 1
+                    For Index As Integer = 0 To Catalog.Archives.Count - 1
                         ' Comparing upper-cased strings makes this equality case-insensitive.
-                        If CType(Catalog.fdd(Index), CacheEntry).Prefix.ToUpperInvariant = NamedMatch Then
-                            ExecuteCriteriaPet(Catalog.fdd(Index).GetPrimary(), True)
+                        If CType(Catalog.Archives(Index), CacheEntry).Prefix.ToUpperInvariant = NamedMatch Then
+                            ExecuteCriteriaPet(Catalog.Archives(Index).GetPrimary(), True)
                         End If
                     Next
 
                 Case SearchScope.FindFiles
                     Dim NamedMatch As String = NameText.Text.ToUpperInvariant
-                    For Index As Integer = 0 To Catalog.fdd.Count - 1
+                    For Index As Integer = 0 To Catalog.Archives.Count - 1
                         ' Contains with an empty name box is True, so every entry is searched.
-                        If CType(Catalog.fdd(Index), CacheEntry).Prefix.ToUpperInvariant.Contains(NamedMatch) Then
-                            ExecuteCriteriaPet(Catalog.fdd(Index).GetPrimary(), True)
+                        If CType(Catalog.Archives(Index), CacheEntry).Prefix.ToUpperInvariant.Contains(NamedMatch) Then
+                            ExecuteCriteriaPet(Catalog.Archives(Index).GetPrimary(), True)
                         End If
                     Next
 
                 Case SearchScope.SubFile
                     Dim PetFile As CacheEntry = Nothing
-                    ' The list's selected index is used directly as an index into Catalog.fdd.
+                    ' The list's selected index is used directly as an index into Catalog.Archives.
                     ' Anything other than exactly one selection shows a message.
-                    If MainForm2.dnv.bry().SelectedIndices.Count = 1 Then PetFile = CType(Catalog.fdd(MainForm2.dnv.bry().SelectedIndices.Item(0)), CacheEntry)
+                    If MainForm2.dnv.GetFileListView().SelectedIndices.Count = 1 Then PetFile = CType(Catalog.Archives(MainForm2.dnv.GetFileListView().SelectedIndices.Item(0)), CacheEntry)
                     If PetFile Is Nothing Then
                         MessageBox.Show(Me, StringTable.bea(2078632774), String.Empty, MessageBoxButtons.OK)
                         ' Exit Sub skips the OK result, so the dialog stays open. The Finally
@@ -166,7 +165,7 @@ Public NotInheritable Class SearchForm
 
                 Case SearchScope.SubTree
                     Dim SelPathRoot As Catalog.CatalogNode = Nothing
-                    If MainForm2.dnv.bqg().SelectedNode IsNot Nothing Then SelPathRoot = CType(MainForm2.dnv.bqg().SelectedNode.Tag, Catalog.CatalogNode)
+                    If MainForm2.dnv.GetFolderTree().SelectedNode IsNot Nothing Then SelPathRoot = CType(MainForm2.dnv.GetFolderTree().SelectedNode.Tag, Catalog.CatalogNode)
                     If SelPathRoot Is Nothing Then
                         MessageBox.Show(Me, StringTable.bea(2078626979), String.Empty, MessageBoxButtons.OK)
                         Exit Sub
@@ -228,20 +227,20 @@ Public NotInheritable Class SearchForm
 
         ' In EntryName mode the node's own display name gates everything below it. When it does
         ' not match, nothing changes and this node's total and state stay as they were.
-        If FileSearchPattern.Path <> PathMode.EntryName OrElse CheckNameMatch(Pet.flp.GetDisplayName()) Then
+        If FileSearchPattern.Path <> PathMode.EntryName OrElse CheckNameMatch(Pet.Owner.GetDisplayName()) Then
 
             'Iterate through all folders...
-            For FldIdx = 0 To Pet.flr.Count - 1
-                Dim TestFolder As Catalog.CatalogNode = Pet.flr(FldIdx)
+            For FldIdx = 0 To Pet.Children.Count - 1
+                Dim TestFolder As Catalog.CatalogNode = Pet.Children(FldIdx)
                 ' The recursion runs first so that the child's state read below, and its total
                 ' summed later, are already recomputed.
                 ExecuteCriteriaPet(TestFolder, False)
-                Select Case TestFolder.cue()
-                    Case Catalog.CheckStateValue.Deselected
+                Select Case TestFolder.GetCheckState()
+                    Case Catalog.CheckStateValue.Unchecked
                         IsFldrSel = True
-                    Case Catalog.CheckStateValue.Partial
+                    Case Catalog.CheckStateValue.Indeterminate
                         IsSelPartial = True
-                    Case Catalog.CheckStateValue.Selected
+                    Case Catalog.CheckStateValue.Checked
                         IsFileSel = True
                     Case Else
                         Throw New Utilities.UnsupportedPlatformException
@@ -249,7 +248,7 @@ Public NotInheritable Class SearchForm
             Next FldIdx
 
             'Iterate through all files...
-            For FileIdx = 0 To Pet.fls.Count - 1
+            For FileIdx = 0 To Pet.RecordIds.Count - 1
                 Dim FileNameStr As String = Pet.fnk(FileIdx)
                 Dim PetPassAll As Boolean = False
                 Select Case FileSearchPattern.Path
@@ -258,16 +257,16 @@ Public NotInheritable Class SearchForm
                     Case PathMode.FileName
                         PetPassAll = CheckNameMatch(FileNameStr)
                     Case PathMode.FolderName
-                        PetPassAll = CheckNameMatch(Pet.fmv())
+                        PetPassAll = CheckNameMatch(Pet.GetDisplayName())
                     Case PathMode.RelativePath
                         PetPassAll = CheckNameMatch(Pet.fmy() & Path.DirectorySeparatorChar & FileNameStr)
                     Case PathMode.FullPath
-                        PetPassAll = CheckNameMatch(Pet.flp.GetDisplayName() & Path.DirectorySeparatorChar & Pet.fmy() & Path.DirectorySeparatorChar & FileNameStr)
+                        PetPassAll = CheckNameMatch(Pet.Owner.GetDisplayName() & Path.DirectorySeparatorChar & Pet.fmy() & Path.DirectorySeparatorChar & FileNameStr)
                     Case Else
                         Throw New Utilities.UnsupportedPlatformException
                 End Select
                 If PetPassAll Then
-                    Dim TestFileIdx As Integer = Pet.fls(FileIdx)
+                    Dim TestFileIdx As Integer = Pet.RecordIds(FileIdx)
                     Select Case FileSearchPattern.Size
                         Case SizeFilter.Empty
                             ' Slot is read as a fill percent. Empty needs 0, Incomplete needs
@@ -299,9 +298,9 @@ Public NotInheritable Class SearchForm
                     End Select
                     Select Case FileSearchPattern.Action
                         Case ActionKind.Select
-                            Pet.cua(FileIdx, True, False)
+                            Pet.OverrideDefaultStateAt(FileIdx, True, False)
                         Case ActionKind.Deselect
-                            Pet.cua(FileIdx, False, False)
+                            Pet.OverrideDefaultStateAt(FileIdx, False, False)
                         Case Else
                             Throw New Utilities.UnsupportedPlatformException
                     End Select
@@ -314,16 +313,16 @@ NextFile:
             ' The total is the sum of Offset for files whose flu flag is set, plus each child
             ' folder's flw. For example, flagged files of 100 and 50 and one child at 200 give
             ' 350. A child skipped by the EntryName gate adds its earlier total.
-            For Index As Integer = 0 To Pet.fls.Count - 1
+            For Index As Integer = 0 To Pet.RecordIds.Count - 1
                 If Pet.flu(Index) Then
-                    Pet.flw += CacheRecord.Pool(Pet.fls(Index)).Offset
+                    Pet.flw += CacheRecord.Pool(Pet.RecordIds(Index)).Offset
                     IsFileSel = True
                 Else
                     IsFldrSel = True
                 End If
             Next
-            For Index As Integer = 0 To Pet.flr.Count - 1
-                Pet.flw += Pet.flr(Index).flw
+            For Index As Integer = 0 To Pet.Children.Count - 1
+                Pet.flw += Pet.Children(Index).flw
             Next
 
             'Finally, apply the new selection value onto the folder.
@@ -331,13 +330,13 @@ NextFile:
                 ' A partial child, or a mix of set and clear entries, makes the folder Partial.
                 ' Only set entries make it Selected. A folder with no files and no subfolders ends
                 ' up Deselected.
-                Pet.fmf = Catalog.CheckStateValue.Partial
+                Pet.fmf = Catalog.CheckStateValue.Indeterminate
             ElseIf (IsFldrSel And IsFileSel) Then
-                Pet.fmf = Catalog.CheckStateValue.Partial
+                Pet.fmf = Catalog.CheckStateValue.Indeterminate
             ElseIf IsFileSel Then
-                Pet.fmf = Catalog.CheckStateValue.Selected
+                Pet.fmf = Catalog.CheckStateValue.Checked
             Else
-                Pet.fmf = Catalog.CheckStateValue.Deselected
+                Pet.fmf = Catalog.CheckStateValue.Unchecked
             End If
 
             ' ExecAction is True only for the starting node, so fnf runs once per top-level call

@@ -19,25 +19,31 @@ Friend NotInheritable Class SparseImageReader
     Private Shared _numFileReads As Long
     Private Shared _numFileBytesRead As Long
 
-    Public Overrides ReadOnly Property DisplayName() As String
+    Public Overrides Property DisplayName() As String
         Get
             Return String.Format("Text file", Me.thePath)
         End Get
+        Set(value As String)
+            MyBase.DisplayName = value
+        End Set
     End Property
 
-    Public Overrides ReadOnly Property Kind() As String
+    Public Overrides Property KindName() As String
+        Get
+            Return "text"
+        End Get
+        Set(value As String)
+            Throw New NotSupportedException()
+        End Set
+    End Property
+
+    Protected Overrides ReadOnly Property ShortKindName() As String
         Get
             Return "text"
         End Get
     End Property
 
-    Protected Overrides ReadOnly Property KindLabel() As String
-        Get
-            Return "text"
-        End Get
-    End Property
-
-    Friend Overrides ReadOnly Property FilePath() As String
+    Friend Overrides ReadOnly Property Summary() As String
         Get
             Return Me.thePath
         End Get
@@ -49,26 +55,26 @@ Friend NotInheritable Class SparseImageReader
         End Get
     End Property
 
-    Friend Overrides ReadOnly Property Capacity() As Long
+    Friend Overrides ReadOnly Property UncompressedSize() As Long
         Get
             Return _numSectors * 4096L
         End Get
     End Property
 
-    Friend Overrides ReadOnly Property FileSize() As Long
+    Friend Overrides ReadOnly Property CompressedSize() As Long
         Get
             ' This matches the size of the map file: one 8-byte header plus 8 bytes per page.
             Return _numSectors * 8L + 8L
         End Get
     End Property
 
-    Friend Overrides ReadOnly Property Layout() As DiskImage.ImageFormat
+    Friend Overrides ReadOnly Property FormatKind() As DiskImage.ImageFormat
         Get
             Return DiskImage.ImageFormat.StartEndPartition
         End Get
     End Property
 
-    Friend Overrides ReadOnly Property IsCompressed As Boolean
+    Friend Overrides ReadOnly Property IsStreamed As Boolean
         Get
             Return False
         End Get
@@ -99,9 +105,9 @@ Friend NotInheritable Class SparseImageReader
 
         Me.vdevStream = New FileStream(StringTable.bea(2078622535), FileMode.Open, FileAccess.Read, FileShare.Read, 4096)
     End Sub
-    Friend Overrides Sub Reset()
+    Friend Overrides Sub Mount()
     End Sub
-    Friend Overrides Sub Release()
+    Friend Overrides Sub Unmount()
     End Sub
 
     Friend Overrides Function IsRangeZero(ByVal offset As Long, _
@@ -127,14 +133,14 @@ Friend NotInheritable Class SparseImageReader
         Return True
     End Function
 
-    Friend Overrides Function TryRead(ByVal zoffset As Long, _
+    Friend Overrides Function ReadSectors(ByVal zoffset As Long, _
                                       ByVal buffer() As Byte, _
                                       ByVal count As Long, _
                                       ByVal bufferOffset As Integer, _
                                       ByVal flags As Integer) As Boolean
         Dim tStart As Date = Now
 
-        Dim imageCapacity As Long = Me.Capacity
+        Dim imageCapacity As Long = Me.UncompressedSize
         System.Diagnostics.Trace.Assert(buffer IsNot Nothing, StringTable.bea(2078615021))
         System.Diagnostics.Trace.Assert(count > 0, StringTable.bea(2078644359))
         System.Diagnostics.Trace.Assert(bufferOffset >= 0, StringTable.bea(2078644464))

@@ -25,51 +25,56 @@ Friend NotInheritable Class StorageDevice
     ''' Both platforms join vendor and model with the same separator and differ only in the format
     ''' string. Any other platform value throws.
     ''' </summary>
-    Public Overrides Function FormatLocation() As String
+    Public Overrides Property Details As String
+        Get
         Select Case PlatformFiles._platform
             Case PlatformFiles.PlatformKind.Windows
                 'present partition properties for windows
-                FormatLocation = String.Format(StringTable.bea(2078646782), _devicePath, _vendor + StringTable.bea(2078611283) + _model)
+                Details = String.Format(StringTable.bea(2078646782), _devicePath, _vendor + StringTable.bea(2078611283) + _model)
             Case PlatformFiles.PlatformKind.Linux
                 'present partition properties for linux
-                FormatLocation = String.Format(StringTable.bea(2078646753), _devicePath, _vendor + StringTable.bea(2078611283) + _model)
+                Details = String.Format(StringTable.bea(2078646753), _devicePath, _vendor + StringTable.bea(2078611283) + _model)
             Case Else
                 Throw New Utilities.UnsupportedPlatformException
         End Select
-    End Function
-
-    ''' <summary>
-    ''' Always throws, so the device path can only come from inside this class.
-    ''' </summary>
-    Public Overrides Sub SetLocation(ByVal value As String)
+        End Get
+        ' Always throws, so the device path can only come from inside this class.
+        Set(ByVal value As String)
         Throw New InvalidOperationException(StringTable.bea(2078646736))    'DO NOT try to set the device file names here
-    End Sub
+        End Set
+    End Property
 
-    Protected Overrides Function GetTypeLabel() As String
+    Protected Overrides ReadOnly Property ShortKindName As String
+        Get
         Return StringTable.bea(2078646575)
-    End Function
+        End Get
+    End Property
 
-    Public Overrides Function GetDisplayName() As String
-        GetDisplayName = _displayName
-    End Function
-
-    Public Overrides Sub SetDisplayName(ByVal value As String)
+    Public Overrides Property DisplayName As String
+        Get
+        DisplayName = _displayName
+        End Get
+        Set(ByVal value As String)
         Throw New InvalidOperationException
-    End Sub
+        End Set
+    End Property
 
-    Friend Overrides Function DescribeState() As String
-        DescribeState = String.Format(StringTable.bea(2078646547), gau)
-    End Function
+    Friend Overrides ReadOnly Property Summary As String
+        Get
+        Summary = String.Format(StringTable.bea(2078646547), thePath)
+        End Get
+    End Property
 
-    Public Overrides Function GetTrimmedLocation() As String
-        GetTrimmedLocation = String.Format(StringTable.bea(2078619176), _vendor.Trim, _model.Trim)
-    End Function
-
-    Public Overrides Sub SetComment(ByVal value As String)
+    Public Overrides Property KindName As String
+        Get
+        KindName = String.Format(StringTable.bea(2078619176), _vendor.Trim, _model.Trim)
+        End Get
+        Set(ByVal value As String)
         Throw New NotSupportedException
-    End Sub
+        End Set
+    End Property
 
-    Friend Overrides Sub AddToListView(ByVal treeNodeColl As ListView)
+    Friend Overrides Sub FillDetailsView(ByVal treeNodeColl As ListView)
         ' Delegates to the shared helper without adding child nodes.
         Call ecx(treeNodeColl)  'a physical partition cannot have further levels of trees
     End Sub
@@ -78,17 +83,21 @@ Friend NotInheritable Class StorageDevice
     ''' CType does not check the byte against the enum, so an undefined status value comes back
     ''' unchanged as a MediaKind.
     ''' </summary>
-    Friend Overrides Function GetStatusCode() As NativeMethods2.MediaKind
-        GetStatusCode = CType(_status, NativeMethods2.MediaKind)
-    End Function
+    Friend Overrides ReadOnly Property ImageType As NativeMethods2.MediaKind
+        Get
+        ImageType = CType(_status, NativeMethods2.MediaKind)
+        End Get
+    End Property
 
-    Friend Overrides Sub ProcessRequest(ByVal lvVolumeContents As String, ByVal filterSetStatus As DiskImage.EntryType, ByVal scanMode As DiskImage.IoContext, ByVal ptStartSearchWindow As Long, ByVal bParentTask As DiskImage)
+    Friend Overrides Sub Open(ByVal lvVolumeContents As String, ByVal filterSetStatus As DiskImage.EntryType, ByVal scanMode As DiskImage.IoContext, ByVal ptStartSearchWindow As Long, ByVal bParentTask As DiskImage)
         Call ecz(lvVolumeContents, filterSetStatus, scanMode, ptStartSearchWindow, bParentTask)
     End Sub
 
-    Friend Overrides Function GetSize() As Int64
-        GetSize = dxg
-    End Function
+    Friend Overrides ReadOnly Property UncompressedSize As Int64
+        Get
+        UncompressedSize = dxg
+        End Get
+    End Property
 
     Friend Function IsAttached() As Boolean
         IsAttached = _attached
@@ -97,9 +106,11 @@ Friend NotInheritable Class StorageDevice
     ''' <summary>
     ''' A leaf device reports no image format and is never a directory.
     ''' </summary>
-    Friend Overrides Function GetNodeKind() As DiskImage.ImageFormat
+    Friend Overrides ReadOnly Property FormatKind As DiskImage.ImageFormat
+        Get
         Return DiskImage.ImageFormat.None
-    End Function
+        End Get
+    End Property
 
     Friend Overrides Function IsDirectory() As Boolean
         Return False

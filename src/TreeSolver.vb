@@ -197,7 +197,7 @@ Friend Module TreeSolver
           'No information on this location
           UB = BlockRecord.Pool.Rent()
           UB.pointer = Nothing
-          UB.position = posn
+          UB.Offset = posn
           ' A missing child stands for its whole subtree. For example, bytes_per_child 4096 and
           ' sectors_per_block 8, two levels up, gives 4096 * 8^2 = 262144 bytes. The ^ result is a
           ' Double, which CLng rounds.
@@ -220,7 +220,7 @@ Friend Module TreeSolver
       For K As Int32 = 0 To p.GetCount() - 1
         'Leaf node: enumerate actual data
         UB = BlockRecord.Pool.Rent()
-        UB.position = posn
+        UB.Offset = posn
         UB.length = this_object.bytes_per_child
         UB.status = p._states(K)
         If p._blocks(K).IsHole() Then

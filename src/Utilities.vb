@@ -103,7 +103,7 @@ Module Utilities
 
 
     Trace.Assert(ParseHexBytes("E5")(0) = &HE5)
-    Trace.Assert(ParseHexBytes("34 12")(1) = &H34)
+    Trace.Assert(ParseHexBytes("34 12")(0) = &H34)
 
     Trace.Assert(ParseHexBytes("").Length = 0)
 
@@ -886,7 +886,7 @@ Exit_Function:
     Protected Overrides Sub HashCore(ByVal buf() As Byte, ByVal ofs As Integer, ByVal count As Integer)
       Dim i As Integer
       For i = 0 To count - 1
-        Dim idx As Integer = (_crc And 255) Xor buf(i)
+        Dim idx As Integer = (_crc And 255) Xor buf(ofs + i)
         _crc = ((_crc And &HFFFFFF00) \ 256) And &HFFFFFF
         _crc = _crc Xor _table(idx)
       Next

@@ -36,7 +36,7 @@ Friend Module WorkerPool
     Dim request As DiskImage.ph = Nothing
     ' The request pool is shared by all disks, so taking a request is locked.
     SyncLock DiskImage.gax
-      request = DiskImage.gax.dcz(0)
+      request = DiskImage.gax.Rent(0)
     End SyncLock
     request.gcp = offset
     request.gcq = length

@@ -205,7 +205,7 @@ Friend Module RetryingReader
     Friend Function TryReadWithRecovery(ByRef container As DiskImage, ByVal absoluterBGL As Long, ByVal buf() As Byte, ByVal bufferIdx As Long, ByVal zko As Integer, ByVal len As Integer) As Boolean
         ' The first attempt runs without the lock, so successful reads never wait on each other.
         ' Only failures are serialized.
-        If container.cdd(absoluterBGL, buf, bufferIdx, zko, len) Then
+        If container.ReadSectors(absoluterBGL, buf, bufferIdx, zko, len) Then
             If absoluterBGL Mod container.gak = 0L Then
                 container.gaw = absoluterBGL
             End If
@@ -217,7 +217,7 @@ Friend Module RetryingReader
                 mehrfach1 += 1
                 ' The first pass skips the read because the unlocked attempt just failed. Later
                 ' passes retry with a replaced container.
-                If mehrfach1 > 1 AndAlso container.cdd(absoluterBGL, buf, bufferIdx, zko, len) Then
+                If mehrfach1 > 1 AndAlso container.ReadSectors(absoluterBGL, buf, bufferIdx, zko, len) Then
                     If absoluterBGL Mod container.gak = 0L Then
                         container.gaw = absoluterBGL
                     End If
@@ -228,7 +228,7 @@ Friend Module RetryingReader
                 End If
                 ' If a read at container.gaw still works, the range is filled and no replacement
                 ' source is sought.
-                If container.cdd(container.gaw, testBuffer, 1L, 0, 0) Then
+                If container.ReadSectors(container.gaw, testBuffer, 1L, 0, 0) Then
                     ' An empty pattern means zero fill. Otherwise the pattern repeats from its
                     ' start; for example, a 3-byte pattern over 7 bytes uses pattern indices
                     ' 0,1,2,0,1,2,0.
@@ -247,7 +247,7 @@ Friend Module RetryingReader
                 ' USB only. After RepairHelper.car succeeds, the source is looked up again after
                 ' 1, 2 and then 5 seconds. If all three fail, the code falls through to the
                 ' dialog.
-                If Interactive AndAlso container.cmd() = NativeMethods2.MediaKind.Usb Then
+                If Interactive AndAlso container.ImageType() = NativeMethods2.MediaKind.Usb Then
                     Dim Meldung As Form
                     Meldung = Utilities.HostQueryForm(StringTable.bea(2078650144), MainForm2.dnv)
                     Try
@@ -257,23 +257,23 @@ Friend Module RetryingReader
                             Thread.Sleep(1000)
                             Replace = FillPattern.cbo(container.gcd(), DiskImage.EntryType.None)
                             If Not Replace Is Nothing Then
-                                ' The old container gets ccy before being replaced, and the loop
+                                ' The old container gets Unmount before being replaced, and the loop
                                 ' retries the read on the new one.
-                                container.ccy()
+                                container.Unmount()
                                 container = Replace
                                 Continue While
                             End If
                             Thread.Sleep(2000)
                             Replace = FillPattern.cbo(container.gcd(), DiskImage.EntryType.None)
                             If Not Replace Is Nothing Then
-                                container.ccy()
+                                container.Unmount()
                                 container = Replace
                                 Continue While
                             End If
                             Thread.Sleep(5000)
                             Replace = FillPattern.cbo(container.gcd(), DiskImage.EntryType.None)
                             If Not Replace Is Nothing Then
-                                container.ccy()
+                                container.Unmount()
                                 container = Replace
                                 Continue While
                             End If
@@ -307,7 +307,7 @@ Friend Module RetryingReader
                         End If
                         Return False
                     Else
-                        container.ccy()
+                        container.Unmount()
                         container = dialog.dws
                     End If
                 Finally

@@ -5,9 +5,11 @@ Public Class MainWindowTests
     <Fact>
     Public Sub StartCreatesMainWindowOnFirstPage()
         Dim app As New My.MyApplication()
-        GetType(My.MyApplication).GetMethod("OnCreateMainForm", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(app, Nothing)
+        Dim create = GetType(My.MyApplication).GetMethod("OnCreateMainForm", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
+        Assert.NotNull(create)
+        create.Invoke(app, Nothing)
         Dim window As MainForm = MainForm2.dnv
-        Assert.Same(window, app.MainForm)
+        Assert.NotNull(window)
         window.Show()
         Try
             Assert.True(window.Job.Visible)

@@ -4,4 +4,4 @@ set -euo pipefail
 cd "$(dirname "$0")"
 dotnet build Tests.vbproj -nologo -v q
 export MONO_IOMAP=all
-xvfb-run -a mono bin/Debug/net48/runner/xunit.console.exe bin/Debug/net48/Tests.dll -parallel none "$@"
+xvfb-run -a mono bin/Debug/net48/runner/xunit.console.exe bin/Debug/net48/Tests.dll -parallel none -noshadow "$@"

@@ -1,0 +1,711 @@
+Imports System.IO
+
+''' <summary>
+''' The scan side of the pool's shared state: the disks, the pool layout, the datasets found and
+''' their folder trees, and the flags the passes and the main window share.
+''' </summary>
+Partial Module Catalog
+
+    ''' <summary>
+    ''' The opened member disks or images of the pool, in the order their index is used everywhere.
+    ''' </summary>
+    Friend fbi As New List(Of DiskImage)
+    ''' <summary>
+    ''' Per disk, the disk itself first and then its mirror partners.
+    ''' </summary>
+    Friend fdh As List(Of Integer)() = New List(Of Integer)(-1) {}
+    ''' <summary>
+    ''' Per disk, the byte offset where its data area starts.
+    ''' </summary>
+    Friend fbs As Long() = New Long(-1) {}
+    ''' <summary>
+    ''' The datasets found, one per row of the main window's list.
+    ''' </summary>
+    Friend Archives As New List(Of CacheEntry)
+    ''' <summary>
+    ''' Name and creation time per dataset index (one slot per DependencyIndex.Chunks entry).
+    ''' </summary>
+    Friend DatasetLabels As New List(Of LabelCache.LocationEntry)
+    ''' <summary>
+    ''' Pending chunks done by the naming pass; it resumes from here.
+    ''' </summary>
+    Friend fdx As Integer
+    ''' <summary>
+    ''' The naming pass has finished (also held True for one lookup of it).
+    ''' </summary>
+    Friend fby As Boolean
+    ''' <summary>
+    ''' Asks the naming pass to stop after the current chunk.
+    ''' </summary>
+    Friend fbr As Boolean
+    ''' <summary>
+    ''' Set when the user aborts the run.
+    ''' </summary>
+    Friend fbp As Boolean
+    ''' <summary>
+    ''' The mode of the last run that finished.
+    ''' </summary>
+    Friend fdv As RunMode
+    ''' <summary>
+    ''' Times on disk count seconds from this moment.
+    ''' </summary>
+    Friend ReadOnly fbt As New Date(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc)
+    ''' <summary>
+    ''' The pool being scanned, for the log.
+    ''' </summary>
+    Friend CurrentPool As Object
+    ''' <summary>
+    ''' Only files whose object id modulo SampleInterval equals SampleOffset get a record.
+    ''' </summary>
+    Friend SampleInterval As Long = 1
+    Friend SampleOffset As Long = 0
+
+    ''' <summary>
+    ''' The passes the main window starts: csn and cso run a worker, csl none.
+    ''' </summary>
+    Friend Enum RunMode
+        csl
+        csn
+        cso
+    End Enum
+
+    ''' <summary>
+    ''' Check state of an item; the value is also the item's state image index.
+    ''' </summary>
+    Friend Enum CheckStateValue
+        Unchecked = 0
+        Checked = 1
+        Indeterminate = 2
+    End Enum
+
+    ''' <summary>
+    ''' Returns every buffer of the list; Nothing entries are passed over. The caller clears the list.
+    ''' </summary>
+    Friend Sub ReleaseBuffers(ByVal buffers As List(Of BlockChecksum))
+        For i As Integer = 0 To buffers.Count - 1
+            If buffers(i) IsNot Nothing Then ReleaseResidual(buffers(i))
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' One object (a dnode): its type, the geometry of its block tree and its top-level block
+    ''' pointers, and for files the attributes of its bonus area. A dataset's root is the object that
+    ''' holds all the others: its data is the dataset's object store.
+    ''' </summary>
+    Friend NotInheritable Class Container
+        Friend Enum ReadMode
+            Normal
+        End Enum
+
+        ''' <summary>
+        ''' Per system attribute layout, the length of each attribute in layout order (0 or less:
+        ''' stored in the header). Built from ObjectScanner's tables, so it is cleared per dataset.
+        ''' </summary>
+        Friend Shared ReadOnly Cache As New Dictionary(Of Integer, Integer())
+
+        Friend Kind As ObjectType
+        ''' <summary>
+        ''' The type of the bonus area.
+        ''' </summary>
+        Friend fow As ObjectType
+        Friend level As Integer
+        Friend sectors_per_block As Long
+        Friend bytes_per_child As Long
+        Friend bytes_per_block As Long
+        Friend block_pointers As BlockPointer() = New BlockPointer(-1) {}
+        Friend DataUnits As Integer
+        ''' <summary>
+        ''' Offset of the bonus area from the start of the object.
+        ''' </summary>
+        Friend fpf As Integer
+        Friend ObjectSize As Long
+        ''' <summary>
+        ''' The newest birth txg of the top-level block pointers (their FillCount word holds it).
+        ''' </summary>
+        Friend Txg As ULong
+        ''' <summary>
+        ''' Where a dataset root was read from; Nothing for objects parsed out of a block.
+        ''' </summary>
+        Friend Reference As ChildRef
+        Friend ParentId As Long
+        Friend Flags As ULong
+        ''' <summary>
+        ''' Modification and change time of a file, in ticks.
+        ''' </summary>
+        Friend UpdateTxg As ULong
+        Friend ChangeTxg As ULong
+        ''' <summary>
+        ''' The byte length of a file (a volume's size for a volume).
+        ''' </summary>
+        Friend CreateTxg As Long
+        Private Header As ULong
+
+        Private Const ZnodeBonus As Integer = 17
+        Private Const SaBonus As Integer = 44
+        Private Const SaMagic As UInteger = &H2F505AUI
+
+        Friend Function Signature() As ULong
+            Return Header
+        End Function
+
+        Friend Function GetEndOffset() As Long
+            Return bytes_per_block
+        End Function
+
+        ''' <summary>
+        ''' Reads the object at offset. Nothing when the slot holds no object. With useRemaps a
+        ''' system attribute bonus is read through ObjectScanner.IdRemap and LayoutRemap, which hold
+        ''' the tables of the dataset being scanned.
+        ''' </summary>
+        Friend Shared Function Parse(ByVal data As Byte(), ByVal offset As Long, ByVal mode As ReadMode, ByVal useRemaps As Boolean) As Container
+            If offset < 0 OrElse offset + 512 > data.Length Then Return Nothing
+            Dim position As Integer = CInt(offset)
+            Dim kind As Integer = data(position)
+            Dim indirectShift As Integer = data(position + 1)
+            Dim levels As Integer = data(position + 2)
+            Dim pointers As Integer = data(position + 3)
+            Dim bonusType As Integer = data(position + 4)
+            Dim bonusLength As Integer = BitConverter.ToUInt16(data, position + 10)
+            Dim size As Integer = 512 * (1 + data(position + 12))
+            Dim blockSize As Long = BitConverter.ToUInt16(data, position + 8) * 512L
+            Dim lastBlock As ULong = BitConverter.ToUInt64(data, position + 16)
+            If kind = 0 OrElse pointers < 1 OrElse pointers > 3 OrElse levels < 1 OrElse blockSize = 0 Then Return Nothing
+            If levels > 1 AndAlso (indirectShift < 7 OrElse indirectShift > 24) Then Return Nothing
+            If 64 + pointers * 128 + bonusLength > size OrElse position + 64 + pointers * 128 + bonusLength > data.Length Then Return Nothing
+
+            Dim result As New Container
+            result.Header = BitConverter.ToUInt64(data, position)
+            result.Kind = CType(kind, ObjectType)
+            result.fow = CType(bonusType, ObjectType)
+            result.level = levels
+            result.sectors_per_block = If(levels > 1, 1L << (indirectShift - 7), 1L)
+            result.bytes_per_child = blockSize
+            ' The logical size is the blocks up to the last one written; it is capped at Long.MaxValue.
+            If lastBlock < CULng(Long.MaxValue \ blockSize) Then result.bytes_per_block = CLng(lastBlock + 1UL) * blockSize Else result.bytes_per_block = Long.MaxValue
+            result.ObjectSize = CLng(BitConverter.ToUInt64(data, position + 24) And &H7FFFFFFFFFFFFFFFUL)
+            result.DataUnits = pointers
+            result.fpf = 64 + pointers * 128
+            result.block_pointers = New BlockPointer(pointers - 1) {}
+            For i As Integer = 0 To pointers - 1
+                result.block_pointers(i) = BlockPointer.Decode(data, position + 64 + i * 128, False)
+                If result.block_pointers(i).FillCount > result.Txg Then result.Txg = result.block_pointers(i).FillCount
+            Next
+
+            Dim bonus As Integer = position + result.fpf
+            If bonusType = ZnodeBonus AndAlso bonusLength >= 128 Then
+                result.UpdateTxg = ToTicks(data, bonus + 16)
+                result.ChangeTxg = ToTicks(data, bonus + 32)
+                result.CreateTxg = CLng(BitConverter.ToUInt64(data, bonus + 80) And &H7FFFFFFFFFFFFFFFUL)
+                result.ParentId = CLng(BitConverter.ToUInt64(data, bonus + 88) And &H7FFFFFFFFFFFFFFFUL)
+                result.Flags = BitConverter.ToUInt64(data, bonus + 120)
+            ElseIf bonusType = SaBonus AndAlso useRemaps Then
+                result.ReadAttributes(data, bonus, bonusLength)
+            End If
+            Return result
+        End Function
+
+        ''' <summary>
+        ''' A time of two words (seconds, nanoseconds) as ticks; 0 when out of range.
+        ''' </summary>
+        Private Shared Function ToTicks(ByVal data As Byte(), ByVal position As Integer) As ULong
+            Dim seconds As ULong = BitConverter.ToUInt64(data, position)
+            Dim nanoseconds As ULong = BitConverter.ToUInt64(data, position + 8)
+            If seconds > 253402300799UL - 62135596800UL OrElse nanoseconds >= 1000000000UL Then Return 0UL
+            Return CULng(fbt.Ticks) + seconds * 10000000UL + nanoseconds \ 100UL
+        End Function
+
+        ''' <summary>
+        ''' Reads the file attributes out of a system attribute bonus: a header (magic, layout number
+        ''' and header size, the lengths of the variable attributes), then the attributes of the
+        ''' layout, each padded to 8 bytes. Ids are those the file system registers first: 1 = mtime,
+        ''' 2 = ctime, 6 = size, 7 = parent, 11 = flags.
+        ''' </summary>
+        Private Sub ReadAttributes(ByVal data As Byte(), ByVal bonus As Integer, ByVal bonusLength As Integer)
+            If bonusLength < 8 OrElse BitConverter.ToUInt32(data, bonus) <> SaMagic Then Return
+            Dim info As Integer = BitConverter.ToUInt16(data, bonus + 4)
+            Dim layoutId As Integer = info And &H3FF
+            Dim layout As List(Of Long) = Nothing
+            If Not ObjectScanner.LayoutRemap.TryGetValue(layoutId, layout) Then Return
+
+            Dim lengths As Integer() = Nothing
+            SyncLock Cache
+                If Not Cache.TryGetValue(layoutId, lengths) Then
+                    lengths = New Integer(layout.Count - 1) {}
+                    For i As Integer = 0 To layout.Count - 1
+                        If Not ObjectScanner.IdRemap.TryGetValue(CInt(layout(i)), lengths(i)) Then Return
+                    Next
+                    Cache.Add(layoutId, lengths)
+                End If
+            End SyncLock
+
+            Dim position As Integer = bonus + ((info >> 10) And &H3F) * 8
+            Dim variable As Integer = 0
+            For i As Integer = 0 To layout.Count - 1
+                Dim length As Integer = lengths(i)
+                If length <= 0 Then
+                    length = BitConverter.ToUInt16(data, bonus + 6 + variable * 2)
+                    variable += 1
+                End If
+                If position + length > bonus + bonusLength Then Return
+                Select Case layout(i)
+                    Case 1
+                        UpdateTxg = ToTicks(data, position)
+                    Case 2
+                        ChangeTxg = ToTicks(data, position)
+                    Case 6
+                        CreateTxg = CLng(BitConverter.ToUInt64(data, position) And &H7FFFFFFFFFFFFFFFUL)
+                    Case 7
+                        ParentId = CLng(BitConverter.ToUInt64(data, position) And &H7FFFFFFFFFFFFFFFUL)
+                    Case 11
+                        Flags = BitConverter.ToUInt64(data, position)
+                End Select
+                position += (length + 7) And Not 7
+            Next
+        End Sub
+
+        ''' <summary>
+        ''' The root object of the object set whose header block lies at reference: the block is
+        ''' read and decompressed as reference says (to the first of the header sizes 1, 2 and 4 KiB
+        ''' that it fills), and its first object is the root. When the block cannot be read, the
+        ''' root has no blocks.
+        ''' </summary>
+        Friend Shared Function fpv(ByVal reference As ChildRef) As Container
+            Dim result As Container = Nothing
+            Dim raw As Byte() = New Byte(4095) {}
+            If reference.cho >= 0 AndAlso reference.cho < fbi.Count AndAlso fbi(reference.cho).ReadSectors(reference.chp, raw, raw.Length, 0, 0) Then
+                For Each size As Integer In New Integer() {1024, 2048, 4096}
+                    Dim data As Byte() = New Byte(size - 1) {}
+                    If Decompressor.Decompress(reference.chq, raw, data, size) >= 512 Then
+                        result = Parse(data, 0, ReadMode.Normal, False)
+                        Exit For
+                    End If
+                Next
+            End If
+            If result Is Nothing Then
+                result = New Container
+                result.level = 1
+            End If
+            result.Reference = reference
+            Return result
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' What the window shows and restores: a dataset (CacheEntry) or one of its folders
+    ''' (CatalogNode), with its check state and the bytes of its checked files.
+    ''' </summary>
+    Friend MustInherit Class ArchiveItem
+        ''' <summary>
+        ''' The stored check state.
+        ''' </summary>
+        Friend fmf As CheckStateValue = CheckStateValue.Unchecked
+        ''' <summary>
+        ''' Bytes of the checked files below the item.
+        ''' </summary>
+        Friend flw As Long
+
+        Friend Function GetCheckState() As CheckStateValue
+            Return fmf
+        End Function
+
+        Friend Function GetSize() As Long
+            Return flw
+        End Function
+
+        ''' <summary>
+        ''' Checks or unchecks every file below the item; with propagate the items above follow.
+        ''' </summary>
+        Friend MustOverride Sub SetCheckState(ByVal state As CheckStateValue, ByVal propagate As Boolean)
+        Friend MustOverride Function GetDisplayName() As String
+        ''' <summary>
+        ''' The items shown below this one in the folder tree.
+        ''' </summary>
+        Friend MustOverride Function cuc() As IEnumerable(Of ArchiveItem)
+        ''' <summary>
+        ''' Restores the checked files below the item into restorePath through
+        ''' ArchiveWriter.ResolveAndQueue, counting files and bytes.
+        ''' </summary>
+        Friend MustOverride Sub cuh(ByVal restorePath As String, ByRef files As Long, ByRef bytes As Long)
+    End Class
+
+    ''' <summary>
+    ''' One folder of a dataset's tree: its subfolders, and its files as record ids into
+    ''' CacheRecord.Pool with their names (NameTable index, or minus the object id when unnamed)
+    ''' and their check flags.
+    ''' </summary>
+    Friend NotInheritable Class CatalogNode
+        Inherits ArchiveItem
+
+        Friend Id As Long
+        Friend Owner As CacheEntry
+        Friend Children As New List(Of CatalogNode)
+        Friend RecordIds As New List(Of Integer)
+        Friend NameIds As New List(Of Integer)
+        ''' <summary>
+        ''' NameTable index of the folder's own name; -1 when it has none.
+        ''' </summary>
+        Friend NameIndex As Integer = -1
+        ''' <summary>
+        ''' Figures of the subtree, set by Complete: folders, files, named files, unnamed files,
+        ''' bytes of all files, bytes of the largest file, and the depth of the deepest folder.
+        ''' </summary>
+        Friend flz As Integer
+        Friend fma As Integer
+        Friend fmb As Integer
+        Friend fmc As Integer
+        Friend flv As Long
+        Friend flx As Long
+        Friend fme As Integer
+        Private Name As String
+        Private Parent As CatalogNode
+        Private ReadOnly Checked As New List(Of Boolean)
+
+        Friend Function GetParent() As CatalogNode
+            Return Parent
+        End Function
+
+        ''' <summary>
+        ''' Refused (the parent stays as it was) when it would make the node its own ancestor.
+        ''' </summary>
+        Friend Sub SetParent(ByVal node As CatalogNode)
+            Dim ancestor As CatalogNode = node
+            While ancestor IsNot Nothing
+                If ancestor Is Me Then Return
+                ancestor = ancestor.Parent
+            End While
+            Parent = node
+        End Sub
+
+        Friend Sub SetName(ByVal text As String)
+            Name = text
+        End Sub
+
+        ''' <summary>
+        ''' The folder's name; the dataset's for its root, the object id for a folder without name.
+        ''' </summary>
+        Friend Overrides Function GetDisplayName() As String
+            If Name IsNot Nothing Then Return Name
+            If NameIndex > 0 Then Return NameTable.GetText(NameIndex)
+            If Owner IsNot Nothing AndAlso Owner.GetPrimary() Is Me Then Return Owner.GetDisplayName()
+            Return Id.ToString()
+        End Function
+
+        ''' <summary>
+        ''' The folder's path below the dataset's root folder.
+        ''' </summary>
+        Friend Function fmy() As String
+            Dim path As String = String.Empty
+            Dim node As CatalogNode = Me
+            While node.Parent IsNot Nothing
+                If path.Length = 0 Then path = node.GetDisplayName() Else path = node.GetDisplayName() & IO.Path.DirectorySeparatorChar & path
+                node = node.Parent
+            End While
+            Return path
+        End Function
+
+        ''' <summary>
+        ''' The name of the index-th file; the object id for a file without name.
+        ''' </summary>
+        Friend Function fnk(ByVal index As Integer) As String
+            If NameIds(index) < 0 Then Return (-NameIds(index)).ToString()
+            Return NameTable.GetText(NameIds(index))
+        End Function
+
+        ''' <summary>
+        ''' Whether the index-th file is checked.
+        ''' </summary>
+        Friend Function flu(ByVal index As Integer) As Boolean
+            Return index < Checked.Count AndAlso Checked(index)
+        End Function
+
+        ''' <summary>
+        ''' Checks or unchecks the index-th file; with propagate the folder and the items above
+        ''' follow.
+        ''' </summary>
+        Friend Sub OverrideDefaultStateAt(ByVal index As Integer, ByVal selected As Boolean, ByVal propagate As Boolean)
+            While Checked.Count < RecordIds.Count
+                Checked.Add(False)
+            End While
+            Checked(index) = selected
+            If propagate Then
+                Refresh()
+                fnf()
+            End If
+        End Sub
+
+        Friend Overrides Sub SetCheckState(ByVal state As CheckStateValue, ByVal propagate As Boolean)
+            Checked.Clear()
+            For i As Integer = 0 To RecordIds.Count - 1
+                Checked.Add(state = CheckStateValue.Checked)
+            Next
+            For Each child As CatalogNode In Children
+                child.SetCheckState(state, False)
+            Next
+            Refresh()
+            If propagate Then fnf()
+        End Sub
+
+        ''' <summary>
+        ''' Brings the folders above this one and the dataset in line with its state.
+        ''' </summary>
+        Friend Sub fnf()
+            Dim node As CatalogNode = Parent
+            While node IsNot Nothing
+                node.Refresh()
+                node = node.Parent
+            End While
+            If Owner IsNot Nothing Then Owner.Refresh()
+        End Sub
+
+        ''' <summary>
+        ''' Sums the checked bytes and sets the state from the files and subfolders.
+        ''' </summary>
+        Private Sub Refresh()
+            Dim anyChecked As Boolean = False
+            Dim anyUnchecked As Boolean = False
+            flw = 0
+            For i As Integer = 0 To RecordIds.Count - 1
+                If flu(i) Then
+                    flw += CacheRecord.Pool(RecordIds(i)).Offset
+                    anyChecked = True
+                Else
+                    anyUnchecked = True
+                End If
+            Next
+            For Each child As CatalogNode In Children
+                flw += child.flw
+                If child.fmf <> CheckStateValue.Unchecked Then anyChecked = True
+                If child.fmf <> CheckStateValue.Checked Then anyUnchecked = True
+            Next
+            If Not anyChecked Then
+                fmf = CheckStateValue.Unchecked
+            ElseIf anyUnchecked Then
+                fmf = CheckStateValue.Indeterminate
+            Else
+                fmf = CheckStateValue.Checked
+            End If
+        End Sub
+
+        Friend Overrides Function cuc() As IEnumerable(Of ArchiveItem)
+            Return Children
+        End Function
+
+        ''' <summary>
+        ''' Sorts the tree by name and sets its figures.
+        ''' </summary>
+        Friend Sub Complete()
+            SortEntries()
+            flz = 0
+            fma = RecordIds.Count
+            fmb = 0
+            fmc = 0
+            flv = 0
+            flx = 0
+            fme = 0
+            For i As Integer = 0 To RecordIds.Count - 1
+                If NameIds(i) < 0 Then fmc += 1 Else fmb += 1
+                Dim length As Long = CacheRecord.Pool(RecordIds(i)).Offset
+                flv += length
+                flx = Math.Max(flx, length)
+            Next
+            For Each child As CatalogNode In Children
+                child.Complete()
+                flz += child.flz + 1
+                fma += child.fma
+                fmb += child.fmb
+                fmc += child.fmc
+                flv += child.flv
+                flx = Math.Max(flx, child.flx)
+                fme = Math.Max(fme, child.fme + 1)
+            Next
+        End Sub
+
+        ''' <summary>
+        ''' Sorts the folders of the subtree whose id modulo the processor count is slot.
+        ''' </summary>
+        Friend Sub ProcessSlot(ByVal slot As Integer)
+            If Id Mod Utilities.ProcessorCount = slot Then SortEntries()
+            For Each child As CatalogNode In Children
+                child.ProcessSlot(slot)
+            Next
+        End Sub
+
+        ''' <summary>
+        ''' Orders the subfolders and the files by name; the check flags move with their files.
+        ''' </summary>
+        Private Sub SortEntries()
+            Children.Sort(Function(a As CatalogNode, b As CatalogNode) String.Compare(a.GetDisplayName(), b.GetDisplayName(), StringComparison.OrdinalIgnoreCase))
+            Dim keys(RecordIds.Count - 1) As String
+            Dim order(RecordIds.Count - 1) As Integer
+            For i As Integer = 0 To RecordIds.Count - 1
+                keys(i) = fnk(i)
+                order(i) = i
+            Next
+            Array.Sort(keys, order, StringComparer.OrdinalIgnoreCase)
+            Dim records As New List(Of Integer)(RecordIds.Count)
+            Dim names As New List(Of Integer)(RecordIds.Count)
+            Dim flags As New List(Of Boolean)(RecordIds.Count)
+            For i As Integer = 0 To order.Length - 1
+                records.Add(RecordIds(order(i)))
+                names.Add(NameIds(order(i)))
+                flags.Add(flu(order(i)))
+            Next
+            RecordIds = records
+            NameIds = names
+            Checked.Clear()
+            Checked.AddRange(flags)
+        End Sub
+
+        Friend Overrides Sub cuh(ByVal restorePath As String, ByRef files As Long, ByRef bytes As Long)
+            Dim blocks As New List(Of BlockRecord)
+            If Owner IsNot Nothing Then TreeSolver.SolveRoot(Owner.Meta, blocks, False)
+            Try
+                Restore(restorePath, blocks, files, bytes)
+            Finally
+                SyncLock BlockRecord.Pool.SyncRoot
+                    For i As Integer = 0 To blocks.Count - 1
+                        BlockRecord.Pool.Release(blocks(i))
+                        If BlockRecord.Pool.CachedCount() >= BlockRecord.Pool.MaxCount() Then Exit For
+                    Next
+                End SyncLock
+            End Try
+        End Sub
+
+        ''' <summary>
+        ''' Queues the checked files of the folder into folder, then restores each subfolder with
+        ''' something checked into a folder of its name. Names already in the folder on disk are
+        ''' handed on with their lengths, so the writer's conflict policy sees them.
+        ''' </summary>
+        Private Sub Restore(ByVal folder As String, ByVal blocks As List(Of BlockRecord), ByRef files As Long, ByRef bytes As Long)
+            If Not folder.EndsWith(Path.DirectorySeparatorChar) Then folder &= Path.DirectorySeparatorChar
+            Directory.CreateDirectory(folder)
+            Dim usedNames As New Dictionary(Of String, Long)
+            For Each existing As String In Directory.GetFiles(folder)
+                usedNames(Path.GetFileName(existing).ToUpperInvariant()) = New FileInfo(existing).Length
+            Next
+            For i As Integer = 0 To RecordIds.Count - 1
+                If Not flu(i) Then Continue For
+                Dim record As CacheRecord = CacheRecord.Pool(RecordIds(i))
+                Dim source As Container = ObjectScanner.FindObjectAt(CInt(record.Id \ 512UL), 512, blocks, Nothing)
+                If source IsNot Nothing Then source.CreateTxg = record.Offset
+                ArchiveWriter.ResolveAndQueue(record, folder, fnk(i), source, usedNames)
+                files += 1
+                bytes += record.Offset
+            Next
+            For Each child As CatalogNode In Children
+                If child.fmf <> CheckStateValue.Unchecked Then child.Restore(folder & Utilities.SanitizeFileName(child.GetDisplayName()), blocks, files, bytes)
+            Next
+        End Sub
+    End Class
+
+    ''' <summary>
+    ''' Hands out the blocks of an object's data one at a time. With wholeTree the block tree is
+    ''' solved at once; otherwise it is walked as the blocks are asked for, reading one indirect
+    ''' block per level at a time, for objects too large to list in memory.
+    ''' </summary>
+    Friend NotInheritable Class BlockReader
+        Private ReadOnly Blocks As New List(Of BlockRecord)
+        Private ReadOnly Pending As New List(Of Frame)
+        Private Source As Container
+        Private Position As Integer
+        Private NextOffset As Long
+
+        Private NotInheritable Class Frame
+            Friend Pointers As BlockPointer()
+            Friend Index As Integer
+            Friend Level As Integer
+        End Class
+
+        Friend Sub fol(ByVal container As Container, ByVal wholeTree As Boolean)
+            SyncLock BlockRecord.Pool.SyncRoot
+                For i As Integer = 0 To Blocks.Count - 1
+                    BlockRecord.Pool.Release(Blocks(i))
+                    If BlockRecord.Pool.CachedCount() >= BlockRecord.Pool.MaxCount() Then Exit For
+                Next
+            End SyncLock
+            Blocks.Clear()
+            Pending.Clear()
+            Source = container
+            Position = 0
+            NextOffset = 0
+            If wholeTree Then
+                TreeSolver.SolveRoot(container, Blocks, False)
+            Else
+                Pending.Add(New Frame With {.Pointers = container.block_pointers, .Level = container.level})
+            End If
+        End Sub
+
+        ''' <summary>
+        ''' Copies the next block into target; False after the last.
+        ''' </summary>
+        Friend Function fom(ByVal target As BlockRecord) As Boolean
+            If Position < Blocks.Count Then
+                Dim block As BlockRecord = Blocks(Position)
+                Position += 1
+                target.Pointer = block.Pointer
+                target.Status = block.Status
+                target.Offset = block.Offset
+                target.Length = block.Length
+                Return True
+            End If
+            Do While Pending.Count > 0 AndAlso NextOffset < Source.bytes_per_block
+                Dim top As Frame = Pending(Pending.Count - 1)
+                If top.Index >= top.Pointers.Length Then
+                    Pending.RemoveAt(Pending.Count - 1)
+                    Continue Do
+                End If
+                Dim pointer As BlockPointer = top.Pointers(top.Index)
+                top.Index += 1
+                Dim span As Long = Source.bytes_per_child
+                For i As Integer = 2 To top.Level
+                    span *= Source.sectors_per_block
+                Next
+                Dim children As BlockPointer() = Nothing
+                If top.Level > 1 AndAlso pointer IsNot Nothing AndAlso Not pointer.IsHole() Then
+                    children = ReadIndirect(pointer)
+                    If children IsNot Nothing Then
+                        Pending.Add(New Frame With {.Pointers = children, .Level = top.Level - 1})
+                        Continue Do
+                    End If
+                End If
+                target.Offset = NextOffset
+                target.Length = span
+                If pointer Is Nothing OrElse pointer.IsHole() Then
+                    target.Pointer = Nothing
+                    target.Status = BlockStatus.Good
+                ElseIf top.Level > 1 Then
+                    target.Pointer = Nothing
+                    target.Status = BlockStatus.Bad
+                Else
+                    target.Pointer = pointer
+                    target.Status = BlockStatus.Unknown
+                End If
+                NextOffset += span
+                Return True
+            Loop
+            Return False
+        End Function
+
+        ''' <summary>
+        ''' The pointers of an indirect block, from the store or read; Nothing when unreadable.
+        ''' </summary>
+        Private Function ReadIndirect(ByVal pointer As BlockPointer) As BlockPointer()
+            Dim children As BlockPointer() = BlockMetadataStore.ReadBlock(pointer)
+            If children IsNot Nothing AndAlso children.Length = Source.sectors_per_block Then Return children
+            children = Nothing
+            Dim buffer As BlockChecksum = pointer.PrepareRead()
+            WorkerPool.RunCycle()
+            Try
+                If pointer.GetPhysicalSize() = Source.sectors_per_block * 128L AndAlso (BlockPointer.TryReadFromCache(buffer, 0) OrElse BlockPointer.TryRepairFromMirror(buffer, 0)) Then
+                    children = New BlockPointer(CInt(Source.sectors_per_block - 1L)) {}
+                    BlockPointer.DecodeAll(buffer.Data, children, CInt(Source.sectors_per_block))
+                    BlockMetadataStore.WriteBlock(pointer, children)
+                End If
+            Finally
+                ReleaseResidual(buffer)
+            End Try
+            Return children
+        End Function
+    End Class
+
+End Module

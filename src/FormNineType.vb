@@ -1,0 +1,68 @@
+''' <summary>
+''' Shown when a source stops answering: names the source (dwr) and takes the path of another
+''' copy. dws is the opened replacement, or Nothing when the user gives up.
+''' </summary>
+Friend Class FormNineType
+    Inherits Form
+
+    Friend dwr As DiskImage
+    Friend dws As DiskImage
+
+    Private ReadOnly sourceLabel As New Label()
+    Private ReadOnly pathBox As New TextBox()
+    Private ReadOnly browseButton As New Button()
+    Private ReadOnly acceptButton2 As New Button()
+    Private ReadOnly cancelButton2 As New Button()
+
+    Friend Sub New()
+        Text = "Source not responding"
+        FormBorderStyle = FormBorderStyle.FixedDialog
+        MaximizeBox = False
+        MinimizeBox = False
+        StartPosition = FormStartPosition.CenterParent
+        ClientSize = New Size(480, 120)
+
+        sourceLabel.SetBounds(12, 12, 456, 36)
+        pathBox.SetBounds(12, 52, 372, 23)
+        browseButton.SetBounds(392, 51, 76, 25)
+        browseButton.Text = "Browse..."
+        acceptButton2.SetBounds(312, 86, 76, 25)
+        acceptButton2.Text = "Use"
+        cancelButton2.SetBounds(392, 86, 76, 25)
+        cancelButton2.Text = "Skip"
+        cancelButton2.DialogResult = DialogResult.Cancel
+        Controls.AddRange(New Control() {sourceLabel, pathBox, browseButton, acceptButton2, cancelButton2})
+        AcceptButton = acceptButton2
+        CancelButton = cancelButton2
+
+        AddHandler browseButton.Click, AddressOf OnBrowse
+        AddHandler acceptButton2.Click, AddressOf OnAccept
+    End Sub
+
+    Protected Overrides Sub OnShown(e As EventArgs)
+        MyBase.OnShown(e)
+        If dwr IsNot Nothing Then
+            sourceLabel.Text = String.Format("""{0}"" cannot be read any more. Where is another copy of it?", dwr.Details)
+            pathBox.Text = dwr.gcd()
+        End If
+    End Sub
+
+    Private Sub OnBrowse(sender As Object, e As EventArgs)
+        Using dialog As New OpenFileDialog()
+            dialog.FileName = pathBox.Text
+            If dialog.ShowDialog(Me) = DialogResult.OK Then
+                pathBox.Text = dialog.FileName
+            End If
+        End Using
+    End Sub
+
+    Private Sub OnAccept(sender As Object, e As EventArgs)
+        dws = FillPattern.cbo(pathBox.Text, DiskImage.EntryType.None)
+        If dws Is Nothing Then
+            MessageBox.Show(Me, String.Format("""{0}"" cannot be opened.", pathBox.Text), Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            Return
+        End If
+        DialogResult = DialogResult.OK
+    End Sub
+
+End Class
