@@ -84,7 +84,7 @@ Partial Public NotInheritable Class MainForm
         ResourceCache.GetStore().Execute(ResourceCache.GetResourceStream(), "gtpoF+PGIG", args)
     End Sub
 
-    Private Sub UpdateButtonsEnabled(sender As Object, e As System.ComponentModel.CancelEventArgs)
+    Private Sub UpdateButtonsEnabled(sender As Object, e As System.ComponentModel.CancelEventArgs) Handles cmsImage.Opening
         ' enable/disable context menu items
         Dim hasSelection As Boolean = GetFileListView().SelectedIndices.Count > 0
         ' Check and Uncheck stay enabled only while at least one file is selected.
@@ -125,11 +125,11 @@ Partial Public NotInheritable Class MainForm
         UpdateTotalSize()
     End Sub
 
-    Private Sub CheckSelectedItems(sender As Object, e As EventArgs)
+    Private Sub CheckSelectedItems(sender As Object, e As EventArgs) Handles miProperties.Click
         ToggleSelectedItems(True)
     End Sub
 
-    Private Sub ImportFromFileClick(sender As Object, e As EventArgs)
+    Private Sub ImportFromFileClick(sender As Object, e As EventArgs) Handles OpenMenuItem.Click
         ImportFromFile(False)
     End Sub
 

@@ -137,6 +137,33 @@ Partial Class MainForm
 
     Public Sub New()
         InitializeComponent()
+        AddHandler btnDestinationAddHash.Click, Sub() ImportEntries(Matcher.ImportMode.File)
+    End Sub
+
+    ''' <summary>
+    ''' Restores the checked datasets: the options dialog gives the job, ExtractAll runs it on its
+    ''' own thread, and the progress page follows it until it is finished.
+    ''' </summary>
+    Private Sub OnSaveClick(sender As Object, e As EventArgs) Handles SaveMenuItem.Click
+        Using dlg As New FormTwoType
+            If dlg.ShowDialog(Me) <> DialogResult.OK Then Return
+            Dim job As ArchiveWriter.ExtractJob = dlg.Job
+            For Each item As Catalog.ArchiveItem In Catalog.Archives
+                If item.GetCheckState() <> Catalog.CheckStateValue.Unchecked Then
+                    job.Items.Add(item)
+                    job.TotalBytes += item.GetSize()
+                End If
+            Next
+            job.Options = New ProgressHelper.ProgressTracker(SaveMenuItem.Text, Catalog.fbi)
+            ArchiveWriter.CurrentJob = job
+        End Using
+        Call New Threading.Thread(AddressOf ArchiveWriter.ExtractAll) With {.IsBackground = True}.Start()
+        bnd(AuditJob)
+        UpdateTimer.Start()
+    End Sub
+
+    Private Sub OnAbortRestoreClick(sender As Object, e As EventArgs) Handles AbortButton.Click
+        ArchiveWriter.CurrentJob.CancelRequested = True
     End Sub
 
     ''' <summary>

@@ -20,7 +20,7 @@ Partial Public Class MainForm
         Next
     End Sub
 
-    Private Sub OnNodeMouseClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs)
+    Private Sub OnNodeMouseClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles FolderTree.NodeMouseClick
         ResourceCache.GetStore().bbq(ResourceCache.GetResourceStream(), "gtpoF1tgSY", New Object() {Me, sender, e})
     End Sub
 
@@ -43,7 +43,7 @@ Partial Public Class MainForm
 
     End Sub
 
-    Private Sub RefreshProgressBars(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub RefreshProgressBars(ByVal sender As Object, ByVal e As EventArgs) Handles RefreshTimer.Tick
         _transferManager.dlm(GetEtaLabel(), Nothing)
         Dim overallRatio As Double
         Dim fileRatio As Double
@@ -235,11 +235,11 @@ Partial Public Class MainForm
 
     End Sub
 
-    Private Sub OnFormShown(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub OnFormShown(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Shown
         ResourceCache.GetStore().bbq(ResourceCache.GetResourceStream(), "gtpoFX4c3+", New Object() {Me, sender, e})
     End Sub
 
-    Private Sub OnFormLoad()
+    Private Sub OnFormLoad() Handles PauseButton.Click
         ' Every entry is set to Checked before the list refresh and total recomputation.
         For itemIndex As Integer = 0 To Catalog.Archives.Count - 1
             Dim item As Catalog.ArchiveItem = CType(Catalog.Archives(itemIndex), Catalog.ArchiveItem)
@@ -251,7 +251,7 @@ Partial Public Class MainForm
         bnj()
     End Sub
 
-    Private Sub OnFormClosed()
+    Private Sub OnFormClosed() Handles MinimizeButton.Click
         ' Every entry is set to Unchecked before the list refresh and total recomputation.
         For itemIndex As Integer = 0 To Catalog.Archives.Count - 1
             Dim item As Catalog.ArchiveItem = CType(Catalog.Archives(itemIndex), Catalog.ArchiveItem)
@@ -263,7 +263,7 @@ Partial Public Class MainForm
         bnj()
     End Sub
 
-    Private Sub OnFolderSelectionChanged(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub OnFolderSelectionChanged(ByVal sender As Object, ByVal e As EventArgs) Handles FileListView.SelectedIndexChanged
         ' EndUpdate sits in Finally so the early Return on no selection still ends the update.
         ' Tree and item list are cleared first, so no selection leaves both empty. Only the first
         ' selected row is shown.
@@ -286,7 +286,7 @@ Partial Public Class MainForm
 
     End Sub
 
-    Private Sub OnListItemMouseDown(ByVal sender As Object, ByVal e As MouseEventArgs)
+    Private Sub OnListItemMouseDown(ByVal sender As Object, ByVal e As MouseEventArgs) Handles FileListView.MouseDown
         If e.Button = MouseButtons.Left Then
 
             Dim hitInfo As ListViewHitTestInfo = GetFileListView().HitTest(e.Location)
@@ -319,7 +319,7 @@ Partial Public Class MainForm
         End If
     End Sub
 
-    Private Sub OnEditTrackersClick(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub OnEditTrackersClick(ByVal sender As Object, ByVal e As EventArgs) Handles miDestMountPointEdit.Click
         Using dlg As FormTenType = New FormTenType
             dlg.Text = StringTable.bea(2078608033)
             ' The dialog gets the defaults plus the current list. The current list is replaced,
@@ -340,7 +340,7 @@ Partial Public Class MainForm
         ResourceCache.GetStore().bbq(ResourceCache.GetResourceStream(), "gu$uG&)#\8", New Object() {Me})
     End Sub
 
-    Private Sub OnBeforeSaveMenuOpening(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub OnBeforeSaveMenuOpening(ByVal sender As Object, ByVal e As EventArgs) Handles CancelActionButton.Click
         ' Saving is offered only when the summed size is positive.
         GetSaveMenuItem().Enabled = _totalBytes > 0
         Utilities.ShowMenuBelow(GetCancelButton(), GetContextMenu())
@@ -398,11 +398,11 @@ Partial Public Class MainForm
     End Sub
 
 
-    Private Sub OnExportAllClick(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub OnExportAllClick(ByVal sender As Object, ByVal e As EventArgs) Handles miTransferCancel.Click
         ExportReport(False)
     End Sub
 
-    Private Sub OnExportCheckedClick(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub OnExportCheckedClick(ByVal sender As Object, ByVal e As EventArgs) Handles miTransferDebugLog.Click
         ExportReport(True)
     End Sub
 
@@ -415,14 +415,14 @@ Partial Public Class MainForm
         ResourceCache.GetStore().bbq(ResourceCache.GetResourceStream(), "gtgiEkh4[2", New Object() {Me, sender, e})
     End Sub
 
-    Private Sub OnAbortClick(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub OnAbortClick(ByVal sender As Object, ByVal e As EventArgs) Handles RetryButton.Click
         ' Sets the Catalog.fbp flag and disables the retry button.
         DiagnosticLogger.LogMessage(StringTable.bea(2078607939), Nothing, Nothing)
         GetRetryButton().Enabled = False
         Catalog.fbp = True
     End Sub
 
-    Private Sub OnOptionsClick(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub OnOptionsClick(ByVal sender As Object, ByVal e As EventArgs) Handles OptionsButton.Click
         Using dlg As FormSevenType = New FormSevenType
             dlg.ShowDialog()
         End Using
@@ -454,7 +454,7 @@ Partial Public Class MainForm
         ResourceCache.GetStore().bbq(ResourceCache.GetResourceStream(), "gtgiEZJ!r2", New Object() {Me})
     End Sub
 
-    Private Sub OnRetrieveVirtualItem(ByVal sender As Object, ByVal e As RetrieveVirtualItemEventArgs)
+    Private Sub OnRetrieveVirtualItem(ByVal sender As Object, ByVal e As RetrieveVirtualItemEventArgs) Handles FileListView.RetrieveVirtualItem
         ' Virtual mode: a new item is built on each request from Catalog.Archives at the requested
         ' index. The sub-item order must match the column order, and Tag carries the entry for the
         ' click, selection and export handlers.
@@ -498,7 +498,7 @@ Partial Public Class MainForm
     End Sub
 
 
-    Private Sub UpdateStatusBar()
+    Private Sub UpdateStatusBar() Handles RefreshTimer.Tick
         ' No status update is made while Utilities.IsActive is set.
         If Utilities.IsActive Then Return
         Dim recordCount As Integer
@@ -661,7 +661,7 @@ Partial Public Class MainForm
         ResourceCache.GetStore().bbq(ResourceCache.GetResourceStream(), "gu$uGg=b3S", New Object() {Me, sender, e})
     End Sub
 
-    Private Sub RemoveSelectedItems(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub RemoveSelectedItems(ByVal sender As Object, ByVal e As EventArgs) Handles btnDestinationRemoveHash.Click
         Dim indices As New List(Of Integer)
         Dim selectedIdx As Integer
         Dim removeIdx As Integer
