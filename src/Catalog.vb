@@ -130,7 +130,7 @@ Partial Module Catalog
         Friend ParentId As Long
         Friend Flags As ULong
         ''' <summary>
-        ''' Modification and change time of a file, in ticks.
+        ''' Modification and creation time of a file, in ticks (the restore sets them on the file).
         ''' </summary>
         Friend UpdateTxg As ULong
         Friend ChangeTxg As ULong
@@ -194,7 +194,7 @@ Partial Module Catalog
             Dim bonus As Integer = position + result.fpf
             If bonusType = ZnodeBonus AndAlso bonusLength >= 128 Then
                 result.UpdateTxg = ToTicks(data, bonus + 16)
-                result.ChangeTxg = ToTicks(data, bonus + 32)
+                result.ChangeTxg = ToTicks(data, bonus + 48)
                 result.CreateTxg = CLng(BitConverter.ToUInt64(data, bonus + 80) And &H7FFFFFFFFFFFFFFFUL)
                 result.ParentId = CLng(BitConverter.ToUInt64(data, bonus + 88) And &H7FFFFFFFFFFFFFFFUL)
                 result.Flags = BitConverter.ToUInt64(data, bonus + 120)
@@ -218,7 +218,7 @@ Partial Module Catalog
         ''' Reads the file attributes out of a system attribute bonus: a header (magic, layout number
         ''' and header size, the lengths of the variable attributes), then the attributes of the
         ''' layout, each padded to 8 bytes. Ids are those the file system registers first: 1 = mtime,
-        ''' 2 = ctime, 6 = size, 7 = parent, 11 = flags.
+        ''' 3 = crtime, 6 = size, 7 = parent, 11 = flags.
         ''' </summary>
         Private Sub ReadAttributes(ByVal data As Byte(), ByVal bonus As Integer, ByVal bonusLength As Integer)
             If bonusLength < 8 OrElse BitConverter.ToUInt32(data, bonus) <> SaMagic Then Return
@@ -250,7 +250,7 @@ Partial Module Catalog
                 Select Case layout(i)
                     Case 1
                         UpdateTxg = ToTicks(data, position)
-                    Case 2
+                    Case 3
                         ChangeTxg = ToTicks(data, position)
                     Case 6
                         CreateTxg = CLng(BitConverter.ToUInt64(data, position) And &H7FFFFFFFFFFFFFFFUL)

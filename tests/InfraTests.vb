@@ -1,0 +1,192 @@
+Imports System.Reflection
+Imports System.Threading
+
+''' <summary>
+''' The infrastructure the jobs stand on: the log, the platform calls, the pools, the parallel
+''' range loop, the partitioned dictionary, the checksum and the rounding helpers.
+''' </summary>
+Public Class InfraTests
+
+    ''' <summary>
+    ''' A run's log line reaches the log file, and the platform memory compare (PlatformFiles'
+    ''' Windows branch with its kernel32 stand-in, then memcmp) answers for zero and non-zero data.
+    ''' The log file is named by a command-line option that the test runner's command line can't
+    ''' carry, so the test gives the logger the writer its module constructor would open.
+    ''' </summary>
+    <Fact>
+    Public Sub RunLogsToLogFileAndComparesThroughPlatformFiles()
+        Dim logFile As String = Path.GetTempFileName()
+        DiagnosticLogger.LogMessage("before the log file")
+        Dim writerField As FieldInfo = GetType(DiagnosticLogger).GetField("LogWriter", BindingFlags.Static Or BindingFlags.NonPublic Or BindingFlags.Public)
+        Dim writer As New StreamWriter(New FileStream(logFile, FileMode.Create, FileAccess.Write, FileShare.Read)) With {.AutoFlush = True}
+        writerField.SetValue(Nothing, writer)
+        DiagnosticLogger.IsFileLogging = True
+        Try
+            Dim zero(4095) As Byte
+            Dim marked(4095) As Byte
+            marked(4095) = 1
+            Assert.True(Utilities.IsAllZero(zero))
+            Assert.False(Utilities.IsAllZero(marked))
+            Assert.False(Utilities.IsAllZero(Enumerable.Repeat(CByte(7), 16).ToArray()))
+            Dim order As Integer = NativeMethods.Compare(zero, marked, New IntPtr(4096))
+            DiagnosticLogger.LogMessage("compared {0} bytes: {1}", 4096, Math.Sign(order))
+        Finally
+            DiagnosticLogger.IsFileLogging = False
+            writerField.SetValue(Nothing, Nothing)
+            writer.Close()
+        End Try
+        Dim lines() As String = IO.File.ReadAllLines(logFile)
+        IO.File.Delete(logFile)
+        Assert.Single(lines)
+        Assert.EndsWith("compared 4096 bytes: -1", lines(0))
+    End Sub
+
+    ''' <summary>
+    ''' A key in a later partition (Add starts one when the first is full) is found, updated where it
+    ''' lives, refused by Add, and removed; Count adds the partitions up.
+    ''' </summary>
+    <Fact>
+    Public Sub PartitionedDictionaryKeepsKeysInTheirPartition()
+        Dim dictionary As New PartitionedDictionary(Of Long, String)
+        dictionary.Add(1, "a")
+        dictionary.GetPartitions().Add(New Dictionary(Of Long, String) From {{2, "b"}})
+
+        dictionary(2) = "B"
+        Assert.Equal(1, dictionary.GetPartitions()(0).Count)
+        Assert.Equal("B", dictionary(2))
+        Assert.True(dictionary.Contains(New KeyValuePair(Of Long, String)(2, "B")))
+        Assert.False(dictionary.Contains(New KeyValuePair(Of Long, String)(2, "b")))
+        Assert.Throws(Of ArgumentException)(Sub() dictionary.Add(2, "again"))
+        Assert.Equal(2, dictionary.Count)
+
+        Assert.True(dictionary.Remove(2))
+        Assert.False(dictionary.ContainsKey(2))
+        Assert.Equal(1, dictionary.Count)
+    End Sub
+
+    ''' <summary>
+    ''' Enumeration and CopyTo run through every partition in order, past an empty one.
+    ''' </summary>
+    <Fact>
+    Public Sub PartitionedDictionaryEnumeratesAndCopiesAcrossPartitions()
+        Dim dictionary As New PartitionedDictionary(Of Long, String)
+        dictionary.Add(1, "a")
+        dictionary.GetPartitions().Add(New Dictionary(Of Long, String))
+        dictionary.GetPartitions().Add(New Dictionary(Of Long, String) From {{2, "b"}, {3, "c"}})
+
+        Assert.Equal(New Long() {1, 2, 3}, dictionary.Select(Function(pair) pair.Key).ToArray())
+        Dim copy(4) As KeyValuePair(Of Long, String)
+        dictionary.CopyTo(copy, 1)
+        Assert.Equal(New Long() {0, 1, 2, 3, 0}, copy.Select(Function(pair) pair.Key).ToArray())
+        Assert.Equal("c", copy(3).Value)
+    End Sub
+
+    ''' <summary>
+    ''' A returned buffer is the next one rented from its bucket; a buffer of no bucket's size is not
+    ''' kept, and returning one buffer twice is refused.
+    ''' </summary>
+    <Fact>
+    Public Sub BufferPoolReusesOnlyBucketSizedBuffers()
+        ' The largest bucket has no larger neighbour, so the size is exact.
+        Dim buffer() As Byte = BufferPool.RentBuffer(600000)
+        Assert.Equal(1048576, buffer.Length)
+        BufferPool.ReturnBuffer(buffer)
+        Assert.Same(buffer, BufferPool.RentBuffer(1000000))
+
+        Dim odd(3999) As Byte
+        BufferPool.ReturnBuffer(odd)
+        Assert.NotSame(odd, BufferPool.RentBuffer(4000))
+
+        BufferPool.ReturnBuffer(buffer)
+        Assert.Throws(Of ArgumentException)(Sub() BufferPool.ReturnBuffer(buffer))
+    End Sub
+
+    ''' <summary>
+    ''' A range long enough to be split runs every index exactly once, each thread on one block, also
+    ''' on the pooled loop's second run; a short range runs on the caller as thread 0.
+    ''' </summary>
+    <Fact>
+    Public Sub RunRangeRunsEachIndexOnce()
+        Dim first As Integer = 7
+        Dim count As Integer = 10 * Utilities.ProcessorCount + 3
+        Dim hits(first + count - 1) As Integer
+        Dim slot(first + count - 1) As Integer
+        Dim run As Task = Task.Run(
+            Sub()
+                For pass As Integer = 1 To 2
+                    ParallelLoop.RunRange("infra test", first, first + count,
+                        Sub(index As Integer, threadNo As Integer)
+                            Interlocked.Increment(hits(index))
+                            slot(index) = threadNo
+                        End Sub, ParallelLoop.ExecutionMode.Default)
+                Next
+            End Sub)
+        Assert.True(run.Wait(TimeSpan.FromSeconds(30)))
+        Assert.All(hits.Take(first), Sub(h) Assert.Equal(0, h))
+        Assert.All(hits.Skip(first), Sub(h) Assert.Equal(2, h))
+        For i As Integer = first + 1 To first + count - 1
+            Assert.True(slot(i) >= slot(i - 1))
+        Next
+
+        Dim caller As Integer = Thread.CurrentThread.ManagedThreadId
+        Dim inline As New List(Of Integer)
+        ParallelLoop.RunRange("infra test", 3, 6,
+            Sub(index As Integer, threadNo As Integer)
+                Assert.Equal(caller, Thread.CurrentThread.ManagedThreadId)
+                inline.Add(index * 10 + threadNo)
+            End Sub, ParallelLoop.ExecutionMode.Default)
+        Assert.Equal(New Integer() {30, 40, 50}, inline.ToArray())
+    End Sub
+
+    ''' <summary>
+    ''' CRC-32C of "123456789" is the standard check value, also from an offset in a larger buffer,
+    ''' and a second hash on the same object starts afresh.
+    ''' </summary>
+    <Fact>
+    Public Sub Crc32GivesCheckValueAtAnyOffset()
+        Assert.Equal(&HE3069283UI, Utilities.ComputeCrc32(System.Text.Encoding.ASCII.GetBytes("123456789")))
+        Dim padded() As Byte = System.Text.Encoding.ASCII.GetBytes("xx123456789yy")
+        Using crc As New Utilities.Crc32(&H82F63B78)
+            Assert.Equal(&HE3069283UI, BitConverter.ToUInt32(crc.ComputeHash(padded, 2, 9), 0))
+            Assert.Equal(&HE3069283UI, BitConverter.ToUInt32(crc.ComputeHash(padded, 2, 9), 0))
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' ObjectPool hands back the last released object first and makes new ones when empty;
+    ''' ObjectPool2 keeps released objects per slot (slot Mod shard count).
+    ''' </summary>
+    <Fact>
+    Public Sub ObjectPoolsHandBackReleasedObjects()
+        Dim pool As New ObjectPool(Of System.Text.StringBuilder)(4)
+        Dim one As System.Text.StringBuilder = pool.Rent()
+        Dim two As System.Text.StringBuilder = pool.Rent()
+        Assert.NotSame(one, two)
+        pool.Release(one)
+        pool.Release(two)
+        Assert.Equal(2, pool.CachedCount())
+        Assert.Same(two, pool.Rent())
+        Assert.Same(one, pool.Rent())
+        Assert.NotSame(one, pool.Rent())
+
+        Dim slots As New ObjectPool2(Of System.Text.StringBuilder)(4)
+        Dim kept As System.Text.StringBuilder = slots.Rent(1)
+        slots.Release(kept, 1)
+        Assert.NotSame(kept, slots.Rent(2))
+        Assert.Equal(1, slots.Count())
+        Assert.Same(kept, slots.Rent(5))
+        Assert.Equal(0, slots.Count())
+    End Sub
+
+    ''' <summary>
+    ''' cmg rounds up and cmh rounds down to a multiple; a multiple stays as it is.
+    ''' </summary>
+    <Fact>
+    Public Sub FormatterRoundsToMultiples()
+        Assert.Equal(104L, Formatter.cmg(100, 8))
+        Assert.Equal(96L, Formatter.cmg(96, 8))
+        Assert.Equal(0L, Formatter.cmh(5, 16))
+        Assert.Equal(4096L, Formatter.cmh(8191, 4096))
+        Assert.Equal(8192L, Formatter.cmh(8192, 4096))
+    End Sub
+End Class
