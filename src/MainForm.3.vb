@@ -138,6 +138,14 @@ Partial Class MainForm
     Public Sub New()
         InitializeComponent()
         AddHandler btnDestinationAddHash.Click, Sub() ImportEntries(Matcher.ImportMode.File)
+        ' The check images, in the order of Catalog.CheckStateValue.
+        For Each state As VisualStyles.CheckBoxState In {VisualStyles.CheckBoxState.UncheckedNormal, VisualStyles.CheckBoxState.CheckedNormal, VisualStyles.CheckBoxState.MixedNormal}
+            Dim image As New Bitmap(16, 16)
+            Using g As Graphics = Graphics.FromImage(image)
+                CheckBoxRenderer.DrawCheckBox(g, New Point(1, 1), state)
+            End Using
+            IconList.Images.Add(image)
+        Next
     End Sub
 
     ''' <summary>
