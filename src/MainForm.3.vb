@@ -170,6 +170,18 @@ Partial Class MainForm
         UpdateTimer.Start()
     End Sub
 
+    ''' <summary>
+    ''' Opens the search, which checks or unchecks the files it finds; the window then shows the
+    ''' new states and total.
+    ''' </summary>
+    Private Sub OnSearchClick(sender As Object, e As EventArgs) Handles SkipButton.Click
+        Using dlg As New SearchForm
+            dlg.ShowDialog(Me)
+        End Using
+        UpdateTotalSize()
+        bnj()
+    End Sub
+
     Private Sub OnAbortRestoreClick(sender As Object, e As EventArgs) Handles AbortButton.Click
         ArchiveWriter.CurrentJob.CancelRequested = True
     End Sub

@@ -155,6 +155,37 @@ Public Class MainWindowTests
         Assert.Equal(2, _window.lvHash.Items.Count)
     End Sub
 
+    ''' <summary>
+    ''' The search checks the files it finds. Its OK then stops at the wait form, which comes from
+    ''' a hidden body (Utilities.HostQueryForm gives Nothing here), so the dialog is cancelled.
+    ''' </summary>
+    <Fact>
+    Public Sub SearchChecksTheFilesItFinds()
+        ShowBrowsePage()
+        Dim failures As New List(Of Exception)
+        AnswerDialog(Of SearchForm)(
+            Sub(dialog)
+                dialog.MatchCombo.SelectedIndex = SearchForm.MatchMode.ExactCaseInsensitive
+                dialog.MatchText.Text = "b.txt"
+                dialog.PathModeCombo.SelectedIndex = SearchForm.PathMode.FileName
+                dialog.FilterCombo.SelectedIndex = SearchForm.FilterKind.Either
+                dialog.SizeCombo.SelectedIndex = SearchForm.SizeFilter.Any
+                Try
+                    dialog.OkButton.PerformClick()
+                Catch ex As Exception
+                    failures.Add(ex)
+                Finally
+                    If dialog.Visible Then dialog.CancelDialogButton.PerformClick()
+                End Try
+            End Sub)
+        _window.SkipButton.PerformClick()
+
+        Assert.Equal(Catalog.CheckStateValue.Checked, _docs.GetCheckState())
+        Assert.Equal(Catalog.CheckStateValue.Indeterminate, _entry.GetCheckState())
+        Assert.Equal(50, _entry.GetSize())
+        Assert.IsType(Of NullReferenceException)(failures.Single())
+    End Sub
+
     <Fact>
     Public Sub ExportWritesOneLinePerFile()
         ShowBrowsePage()
