@@ -90,6 +90,7 @@ Friend NotInheritable Class StorageDevice
     End Property
 
     Friend Overrides Sub Open(ByVal lvVolumeContents As String, ByVal filterSetStatus As DiskImage.EntryType, ByVal scanMode As DiskImage.IoContext, ByVal ptStartSearchWindow As Long, ByVal bParentTask As DiskImage)
+        _devicePath = lvVolumeContents
         Call ecz(lvVolumeContents, filterSetStatus, scanMode, ptStartSearchWindow, bParentTask)
     End Sub
 

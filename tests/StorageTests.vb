@@ -2,8 +2,8 @@ Imports System.Reflection
 Imports System.Threading
 
 ''' <summary>
-''' The readers of disks, images and partitions, through FillPattern.cbo, Partition.ScanDisk and
-''' the readers' own ReadSectors, on images the tests write.
+''' The readers of disks, images and partitions, through FillPattern.cbo, Partition.ScanDisk,
+''' WorkerPool.QueueWork with DiskImage.gcj and the readers' own ReadSectors, on images the tests write.
 ''' </summary>
 Public Class StorageTests
     Implements IDisposable
@@ -21,6 +21,7 @@ Public Class StorageTests
             image.Unmount()
         Next
         FillPattern.cbd = New Byte() {}
+        Catalog.fbi.Clear()
         Directory.Delete(folder, True)
     End Sub
 
@@ -56,10 +57,10 @@ Public Class StorageTests
         Return file
     End Function
 
-    Private Shared Function Scan(disk As DiskImage) As List(Of CompositeStorage)
+    Private Shared Function Scan(disk As DiskImage, Optional writeToDisk As Boolean = False) As List(Of CompositeStorage)
         Dim results As New List(Of CompositeStorage)
         Using finished As New AutoResetEvent(False)
-            Partition.ScanDisk(disk, finished, results, False)
+            Partition.ScanDisk(disk, finished, results, writeToDisk)
             Assert.True(finished.WaitOne(0))
         End Using
         Return results
@@ -78,6 +79,24 @@ Public Class StorageTests
         Assert.Equal("written here", System.Text.Encoding.ASCII.GetString(buffer, 3, 12))
         Assert.Equal(0, buffer(2))
         Assert.Equal(0, buffer(15))
+    End Sub
+
+    ''' <summary>
+    ''' A path under /dev/ opens as a device before its name is looked at. /dev/shm holds a plain
+    ''' file there, so no real device (a loop device needs root and a host that offers one) is needed.
+    ''' </summary>
+    <Fact>
+    Public Sub DevicePathOpensAsStorageDevice()
+        Dim device As String = "/dev/shm/" & Path.GetFileName(folder) & ".vdev"
+        IO.File.WriteAllBytes(device, New Byte(8191) {})
+        Try
+            Dim disk As DiskImage = Open(device)
+
+            Assert.IsType(Of StorageDevice)(disk)
+            Assert.Equal(8192L, disk.UncompressedSize)
+        Finally
+            IO.File.Delete(device)
+        End Try
     End Sub
 
     <Fact>
@@ -130,46 +149,61 @@ Public Class StorageTests
         Assert.Equal("logical", System.Text.Encoding.ASCII.GetString(buffer, 0, 7))
     End Sub
 
+    ''' <summary>
+    ''' A GPT disk: protective MBR entry, header at LBA 1, one Linux entry (LBA 2048-4095) at LBA 2.
+    ''' The GPT signature (2078645804) and the type keys (2078642486 and on, with 2078619679 and
+    ''' 2078619732 in TypeGuidText) are hidden, so the GPT pass lists nothing here; whatever it
+    ''' lists must be that entry, and neither the protective nor the empty MBR entry may show up.
+    ''' </summary>
     <Fact>
-    Public Sub ProtectiveAndEmptyEntriesAreNotListed()
-        Dim data(2 * 1048576 - 1) As Byte
-        PutMbrEntry(data, 0, 0, 238, 1, 4095)
+    Public Sub GptDiskListsNoMbrEntries()
+        Dim data(4 * 1048576 - 1) As Byte
+        PutMbrEntry(data, 0, 0, 238, 1, 8191)
         PutMbrEntry(data, 0, 1, 131, 0, 100)
-        Dim disk As DiskImage = Open(WriteFile("protective.dd", data))
+        PutAt(data, 512, Text("EFI PART"))
+        PutAt(data, 512 + 24, BitConverter.GetBytes(1L))
+        PutAt(data, 512 + 72, BitConverter.GetBytes(2L))
+        PutAt(data, 512 + 80, BitConverter.GetBytes(128))
+        PutAt(data, 512 + 84, BitConverter.GetBytes(128))
+        PutAt(data, 1024, New Guid("0FC63DAF-8483-4772-8E79-3D69D8477DE4").ToByteArray())
+        PutAt(data, 1024 + 16, Guid.NewGuid().ToByteArray())
+        PutAt(data, 1024 + 32, BitConverter.GetBytes(2048L))
+        PutAt(data, 1024 + 40, BitConverter.GetBytes(4095L))
+        PutAt(data, 1024 + 56, System.Text.Encoding.Unicode.GetBytes("data"))
+        Dim disk As DiskImage = Open(WriteFile("gpt.dd", data))
 
-        Assert.Empty(Scan(disk))
+        For Each found As Partition In Scan(disk)
+            Assert.Equal(Partition.PartitionKind.GPT, found.Kind)
+            Assert.Equal(1048576L, found.StartOffset)
+            Assert.Equal(1048576L, found.UncompressedSize)
+        Next
     End Sub
 
+    ''' <summary>
+    ''' Under 1 MiB only the MBR is read; scanned for writing, a partition reads through its own
+    ''' copy of the disk, opened again from the disk's path.
+    ''' </summary>
     <Fact>
-    Public Sub SmallDiskStillGetsItsMbrScanned()
+    Public Sub SmallDiskScannedForWritingReadsThroughItsOwnCopy()
         Dim data(524287) As Byte
         PutMbrEntry(data, 0, 0, 11, 64, 128)
+        PutAt(data, 32768 + 100, Text("own copy"))
         Dim disk As DiskImage = Open(WriteFile("floppy.dd", data))
 
-        Dim found As List(Of CompositeStorage) = Scan(disk)
-        Assert.Single(found)
-        Assert.Equal(32768L, DirectCast(found(0), Partition).StartOffset)
-    End Sub
+        Dim part As Partition = DirectCast(Scan(disk, True).Single(), Partition)
+        opened.Add(part)
 
-    <Fact>
-    Public Sub PartitionReopensItsDiskWhenAsked()
-        Dim data(1048575) As Byte
-        PutAt(data, 4096, Text("own copy"))
-        Dim disk As DiskImage = Open(WriteFile("whole.dd", data))
-
-        Dim part As Partition = Partition.Create(4096, 8192, disk, True)
-        opened.Add(part.GetChildren()(0))
-
+        Assert.Equal(32768L, part.StartOffset)
         Assert.NotSame(disk, part.GetChildren()(0))
         Assert.IsType(Of StorageDevice)(part.GetChildren()(0))
         Dim buffer(7) As Byte
-        Assert.True(part.ReadSectors(0, buffer, 8, 0, 0))
+        Assert.True(part.ReadSectors(100, buffer, 8, 0, 0))
         Assert.Equal("own copy", System.Text.Encoding.ASCII.GetString(buffer))
     End Sub
 
     ''' <summary>
     ''' The page map: an 8-byte header, then per 4 KiB page its offset in the data file (0 = hole).
-    ''' The data file is where the program's string table says.
+    ''' The data file's name is hidden (2078622535); the test writes it where the string table says.
     ''' </summary>
     <Fact>
     Public Sub SparseImageReadsHolesAsZeros()
@@ -187,7 +221,7 @@ Public Class StorageTests
 
             Assert.IsType(Of SparseImageReader)(image)
             Assert.Equal(16384L, image.UncompressedSize)
-            Dim buffer(199) As Byte
+            Dim buffer As Byte() = Enumerable.Repeat(CByte(255), 200).ToArray()
             Assert.True(image.ReadSectors(4000, buffer, 200, 0, 0))
             For i As Integer = 0 To 95
                 Assert.Equal(pages(4096 + 4000 + i), buffer(i))
@@ -211,20 +245,29 @@ Public Class StorageTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Reads queued by WorkerPool.QueueWork are done by the disk's gcj through RetryingReader,
+    ''' which notes the last read at a multiple of gak in gaw.
+    ''' </summary>
     <Fact>
     Public Sub QueuedReadsAreDoneByTheDiskWorker()
         Dim data(65535) As Byte
         PutAt(data, 1000, Text("queued"))
+        PutAt(data, 1024, Text("next"))
         Dim disk As DiskImage = Open(WriteFile("queue.dd", data))
+        Catalog.fbi.Add(disk)
         Dim buffer(9) As Byte
-        Dim request As New DiskImage.ph With {.gcp = 1000, .gcq = 6, .gcs = buffer, .gcr = 2}
-        disk.gay.Add(request)
+        Dim aligned(3) As Byte
 
+        WorkerPool.QueueWork(0, 1024, 4, aligned, 0)
+        WorkerPool.QueueWork(0, 1000, 6, buffer, 2)
         disk.gcj()
 
         Assert.Empty(disk.gay)
         Assert.Equal("queued", System.Text.Encoding.ASCII.GetString(buffer, 2, 6))
-        Assert.Equal(6L, DiskImage.GetCounter(New List(Of DiskImage) From {disk}))
+        Assert.Equal("next", System.Text.Encoding.ASCII.GetString(aligned))
+        Assert.Equal(1024L, disk.gaw)
+        Assert.Equal(10L, DiskImage.GetCounter(Catalog.fbi))
     End Sub
 
     <Fact>
@@ -241,94 +284,93 @@ Public Class StorageTests
         Assert.Equal(30L, ranges.LastEnd)
     End Sub
 
-    Private Shared Sub Put(data As List(Of Byte), value As Byte())
-        data.AddRange(value)
-    End Sub
-
     Private Shared Function Header(type As String, nextOffset As Long, size As Long) As Byte()
         Dim b(75) As Byte
-        Dim t = System.Text.Encoding.ASCII.GetBytes(type)
-        Array.Copy(t, b, t.Length)
-        Array.Copy(BitConverter.GetBytes(nextOffset), 0, b, 16, 8)
-        Array.Copy(BitConverter.GetBytes(size), 0, b, 24, 8)
+        PutAt(b, 0, Text(type))
+        PutAt(b, 16, BitConverter.GetBytes(nextOffset))
+        PutAt(b, 24, BitConverter.GetBytes(size))
         Return b
     End Function
 
     ''' <summary>
-    ''' One segment: file header, geometry section (32 KiB chunks), data section with a plain, a
-    ''' deflated and a short last chunk, then the chunk table. OpenSource finds the segment files
-    ''' through the hidden Utilities.HostQueryLabel, so the test attaches the segment and sizes the
-    ''' buffers as OpenSource does.
+    ''' One segment file: file header, the index section (first segment only), a data section with
+    ''' the chunks, then the chunk table laid out as the writer does it (high bit = deflated).
+    ''' </summary>
+    Private Function WriteSegment(name As String, number As Byte, index As Byte(), chunks As Byte()(), deflated As Integer) As String
+        Dim f As New List(Of Byte)(New Byte() {&H45, &H56, &H46, 9, &HD, &HA, &HFF, 0, 1, number, 0, 0, 0})
+        If index IsNot Nothing Then
+            f.AddRange(Header("ZFS_REC_BLS_04", f.Count + 76 + index.Length, index.Length))
+            f.AddRange(index)
+        End If
+        Dim dataPos As Integer = f.Count
+        Dim table(24 + 4 * chunks.Length + 3) As Byte
+        PutAt(table, 0, BitConverter.GetBytes(CUInt(chunks.Length)))
+        Dim pos As Integer = dataPos + 76
+        For i As Integer = 0 To chunks.Length - 1
+            PutAt(table, 24 + 4 * i, BitConverter.GetBytes(CUInt(pos) Or If(i = deflated, &H80000000UI, 0UI)))
+            pos += chunks(i).Length
+        Next
+        f.AddRange(Header("ZFS_REC_DS_01", pos, pos - dataPos))
+        For Each c As Byte() In chunks
+            f.AddRange(c)
+        Next
+        f.AddRange(Header("ZFS_REC_DS_RAW", f.Count + 76 + table.Length, table.Length))
+        f.AddRange(table)
+        Return WriteFile(name, f.ToArray())
+    End Function
+
+    ''' <summary>
+    ''' 32 KiB chunks: a plain and a deflated one in the first segment, a short last one in the
+    ''' second. FillPattern.cbo takes a .vdev as PackedFileStore, but OpenSource finds the segment
+    ''' files through the hidden Utilities.HostQueryLabel and then stops ("The VDEV block size is
+    ''' invalid."), so the test attaches the segments and sizes the buffers as OpenSource does.
     ''' </summary>
     <Fact>
-    Public Sub PackedImageReadsPlainAndDeflatedChunks()
+    Public Sub PackedImageReadsChunksAcrossSegments()
         Dim blockSize As Integer = 32768
         Dim total As Integer = blockSize * 2 + 1000
         Dim plain(total - 1) As Byte
-        Dim rnd As New Random(5)
-        rnd.NextBytes(plain)
+        Call New Random(5).NextBytes(plain)
         For i As Integer = blockSize To 2 * blockSize - 1 : plain(i) = CByte(i Mod 7) : Next
 
-        Dim f As New List(Of Byte)
-        Put(f, New Byte() {&H45, &H56, &H46, 9, &HD, &HA, &HFF, 0, 1, 1, 0, 0, 0})
-        Dim volPos = f.Count
-        Put(f, Header("ZFS_REC_BLS_04", volPos + 76 + 94, 94))
-        Dim idx(93) As Byte
-        Array.Copy(BitConverter.GetBytes(1UI), 0, idx, 0, 4)
-        Array.Copy(BitConverter.GetBytes(3UI), 0, idx, 4, 4)
-        Array.Copy(BitConverter.GetBytes(64UI), 0, idx, 8, 4)
-        Array.Copy(BitConverter.GetBytes(512UI), 0, idx, 12, 4)
-        Array.Copy(BitConverter.GetBytes(CUInt(total \ 512 + 1)), 0, idx, 16, 4)
-        Put(f, idx)
-        Dim dataPos = f.Count
-        Dim chunks As New List(Of Byte())
-        ' chunk 0 raw + 4 checksum bytes, chunk 1 zlib, chunk 2 raw (short last)
-        Dim c0(blockSize + 3) As Byte : Array.Copy(plain, 0, c0, 0, blockSize) : chunks.Add(c0)
+        Dim index(93) As Byte
+        PutAt(index, 0, BitConverter.GetBytes(1UI))
+        PutAt(index, 4, BitConverter.GetBytes(3UI))
+        PutAt(index, 8, BitConverter.GetBytes(64UI))
+        PutAt(index, 12, BitConverter.GetBytes(512UI))
+        PutAt(index, 16, BitConverter.GetBytes(CUInt(total \ 512 + 1)))
+        Dim c0(blockSize + 3) As Byte
+        Array.Copy(plain, 0, c0, 0, blockSize)
+        Dim c1 As Byte()
         Using ms As New MemoryStream()
             ms.WriteByte(&H78) : ms.WriteByte(&H9C)
             Using d As New IO.Compression.DeflateStream(ms, IO.Compression.CompressionMode.Compress, True)
                 d.Write(plain, blockSize, blockSize)
             End Using
             ms.Write(New Byte() {0, 0, 0, 0}, 0, 4)
-            chunks.Add(ms.ToArray())
+            c1 = ms.ToArray()
         End Using
-        Dim c2(blockSize + 3) As Byte : Array.Copy(plain, 2 * blockSize, c2, 0, total - 2 * blockSize) : chunks.Add(c2)
-        Dim offsets As New List(Of UInteger)
-        Dim pos = dataPos + 76
-        For Each c In chunks
-            offsets.Add(CUInt(pos)) : pos += c.Length
-        Next
-        Put(f, Header("ZFS_REC_DS_01", pos, pos - dataPos))
-        For Each c In chunks : Put(f, c) : Next
-        Dim tablePos = f.Count
-        Dim table(24 + 4 * 3 + 3) As Byte
-        Array.Copy(BitConverter.GetBytes(3UI), 0, table, 0, 4)
-        For i = 0 To 2
-            Dim e As UInteger = offsets(i)
-            If i = 1 Then e = e Or &H80000000UI
-            Array.Copy(BitConverter.GetBytes(e), 0, table, 24 + 4 * i, 4)
-        Next
-        Put(f, Header("ZFS_REC_DS_RAW", tablePos, table.Length))
-        Put(f, table)
-        Dim file = Path.Combine(folder, "packed.vdev")
-        IO.File.WriteAllBytes(file, f.ToArray())
+        Dim c2(blockSize + 3) As Byte
+        Array.Copy(plain, 2 * blockSize, c2, 0, total - 2 * blockSize)
 
         Dim store As New PackedFileStore()
-        Dim t = GetType(PackedFileStore)
-        Dim bf = BindingFlags.NonPublic Or BindingFlags.Instance
-        t.GetMethod("AttachFile", bf).Invoke(store, New Object() {file, 0})
+        Dim t As Type = GetType(PackedFileStore)
+        Dim bf As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
+        t.GetMethod("AttachFile", bf).Invoke(store, New Object() {WriteSegment("packed.vdev", 1, index, {c0, c1}, 1), 0})
+        t.GetMethod("AttachFile", bf).Invoke(store, New Object() {WriteSegment("packed.vde2", 2, Nothing, {c2}, -1), 1})
         Dim lengths = DirectCast(t.GetField("chunkLengths", bf).GetValue(store), List(Of Long))
         t.GetField("rawBuffer", bf).SetValue(store, New Byte(CInt(lengths.Max()) - 1) {})
         t.GetField("inflateBuffer", bf).SetValue(store, New Byte(blockSize - 1) {})
         t.GetField("openMode", bf).SetValue(store, DiskImage.EntryType.Source)
+        opened.Add(store)
+
         Assert.Equal(CLng(total \ 512 + 1) * 512, store.UncompressedSize)
         Dim buf(total - 1) As Byte
         Assert.True(store.ReadSectors(0, buf, total, 0, 0))
         Assert.Equal(plain, buf)
         Dim b2(99) As Byte
-        Assert.True(store.ReadSectors(blockSize - 50, b2, 100, 0, 0))
-        For i = 0 To 99 : Assert.Equal(plain(blockSize - 50 + i), b2(i)) : Next
+        Assert.True(store.ReadSectors(2 * blockSize - 50, b2, 100, 0, 0))
+        Assert.Equal(plain.Skip(2 * blockSize - 50).Take(100).ToArray(), b2)
         Assert.False(store.ReadSectors(store.UncompressedSize - 1, b2, 2, 0, 0))
-        store.Unmount()
     End Sub
 End Class
