@@ -9,7 +9,7 @@ Friend Module DependencyIndex
   ''' <summary>
   ''' Sorts by Txg descending, then by Reference.chp and Reference.cho ascending.
   ''' </summary>
-  Private Function CompareContainers(ByVal a As Catalog.Container, ByVal b As Catalog.Container) As Integer
+  Friend Function CompareContainers(ByVal a As Catalog.Container, ByVal b As Catalog.Container) As Integer
     Dim result As Integer = -a.Txg.CompareTo(b.Txg)
     If result <> 0 Then Return result
     result = a.Reference.chp.CompareTo(b.Reference.chp)

@@ -39,7 +39,7 @@ Public NotInheritable Class NameValueListReader
 	Private Shared spareValue As ULong
 	Private Shared entries As New List(Of ListEntry)
 	Private Shared currentEntry As ListEntry
-	Private Shared rootPointers As New List(Of BlockPointer)
+	Friend Shared rootPointers As New List(Of BlockPointer)
 
 	Private Shared Sub WriteLog(format As String, Optional arg0 As Object = Nothing, Optional arg1 As Object = Nothing, Optional arg2 As Object = Nothing, Optional arg3 As Object = Nothing, Optional arg4 As Object = Nothing, Optional arg5 As Object = Nothing, Optional arg6 As Object = Nothing, Optional arg7 As Object = Nothing, Optional arg8 As Object = Nothing, Optional arg9 As Object = Nothing)
 		If DiagnosticLogger.IsFileLogging Then
@@ -272,13 +272,13 @@ Public NotInheritable Class NameValueListReader
 			For c As Integer = 0 To entry.Children.Count - 1
 				Dim disk As Integer = 0
 				If diskByGuid.TryGetValue(entry.Children(c), disk) Then
-					node.fid(c) = disk
+					node.fid(Math.Min(c, width - 1)) = disk
 					If kind <> 0 Then
 						Continue For
 					End If
 					Exit For
 				End If
-				node.fid(c) = -1L
+				node.fid(Math.Min(c, width - 1)) = -1L
 			Next
 			Catalog.Devices(CLng(entry.Guid)) = node
 		Next

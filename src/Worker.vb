@@ -2,15 +2,15 @@
 ''' The figures of the scan that the progress page reads.
 ''' </summary>
 Friend Module Progress
-    ''' <summary>Bytes read so far from each disk of Catalog.fbi, in the first and second pass.</summary>
+    ''' <summary>Bytes of each disk of Catalog.fbi that the header search has read, and searched.</summary>
     Friend dwc As New List(Of Long)
     Friend dwd As New List(Of Long)
-    ''' <summary>Objects done and objects in all.</summary>
+    ''' <summary>Object slots of the object sets scanned, and of all object sets found.</summary>
     Friend dwf As Long
     Friend dwe As Long
     ''' <summary>Chunks to check in all; Catalog.fdx counts those done.</summary>
     Friend dwg As Long
-    ''' <summary>Datasets done and datasets in all.</summary>
+    ''' <summary>Object sets scanned, and found in all. The scan resumes at dwi.</summary>
     Friend dwi As Long
     Friend dwh As Long
 End Module
@@ -27,9 +27,217 @@ Friend Module Worker
     Friend doe As Long
     Friend dof As Long
 
+    ''' <summary>
+    ''' The codes the header search tries at each sector, one for each decoder of Decompressor.
+    ''' </summary>
+    Private ReadOnly SearchCodes As Catalog.CompressionType() = {Catalog.CompressionType.ZIO_COMPRESS_OFF, Catalog.CompressionType.ZIO_COMPRESS_LZJB, Catalog.CompressionType.ZIO_COMPRESS_GZIP_1, Catalog.CompressionType.ZIO_COMPRESS_ZLE, Catalog.CompressionType.ZIO_COMPRESS_LZ4, Catalog.CompressionType.ZIO_COMPRESS_ZSTD}
+
+    ''' <summary>
+    ''' Goes on with a run on the pool that dpd opened: the naming pass from Catalog.fdx on, then
+    ''' the object sets from Progress.dwi on.
+    ''' </summary>
     Friend Sub dpb(ByVal poolName As Object)
+        Try
+            dog = 1
+            dof = 0
+            AppSettings.IgnoreChecksumErrors = AppSettings.ddb
+            AppSettings.IncludeUnnamed = AppSettings.ddc
+            LabelCache.UpdateEntries()
+            dog = 2
+            ScanObjectSets()
+        Catch ex As Exception
+            doh = ex.Message
+        End Try
     End Sub
 
+    ''' <summary>
+    ''' The whole scan of the pool whose disks or image files poolName lists (separated by
+    ''' Path.PathSeparator): opens them and starts their readers, reads their labels, searches them
+    ''' for object-set headers, indexes those, names the datasets, scans each object set, and logs
+    ''' the disks' read figures.
+    ''' </summary>
     Friend Sub dpd(ByVal poolName As Object)
+        Try
+            dog = 1
+            dof = 0
+            AppSettings.IgnoreChecksumErrors = AppSettings.ddb
+            AppSettings.IncludeUnnamed = AppSettings.ddc
+            Catalog.CurrentPool = poolName
+            Catalog.fbi.Clear()
+            Catalog.Archives.Clear()
+            Catalog.DatasetLabels.Clear()
+            Catalog.fdx = 0
+            DependencyIndex.Chunks.Clear()
+            DependencyIndex.ChunkIds.Clear()
+            DependencyIndex.PendingChunks.Clear()
+            DependencyIndex.ChunkLinks.Clear()
+            Progress.dwc.Clear()
+            Progress.dwd.Clear()
+            Progress.dwf = 0
+            Progress.dwe = 0
+            Progress.dwi = 0
+            For Each path As String In CStr(poolName).Split(IO.Path.PathSeparator)
+                Dim disk As DiskImage = FillPattern.cbo(path, DiskImage.EntryType.None)
+                If disk Is Nothing Then Throw New IO.FileNotFoundException(Nothing, path)
+                Catalog.fbi.Add(disk)
+                Progress.dwc.Add(0)
+                Progress.dwd.Add(0)
+            Next
+            WorkerPool.StartWorkers()
+
+            dog = 2
+            NameValueListReader.ResolveEntries()
+
+            dog = 3
+            Dim found As New Dictionary(Of ULong, Catalog.Container)
+            SearchDisks(found)
+
+            dog = 4
+            dof = 0
+            IndexChunks(found)
+
+            dog = 5
+            dof = 0
+            LabelCache.UpdateEntries()
+
+            dog = 6
+            ScanObjectSets()
+
+            dog = 7
+            dof = 0
+            WorkerPool.ReportAndReset()
+        Catch ex As Exception
+            doh = ex.Message
+        End Try
     End Sub
+
+    ''' <summary>
+    ''' Reads every disk, up to AppSettings.dde GiB of it when that is set, through its worker a
+    ''' MiB at a time, and tries each sector as the start of an object-set header: a block that one
+    ''' of the decoders turns into a first object of type DMU_OT_DNODE. found keeps each header once,
+    ''' by the checksum of its first block pointer, as the root read from the first place it was
+    ''' found at; DependencyIndex.ChunkLinks lists every place (disk, byte offset) under that key.
+    ''' </summary>
+    Private Sub SearchDisks(ByVal found As Dictionary(Of ULong, Catalog.Container))
+        Const Piece As Integer = 1048576
+        Dim sizes(Catalog.fbi.Count - 1) As Long
+        Dim buffers As Byte()() = New Byte(Catalog.fbi.Count - 1)() {}
+        Dim raw(4095) As Byte
+        Dim header(1023) As Byte
+        dof = 0
+        doe = 0
+        For disk As Integer = 0 To Catalog.fbi.Count - 1
+            sizes(disk) = Catalog.fbi(disk).UncompressedSize()
+            If AppSettings.dde > 0 Then sizes(disk) = Math.Min(sizes(disk), AppSettings.dde * 1073741824L)
+            buffers(disk) = New Byte(Piece + raw.Length - 1) {}
+        Next
+        dof = sizes.Sum()
+
+        For position As Long = 0 To sizes.Max() - 1 Step Piece
+            If Catalog.fbp Then Return
+            ' A piece is read with one header's length of the next one, up to the end of the disk.
+            For disk As Integer = 0 To Catalog.fbi.Count - 1
+                If position >= sizes(disk) Then Continue For
+                Dim length As Long = Math.Min(buffers(disk).Length, Catalog.fbi(disk).UncompressedSize() - position)
+                Array.Clear(buffers(disk), CInt(length), CInt(buffers(disk).Length - length))
+                WorkerPool.QueueWork(disk, position, length, buffers(disk), 0)
+            Next
+            WorkerPool.RunCycle()
+
+            For disk As Integer = 0 To Catalog.fbi.Count - 1
+                If position >= sizes(disk) Then Continue For
+                Dim length As Long = Math.Min(Piece, sizes(disk) - position)
+                Progress.dwc(disk) = position + length
+                For offset As Integer = 0 To CInt(length) - 512 Step 512
+                    Array.Copy(buffers(disk), offset, raw, 0, raw.Length)
+                    For Each code As Catalog.CompressionType In SearchCodes
+                        Array.Clear(header, 0, header.Length)
+                        If Decompressor.Decompress(code, raw, header, header.Length) < 512 Then Continue For
+                        Dim first As Catalog.Container = Catalog.Container.Parse(header, 0, Catalog.Container.ReadMode.Normal, False)
+                        If first Is Nothing OrElse first.Kind <> Catalog.ObjectType.DMU_OT_DNODE Then Continue For
+
+                        Dim root As Catalog.Container = Catalog.Container.fpv(New ChildRef With {.chq = code, .cho = disk, .chp = position + offset})
+                        Dim id As ULong = first.block_pointers(0).Checksum.Low
+                        Dim links As List(Of Wide128) = Nothing
+                        If Not DependencyIndex.ChunkLinks.TryGetValue(id, links) Then
+                            links = New List(Of Wide128)
+                            DependencyIndex.ChunkLinks.Add(id, links)
+                            found.Add(id, root)
+                        End If
+                        links.Add(New Wide128(CULng(disk), CULng(position + offset)))
+                        Exit For
+                    Next
+                Next
+                Progress.dwd(disk) = position + length
+                doe += length
+            Next
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Fills DependencyIndex: the headers found, newest first, become the chunks (the object sets
+    ''' to scan, Progress.dwh of them); the pool's own object set of each uberblock the labels hold,
+    ''' at the first copy that a known device maps to a disk, becomes a pending chunk for the naming
+    ''' pass.
+    ''' </summary>
+    Private Sub IndexChunks(ByVal found As Dictionary(Of ULong, Catalog.Container))
+        Dim ids As New List(Of ULong)(found.Keys)
+        ids.Sort(Function(a, b) DependencyIndex.CompareContainers(found(a), found(b)))
+        For Each id As ULong In ids
+            DependencyIndex.Chunks.Add(found(id).Reference)
+            DependencyIndex.ChunkIds.Add(id)
+            Progress.dwe += ObjectSlots(found(id))
+        Next
+        Progress.dwh = DependencyIndex.Chunks.Count
+
+        Dim seen As New HashSet(Of ULong)
+        For Each pointer As BlockPointer In NameValueListReader.rootPointers
+            If Not seen.Add(pointer.FillCount) Then Continue For
+            For index As Integer = 0 To pointer.GetAddressCount() - 1
+                Dim address As Catalog.DiskAddress = pointer.GetAddress(index)
+                Dim device As Catalog.Dnode = Nothing
+                If address.AllocatedSize = 0 OrElse Not Catalog.Devices.TryGetValue(address.DeviceId, device) Then Continue For
+                Dim slot As Catalog.ObjectSlot = Catalog.ffg(address.Offset * 512L, pointer.GetLogicalSize(), device.fic, device.fib, device.fiz()).First(Function(s) s.fkv = 0)
+                Dim target As Integer = CInt(device.fid(slot.fkt))
+                If target < 0 Then Continue For
+                DependencyIndex.PendingChunks.Add(New ChildRef With {.chq = pointer.ObjectKind, .cho = target, .chp = slot.fks + Catalog.fbs(target)})
+                Exit For
+            Next
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Scans the object sets from Progress.dwi on: each root whose block tree loads is scanned into
+    ''' a dataset of Catalog.Archives, whose folders are then sorted.
+    ''' </summary>
+    Private Sub ScanObjectSets()
+        dof = 0
+        doe = Progress.dwi
+        dof = DependencyIndex.Chunks.Count
+        For index As Integer = CInt(Progress.dwi) To DependencyIndex.Chunks.Count - 1
+            If Catalog.fbp Then Return
+            Dim root As Catalog.Container = Catalog.Container.fpv(DependencyIndex.Chunks(index))
+            Dim count As Integer = Catalog.Archives.Count
+            If ObjectScanner.TryLoadObject(root) Then
+                ObjectScanner.AllBlocks.Clear()
+                ObjectScanner.AllBlocks.AddRange(ObjectScanner.FallbackBlocks)
+                ObjectScanner.FallbackBlocks.Clear()
+                ObjectScanner.ScanDataset(index, root)
+                If Catalog.Archives.Count > count Then
+                    ObjectScanner.ActiveSnapshots.Add(Catalog.Archives.Last())
+                    ObjectScanner.FlushPending()
+                End If
+            End If
+            Progress.dwf += ObjectSlots(root)
+            Progress.dwi = index + 1
+            doe = index + 1
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' The object slots of an object set: 512 bytes each, up to the 2^44 bytes TryLoadObject takes.
+    ''' </summary>
+    Private Function ObjectSlots(ByVal root As Catalog.Container) As Long
+        Return Math.Min(root.GetEndOffset(), 17592186044416L) \ 512
+    End Function
 End Module
