@@ -48,30 +48,25 @@ Friend Module fx
 End Module
 
 ''' <summary>
-''' Writes into a label the time a running job still needs. The estimate comes from the share of
-''' the job done, as its ProgressTracker last reported it, and the time since that share started
-''' to rise.
+''' Writes into a label how fast the pool's disks are read: the bytes read since the previous
+''' call, per second.
 ''' </summary>
 Friend NotInheritable Class TransferManager
 
-  Private Shared _started As Date = Date.Now
-  Private Shared _lastShare As Double = 0
+  Private Shared _lastTime As Date = Date.Now
+  Private Shared _lastBytes As Long = 0
 
   ''' <summary>
-  ''' A text given as prefix goes in front of the time.
+  ''' A text given as prefix goes in front of the rate.
   ''' </summary>
   Friend Shared Sub dlm(ByVal target As Label, ByVal prefix As String)
-    Dim share As Double = ProgressHelper.GetProgress()
-    ' A share that falls, or starts from nothing, belongs to a new job, whose time counts from now.
-    If share < _lastShare OrElse _lastShare <= 0 Then _started = Date.Now
-    _lastShare = share
-
+    Dim bytes As Long = DiskImage.GetCounter(Catalog.fbi)
+    Dim seconds As Double = Date.Now.Subtract(_lastTime).TotalSeconds
     Dim text As String = String.Empty
-    If share > 0 AndAlso share < 1 Then
-      ' For example 10 minutes for the first quarter leave 30 minutes.
-      Dim remaining As TimeSpan = TimeSpan.FromSeconds(Date.Now.Subtract(_started).TotalSeconds * (1 - share) / share)
-      text = CInt(Math.Floor(remaining.TotalHours)).ToString() & remaining.ToString("\:mm\:ss")
-    End If
+    ' A count that falls belongs to other disks; the rate starts again from there.
+    If seconds > 0 AndAlso bytes >= _lastBytes Then text = Formatter.FormatSize(CLng((bytes - _lastBytes) / seconds))
+    _lastTime = Date.Now
+    _lastBytes = bytes
     If prefix IsNot Nothing Then text = prefix & text
     If target.Text <> text Then target.Text = text
   End Sub

@@ -111,6 +111,38 @@ Public Class MainWindowTests
         Assert.Equal(checkedText, _window.SecondaryLabel.Text)
     End Sub
 
+    ''' <summary>
+    ''' The refresh timer shows the scan's figures: half of the disk read, all of it searched,
+    ''' three of four objects done.
+    ''' </summary>
+    <Fact>
+    Public Sub ScanPageShowsTheScanFigures()
+        Dim image As String = Path.GetTempFileName()
+        File.WriteAllBytes(image, New Byte(1048575) {})
+        Try
+            Catalog.fbi.Clear()
+            Catalog.fbi.Add(FillPattern.cbo(image, DiskImage.EntryType.None))
+            Progress.dwc.Clear()
+            Progress.dwc.Add(524288L)
+            Progress.dwd.Clear()
+            Progress.dwd.Add(1048576L)
+            Progress.dwf = 3
+            Progress.dwe = 4
+            GetType(Timer).GetMethod("OnTick", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(_window.RefreshTimer, {EventArgs.Empty})
+
+            Assert.Equal(500, _window.OverallProgress.Value)
+            Assert.Equal(_window.bvq().Maximum, _window.bvq().Value)
+            Assert.Equal(750, _window.PrimaryProgress.Value)
+            Assert.Contains(Progress.dwf & StringTable.bea(2078608234) & Progress.dwe, _window.TotalLabel.Text)
+        Finally
+            Catalog.fbi(0).Unmount()
+            Catalog.fbi.Clear()
+            Progress.dwc.Clear()
+            Progress.dwd.Clear()
+            File.Delete(image)
+        End Try
+    End Sub
+
     <Fact>
     Public Sub OptionsDialogKeepsItsValueOnlyOnOk()
         _window.Job.Visible = False
