@@ -562,12 +562,7 @@ Partial Module Catalog
             Try
                 Restore(restorePath, blocks, files, bytes)
             Finally
-                SyncLock BlockRecord.Pool.SyncRoot
-                    For i As Integer = 0 To blocks.Count - 1
-                        BlockRecord.Pool.Release(blocks(i))
-                        If BlockRecord.Pool.CachedCount() >= BlockRecord.Pool.MaxCount() Then Exit For
-                    Next
-                End SyncLock
+                ObjectScanner.ReleaseBlocks(blocks)
             End Try
         End Sub
 
@@ -617,13 +612,7 @@ Partial Module Catalog
         End Class
 
         Friend Sub fol(ByVal container As Container, ByVal wholeTree As Boolean)
-            SyncLock BlockRecord.Pool.SyncRoot
-                For i As Integer = 0 To Blocks.Count - 1
-                    BlockRecord.Pool.Release(Blocks(i))
-                    If BlockRecord.Pool.CachedCount() >= BlockRecord.Pool.MaxCount() Then Exit For
-                Next
-            End SyncLock
-            Blocks.Clear()
+            ObjectScanner.ReleaseBlocks(Blocks)
             Pending.Clear()
             Source = container
             Position = 0

@@ -325,7 +325,7 @@ Partial Module ObjectScanner
     ''' Blocks go back to the shared pool until it is full, and the rest are dropped. Nothing is
     ''' ignored, and otherwise the list is always cleared.
     ''' </summary>
-    Private Sub ReleaseBlocks(ByVal blocks As List(Of BlockRecord))
+    Friend Sub ReleaseBlocks(ByVal blocks As List(Of BlockRecord))
         Dim pool As ObjectPool(Of BlockRecord) = BlockRecord.Pool
         If blocks Is Nothing Then Return
         SyncLock pool.SyncRoot
