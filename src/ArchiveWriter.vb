@@ -44,6 +44,10 @@ Friend Module ArchiveWriter
   Private _ChunksWriting As New List(Of WriteChunk)
   Private _ChunkWriterBusy As Boolean = False
   Private ReadOnly _ChunksWritten As New AutoResetEvent(False)
+  ''' <summary>
+  ''' The first write error of the file WriteDirect is writing, set by WriteChunks.
+  ''' </summary>
+  Private _ChunkWriteError As Exception
 
 
   Friend Sub ExtractAll()
@@ -142,15 +146,12 @@ Friend Module ArchiveWriter
   End Sub
 
   Private Sub WriteFill(stream As fx.OutputFile, buffer As Byte(), length As Long)
-    Try
-      ' A write error ends the fill, and the caller is not told.
-      Do While length > 0
-        Dim count As Long = Math.Min(buffer.Length, length)
-        stream.Write(buffer, 0, CInt(count))
-        length -= count
-      Loop
-    Catch
-    End Try
+    ' A write error ends the fill and goes on to the caller, which reports the file as failed.
+    Do While length > 0
+      Dim count As Long = Math.Min(buffer.Length, length)
+      stream.Write(buffer, 0, CInt(count))
+      length -= count
+    Loop
   End Sub
 
   Private Sub ReadWorker()
@@ -404,7 +405,7 @@ Friend Module ArchiveWriter
       End Select
 
       name = folder & name
-      usedNames.Add(name.ToUpperInvariant(), record.Offset)
+      usedNames(name.ToUpperInvariant()) = record.Offset
       QueueFile(record, container, name)
     End If
 
@@ -657,21 +658,26 @@ Friend Module ArchiveWriter
         Throw
       End Try
 
-      If chunk.Damaged Then
-        Select Case CurrentJob.PaddingStyle
-          Case FormTwoType.PaddingMode.Zeros
-            WriteFill(_OutputStream, ZeroBuffer, chunk.Length)
-          Case FormTwoType.PaddingMode.Damaged
-            WriteFill(_OutputStream, DamagedBuffer, chunk.Length)
-          Case Else
-            Throw New Utilities.UnsupportedPlatformException()
-        End Select
-      ElseIf chunk.Checksum Is Nothing Then
-        WriteFill(_OutputStream, ZeroBuffer, chunk.Length)
-      Else
+      ' After a failed write the file's later chunks are not written, and WriteDirect reports the
+      ' error once the batch is done. The chunks are still released below.
+      If _ChunkWriteError Is Nothing Then
         Try
-          _OutputStream.Write(chunk.Checksum.Data, 0, CInt(chunk.Length))
-        Catch
+          If chunk.Damaged Then
+            Select Case CurrentJob.PaddingStyle
+              Case FormTwoType.PaddingMode.Zeros
+                WriteFill(_OutputStream, ZeroBuffer, chunk.Length)
+              Case FormTwoType.PaddingMode.Damaged
+                WriteFill(_OutputStream, DamagedBuffer, chunk.Length)
+              Case Else
+                Throw New Utilities.UnsupportedPlatformException()
+            End Select
+          ElseIf chunk.Checksum Is Nothing Then
+            WriteFill(_OutputStream, ZeroBuffer, chunk.Length)
+          Else
+            _OutputStream.Write(chunk.Checksum.Data, 0, CInt(chunk.Length))
+          End If
+        Catch ex As Exception
+          _ChunkWriteError = ex
         End Try
       End If
 
@@ -700,6 +706,7 @@ Friend Module ArchiveWriter
 
     Try
       _OutputStream = Nothing
+      _ChunkWriteError = Nothing
       _OutputStream = New fx.OutputFile(targetPath, FileMode.Create, FileAccess.Write, New Date(CLng(record.Length)), New Date(CLng(record.Checksum)))
       remaining = record.Offset
       ' The size limit here is 4 TiB.
@@ -741,7 +748,7 @@ Friend Module ArchiveWriter
           ParallelLoop.QueueAction(StringTable.bea(2078607161), AddressOf WriteChunks)
         End If
 
-        If CurrentJob.CancelRequested Or Utilities.IsActive Then Exit Do
+        If CurrentJob.CancelRequested Or Utilities.IsActive Or _ChunkWriteError IsNot Nothing Then Exit Do
       Loop
 
       ' The running batch must finish before the final batch is queued, so the writes stay in
@@ -759,6 +766,7 @@ Friend Module ArchiveWriter
         _ChunksWritten.WaitOne()
         _ChunkWriterBusy = False
       End If
+      If _ChunkWriteError IsNot Nothing Then Throw _ChunkWriteError
 
       ' Cancelling leaves the file short, without the zero-filled tail.
       If CurrentJob.CancelRequested Or Utilities.IsActive Then Exit Sub

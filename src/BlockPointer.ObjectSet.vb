@@ -79,7 +79,7 @@ Friend NotInheritable Class BlockPointer
    End Function
 
    Public Overrides Function Equals(obj As Object) As Boolean
-      If obj Is Nothing Then Return False
+      If Not TypeOf obj Is BlockPointer Then Return False
       Dim other As BlockPointer = CType(obj, BlockPointer)
       If Object.ReferenceEquals(Me, other) Then Return True
       Return Checksum = other.Checksum
@@ -225,8 +225,6 @@ Friend NotInheritable Class BlockPointer
          Address1.Read(data, offset + 16)
          Address2.Read(data, offset + 32)
 
-         IsHoleWritten = (PhysicalBirth = 0 AndAlso Address0.AllocatedSize = 0)
-
          ObjectKind = CType(ObjectKind And (Not Catalog.CompressionType.DMU_OT_NEWTYPE), Catalog.CompressionType)
 
          ' Only non-embedded pointers drop the flag bits. An embedded pointer's Level keeps its
@@ -238,6 +236,7 @@ Friend NotInheritable Class BlockPointer
          PhysicalSizeUnits += 1
 
          PhysicalBirth = ReadUInt64LE(data, CInt(offset + &H68))
+         IsHoleWritten = (PhysicalBirth = 0 AndAlso Address0.AllocatedSize = 0)
          DataChecksum = New UInt64() {ReadUInt64LE(data, CInt(offset + &H60)), PhysicalBirth, _
             ReadUInt64LE(data, CInt(offset + &H70)), ReadUInt64LE(data, CInt(offset + &H78))}
 

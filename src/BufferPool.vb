@@ -191,9 +191,9 @@ Friend NotInheritable Class BufferPool
       label = (alloc_gets \ (1024L * 1024 * 1024)) & "B"
     End If
     Return String.Format(
-  "For {4} allocation requests, hit rate = {0:P1}, oversize put rate = {1:P1}. Overflow beyond DAC+IAC = {5}; current reserved data = {2}.  BAC = {3}.  Max heap = {6}",
+  "For {0} allocation requests, hit rate = {1:P1}, oversize put rate = {2:P1}. Overflow beyond DAC+IAC = {3}; current reserved data = {4}.  BAC = {6}.  Max heap = {5}",
                    label,
-                   pct_miss,
+                   1 - pct_miss,
                    drop_size,
                    LOH_drops,
                    Formatter.FormatSize(data_Bytes_store_Bytes_buffers),

@@ -90,9 +90,12 @@ Friend Module Decompressor
                         Dim ic As Integer = ioStream.Read(arr, 0, arr.Length)
                         If ic = 0 Then Exit Do
                         rv += ic
-                        ' A chunk that would take the total past d_len is never written, so
-                        ' compressStream holds at most d_len bytes.
-                        If rv > d_len Then Exit Do
+                        ' A chunk that takes the total past d_len is written only up to d_len,
+                        ' so compressStream holds at most d_len bytes.
+                        If rv > d_len Then
+                            compressStream.Write(arr, 0, ic - (rv - d_len))
+                            Exit Do
+                        End If
                         compressStream.Write(arr, 0, ic)
                     Loop
                     ' GetBuffer returns the backing array, which can be longer than Length, so

@@ -490,8 +490,8 @@ Friend Module DiagnosticLogger
         Dim Index As Integer = LineBase + Column
         '   Initialize to a safe character to print
         Dim b As Byte = 0
-        ' Positions past the end print as a dot, because b stays 0.
-        If Index < Count Then
+        ' Positions outside the requested range print as a dot, because b stays 0.
+        If Index < Count And Index >= Start Then
           b = bz(LineBase + Column)
         End If
         '   Map control characters to dots in first 128 chars of ASCII

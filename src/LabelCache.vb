@@ -361,8 +361,9 @@ Friend Module LabelCache
                         End If
 
                         ' The Checksum field of the dataset block holds the object number of the
-                        ' dataset's head object.
-                        Dim headId As Long = CLng(currentBlock.Checksum)
+                        ' dataset's head object. Its bits are taken as they are, so a damaged value
+                        ' above the signed maximum reads as negative.
+                        Dim headId As Long = BitConverter.ToInt64(BitConverter.GetBytes(currentBlock.Checksum), 0)
                         If headId < 0L Then
                             DiagnosticLogger.LogMessage(StringTable.bea(2078650952), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                         Else

@@ -25,7 +25,7 @@ Return NativeLz4.Lz4Status.InputOverrun
 End If
 End If
 If ((copyMap And copyMask) <> 0) Then
-If (sourcePos >= (sourceEnd + 1)) Then
+If ((sourcePos + 1) >= sourceEnd) Then
 Return NativeLz4.Lz4Status.InputOverrun
 End If
 matchLength = ((source(sourcePos) >> 2) + 3)
@@ -55,7 +55,7 @@ Else
 destination(destPos) = source(sourcePos)
 sourcePos += 1
 destPos += 1
-If (sourcePos >= sourceEnd) Then
+If (sourcePos >= sourceEnd) AndAlso (destPos < destEnd) Then
 Return NativeLz4.Lz4Status.InputOverrun
 End If
 If (destPos >= destEnd) Then

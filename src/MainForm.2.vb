@@ -100,14 +100,13 @@ Partial Public NotInheritable Class MainForm
         For Each index As Integer In GetFileListView().SelectedIndices
             Dim item As ListViewItem = GetFileListView().Items(index)
             Dim entry As Catalog.ArchiveItem = DirectCast(item.Tag, Catalog.ArchiveItem)
-            ' Each selected entry flips on its own: Checked becomes Unchecked, and Unchecked or
-            ' Indeterminate becomes Checked. A mixed selection therefore does not end up uniform.
-            ' Any other state value throws.
+            ' Each selected entry takes the state asked for, Checked or Unchecked, whatever state
+            ' it had. Any other state value throws.
             Select Case entry.GetCheckState()
                 Case Catalog.CheckStateValue.Checked
-                    entry.SetCheckState(Catalog.CheckStateValue.Unchecked, True)
+                    entry.SetCheckState(If(check, Catalog.CheckStateValue.Checked, Catalog.CheckStateValue.Unchecked), True)
                 Case Catalog.CheckStateValue.Unchecked, Catalog.CheckStateValue.Indeterminate
-                    entry.SetCheckState(Catalog.CheckStateValue.Checked, True)
+                    entry.SetCheckState(If(check, Catalog.CheckStateValue.Checked, Catalog.CheckStateValue.Unchecked), True)
                 Case Else
                     Throw New Utilities.UnsupportedPlatformException()
             End Select
@@ -140,6 +139,7 @@ Partial Public NotInheritable Class MainForm
         dlg.Multiselect = False
         dlg.CheckFileExists = True
         If dlg.ShowDialog(Me) <> DialogResult.OK Then
+            dlg.Dispose()
             Return
         End If
 
@@ -225,6 +225,7 @@ Partial Public NotInheritable Class MainForm
                 MessageBox.Show(Me, String.Format(StringTable.GetString(2078637153), ex.Message), StringTable.GetString(2078621656), MessageBoxButtons.OK, MessageBoxIcon.Hand)
             End Try
         Finally
+            dlg.Dispose()
             ' unlock list view
             GetFileListView().EndUpdate()
 

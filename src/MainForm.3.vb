@@ -368,7 +368,8 @@ Partial Class MainForm
             With ArchiveWriter.CurrentJob
                 Dim bar As System.Windows.Forms.ProgressBar = TotalProgress
                 ' Double division keeps the fraction, for example 250 of 1000 bytes gives 0.25.
-                Dim fraction As Double = .ProgressBytes / .TotalBytes
+                ' A job with no bytes yet counts as 0.
+                Dim fraction As Double = If(.TotalBytes = 0, 0, .ProgressBytes / .TotalBytes)
                 Dim tip As System.Windows.Forms.ToolTip = ToolTip
                 ' Scales the fraction into the bar's range, for example Minimum 0, Maximum 100 and
                 ' 0.25 give 25. It is clamped below because ProgressBar.Value throws when set

@@ -386,14 +386,17 @@ Partial Public Class MainForm
                 Exit Sub
             End Try
             ' Header line first, then one recursive pass per row of the file list, in list order.
-            file.WriteLine(StringTable.bea(2078607891))
-            For listIdx As Integer = 0 To GetFileListView().Items.Count - 1
-                Dim dataset = DirectCast(GetFileListView().Items(listIdx).Tag, CacheEntry)
-                Dim datasetPath As String = dataset.GetDisplayName()
-                WriteNodeReport(file, datasetPath, dataset.Meta.Txg, dataset.GetPrimary(), String.Empty, forDatasetFile)
-            Next
-
-            file.Close()
+            ' The file is closed even when writing fails.
+            Try
+                file.WriteLine(StringTable.bea(2078607891))
+                For listIdx As Integer = 0 To GetFileListView().Items.Count - 1
+                    Dim dataset = DirectCast(GetFileListView().Items(listIdx).Tag, CacheEntry)
+                    Dim datasetPath As String = dataset.GetDisplayName()
+                    WriteNodeReport(file, datasetPath, dataset.Meta.Txg, dataset.GetPrimary(), String.Empty, forDatasetFile)
+                Next
+            Finally
+                file.Close()
+            End Try
         End If
     End Sub
 

@@ -119,6 +119,7 @@ Public NotInheritable Class NameValueListReader
 			Dim listFlags As UInteger = ReadUInt32BE(data, CInt(offset + 4UI))
 			offset += 8UI
 			Do
+				Dim pairStart As UInteger = offset
 				Dim encodedSize As UInteger = ReadUInt32BE(data, CInt(offset))
 				Dim decodedSize As UInteger = ReadUInt32BE(data, CInt(offset + 4UI))
 				If encodedSize = 0UI AndAlso decodedSize = 0UI Then
@@ -195,7 +196,10 @@ Public NotInheritable Class NameValueListReader
 						WriteLog(StringTable.bea(2078615783), name, StrDup(depth, StringTable.bea(2078617441)))
 					Case Else
 						WriteLog(StringTable.bea(2078615744), valueType, elementCount, offset)
-						Exit Do
+						' A pair of a type not read here is stepped over by its encoded size; a size
+						' that does not reach past the pair's header ends the list.
+						If pairStart + encodedSize < offset Then Exit Do
+						offset = pairStart + encodedSize
 				End Select
 			Loop
 		Catch ex As Exception
@@ -262,6 +266,8 @@ Public NotInheritable Class NameValueListReader
 							Next
 						End If
 					Next
+				Case Else
+					kind = Catalog.VdevKind.Simple
 			End Select
 
 			Dim width As Integer = entry.Children.Count

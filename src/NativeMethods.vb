@@ -32,10 +32,10 @@ Friend NotInheritable Class NativeMethods
 
     ''' <summary>
     ''' memset takes a byte count, and value is one byte repeated across dest, whatever the element
-    ''' type.
+    ''' type. The Booleans go as one byte each, and the filled array comes back to the caller.
     ''' </summary>
     <DllImport("msvcrt.dll", EntryPoint:="memset", CallingConvention:=CallingConvention.Cdecl)>
-    Friend Shared Function MemSetBools(dest As Boolean(), value As Integer, count As Integer) As IntPtr
+    Friend Shared Function MemSetBools(<[In], Out, MarshalAs(UnmanagedType.LPArray, ArraySubType:=UnmanagedType.U1)> dest As Boolean(), value As Integer, count As Integer) As IntPtr
     End Function
 
     <DllImport("msvcrt.dll", EntryPoint:="memset", CallingConvention:=CallingConvention.Cdecl)>

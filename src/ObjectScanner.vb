@@ -526,8 +526,9 @@ Partial Module ObjectScanner
                 End If
             End If
 
-            If PendingIds.Count = 0 Then Return
-            ' Deferred blocks are applied from their stored metadata before any block is read.
+            ' With no block to read and none deferred there is nothing to apply. Deferred blocks are
+            ' applied from their stored metadata before any block is read.
+            If PendingIds.Count = 0 AndAlso CurrentBatch.Count = 0 Then Return
             FlushBatch()
             CurrentBatch.Clear()
         Finally

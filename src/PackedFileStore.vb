@@ -392,7 +392,7 @@ Partial Friend NotInheritable Class PackedFileStore
                                          headerBytes)
             header.Checksum = Adler32(headerBytes, 0, headerBytes.Length - 4)
 
-            Dim indexBytes As Byte() = New Byte(System.Runtime.InteropServices.Marshal.SizeOf(index)) {}
+            Dim indexBytes As Byte() = New Byte(System.Runtime.InteropServices.Marshal.SizeOf(index) - 1) {}
             Utilities.WriteStructToBytes(index,
                                          indexBytes)
             index.Checksum = Adler32(indexBytes, 0, indexBytes.Length - 4)
@@ -403,6 +403,7 @@ Partial Friend NotInheritable Class PackedFileStore
                                   targetStream)
 
             sectionPosition = targetStream.Length
+            Utilities.WriteStruct(sectionHeader, targetStream)
 
             WriteLog("Making room for {0} ({1}) after header",
                      size,
@@ -515,7 +516,14 @@ Partial Friend NotInheritable Class PackedFileStore
                         Using compressedData As New System.IO.MemoryStream(rawBuffer, 2, CInt(chunkLengths(CInt(chunkIndex)) - 2), False)
                             Using unusedStream As New System.IO.MemoryStream
                                 Using inflater As New System.IO.Compression.DeflateStream(compressedData, System.IO.Compression.CompressionMode.Decompress)
-                                    inflater.Read(inflateBuffer, 0, inflateBuffer.Length)
+                                    ' A read may return part of the block, so reading goes on
+                                    ' until the buffer is full or the stream ends.
+                                    Dim inflated As Integer = 0
+                                    Do
+                                        Dim read As Integer = inflater.Read(inflateBuffer, inflated, inflateBuffer.Length - inflated)
+                                        If read = 0 Then Exit Do
+                                        inflated += read
+                                    Loop While inflated < inflateBuffer.Length
                                 End Using
                             End Using
                         End Using
@@ -585,7 +593,7 @@ Partial Friend NotInheritable Class PackedFileStore
                   20)
 
         For entry As Integer = 0 To chunkPositions.Count - 1
-            PutUInt32(CUInt(chunkPositions(entry)),
+            PutUInt32(CUInt(chunkPositions(entry)) Or 2147483648UI,
                       table,
                       24 + 4 * entry)
         Next
@@ -609,6 +617,7 @@ Partial Friend NotInheritable Class PackedFileStore
         targetStream.Write(table, 0, table.Length)
 
         sectionPosition = targetStream.Length
+        Utilities.WriteStruct(sectionHeader, targetStream)
 
         chunkPositions.Clear()
     End Sub
@@ -621,6 +630,9 @@ Partial Friend NotInheritable Class PackedFileStore
         End If
 
         Using compressed As New System.IO.MemoryStream
+            ' The ZLIB prefix that the reader skips.
+            compressed.WriteByte(&H78)
+            compressed.WriteByte(&H9C)
             Using deflater As New System.IO.Compression.DeflateStream(compressed,
                                                                       System.IO.Compression.CompressionMode.Compress,
                                                                       True)
@@ -644,6 +656,7 @@ Partial Friend NotInheritable Class PackedFileStore
                 mediaCount += 1
                 targetStream = CreateMedia(mediaCount)
                 sectionPosition = targetStream.Length
+                Utilities.WriteStruct(sectionHeader, targetStream)
             End If
         End If
     End Sub
@@ -780,7 +793,7 @@ Partial Friend NotInheritable Class PackedFileStore
             Return Nothing
         End If
 
-        Return New RangeIndex.SegmentRange(ranges.Bounds(found - 1), ranges.Bounds(found) - ranges.Bounds(found - 1) - 1)
+        Return New RangeIndex.SegmentRange(ranges.Bounds(found - 1), ranges.Bounds(found) - ranges.Bounds(found - 1))
     End Function
 
     Private Shared Function Adler32(data As Byte(), offset As Integer, count As Integer) As UInteger

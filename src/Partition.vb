@@ -426,7 +426,7 @@ Public NotInheritable Class Partition
         If Not String.IsNullOrEmpty(Me.gam) Then
             ls = Me.gam
         End If
-        Return String.Format("{0} of {1} on {2}: {3}, {4} bytes, starting at {5}",
+        Return String.Format("{0} of {2} on {5}: {1}, {3} bytes, starting at {4}",
                              Me.ShortKindName,
                              ls,
                              Formatter.FormatSize(Me.Length),

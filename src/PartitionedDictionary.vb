@@ -137,6 +137,7 @@ Partial Friend NotInheritable Class PartitionedDictionary(Of TKey, TValue)
     End Function
 
     Public Function Remove(ByVal item As Generic.KeyValuePair(Of TKey, TValue)) As Boolean Implements Generic.ICollection(Of Generic.KeyValuePair(Of TKey, TValue)).Remove
+        If Not Contains(item) Then Return False
         Return Remove(item.Key)
     End Function
 

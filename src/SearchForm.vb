@@ -119,10 +119,11 @@ Public NotInheritable Class SearchForm
 
             'Ok, the stuff has been collected and preprocessed, so now for the fun part...
             If AbortEx Then
-                ' Exit Try skips the search, and the Finally block still disposes the wait form.
+                ' Exit Sub skips the search and the OK result, so the dialog stays open with its
+                ' input. The Finally block still disposes the wait form.
                 WaitForm.Close()
                 MessageBox.Show(Me, StringTable.bea(2078632820), StringTable.bea(2078621656), MessageBoxButtons.OK, MessageBoxIcon.Error)
-                Exit Try
+                Exit Sub
             End If
 
             Select Case FileSearchPattern.Scope

@@ -21,7 +21,7 @@ Friend NotInheritable Class SparseImageReader
 
     Public Overrides Property DisplayName() As String
         Get
-            Return String.Format("Text file", Me.thePath)
+            Return String.Format("Text file ""{0}""", Me.thePath)
         End Get
         Set(value As String)
             MyBase.DisplayName = value
@@ -108,6 +108,7 @@ Friend NotInheritable Class SparseImageReader
     Friend Overrides Sub Mount()
     End Sub
     Friend Overrides Sub Unmount()
+        If vdevStream IsNot Nothing Then vdevStream.Close()
     End Sub
 
     Friend Overrides Function IsRangeZero(ByVal offset As Long, _
@@ -215,17 +216,23 @@ Friend NotInheritable Class SparseImageReader
                 bufferOffset = CInt(bufferOffset + readNow)
                 count -= readNow
             Loop
-            For i As Integer = 0 To pendingReads.Count - 1
-                Dim request As PendingRead = pendingReads(i)
-                If Not request.Completed Then
-                    vdevStream.Seek(request.FileOffset, SeekOrigin.Begin)
-                    vdevStream.Read(buffer, CInt(request.BufferOffset), CInt(request.Length))
-                    Interlocked.Increment(_numFileReads)
-                    Interlocked.Add(_numFileBytesRead, request.Length)
-                End If
-            Next
-            freeReads.AddRange(pendingReads)
-            pendingReads.Clear()
+            ' The requests go back to the free list even when a read throws, so the next call
+            ' starts with none pending.
+            Try
+                For i As Integer = 0 To pendingReads.Count - 1
+                    Dim request As PendingRead = pendingReads(i)
+                    If Not request.Completed Then
+                        vdevStream.Seek(request.FileOffset, SeekOrigin.Begin)
+                        ' A short read (the data file ends early) fails the call.
+                        If vdevStream.Read(buffer, CInt(request.BufferOffset), CInt(request.Length)) <> request.Length Then Return False
+                        Interlocked.Increment(_numFileReads)
+                        Interlocked.Add(_numFileBytesRead, request.Length)
+                    End If
+                Next
+            Finally
+                freeReads.AddRange(pendingReads)
+                pendingReads.Clear()
+            End Try
         End SyncLock
         ' This counts the requested bytes, including zero-filled pages. Out-of-range calls return
         ' earlier and are not counted here.

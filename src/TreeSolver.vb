@@ -223,7 +223,7 @@ Friend Module TreeSolver
         UB.Offset = posn
         UB.length = this_object.bytes_per_child
         UB.status = p._states(K)
-        If p._blocks(K).IsHole() Then
+        If p._blocks(K) Is Nothing OrElse p._blocks(K).IsHole() Then
           UB.pointer = Nothing
           UB.status = Catalog.BlockStatus.Good
         Else

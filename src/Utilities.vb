@@ -221,8 +221,6 @@ Module Utilities
     str = str.ToUpperInvariant
     If Left(str, 2) = "0X" Then
       Return CLng("&H" & str.Substring(2))
-    ElseIf Left(str, 1) = "0" Then
-      Return CLng("&H" & str.Substring(1))
     ElseIf Right(str, 1) = "H" Then
       Return CLng("&H" & str.Substring(0, str.Length - 1))
     Else
@@ -233,8 +231,6 @@ Module Utilities
     str = str.ToUpperInvariant
     If Left(str, 2) = "0X" Then
       Return CULng("&H" & str.Substring(2))
-    ElseIf Left(str, 1) = "0" Then
-      Return CULng("&H" & str.Substring(1))
     ElseIf Right(str, 1) = "H" Then
       Return CULng("&H" & str.Substring(0, str.Length - 1))
     Else
@@ -340,6 +336,7 @@ Exit_Function:
   Friend Function IsZeroPinned(ByVal gchndl As GCHandle, ByVal offset As Long, ByVal cnt As Integer) As Boolean
     If cnt = 0 Then Return True
     Dim i1 As IntPtr = New IntPtr(gchndl.AddrOfPinnedObject.ToInt64 + offset)
+    If Marshal.ReadByte(i1) <> 0 Then Return False
     Dim i As Integer = NativeMethods.Compare(i1, New IntPtr(i1.ToInt64 + 1), New IntPtr(cnt - 1))
     Return (i = 0)
   End Function
@@ -347,6 +344,7 @@ Exit_Function:
   Friend Function IsZeroRegion(ByVal buf As Byte(), ByVal offset As Long, ByVal cnt As Integer) As Boolean
     Trace.Assert(offset + cnt <= buf.Length)
     If cnt = 0 Then Return True
+    If buf(CInt(offset)) <> 0 Then Return False
     If cnt = 1 Then Return True
 
     Dim gchndl As GCHandle = GCHandle.Alloc(buf, GCHandleType.Pinned)
@@ -447,7 +445,7 @@ Exit_Function:
 
 
   Friend Function IsPowerOfTwo(ByVal value As Long) As Boolean
-    Return (value And (value - 1)) = 0
+    Return value > 0 AndAlso (value And (value - 1)) = 0
   End Function
 
 
@@ -517,7 +515,7 @@ Exit_Function:
           End Select
         Next i
         ret = NameBuilder.ToString.Trim
-        Do While ret.EndsWith(" ", StringComparison.Ordinal)
+        Do While ret.EndsWith(" ", StringComparison.Ordinal) OrElse ret.EndsWith(".", StringComparison.Ordinal)
           ret = Left(ret, ret.Length - 1).Trim
         Loop
         Return ret
@@ -531,7 +529,7 @@ Exit_Function:
     Dim i As Integer
     For i = 0 To s.Length - 1
       Dim bisDigit As Boolean
-      Dim b As Byte = AscW(s(i))
+      Dim b As Integer = AscW(s(i))
       If b < AscW("0"c) Then
         bisDigit = False
       ElseIf b > AscW("9"c) Then
@@ -594,7 +592,7 @@ Exit_Function:
   End Function
 
   Private Sub InitCpuCounter()
-    Dim categoryName As String = "Processor"
+    Dim categoryName As String = "Process"
     Dim counterName As String = "% Processor Time"
     Dim instanceName As String = Process.GetCurrentProcess.ProcessName
     Try

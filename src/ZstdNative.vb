@@ -124,8 +124,8 @@ Friend NotInheritable Class ZstdNative
     ' Bytes 0-3 are the big-endian compressed length. Example: 00 00 01 00 gives 256.
     complen = CInt(input(ipos)) << 24 Or CInt(input(ipos + 1)) << 16 Or CInt(input(ipos + 2)) << 8 Or input(ipos + 3)
     ' The payload must fit after the header. Example: ipos 0 and complen 256 need at least 264
-    ' bytes.
-    If (complen + 8 + ipos) > input.Length Then Return -1
+    ' bytes. A first byte of 80 or more gives a negative length, which no payload fits.
+    If complen < 0 OrElse (CLng(complen) + 8 + ipos) > input.Length Then Return -1
     ' The mask keeps the low 24 bits, so byte 4 plays no part. Example: 7F 00 28 A6 gives 10406.
     complen_24 = (CUInt(input(ipos + 4)) << 24 Or CUInt(input(ipos + 5)) << 16 Or CUInt(input(ipos + 6)) << 8 Or input(ipos + 7)) And &HFFFFFFUI
     ' Together with the next check, only 10000 to 10406 inclusive is accepted.

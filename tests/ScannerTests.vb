@@ -195,6 +195,15 @@ Public Class ScannerTests
         Assert.Equal({"n.txt"}, Files(nested))
         Assert.Equal(7L, FileSize(nested, 0))
         Assert.Same(dataset, nested.Owner)
+
+        ' A newer object set that shares these object blocks (as a file system shares them with
+        ' its snapshot) takes them from what the first scan stored, without reading them.
+        Catalog.Archives.Clear()
+        Catalog.DatasetLabels.Clear()
+        Dim newer As Catalog.Container = ObjectSetRoot(CompObjectSet)
+        newer.Txg += 1UL
+        Dim again As Catalog.CatalogNode = Assert.Single(ScanOnlyDataset(newer).Secondary.Children)
+        Assert.Equal({"n.txt"}, Files(Assert.Single(again.Children)))
     End Sub
 
 #End Region

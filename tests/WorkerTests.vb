@@ -13,6 +13,12 @@ Public Class WorkerTests
     Public Sub New()
         Directory.CreateDirectory(folder)
         Catalog.Devices.Clear()
+        ' What earlier tests learned of the same image's blocks is forgotten, so the scan knows only
+        ' what it reads itself.
+        For Each name As String In {"Statuses", "Indirect", "Leaves", "AttributeSets", "Metadata"}
+            Dim known As Object = GetType(BlockMetadataStore).GetField(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing)
+            known.GetType().GetMethod("Clear").Invoke(known, Nothing)
+        Next
     End Sub
 
     ''' <summary>
