@@ -779,12 +779,14 @@ Partial Friend NotInheritable Class PackedFileStore
             Return Nothing
         End If
 
+        ' The bounds are each range's first and last byte, so a range holds last - first + 1 bytes,
+        ' whether the offset is one of its bounds or lies between them.
         Dim found As Integer = ranges.Bounds.BinarySearch(offset)
         If found >= 0 Then
             If found Mod 2 = 0 Then
-                Return New RangeIndex.SegmentRange(ranges.Bounds(found), ranges.Bounds(found + 1) - ranges.Bounds(found))
+                Return New RangeIndex.SegmentRange(ranges.Bounds(found), ranges.Bounds(found + 1) - ranges.Bounds(found) + 1)
             Else
-                Return New RangeIndex.SegmentRange(ranges.Bounds(found - 1), ranges.Bounds(found) - ranges.Bounds(found - 1))
+                Return New RangeIndex.SegmentRange(ranges.Bounds(found - 1), ranges.Bounds(found) - ranges.Bounds(found - 1) + 1)
             End If
         End If
 
@@ -793,7 +795,7 @@ Partial Friend NotInheritable Class PackedFileStore
             Return Nothing
         End If
 
-        Return New RangeIndex.SegmentRange(ranges.Bounds(found - 1), ranges.Bounds(found) - ranges.Bounds(found - 1))
+        Return New RangeIndex.SegmentRange(ranges.Bounds(found - 1), ranges.Bounds(found) - ranges.Bounds(found - 1) + 1)
     End Function
 
     Private Shared Function Adler32(data As Byte(), offset As Integer, count As Integer) As UInteger

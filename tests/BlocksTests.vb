@@ -209,9 +209,35 @@ Public Class BlocksTests
     End Sub
 
     ''' <summary>
+    ''' A gzip block asked for fewer bytes than it holds gives exactly those (its stream is read 4097
+    ''' bytes at a time), and an lzjb block whose last literal fills the output with its last byte
+    ''' decodes as whole.
+    ''' </summary>
+    <Fact>
+    Public Sub DecodingStopsExactlyAtTheSizeAskedFor()
+        Dim plain As Byte() = Seq(3000, 8192)
+        Dim dest(8191) As Byte
+        Dim zlib As New MemoryStream()
+        zlib.WriteByte(&H78)
+        zlib.WriteByte(&H9C)
+        Using deflate As New DeflateStream(zlib, CompressionMode.Compress, True)
+            deflate.Write(plain, 0, plain.Length)
+        End Using
+        Assert.Equal(5000L, Decompressor.Decompress(Catalog.CompressionType.ZIO_COMPRESS_GZIP_6, zlib.ToArray(), dest, 5000))
+        Assert.Equal(plain.Take(5000), dest.Take(5000))
+
+        ' A control byte of eight literal flags, then the eight literals.
+        Dim lzjb As Byte() = {0, 65, 66, 67, 68, 69, 70, 71, 72}
+        Dim lzDest(7) As Byte
+        Assert.Equal(NativeLz4.Lz4Status.Ok, LzDecompressor.Decompress(lzjb, 0, lzDest, lzjb.Length, lzDest.Length))
+        Assert.Equal(lzjb.Skip(1), lzDest)
+    End Sub
+
+    ''' <summary>
     ''' What each decoder reports for a block it cannot decode: LZ4 no bytes, zstd -1 for a header
-    ''' it refuses and the library's (negative) error code for a broken frame, gzip 0 with dest
-    ''' cleared for a stream without a zlib header, and an unknown method 0 with dest cleared.
+    ''' it refuses (an unknown library version, a length of 2 GiB or more) and the library's
+    ''' (negative) error code for a broken frame, gzip 0 with dest cleared for a stream without a
+    ''' zlib header, and an unknown method 0 with dest cleared.
     ''' </summary>
     <Fact>
     Public Sub CorruptBlocksAreReportedAsEachDecoderSays()
@@ -228,6 +254,9 @@ Public Class BlocksTests
         Dim zstd As Byte() = ZstdBlock(plain)
         zstd(6) = 0
         zstd(7) = 0
+        Assert.Equal(-1L, Decompressor.Decompress(Catalog.CompressionType.ZIO_COMPRESS_ZSTD, zstd, dest, 8192))
+        zstd = ZstdBlock(plain)
+        zstd(0) = &H80
         Assert.Equal(-1L, Decompressor.Decompress(Catalog.CompressionType.ZIO_COMPRESS_ZSTD, zstd, dest, 8192))
         zstd = ZstdBlock(plain)
         zstd(8) = 255

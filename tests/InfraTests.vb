@@ -99,6 +99,14 @@ Public Class InfraTests
 
         BufferPool.ReturnBuffer(buffer)
         Assert.Throws(Of ArgumentException)(Sub() BufferPool.ReturnBuffer(buffer))
+
+        ' The report puts each figure in its place: the request count first, the share of requests
+        ' served from the pool as the hit rate, and the pool's cap as the largest heap.
+        Dim field As Func(Of String, Long) = Function(name) CLng(GetType(BufferPool).GetField(name, BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing))
+        Dim report As String = BufferPool.BuildStatsReport()
+        Assert.Matches("^For \d+[KMB]? allocation requests, ", report)
+        Assert.Contains(String.Format("hit rate = {0:P1},", 1 - field("alloc_misses") / field("alloc_gets")), report)
+        Assert.EndsWith("Max heap = " & Formatter.FormatSize(field("max_buffer_bytes")), report)
     End Sub
 
     ''' <summary>
@@ -176,6 +184,51 @@ Public Class InfraTests
         Assert.Equal(1, slots.Count())
         Assert.Same(kept, slots.Rent(5))
         Assert.Equal(0, slots.Count())
+    End Sub
+
+    ''' <summary>
+    ''' A range is zero only when its first byte is too: one non-zero byte, or a run of one non-zero
+    ''' value, is not, whether the buffer is passed as it is or already pinned.
+    ''' </summary>
+    <Fact>
+    Public Sub ZeroChecksLookAtTheFirstByte()
+        Dim data() As Byte = {0, 7, 7, 7, 0, 0}
+        Assert.False(Utilities.IsZeroRegion(data, 1, 1))
+        Assert.False(Utilities.IsZeroRegion(data, 1, 3))
+        Assert.True(Utilities.IsZeroRegion(data, 4, 2))
+        Dim pinned As Runtime.InteropServices.GCHandle = Runtime.InteropServices.GCHandle.Alloc(data, Runtime.InteropServices.GCHandleType.Pinned)
+        Try
+            Assert.False(Utilities.IsZeroPinned(pinned, 1, 1))
+            Assert.False(Utilities.IsZeroPinned(pinned, 1, 3))
+            Assert.True(Utilities.IsZeroPinned(pinned, 4, 2))
+        Finally
+            pinned.Free()
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Numbers from text: hexadecimal only with 0x or a trailing h, so zero and a leading zero read
+    ''' as decimal; the digits of a text are picked out past any other character.
+    ''' </summary>
+    <Fact>
+    Public Sub NumbersAreReadFromText()
+        Assert.Equal({0L, 10, 31, 255}, {Utilities.ParseInt64("0"), Utilities.ParseInt64("010"), Utilities.ParseInt64("0x1f"), Utilities.ParseInt64("0FFh")})
+        Assert.Equal(New ULong() {0, 10, 31, 255}, {Utilities.ParseUInt64("0"), Utilities.ParseUInt64("010"), Utilities.ParseUInt64("0x1f"), Utilities.ParseUInt64("0FFh")})
+        Assert.Equal(12L, Utilities.ParseDigitsOrDefault("1" & ChrW(&H20AC) & "2", -1))
+        Assert.Equal(-1L, Utilities.ParseDigitsOrDefault("none", -1))
+    End Sub
+
+    ''' <summary>
+    ''' The Windows fill of a Boolean array (memset, which Mono maps to libc here) sets and clears the
+    ''' caller's own array: one byte sets the first element only.
+    ''' </summary>
+    <Fact>
+    Public Sub BooleanFillReachesTheCallersArray()
+        Dim flags(3) As Boolean
+        NativeMethods.MemSetBools(flags, 1, 1)
+        Assert.Equal({True, False, False, False}, flags)
+        NativeMethods.MemSetBools(flags, 0, 1)
+        Assert.Equal({False, False, False, False}, flags)
     End Sub
 
     ''' <summary>

@@ -237,6 +237,15 @@ Public Class StorageTests
             FillPattern.cbd = New Byte() {7}
             Assert.False(image.ReadSectors(16380, buffer, 8, 0, 0))
             Assert.Equal(7, buffer(7))
+
+            ' A read error fails its own call only: the next read, of a hole, gives zeros.
+            Dim dataStream As FieldInfo = GetType(SparseImageReader).GetField("vdevStream", BindingFlags.NonPublic Or BindingFlags.Instance)
+            Dim data As Object = dataStream.GetValue(image)
+            dataStream.SetValue(image, New FailingStream())
+            Assert.Throws(Of IOException)(Function() image.ReadSectors(0, buffer, 200, 0, 0))
+            dataStream.SetValue(image, data)
+            Assert.True(image.ReadSectors(4096, buffer, 200, 0, 0))
+            Assert.Equal(New Byte(199) {}, buffer)
         Finally
             For Each image As DiskImage In opened
                 image.Unmount()
@@ -244,6 +253,17 @@ Public Class StorageTests
             IO.File.Delete(dataFile)
         End Try
     End Sub
+
+    ''' <summary>
+    ''' A data file whose every read fails, as a disk with a bad sector does.
+    ''' </summary>
+    Private NotInheritable Class FailingStream
+        Inherits MemoryStream
+
+        Public Overrides Function Read(buffer As Byte(), offset As Integer, count As Integer) As Integer
+            Throw New IOException("read error")
+        End Function
+    End Class
 
     ''' <summary>
     ''' Reads queued by WorkerPool.QueueWork are done by the disk's gcj through RetryingReader,
@@ -320,10 +340,28 @@ Public Class StorageTests
     End Function
 
     ''' <summary>
+    ''' FillPattern.cbo takes a .vdev as PackedFileStore, but OpenSource finds the segment files
+    ''' through the hidden Utilities.HostQueryLabel and then stops ("The VDEV block size is
+    ''' invalid."), so the segments are attached and the buffers sized as OpenSource does.
+    ''' </summary>
+    Private Function AttachSegments(blockSize As Integer, ParamArray segments As String()) As PackedFileStore
+        Dim store As New PackedFileStore()
+        Dim t As Type = GetType(PackedFileStore)
+        Dim bf As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
+        For number As Integer = 0 To segments.Length - 1
+            t.GetMethod("AttachFile", bf).Invoke(store, New Object() {segments(number), number})
+        Next
+        Dim lengths = DirectCast(t.GetField("chunkLengths", bf).GetValue(store), List(Of Long))
+        t.GetField("rawBuffer", bf).SetValue(store, New Byte(CInt(lengths.Max()) - 1) {})
+        t.GetField("inflateBuffer", bf).SetValue(store, New Byte(blockSize - 1) {})
+        t.GetField("openMode", bf).SetValue(store, DiskImage.EntryType.Source)
+        opened.Add(store)
+        Return store
+    End Function
+
+    ''' <summary>
     ''' 32 KiB chunks: a plain and a deflated one in the first segment, a short last one in the
-    ''' second. FillPattern.cbo takes a .vdev as PackedFileStore, but OpenSource finds the segment
-    ''' files through the hidden Utilities.HostQueryLabel and then stops ("The VDEV block size is
-    ''' invalid."), so the test attaches the segments and sizes the buffers as OpenSource does.
+    ''' second.
     ''' </summary>
     <Fact>
     Public Sub PackedImageReadsChunksAcrossSegments()
@@ -353,17 +391,10 @@ Public Class StorageTests
         Dim c2(blockSize + 3) As Byte
         Array.Copy(plain, 2 * blockSize, c2, 0, total - 2 * blockSize)
 
-        Dim store As New PackedFileStore()
-        Dim t As Type = GetType(PackedFileStore)
-        Dim bf As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
-        t.GetMethod("AttachFile", bf).Invoke(store, New Object() {WriteSegment("packed.vdev", 1, index, {c0, c1}, 1), 0})
-        t.GetMethod("AttachFile", bf).Invoke(store, New Object() {WriteSegment("packed.vde2", 2, Nothing, {c2}, -1), 1})
-        Dim lengths = DirectCast(t.GetField("chunkLengths", bf).GetValue(store), List(Of Long))
-        t.GetField("rawBuffer", bf).SetValue(store, New Byte(CInt(lengths.Max()) - 1) {})
-        t.GetField("inflateBuffer", bf).SetValue(store, New Byte(blockSize - 1) {})
-        t.GetField("openMode", bf).SetValue(store, DiskImage.EntryType.Source)
-        opened.Add(store)
+        Dim store As PackedFileStore = AttachSegments(blockSize, WriteSegment("packed.vdev", 1, index, {c0, c1}, 1), WriteSegment("packed.vde2", 2, Nothing, {c2}, -1))
 
+        ' Each chunk runs to the next one, or to the end of its section.
+        Assert.Equal(New Long() {c0.Length, c1.Length, c2.Length}, DirectCast(GetType(PackedFileStore).GetField("chunkLengths", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(store), List(Of Long)).ToArray())
         Assert.Equal(CLng(total \ 512 + 1) * 512, store.UncompressedSize)
         Dim buf(total - 1) As Byte
         Assert.True(store.ReadSectors(0, buf, total, 0, 0))
@@ -372,5 +403,38 @@ Public Class StorageTests
         Assert.True(store.ReadSectors(2 * blockSize - 50, b2, 100, 0, 0))
         Assert.Equal(plain.Skip(2 * blockSize - 50).Take(100).ToArray(), b2)
         Assert.False(store.ReadSectors(store.UncompressedSize - 1, b2, 2, 0, 0))
+    End Sub
+
+    ''' <summary>
+    ''' A packed image written as a destination (one 32 KiB block, deflated) reads back as it was
+    ''' written, and its index section carries the Adler-32 of its own 90 bytes. The segment's
+    ''' folder comes from the hidden Utilities.HostQueryLabel, so the writer puts it at the top of
+    ''' the file system, under the name's stem and the suffix hd01; the test removes it.
+    ''' </summary>
+    <Fact>
+    Public Sub PackedImageWrittenAsDestinationReadsBack()
+        Dim stem As String = Path.GetFileName(folder)
+        Dim segment As String = Path.DirectorySeparatorChar & stem & "hd01"
+        Dim plain(32767) As Byte
+        For i As Integer = 0 To plain.Length - 1
+            plain(i) = CByte((i Mod 7) + i \ 4096)
+        Next
+        Try
+            Dim written As New PackedFileStore()
+            written.Open(Path.Combine(folder, stem & ".vdev"), DiskImage.EntryType.Destination, Nothing, plain.Length, Nothing)
+            Assert.True(written.WriteSectors(0, plain, plain.Length, 0, 0))
+            written.Unmount()
+
+            ' The index section follows the 13-byte file header and its 76-byte section header.
+            Dim bytes As Byte() = IO.File.ReadAllBytes(segment)
+            Dim adler32 As MethodInfo = GetType(PackedFileStore).GetMethod("Adler32", BindingFlags.NonPublic Or BindingFlags.Static)
+            Assert.Equal(adler32.Invoke(Nothing, New Object() {bytes, 13 + 76, 90}), BitConverter.ToUInt32(bytes, 13 + 76 + 90))
+
+            Dim buffer(plain.Length - 1) As Byte
+            Assert.True(AttachSegments(plain.Length, segment).ReadSectors(0, buffer, buffer.Length, 0, 0))
+            Assert.Equal(plain, buffer)
+        Finally
+            IO.File.Delete(segment)
+        End Try
     End Sub
 End Class
