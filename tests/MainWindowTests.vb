@@ -109,6 +109,10 @@ Public Class MainWindowTests
         Assert.Equal(CInt(Catalog.CheckStateValue.Checked), _window.FolderTree.Nodes(0).Nodes(0).StateImageIndex)
         Assert.Equal(150, _entry.GetSize())
         Assert.Equal(checkedText, _window.SecondaryLabel.Text)
+
+        ' Check on an entry that is checked already leaves it checked.
+        _window.miProperties.PerformClick()
+        Assert.Equal(Catalog.CheckStateValue.Checked, _entry.GetCheckState())
     End Sub
 
     ''' <summary>

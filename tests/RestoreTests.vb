@@ -135,6 +135,58 @@ Public Class RestoreTests
     End Sub
 
     ''' <summary>
+    ''' Under Overwrite, a folder that lists two files whose names differ only in case (one name
+    ''' where names ignore case) has both written, and the restore goes on past them.
+    ''' </summary>
+    <Fact>
+    Public Sub OverwriteTakesTwoFilesOfOneName()
+        Dim folders As New List(Of Catalog.CatalogNode) From {pool.Dataset.Secondary}
+        For index As Integer = 0 To Integer.MaxValue
+            If index = folders.Count Then Exit For
+            folders.AddRange(folders(index).Children)
+        Next
+        Dim docs As Catalog.CatalogNode = folders.Single(Function(f) Enumerable.Range(0, f.RecordIds.Count).Any(Function(i) f.fnk(i) = "readme.txt"))
+        docs.RecordIds.Add(docs.RecordIds(0))
+        docs.NameIds.Add(NameTable.Intern("README.TXT"))
+        docs.OverrideDefaultStateAt(docs.RecordIds.Count - 1, True, True)
+        Try
+            Run(New ArchiveWriter.ExtractJob With {.ExistingAction = FormTwoType.ConflictPolicy.Overwrite})
+        Finally
+            docs.RecordIds.RemoveAt(docs.RecordIds.Count - 1)
+            docs.NameIds.RemoveAt(docs.NameIds.Count - 1)
+            pool.Dataset.Secondary.SetCheckState(Catalog.CheckStateValue.Checked, True)
+        End Try
+
+        Assert.Equal(IO.File.ReadAllText(Restored("readme.txt")), IO.File.ReadAllText(Restored("README.TXT")))
+        Assert.Equal(DataBin(), IO.File.ReadAllBytes(Restored("data.bin")))
+    End Sub
+
+    ''' <summary>
+    ''' A file that cannot be written (data.bin on /dev/full, as on a full disk) is reported in the
+    ''' program's log as failed, by the batch writer and by the direct writer that a verifying Skip
+    ''' uses; the batch writer does not count its bytes as restored.
+    ''' </summary>
+    <Theory>
+    <InlineData(CInt(FormTwoType.ConflictPolicy.Overwrite))>
+    <InlineData(CInt(FormTwoType.ConflictPolicy.Skip))>
+    Public Sub AFileThatCannotBeWrittenIsReportedAsFailed(policy As Integer)
+        Run(New ArchiveWriter.ExtractJob With {.ExistingAction = FormTwoType.ConflictPolicy.Overwrite})
+        Dim data As String = Restored("data.bin")
+        IO.File.Delete(data)
+        Process.Start("ln", "-s /dev/full """ & data & """").WaitForExit()
+        Dim trace As System.Text.StringBuilder = CType(GetType(DiagnosticLogger).GetField("TraceBuffer", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), System.Text.StringBuilder)
+        Dim before As Integer = trace.Length
+        Try
+            Dim job As ArchiveWriter.ExtractJob = Run(New ArchiveWriter.ExtractJob With {.ExistingAction = CType(policy, FormTwoType.ConflictPolicy), .VerifyMode = FormTwoType.VerifyLevel.All, .FailedAction = FormTwoType.ConflictPolicy.Overwrite})
+
+            Assert.Contains(StringTable.bea(2078606872), trace.ToString(before, trace.Length - before))
+            If policy = FormTwoType.ConflictPolicy.Overwrite Then Assert.True(job.ProgressBytes < job.TotalBytes)
+        Finally
+            IO.File.Delete(data)
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' A block that fails its checksum is written as padding of its length: zeros, or the damaged
     ''' pattern, by the batch writer and by the direct writer that verified restores use.
     ''' </summary>
@@ -236,9 +288,15 @@ Public Class RestoreTests
             Dim job As New ArchiveWriter.ExtractJob With {.TotalBytes = 4000, .ProgressBytes = 1000, .Label = "restoring", .ExistingAction = FormTwoType.ConflictPolicy.Skip, .Output = FormTwoType.MergeMode.MergeObjectSets, .Options = New ProgressHelper.ProgressTracker("restore", Catalog.fbi)}
             ArchiveWriter.CurrentJob = job
             window.UpdateTimer.Start()
+            Dim bar As ProgressBar = window.TotalProgress
+
+            ' Before the job knows its total, the bar stands at its start.
+            job.TotalBytes = 0
+            tick.Invoke(window, New Object() {Nothing, EventArgs.Empty})
+            Assert.Equal(bar.Minimum, bar.Value)
+            job.TotalBytes = 4000
 
             tick.Invoke(window, New Object() {Nothing, EventArgs.Empty})
-            Dim bar As ProgressBar = window.TotalProgress
             Assert.Equal(bar.Minimum + (bar.Maximum - bar.Minimum) \ 4, bar.Value)
             Assert.Equal("restoring", window.StatusText.Text)
             Dim summary As String = window.SummaryLabel.Text

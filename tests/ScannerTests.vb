@@ -258,11 +258,13 @@ Public Class ScannerTests
 
     ''' <summary>
     ''' A member disk: its label (at 16 KiB, after a 4-byte header) names the disk's guid and the
-    ''' top-level device it belongs to, with that device's members by guid.
+    ''' top-level device it belongs to, with that device's members by guid. An array of numbers
+    ''' that the reader passes over comes first.
     ''' </summary>
     Private Sub AddMemberDisk(guid As ULong, tree As Byte())
         Dim data(262143) As Byte
-        Dim label As Byte() = New Byte() {1, 1, 0, 0}.Concat(NvList(Number(GuidKey, guid), Lists("tree", tree))).ToArray()
+        Dim unread As Byte() = Pair("holes", NameValueListReader.DataType.DATA_TYPE_UINT64_ARRAY, 2, New Byte(15) {})
+        Dim label As Byte() = New Byte() {1, 1, 0, 0}.Concat(NvList(unread, Number(GuidKey, guid), Lists("tree", tree))).ToArray()
         label.CopyTo(data, 16384)
         Dim image As String = Path.Combine(folder, "disk" & Catalog.fbi.Count & ".img")
         IO.File.WriteAllBytes(image, data)
@@ -432,6 +434,22 @@ Public Class ScannerTests
         Assert.Equal({True, False, True, False, False, False, False, False, False}, extents.Select(Function(b) b.Pointer IsNot Nothing).ToArray())
         Assert.Equal({Catalog.BlockStatus.Good, Catalog.BlockStatus.Good, Catalog.BlockStatus.Bad, Catalog.BlockStatus.Good, Catalog.BlockStatus.Good,
                       Catalog.BlockStatus.Good, Catalog.BlockStatus.Good, Catalog.BlockStatus.Good, Catalog.BlockStatus.Bad}, extents.Select(Function(b) b.Status).ToArray())
+    End Sub
+
+    ''' <summary>
+    ''' An empty entry among a leaf level's pointers stands for a hole, as it does on the levels
+    ''' above.
+    ''' </summary>
+    <Fact>
+    Public Sub EmptyLeafPointerIsAHole()
+        Dim file As Catalog.Container = Catalog.Container.Parse(ObjectBytes(Catalog.ObjectType.DMU_OT_PLAIN_FILE_CONTENTS, 1, 10, 1, 1, {Hole, Hole}), 0, Catalog.Container.ReadMode.Normal, False)
+        file.block_pointers(1) = Nothing
+
+        Dim extents As List(Of BlockRecord) = Solve(file, False)
+
+        Assert.Equal({0L, 512}, extents.Select(Function(b) b.Offset).ToArray())
+        Assert.All(extents, Sub(b) Assert.Null(b.Pointer))
+        Assert.All(extents, Sub(b) Assert.Equal(Catalog.BlockStatus.Good, b.Status))
     End Sub
 
     ''' <summary>
