@@ -613,7 +613,12 @@ Friend Module ArchiveWriter
           DiagnosticLogger.LogMessage(StringTable.bea(2078606872), pending.DestinationPath, ex.Message)
         Finally
           If _OutputStream IsNot Nothing Then
-            _OutputStream.Close()
+            ' Closing writes out what is still buffered, so it can fail like a write.
+            Try
+              _OutputStream.Close()
+            Catch ex As Exception
+              DiagnosticLogger.LogMessage(StringTable.bea(2078606872), pending.DestinationPath, ex.Message)
+            End Try
           End If
         End Try
       Next
@@ -778,7 +783,12 @@ Friend Module ArchiveWriter
       DiagnosticLogger.LogMessage(StringTable.bea(2078606872), targetPath, ex.Message)
     Finally
       If _OutputStream IsNot Nothing Then
-        _OutputStream.Close()
+        ' Closing writes out what is still buffered, so it can fail like a write.
+        Try
+          _OutputStream.Close()
+        Catch ex As Exception
+          DiagnosticLogger.LogMessage(StringTable.bea(2078606872), targetPath, ex.Message)
+        End Try
       End If
     End Try
   End Sub

@@ -140,12 +140,10 @@ Public Class RestoreTests
     ''' </summary>
     <Fact>
     Public Sub OverwriteTakesTwoFilesOfOneName()
-        Dim folders As New List(Of Catalog.CatalogNode) From {pool.Dataset.Secondary}
-        For index As Integer = 0 To Integer.MaxValue
-            If index = folders.Count Then Exit For
-            folders.AddRange(folders(index).Children)
-        Next
-        Dim docs As Catalog.CatalogNode = folders.Single(Function(f) Enumerable.Range(0, f.RecordIds.Count).Any(Function(i) f.fnk(i) = "readme.txt"))
+        Dim docs As Catalog.CatalogNode = pool.Dataset.Secondary
+        Do Until Enumerable.Range(0, docs.RecordIds.Count).Any(Function(i) docs.fnk(i) = "readme.txt")
+            docs = docs.Children.Single()
+        Loop
         docs.RecordIds.Add(docs.RecordIds(0))
         docs.NameIds.Add(NameTable.Intern("README.TXT"))
         docs.OverrideDefaultStateAt(docs.RecordIds.Count - 1, True, True)
@@ -162,26 +160,34 @@ Public Class RestoreTests
     End Sub
 
     ''' <summary>
-    ''' A file that cannot be written (data.bin on /dev/full, as on a full disk) is reported in the
-    ''' program's log as failed, by the batch writer and by the direct writer that a verifying Skip
-    ''' uses; the batch writer does not count its bytes as restored.
+    ''' Files that cannot be written (on /dev/full, as on a full disk) are reported in the program's
+    ''' log as failed, by the batch writer and by the direct writer that a verifying Skip uses, both
+    ''' a large one (data.bin, whose write fails) and a small one (readme.txt, whose bytes wait in
+    ''' the file's buffer until it is closed), and the restore goes on past them; the batch writer
+    ''' does not count data.bin's bytes as restored.
     ''' </summary>
     <Theory>
     <InlineData(CInt(FormTwoType.ConflictPolicy.Overwrite))>
     <InlineData(CInt(FormTwoType.ConflictPolicy.Skip))>
     Public Sub AFileThatCannotBeWrittenIsReportedAsFailed(policy As Integer)
         Run(New ArchiveWriter.ExtractJob With {.ExistingAction = FormTwoType.ConflictPolicy.Overwrite})
+        Dim readme As String = Restored("readme.txt")
         Dim data As String = Restored("data.bin")
-        IO.File.Delete(data)
-        Process.Start("ln", "-s /dev/full """ & data & """").WaitForExit()
+        For Each file As String In {readme, data}
+            IO.File.Delete(file)
+            Process.Start("ln", "-s /dev/full """ & file & """").WaitForExit()
+        Next
         Dim trace As System.Text.StringBuilder = CType(GetType(DiagnosticLogger).GetField("TraceBuffer", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), System.Text.StringBuilder)
         Dim before As Integer = trace.Length
         Try
             Dim job As ArchiveWriter.ExtractJob = Run(New ArchiveWriter.ExtractJob With {.ExistingAction = CType(policy, FormTwoType.ConflictPolicy), .VerifyMode = FormTwoType.VerifyLevel.All, .FailedAction = FormTwoType.ConflictPolicy.Overwrite})
 
-            Assert.Contains(StringTable.bea(2078606872), trace.ToString(before, trace.Length - before))
+            Dim failed As String = StringTable.bea(2078606872)
+            Dim logged As String = trace.ToString(before, trace.Length - before)
+            Assert.Equal(2, (logged.Length - logged.Replace(failed, String.Empty).Length) \ failed.Length)
             If policy = FormTwoType.ConflictPolicy.Overwrite Then Assert.True(job.ProgressBytes < job.TotalBytes)
         Finally
+            IO.File.Delete(readme)
             IO.File.Delete(data)
         End Try
     End Sub

@@ -545,6 +545,34 @@ Public Class ScannerTests
     End Sub
 
     ''' <summary>
+    ''' The naming pass over a pool's object set (LabelCache.ProcessContainer, which UpdateEntries
+    ''' runs for each pending chunk): a dataset named in a child map whose head object number is
+    ''' damaged past the signed range is logged as having no head, and the pass goes on.
+    ''' </summary>
+    <Fact>
+    Public Sub NamingPassLogsADamagedHeadObjectNumber()
+        Dim image As String = Path.Combine(folder, "mos.img")
+        Dim pool As New PoolBuilder(image)
+        Dim zap As Func(Of KeyValuePair(Of String, Long)(), Byte()) = Function(e) pool.Store(Microzap(e), Catalog.ObjectType.DMU_OT_OBJECT_DIRECTORY, 0)
+        Dim dataset As Byte() = ObjectBytes(Catalog.ObjectType.DMU_OT_DSL_DATASET, 1, 14, 1, 0, {Hole})
+        BitConverter.GetBytes(&HFFFFFFFFFFFFFFF0UL).CopyTo(dataset, 64 + 128 + 8)
+        Dim objects As Byte() = Concat(New Byte(511) {},
+            ObjectBytes(Catalog.ObjectType.DMU_OT_OBJECT_DIRECTORY, 1, 14, 1, 0, {zap({})}),
+            ObjectBytes(Catalog.ObjectType.DMU_OT_DSL_DATASET_CHILD_MAP, 1, 14, 1, 0, {zap({Entry("data", 3)})}),
+            dataset)
+        Dim root As Catalog.Container = Catalog.Container.Parse(ObjectBytes(Catalog.ObjectType.DMU_OT_DNODE, 1, 14, 4, 0, {pool.Store(objects, Catalog.ObjectType.DMU_OT_DNODE, 0)}), 0, Catalog.Container.ReadMode.Normal, False)
+        pool.Close()
+        OpenDisk(image)
+        UseDiskAsDevice0()
+        Dim trace As System.Text.StringBuilder = CType(GetType(DiagnosticLogger).GetField("TraceBuffer", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing), System.Text.StringBuilder)
+        Dim before As Integer = trace.Length
+
+        GetType(LabelCache).GetMethod("ProcessContainer", BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, New Object() {root})
+
+        Assert.Contains(StringTable.bea(2078650952), trace.ToString(before, trace.Length - before))
+    End Sub
+
+    ''' <summary>
     ''' A folder with files b (50) and a (100) and a folder deep with c (25), under the root.
     ''' </summary>
     Private Shared Function NestedFolders(dataset As CacheEntry) As Catalog.CatalogNode()
