@@ -612,14 +612,7 @@ Friend Module ArchiveWriter
         Catch ex As Exception
           DiagnosticLogger.LogMessage(StringTable.bea(2078606872), pending.DestinationPath, ex.Message)
         Finally
-          If _OutputStream IsNot Nothing Then
-            ' Closing writes out what is still buffered, so it can fail like a write.
-            Try
-              _OutputStream.Close()
-            Catch ex As Exception
-              DiagnosticLogger.LogMessage(StringTable.bea(2078606872), pending.DestinationPath, ex.Message)
-            End Try
-          End If
+          CloseOutputStream(pending.DestinationPath)
         End Try
       Next
     Finally
@@ -782,14 +775,20 @@ Friend Module ArchiveWriter
     Catch ex As Exception
       DiagnosticLogger.LogMessage(StringTable.bea(2078606872), targetPath, ex.Message)
     Finally
-      If _OutputStream IsNot Nothing Then
-        ' Closing writes out what is still buffered, so it can fail like a write.
-        Try
-          _OutputStream.Close()
-        Catch ex As Exception
-          DiagnosticLogger.LogMessage(StringTable.bea(2078606872), targetPath, ex.Message)
-        End Try
-      End If
+      CloseOutputStream(targetPath)
+    End Try
+  End Sub
+
+  ''' <summary>
+  ''' Closing writes out what is still buffered, so it can fail like a write; the failure is
+  ''' reported for the file in the same way.
+  ''' </summary>
+  Private Sub CloseOutputStream(targetPath As String)
+    If _OutputStream Is Nothing Then Return
+    Try
+      _OutputStream.Close()
+    Catch ex As Exception
+      DiagnosticLogger.LogMessage(StringTable.bea(2078606872), targetPath, ex.Message)
     End Try
   End Sub
 

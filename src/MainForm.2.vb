@@ -103,9 +103,7 @@ Partial Public NotInheritable Class MainForm
             ' Each selected entry takes the state asked for, Checked or Unchecked, whatever state
             ' it had. Any other state value throws.
             Select Case entry.GetCheckState()
-                Case Catalog.CheckStateValue.Checked
-                    entry.SetCheckState(If(check, Catalog.CheckStateValue.Checked, Catalog.CheckStateValue.Unchecked), True)
-                Case Catalog.CheckStateValue.Unchecked, Catalog.CheckStateValue.Indeterminate
+                Case Catalog.CheckStateValue.Checked, Catalog.CheckStateValue.Unchecked, Catalog.CheckStateValue.Indeterminate
                     entry.SetCheckState(If(check, Catalog.CheckStateValue.Checked, Catalog.CheckStateValue.Unchecked), True)
                 Case Else
                     Throw New Utilities.UnsupportedPlatformException()
