@@ -25,12 +25,12 @@ Friend NotInheritable Class ArrayPoolCache(Of T)
     lst.Add(arr)
   End Sub
 
-  Friend Overrides Sub ReleaseArrayRange(arr()() As T, pos As Integer, count As Integer, dim2 As Integer)
+  Friend Overrides Sub ReleaseArrayRange(arr()() As T, firstIndex As Integer, lastIndex As Integer, dim2 As Integer)
     If arr Is Nothing Then Exit Sub
     If arr.GetLength(0) = 0 Then Exit Sub
-    ' count is the last index, inclusive. Slots are cleared so the caller keeps no reference to
+    ' lastIndex is the last index, inclusive. Slots are cleared so the caller keeps no reference to
     ' pooled arrays.
-    For k As Integer = pos To count
+    For k As Integer = firstIndex To lastIndex
       ReleaseArray(arr(k), dim2, True)
       arr(k) = Nothing
     Next

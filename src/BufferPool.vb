@@ -9,7 +9,7 @@ Friend NotInheritable Class BufferPool
   ''' </summary>
   Shared ReadOnly max_buffer_bytes As Long = Math.Max(1L * 1024 * 1024 * 1024, CLng(New Microsoft.VisualBasic.Devices.Computer().Info.TotalPhysicalMemory) \ 4L)
 
-  Friend Shared Stats As New Formatter.LockHandle
+  Friend Shared PoolLock As New Formatter.LockHandle
   ''' <summary>
   '''   Size of each bucket, in bytes
   ''' </summary>

@@ -28,7 +28,7 @@ Friend NotInheritable Class CacheRecord
   ''' <summary>
   ''' The seed is a one-element array whose only element is Nothing.
   ''' </summary>
-  Friend Shared Pool As New pl(Of CacheRecord)(DirectCast(New CacheRecord(0) {}, IEnumerable(Of CacheRecord)))
+  Friend Shared Pool As New AppendOnlyList(Of CacheRecord)(DirectCast(New CacheRecord(0) {}, IEnumerable(Of CacheRecord)))
   Friend Shared ReadOnly RankMap As New PartitionedDictionary(Of Wide128, Integer)()
 
   Friend Sub Save(ByVal stream As Stream)

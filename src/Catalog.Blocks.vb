@@ -143,7 +143,7 @@ Partial Module Catalog
     Friend Sub ReleaseResidual(block As BlockChecksum)
         If block Is Nothing Then Return
 
-        SyncLock BufferPool.Stats
+        SyncLock BufferPool.PoolLock
             BufferPool.ReturnBuffer(block.Data)
             BufferPool.ReturnBuffer(block.RawData)
             block.Data = Nothing
@@ -152,7 +152,7 @@ Partial Module Catalog
     End Sub
 
     Private Function RentBuffer(size As Integer) As Byte()
-        SyncLock BufferPool.Stats
+        SyncLock BufferPool.PoolLock
             Return BufferPool.RentBuffer(size)
         End SyncLock
     End Function
@@ -332,7 +332,7 @@ Partial Module Catalog
                 End Try
             Next
 
-            SyncLock BufferPool.Stats
+            SyncLock BufferPool.PoolLock
                 BufferPool.ReturnBuffer(block.RawData)
             End SyncLock
             block.RawData = joined

@@ -45,7 +45,7 @@ Public MustInherit Class DiskImage
     ''' Request pool shared by all disks, and this disk's queue. Both are also the locks for
     ''' themselves.
     ''' </summary>
-    Friend Shared ReadOnly gax As New ObjectPool2(Of ph)(64)
+    Friend Shared ReadOnly gax As New ShardedObjectPool(Of ph)(64)
     Friend ReadOnly gay As New List(Of ph)
 
     ''' <summary>

@@ -4,7 +4,7 @@
 Friend MustInherit Class ArrayPoolBase(Of T)
 
     Friend MustOverride Sub ReleaseArray(arr() As T, amount As Integer, Optional zero As Boolean = True)
-    Friend MustOverride Sub ReleaseArrayRange(arr()() As T, pos As Integer, count As Integer, dim2 As Integer)
+    Friend MustOverride Sub ReleaseArrayRange(arr()() As T, firstIndex As Integer, lastIndex As Integer, dim2 As Integer)
     Friend MustOverride Sub ReleaseArrays(arr()() As T, dim2 As Integer)
     Friend MustOverride Function RentArrays(dim1 As Integer, len As Integer, pos As Integer) As T()()
     Friend MustOverride Function RentArray(dim1 As Integer, len As Integer) As T()
@@ -59,7 +59,7 @@ End Class
 ''' Objects kept per slot (the ParallelLoop thread number), so threads renting at the same time
 ''' mostly take different locks. Slot numbers beyond the shard count share shards (slot Mod count).
 ''' </summary>
-Friend NotInheritable Class ObjectPool2(Of T As New)
+Friend NotInheritable Class ShardedObjectPool(Of T As New)
     Inherits ObjectPoolBase(Of T)
 
     Private ReadOnly slots As ShardedBuffer(Of T)
@@ -68,8 +68,8 @@ Friend NotInheritable Class ObjectPool2(Of T As New)
         slots = New ShardedBuffer(Of T)(slotCount)
     End Sub
 
-    Friend Overrides Function Rent(len As Integer) As T
-        Dim shard As Integer = len Mod slots.ShardCount
+    Friend Overrides Function Rent(slot As Integer) As T
+        Dim shard As Integer = slot Mod slots.ShardCount
         SyncLock slots.Locks(shard)
             Dim bucket As List(Of T) = slots.Buckets(shard)
             If bucket.Count > 0 Then
@@ -82,14 +82,14 @@ Friend NotInheritable Class ObjectPool2(Of T As New)
         Return New T
     End Function
 
-    Friend Overrides Sub Release(items As List(Of T), len As Integer)
+    Friend Overrides Sub Release(items As List(Of T), slot As Integer)
         For Each item As T In items
-            Release(item, len)
+            Release(item, slot)
         Next
     End Sub
 
-    Friend Overrides Sub Release(item As T, len As Integer)
-        Dim shard As Integer = len Mod slots.ShardCount
+    Friend Overrides Sub Release(item As T, slot As Integer)
+        Dim shard As Integer = slot Mod slots.ShardCount
         SyncLock slots.Locks(shard)
             slots.Buckets(shard).Add(item)
             slots.Counts(shard) = slots.Buckets(shard).Count
@@ -122,7 +122,7 @@ End Interface
 ''' <summary>
 ''' A list that only grows: items are appended and read back by index, which is their id.
 ''' </summary>
-Friend NotInheritable Class pl(Of T)
+Friend NotInheritable Class AppendOnlyList(Of T)
 
     Private ReadOnly items As List(Of T)
 

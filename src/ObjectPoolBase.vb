@@ -3,9 +3,9 @@
 ''' </summary>
 Friend MustInherit Class ObjectPoolBase(Of T As New)
 
-  Friend MustOverride Function Rent(len As Integer) As T
-  Friend MustOverride Sub Release(items As List(Of T), len As Integer)
-  Friend MustOverride Sub Release(item As T, len As Integer)
+  Friend MustOverride Function Rent(slot As Integer) As T
+  Friend MustOverride Sub Release(items As List(Of T), slot As Integer)
+  Friend MustOverride Sub Release(item As T, slot As Integer)
   Friend MustOverride Sub Clear()
   Friend MustOverride Function Count() As Integer
 End Class

@@ -8,7 +8,7 @@ Friend Module TreeSolver
   'In this way, the routine can run again without allocating new memory.
 
   ''' Reusable tree nodes
-  Private node_pool As New ObjectPool2(Of TreeNode2)(64)
+  Private node_pool As New ShardedObjectPool(Of TreeNode2)(64)
   ''' Root node of each tree being solved
   Private queue As New List(Of TreeNode2)
   ''' Blocks pending decoding from physical storage

@@ -162,7 +162,7 @@ Public Class InfraTests
 
     ''' <summary>
     ''' ObjectPool hands back the last released object first and makes new ones when empty;
-    ''' ObjectPool2 keeps released objects per slot (slot Mod shard count).
+    ''' ShardedObjectPool keeps released objects per slot (slot Mod shard count).
     ''' </summary>
     <Fact>
     Public Sub ObjectPoolsHandBackReleasedObjects()
@@ -177,7 +177,7 @@ Public Class InfraTests
         Assert.Same(one, pool.Rent())
         Assert.NotSame(one, pool.Rent())
 
-        Dim slots As New ObjectPool2(Of System.Text.StringBuilder)(4)
+        Dim slots As New ShardedObjectPool(Of System.Text.StringBuilder)(4)
         Dim kept As System.Text.StringBuilder = slots.Rent(1)
         slots.Release(kept, 1)
         Assert.NotSame(kept, slots.Rent(2))
