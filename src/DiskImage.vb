@@ -3,14 +3,14 @@ Imports System.Threading
 
 ''' <summary>
 ''' Base of every source the program reads: disks, image files and partitions. Reads go through
-''' ReadSectors; the read statistics below are kept per instance and summed by GetCounter and gcn.
+''' ReadSectors; the read statistics below are kept per instance and summed by GetTotalBytesRead and GetTotalReadTime.
 ''' </summary>
 Public MustInherit Class DiskImage
 
     ''' <summary>
     ''' How a source is opened. None lets FillPattern.cbo choose the usual read mode.
     ''' </summary>
-    Friend Enum EntryType
+    Friend Enum AccessMode
         None
         Source
         Destination
@@ -25,28 +25,28 @@ Public MustInherit Class DiskImage
 
     Friend Enum ImageFormat
         None
-        RawVdev
+        Ewf
         Partition
         StartEndPartition
     End Enum
 
     ''' <summary>
-    ''' One queued read: gcq bytes at offset gcp into gcs from gcr on.
+    ''' One queued read: ReadLength bytes at offset ReadOffset into TargetBuffer from TargetOffset on.
     ''' </summary>
-    Friend NotInheritable Class ph
-        Friend gcp As Long
-        Friend gcq As Long
-        Friend gcs As Byte()
-        Friend gcr As Long
-        Friend gct As Object
+    Friend NotInheritable Class ReadRequest
+        Friend ReadOffset As Long
+        Friend ReadLength As Long
+        Friend TargetBuffer As Byte()
+        Friend TargetOffset As Long
+        Friend UserState As Object
     End Class
 
     ''' <summary>
     ''' Request pool shared by all disks, and this disk's queue. Both are also the locks for
     ''' themselves.
     ''' </summary>
-    Friend Shared ReadOnly gax As New ShardedObjectPool(Of ph)(64)
-    Friend ReadOnly gay As New List(Of ph)
+    Friend Shared ReadOnly RequestPool As New ShardedObjectPool(Of ReadRequest)(64)
+    Friend ReadOnly QueuedRequests As New List(Of ReadRequest)
 
     ''' <summary>
     ''' Path of the source; empty for a partition, which reads through its child.
@@ -55,20 +55,20 @@ Public MustInherit Class DiskImage
     ''' <summary>
     ''' Type name of a partition (from the partition tables).
     ''' </summary>
-    Friend gam As String = String.Empty
+    Friend PartitionTypeName As String = String.Empty
     ''' <summary>
     ''' Logical and physical sector size in bytes.
     ''' </summary>
-    Friend gap As Long = 512
-    Friend gaq As Long = 512
+    Friend LogicalSectorSize As Long = 512
+    Friend PhysicalSectorSize As Long = 512
     ''' <summary>
-    ''' RetryingReader notes the last aligned offset (a multiple of gak) that read well in gaw;
+    ''' RetryingReader notes the last aligned offset (a multiple of ProbeAlignment) that read well in LastGoodOffset;
     ''' below zero means none yet.
     ''' </summary>
-    Friend gak As Long = 512
-    Friend gaw As Long = -1
+    Friend ProbeAlignment As Long = 512
+    Friend LastGoodOffset As Long = -1
 
-    Friend ReadOnly gao As New Object()
+    Friend ReadOnly StreamLock As New Object()
 
     ''' <summary>
     ''' Read statistics: bytes, total time, longest read in ms, reads over 750 ms and reads. The
@@ -130,7 +130,7 @@ Public MustInherit Class DiskImage
         End Get
     End Property
 
-    Friend Overridable Sub Open(fileName As String, mode As EntryType, context As IoContext, size As Long, parent As DiskImage)
+    Friend Overridable Sub Open(fileName As String, mode As AccessMode, context As IoContext, size As Long, parent As DiskImage)
     End Sub
 
     Friend Overridable Sub Mount()
@@ -176,14 +176,14 @@ Public MustInherit Class DiskImage
     End Function
 
     Friend Overridable Sub FillDetailsView(list As ListView)
-        gbx(list, 0, "Type:", KindName, String.Empty)
-        gbx(list, 0, "Location:", Details, String.Empty)
+        AddDetailsRow(list, 0, "Type:", KindName, String.Empty)
+        AddDetailsRow(list, 0, "Location:", Details, String.Empty)
     End Sub
 
     ''' <summary>
     ''' Adds one caption/value row; level 1 indents a row that details the one above.
     ''' </summary>
-    Friend Shared Sub gbx(list As ListView, level As Integer, caption As String, value As String, extra As String)
+    Friend Shared Sub AddDetailsRow(list As ListView, level As Integer, caption As String, value As String, extra As String)
         Dim item As New ListViewItem(caption)
         item.IndentCount = level
         item.SubItems.Add(value)
@@ -194,7 +194,7 @@ Public MustInherit Class DiskImage
     ''' <summary>
     ''' The key FillPattern.cbo opens this source again from.
     ''' </summary>
-    Friend Function gcd() As String
+    Friend Function GetSourcePath() As String
         Return thePath
     End Function
 
@@ -203,17 +203,17 @@ Public MustInherit Class DiskImage
     ''' RetryingReader, and hands the requests back to the pool. A source that RetryingReader
     ''' replaced also takes this one's place in Catalog.fbi.
     ''' </summary>
-    Friend Sub gcj()
+    Friend Sub ProcessQueuedReads()
         Dim container As DiskImage = Me
-        Dim requests As ph()
-        SyncLock gay
-            requests = gay.ToArray()
-            gay.Clear()
+        Dim requests As ReadRequest()
+        SyncLock QueuedRequests
+            requests = QueuedRequests.ToArray()
+            QueuedRequests.Clear()
         End SyncLock
-        For Each request As ph In requests
-            RetryingReader.TryReadWithRecovery(container, request.gcp, request.gcs, request.gcq, CInt(request.gcr), 0)
-            SyncLock gax
-                gax.Release(request, 0)
+        For Each request As ReadRequest In requests
+            RetryingReader.TryReadWithRecovery(container, request.ReadOffset, request.TargetBuffer, request.ReadLength, CInt(request.TargetOffset), 0)
+            SyncLock RequestPool
+                RequestPool.Release(request, 0)
             End SyncLock
         Next
         If container IsNot Me Then
@@ -224,15 +224,15 @@ Public MustInherit Class DiskImage
         End If
     End Sub
 
-    Friend Sub gck()
+    Friend Sub ReleaseSource()
         Unmount()
     End Sub
 
     ''' <summary>
     ''' Logs this disk's read statistics and starts the longest-read and slow-read counts afresh.
-    ''' The byte and time totals keep running for GetCounter and gcn.
+    ''' The byte and time totals keep running for GetTotalBytesRead and GetTotalReadTime.
     ''' </summary>
-    Friend Sub gcl()
+    Friend Sub LogReadStatistics()
         SyncLock _perf_Lock
             DiagnosticLogger.LogMessage("{0}: {1} read(s), {2} byte(s) in {3}, longest {4} ms, {5} over 750 ms", Summary, _perf_NumReads, Interlocked.Read(_perf_TotalBytesRead), _perf_TotalElapsed, _perf_MaximumElapsedMs, _perf_NumSlowResponses)
             _perf_MaximumElapsedMs = 0
@@ -240,7 +240,7 @@ Public MustInherit Class DiskImage
         End SyncLock
     End Sub
 
-    Friend Shared Function GetCounter(images As List(Of DiskImage)) As Long
+    Friend Shared Function GetTotalBytesRead(images As List(Of DiskImage)) As Long
         Dim total As Long = 0
         For Each image As DiskImage In images
             total += Interlocked.Read(image._perf_TotalBytesRead)
@@ -248,7 +248,7 @@ Public MustInherit Class DiskImage
         Return total
     End Function
 
-    Friend Shared Function gcn(images As List(Of DiskImage)) As TimeSpan
+    Friend Shared Function GetTotalReadTime(images As List(Of DiskImage)) As TimeSpan
         Dim total As TimeSpan = TimeSpan.Zero
         For Each image As DiskImage In images
             SyncLock image._perf_Lock
@@ -261,7 +261,7 @@ Public MustInherit Class DiskImage
 End Class
 
 ''' <summary>
-''' A disk or any file read as one: opened by ecz, read directly with whole sectors.
+''' A disk or any file read as one: opened by OpenDevice, read directly with whole sectors.
 ''' </summary>
 Friend MustInherit Class DeviceBase
     Inherits DiskImage
@@ -271,13 +271,13 @@ Friend MustInherit Class DeviceBase
     ''' <summary>
     ''' Capacity in bytes.
     ''' </summary>
-    Friend dxg As Long
+    Friend DeviceCapacity As Long
 
     ''' <summary>
     ''' Opens the device or file read-only. Windows device names (\\.\...) need CreateFile; any
     ''' other path opens as a file. The capacity is where the stream ends.
     ''' </summary>
-    Protected Sub ecz(path As String, mode As EntryType, context As IoContext, size As Long, parent As DiskImage)
+    Protected Sub OpenDevice(path As String, mode As AccessMode, context As IoContext, size As Long, parent As DiskImage)
         thePath = path
         If path.StartsWith("\\.\") Then
             Const FILE_SHARE_READ As UInteger = 1
@@ -292,11 +292,11 @@ Friend MustInherit Class DeviceBase
         Else
             deviceStream = New FileStream(path, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
         End If
-        dxg = deviceStream.Seek(0, SeekOrigin.End)
+        DeviceCapacity = deviceStream.Seek(0, SeekOrigin.End)
     End Sub
 
     Friend Overrides Sub Unmount()
-        SyncLock gao
+        SyncLock StreamLock
             If deviceStream IsNot Nothing Then
                 deviceStream.Close()
                 deviceStream = Nothing
@@ -307,10 +307,10 @@ Friend MustInherit Class DeviceBase
     ''' <summary>
     ''' The default rows plus the capacity.
     ''' </summary>
-    Protected Sub ecx(list As ListView)
+    Protected Sub FillDeviceDetails(list As ListView)
         MyBase.FillDetailsView(list)
-        gbx(list, 0, "Size:", Formatter.FormatSize(dxg), String.Empty)
-        gbx(list, 1, "Size (bytes):", dxg.ToString(), String.Empty)
+        AddDetailsRow(list, 0, "Size:", Formatter.FormatSize(DeviceCapacity), String.Empty)
+        AddDetailsRow(list, 1, "Size (bytes):", DeviceCapacity.ToString(), String.Empty)
     End Sub
 
     ''' <summary>
@@ -318,7 +318,7 @@ Friend MustInherit Class DeviceBase
     ''' part copied out. A range outside the device is filled like the other readers do.
     ''' </summary>
     Friend Overrides Function ReadSectors(offset As Long, buffer As Byte(), count As Long, bufferOffset As Integer, options As Integer) As Boolean
-        If offset < 0 OrElse offset + count > dxg OrElse deviceStream Is Nothing Then
+        If offset < 0 OrElse offset + count > DeviceCapacity OrElse deviceStream Is Nothing Then
             If FillPattern.cbd.Length = 0 Then
                 Array.Clear(buffer, bufferOffset, CInt(count))
             Else
@@ -331,10 +331,10 @@ Friend MustInherit Class DeviceBase
 
         Dim started As DateTime = Now
         Try
-            Dim first As Long = Formatter.cmh(offset, gap)
-            Dim last As Long = Formatter.cmg(offset + count, gap)
+            Dim first As Long = Formatter.cmh(offset, LogicalSectorSize)
+            Dim last As Long = Formatter.cmg(offset + count, LogicalSectorSize)
             Dim wanted As Long = offset + count - first
-            SyncLock gao
+            SyncLock StreamLock
                 If sectorBuffer.Length < last - first Then
                     sectorBuffer = New Byte(CInt(last - first - 1)) {}
                 End If

@@ -13,13 +13,13 @@ Friend Module FillPattern
     ''' StorageDevice, a .vdev file as a PackedFileStore, and with ReadOnlyNormal a sparse map as
     ''' a SparseImageReader. None opens for reading. Nothing when the source is not there.
     ''' </summary>
-    Friend Function cbo(path As String, mode As DiskImage.EntryType) As DiskImage
+    Friend Function cbo(path As String, mode As DiskImage.AccessMode) As DiskImage
         If String.IsNullOrEmpty(path) Then
             Return Nothing
         End If
 
         Dim image As DiskImage
-        If mode = DiskImage.EntryType.ReadOnlyNormal Then
+        If mode = DiskImage.AccessMode.ReadOnlyNormal Then
             image = New SparseImageReader()
         ElseIf path.StartsWith("\\.\") OrElse path.StartsWith("/dev/") Then
             image = New StorageDevice()
@@ -28,8 +28,8 @@ Friend Module FillPattern
         Else
             image = New StorageDevice()
         End If
-        If mode = DiskImage.EntryType.None Then
-            mode = DiskImage.EntryType.Source
+        If mode = DiskImage.AccessMode.None Then
+            mode = DiskImage.AccessMode.Source
         End If
 
         image.thePath = path
@@ -54,7 +54,7 @@ Friend Module RepairHelper
     ''' True when its path answers again; lastPath is the path waited for.
     ''' </summary>
     Friend Function car(container As DiskImage, ByRef lastPath As String) As Boolean
-        lastPath = container.gcd()
+        lastPath = container.GetSourcePath()
         If String.IsNullOrEmpty(lastPath) Then
             Return False
         End If

@@ -43,7 +43,7 @@ Friend Class FormNineType
         MyBase.OnShown(e)
         If dwr IsNot Nothing Then
             sourceLabel.Text = String.Format("""{0}"" cannot be read any more. Where is another copy of it?", dwr.Details)
-            pathBox.Text = dwr.gcd()
+            pathBox.Text = dwr.GetSourcePath()
         End If
     End Sub
 
@@ -57,7 +57,7 @@ Friend Class FormNineType
     End Sub
 
     Private Sub OnAccept(sender As Object, e As EventArgs)
-        dws = FillPattern.cbo(pathBox.Text, DiskImage.EntryType.None)
+        dws = FillPattern.cbo(pathBox.Text, DiskImage.AccessMode.None)
         If dws Is Nothing Then
             MessageBox.Show(Me, String.Format("""{0}"" cannot be opened.", pathBox.Text), Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
             Return

@@ -438,7 +438,7 @@ Partial Module ObjectScanner
         Dim block As BlockRecord
         Dim bytesRead As Long
         Dim label As String
-        Dim counterAtStart As Long = DiskImage.GetCounter(Catalog.fbi)
+        Dim counterAtStart As Long = DiskImage.GetTotalBytesRead(Catalog.fbi)
         bytesRead = 0
         Dim startTime As Date = Now
         node = root
@@ -626,7 +626,7 @@ Partial Module ObjectScanner
                 Next
             End Sub)
 
-        DiagnosticLogger.LogMessage(StringTable.Get(2078653044), datasetIndex, snapshot.GetDisplayName(), 0, Now.Subtract(startTime).TotalSeconds, Formatter.FormatSize(DiskImage.GetCounter(Catalog.fbi) - counterAtStart), Formatter.FormatSize(bytesRead), ActiveSnapshots.Count, CDbl(ProcessedCount) / CDbl(BlockCount))
+        DiagnosticLogger.LogMessage(StringTable.Get(2078653044), datasetIndex, snapshot.GetDisplayName(), 0, Now.Subtract(startTime).TotalSeconds, Formatter.FormatSize(DiskImage.GetTotalBytesRead(Catalog.fbi) - counterAtStart), Formatter.FormatSize(bytesRead), ActiveSnapshots.Count, CDbl(ProcessedCount) / CDbl(BlockCount))
 
         If Catalog.DatasetLabels(datasetIndex) IsNot Nothing Then
             Dim location As LabelCache.LocationEntry = Catalog.DatasetLabels(datasetIndex)

@@ -16,7 +16,7 @@ Partial Friend NotInheritable Class PackedFileStore
     Private targetStream As System.IO.FileStream
     Private sourceKind As StoreFormat
 
-    Private openMode As DiskImage.EntryType
+    Private openMode As DiskImage.AccessMode
     Private targetBase As String
     Private mediaCount As Integer = 0
     Private uncompressedBytes As Long
@@ -28,7 +28,7 @@ Partial Friend NotInheritable Class PackedFileStore
     Private chunkStart As Long = 0
     Private ReadOnly chunkBuffer(262143) As Byte
     Private ReadOnly chunkPositions As New List(Of Long)
-    Private ReadOnly sectionHeader As New ChunkHeader With {.Type = "ZFS_REC_DS_01"}
+    Private ReadOnly sectionHeader As New SectionDescriptor With {.Type = "ZFS_REC_DS_01"}
     Private sectionPosition As Long
 
     Friend Overrides ReadOnly Property Summary As String
@@ -85,7 +85,7 @@ Partial Friend NotInheritable Class PackedFileStore
 
     Friend Overrides ReadOnly Property FormatKind As DiskImage.ImageFormat
         Get
-            Return DiskImage.ImageFormat.RawVdev
+            Return DiskImage.ImageFormat.Ewf
         End Get
     End Property
 
@@ -93,7 +93,7 @@ Partial Friend NotInheritable Class PackedFileStore
         Dim stream As System.IO.FileStream
         Dim position As Long
         Dim buffer As Byte() = New Byte(128 - 1) {}
-        Dim header As ChunkHeader
+        Dim header As SectionDescriptor
         Dim ranges As RangeIndex
 
         If sourceFiles.Length <= fileIndex Then
@@ -121,7 +121,7 @@ Partial Friend NotInheritable Class PackedFileStore
         ' Find ZFS labels
         '
         position = 13
-        header = New ChunkHeader
+        header = New SectionDescriptor
         ranges = New RangeIndex
         While position + 76 < stream.Length
             stream.Seek(position, System.IO.SeekOrigin.Begin)
@@ -138,7 +138,7 @@ Partial Friend NotInheritable Class PackedFileStore
                 Case "ZFS_REC_BLS_03",
                      "ZFS_REC_BLS_04"
 
-                    Dim index As IndexHeader = New IndexHeader
+                    Dim index As VolumeSection = New VolumeSection
                     stream.Seek(position + 76, System.IO.SeekOrigin.Begin)
                     stream.Read(buffer, 0, System.Runtime.InteropServices.Marshal.SizeOf(index))
 
@@ -204,7 +204,7 @@ Partial Friend NotInheritable Class PackedFileStore
                         Else
                             Dim range As RangeIndex.SegmentRange = FindRange(ranges, CLng(entry))
                             If range IsNot Nothing Then
-                                chunkLengths.Add(CLng(range.fux() + range.fuz() - chunkOffsets(chunk)))
+                                chunkLengths.Add(CLng(range.GetRangeStart() + range.GetRangeLength() - chunkOffsets(chunk)))
                             Else
                                 chunkLengths.Add(0)
                                 WriteLog("Extent not found for array index {0}",
@@ -373,15 +373,15 @@ Partial Friend NotInheritable Class PackedFileStore
             System.Diagnostics.Trace.Assert(targetStream Is Nothing)
             targetStream = CreateMedia(0)
 
-            Dim index As New IndexHeader
+            Dim index As New VolumeSection
             With index
-                .SlotSize = 512
-                .SlotsPerBlock = 64
-                .SlotTotal = CUInt(size \ 512)
-                .SegmentCount = CUInt(size \ 262144)
+                .BytesPerSector = 512
+                .SectorsPerChunk = 64
+                .TotalSectorCount = CUInt(size \ 512)
+                .ChunkCount = CUInt(size \ 262144)
             End With
 
-            Dim header As New ChunkHeader
+            Dim header As New SectionDescriptor
             header.Type = "ZFS_REC_BLS_04"
             header.DataSize = System.Runtime.InteropServices.Marshal.SizeOf(index)
             header.NextOffset = targetStream.Position + 76 + System.Runtime.InteropServices.Marshal.SizeOf(index)
@@ -422,14 +422,14 @@ Partial Friend NotInheritable Class PackedFileStore
         End If
     End Sub
 
-    Friend Overrides Sub Open(fileName As String, mode As DiskImage.EntryType, context As DiskImage.IoContext, size As Long, parent As DiskImage)
+    Friend Overrides Sub Open(fileName As String, mode As DiskImage.AccessMode, context As DiskImage.IoContext, size As Long, parent As DiskImage)
         openMode = mode
 
         Select Case mode
-            Case DiskImage.EntryType.Source
+            Case DiskImage.AccessMode.Source
                 OpenSource(fileName)
 
-            Case DiskImage.EntryType.Destination
+            Case DiskImage.AccessMode.Destination
                 CreateDestination(fileName,
                                   size)
 
@@ -440,12 +440,12 @@ Partial Friend NotInheritable Class PackedFileStore
 
     Friend Overrides Sub Unmount()
         Select Case openMode
-            Case DiskImage.EntryType.Source
+            Case DiskImage.AccessMode.Source
                 For Each stream As System.IO.FileStream In sourceFiles
                     stream.Close()
                 Next
 
-            Case DiskImage.EntryType.Destination
+            Case DiskImage.AccessMode.Destination
                 If targetStream IsNot Nothing Then
                     FlushBuffer()
                     WriteChunkTable()
@@ -467,9 +467,9 @@ Partial Friend NotInheritable Class PackedFileStore
         Dim transfer As Long
         Dim remaining As Long
 
-        SyncLock gao
+        SyncLock StreamLock
 
-            If Not IsRequestInRange(offset, buffer, count, bufferOffset, DiskImage.EntryType.Source) Then
+            If Not IsRequestInRange(offset, buffer, count, bufferOffset, DiskImage.AccessMode.Source) Then
                 FillBuffer(buffer, bufferOffset, count)
                 Return False
             End If
@@ -514,17 +514,15 @@ Partial Friend NotInheritable Class PackedFileStore
                     '
                     If chunkCompressed(CInt(chunkIndex)) Then
                         Using compressedData As New System.IO.MemoryStream(rawBuffer, 2, CInt(chunkLengths(CInt(chunkIndex)) - 2), False)
-                            Using unusedStream As New System.IO.MemoryStream
-                                Using inflater As New System.IO.Compression.DeflateStream(compressedData, System.IO.Compression.CompressionMode.Decompress)
-                                    ' A read may return part of the block, so reading goes on
-                                    ' until the buffer is full or the stream ends.
-                                    Dim inflated As Integer = 0
-                                    Do
-                                        Dim read As Integer = inflater.Read(inflateBuffer, inflated, inflateBuffer.Length - inflated)
-                                        If read = 0 Then Exit Do
-                                        inflated += read
-                                    Loop While inflated < inflateBuffer.Length
-                                End Using
+                            Using inflater As New System.IO.Compression.DeflateStream(compressedData, System.IO.Compression.CompressionMode.Decompress)
+                                ' A read may return part of the block, so reading goes on
+                                ' until the buffer is full or the stream ends.
+                                Dim inflated As Integer = 0
+                                Do
+                                    Dim read As Integer = inflater.Read(inflateBuffer, inflated, inflateBuffer.Length - inflated)
+                                    If read = 0 Then Exit Do
+                                    inflated += read
+                                Loop While inflated < inflateBuffer.Length
                             End Using
                         End Using
 
@@ -602,7 +600,7 @@ Partial Friend NotInheritable Class PackedFileStore
                   table,
                   table.Length - 4)
 
-        Dim tableHeader As New ChunkHeader
+        Dim tableHeader As New SectionDescriptor
         tableHeader.Type = "ZFS_REC_DS_RAW"
         tableHeader.DataSize = table.Length
         tableHeader.NextOffset = targetStream.Length + table.Length + 76
@@ -720,13 +718,13 @@ Partial Friend NotInheritable Class PackedFileStore
     Friend Overrides Sub FillDetailsView(list As System.Windows.Forms.ListView)
         MyBase.FillDetailsView(list)
 
-        gbx(list, 0, "Main data file", thePath, String.Empty)
-        gbx(list, 0, "Native volume size", Formatter.FormatSize(UncompressedSize), String.Empty)
-        gbx(list, 1, "Native volume size (bytes)", UncompressedSize.ToString, String.Empty)
-        gbx(list, 0, "Native volume alignment", Formatter.FormatSize(CompressedSize), String.Empty)
-        gbx(list, 1, "Native volume alignment (bytes)", CompressedSize.ToString, String.Empty)
-        gbx(list, 0, "Overall data", Formatter.FormatSize(blockSize), String.Empty)
-        gbx(list, 1, "Overall data (bytes)", blockSize.ToString, String.Empty)
+        AddDetailsRow(list, 0, "Main data file", thePath, String.Empty)
+        AddDetailsRow(list, 0, "Native volume size", Formatter.FormatSize(UncompressedSize), String.Empty)
+        AddDetailsRow(list, 1, "Native volume size (bytes)", UncompressedSize.ToString, String.Empty)
+        AddDetailsRow(list, 0, "Native volume alignment", Formatter.FormatSize(CompressedSize), String.Empty)
+        AddDetailsRow(list, 1, "Native volume alignment (bytes)", CompressedSize.ToString, String.Empty)
+        AddDetailsRow(list, 0, "Overall data", Formatter.FormatSize(blockSize), String.Empty)
+        AddDetailsRow(list, 1, "Overall data (bytes)", blockSize.ToString, String.Empty)
     End Sub
 
     Friend Overrides ReadOnly Property IsStreamed As Boolean
@@ -735,7 +733,7 @@ Partial Friend NotInheritable Class PackedFileStore
         End Get
     End Property
 
-    Private Function IsRequestInRange(offset As Long, buffer As Byte(), count As Long, bufferOffset As Long, mode As DiskImage.EntryType) As Boolean
+    Private Function IsRequestInRange(offset As Long, buffer As Byte(), count As Long, bufferOffset As Long, mode As DiskImage.AccessMode) As Boolean
         Dim size As Long = UncompressedSize
         Dim outOfRange As Boolean
 
@@ -753,7 +751,7 @@ Partial Friend NotInheritable Class PackedFileStore
         End If
 
         If outOfRange Then
-            If mode = DiskImage.EntryType.Source Then
+            If mode = DiskImage.AccessMode.Source Then
                 FillBuffer(buffer, bufferOffset, count)
             End If
             Return False
@@ -875,7 +873,7 @@ Partial Friend NotInheritable Class PackedFileStore
     End Class
 
     <Runtime.InteropServices.StructLayout(Runtime.InteropServices.LayoutKind.Explicit, Pack:=1)>
-    Private NotInheritable Class ChunkHeader
+    Private NotInheritable Class SectionDescriptor
         <Runtime.InteropServices.FieldOffset(0)>
         <Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.ByValTStr, SizeConst:=16)>
         Friend [Type] As String
@@ -914,21 +912,21 @@ Partial Friend NotInheritable Class PackedFileStore
     End Class
 
     <Runtime.InteropServices.StructLayout(Runtime.InteropServices.LayoutKind.Explicit, Pack:=1)>
-    Private NotInheritable Class IndexHeader
+    Private NotInheritable Class VolumeSection
         <Runtime.InteropServices.FieldOffset(0)>
         Private ReadOnly Version As UInteger = &H1UI
 
         <Runtime.InteropServices.FieldOffset(4)>
-        Friend SegmentCount As UInteger
+        Friend ChunkCount As UInteger
 
         <Runtime.InteropServices.FieldOffset(8)>
-        Friend SlotsPerBlock As UInteger
+        Friend SectorsPerChunk As UInteger
 
         <Runtime.InteropServices.FieldOffset(12)>
-        Friend SlotSize As UInteger
+        Friend BytesPerSector As UInteger
 
         <Runtime.InteropServices.FieldOffset(16)>
-        Friend SlotTotal As UInteger
+        Friend TotalSectorCount As UInteger
 
         <Runtime.InteropServices.FieldOffset(20)>
         Private ReadOnly Reserved1 As ULong
@@ -970,20 +968,20 @@ Partial Friend NotInheritable Class PackedFileStore
         Friend Checksum As UInteger
 
         Friend Function GetBlockSize() As Long
-            Return CLng(SlotSize) * CLng(SlotsPerBlock)
+            Return CLng(BytesPerSector) * CLng(SectorsPerChunk)
         End Function
 
         Friend Function GetTotalSize() As Long
-            Return CLng(SlotTotal) * CLng(SlotSize)
+            Return CLng(TotalSectorCount) * CLng(BytesPerSector)
         End Function
 
         Public Overrides Function ToString() As String
             Return String.Format("Data limit {0}-{1}-{2}-{3} ({4} byte(s))",
-                                 SegmentCount,
-                                 SlotsPerBlock,
-                                 SlotSize,
-                                 SlotTotal,
-                                 Formatter.FormatSize(CLng(SlotTotal) * CLng(SlotSize)))
+                                 ChunkCount,
+                                 SectorsPerChunk,
+                                 BytesPerSector,
+                                 TotalSectorCount,
+                                 Formatter.FormatSize(CLng(TotalSectorCount) * CLng(BytesPerSector)))
         End Function
     End Class
 End Class

@@ -123,7 +123,7 @@ Public NotInheritable Class Partition
                      PartitionKind.Extended,
                      PartitionKind.GPT
                     Return String.Format("{0} partition with {1}",
-                                         Me.gam,
+                                         Me.PartitionTypeName,
                                          Me.Kind)
                 Case Else
                     Throw New Utilities.UnsupportedPlatformException()
@@ -152,21 +152,21 @@ Public NotInheritable Class Partition
         End Get
     End Property
 
-    Friend Overrides Sub FillDetailsView(lvPartitions As ListView)
-        MyBase.FillDetailsView(lvPartitions)
-        If Not String.IsNullOrEmpty(Me.gam) Then
-            gbx(lvPartitions, 0, "Label:", Me.gam, String.Empty)
+    Friend Overrides Sub FillDetailsView(list As ListView)
+        MyBase.FillDetailsView(list)
+        If Not String.IsNullOrEmpty(Me.PartitionTypeName) Then
+            AddDetailsRow(list, 0, "Label:", Me.PartitionTypeName, String.Empty)
         End If
-        gbx(lvPartitions, 0, "Offset in bytes:", Me.StartOffset.ToString("N0"), String.Empty)
+        AddDetailsRow(list, 0, "Offset in bytes:", Me.StartOffset.ToString("N0"), String.Empty)
         ' Sector counts always divide by 512, whatever sector size was detected. An offset of
         ' 1048576 shows as 2048.
-        gbx(lvPartitions, 1, "Offset in sectors:", (Me.StartOffset \ 512).ToString(), String.Empty)
-        gbx(lvPartitions, 0, "Size in bytes:", Formatter.FormatSize(Me.Length), String.Empty)
-        gbx(lvPartitions, 1, "Size in sectors:", (Me.Length \ 512).ToString(), String.Empty)
-        gbx(lvPartitions, 0, "Read speed:", CStr(Me.gaq), String.Empty)
-        gbx(lvPartitions, 0, "Write speed:", CStr(Me.gap), String.Empty)
-        gbx(lvPartitions, 0, "Contents:", String.Empty, String.Empty)
-        Me.GetChildren()(0).FillDetailsView(lvPartitions)
+        AddDetailsRow(list, 1, "Offset in sectors:", (Me.StartOffset \ 512).ToString(), String.Empty)
+        AddDetailsRow(list, 0, "Size in bytes:", Formatter.FormatSize(Me.Length), String.Empty)
+        AddDetailsRow(list, 1, "Size in sectors:", (Me.Length \ 512).ToString(), String.Empty)
+        AddDetailsRow(list, 0, "Read speed:", CStr(Me.PhysicalSectorSize), String.Empty)
+        AddDetailsRow(list, 0, "Write speed:", CStr(Me.LogicalSectorSize), String.Empty)
+        AddDetailsRow(list, 0, "Contents:", String.Empty, String.Empty)
+        Me.GetChildren()(0).FillDetailsView(list)
     End Sub
 
     Friend Overrides Sub Mount()
@@ -182,21 +182,20 @@ Public NotInheritable Class Partition
         Return Me.GetChildren()(0).IsRangeZero(offset + Me.StartOffset, count)
     End Function
 
-    Friend Overrides Function ReadSectors(offset As Long, buffer() As Byte, count As Long, flags As Integer, reserved As Integer) As Boolean
-        Dim s As DateTime = Now
+    Friend Overrides Function ReadSectors(offset As Long, buffer() As Byte, count As Long, bufferOffset As Integer, options As Integer) As Boolean
+        Dim started As DateTime = Now
         Try
-            Return Me.GetChildren()(0).ReadSectors(offset + Me.StartOffset, buffer, count, flags, reserved)
+            Return Me.GetChildren()(0).ReadSectors(offset + Me.StartOffset, buffer, count, bufferOffset, options)
         Finally
             ' This sits in Finally so failed or throwing reads still count. The byte total uses
             ' the requested count, not what was actually read.
             Interlocked.Add(Me._perf_TotalBytesRead, count)
-            Dim e2 As DateTime = DateTime.Now
-            Dim ts As TimeSpan = e2.Subtract(s)
-            ' The lock covers the four counters: gbj is the total duration, gbi the longest single
-            ' read in ms, gbp the reads over 750 ms, and gbk the number of reads.
+            Dim elapsed As TimeSpan = DateTime.Now.Subtract(started)
+            ' The lock covers the four counters: the total duration, the longest single read in ms,
+            ' the reads over 750 ms, and the number of reads.
             SyncLock Me._perf_Lock
-                Me._perf_TotalElapsed = Me._perf_TotalElapsed.Add(ts)
-                Dim ms As Long = CLng(ts.TotalMilliseconds)
+                Me._perf_TotalElapsed = Me._perf_TotalElapsed.Add(elapsed)
+                Dim ms As Long = CLng(elapsed.TotalMilliseconds)
                 If ms > Me._perf_MaximumElapsedMs Then
                     Me._perf_MaximumElapsedMs = CULng(ms)
                 End If
@@ -208,8 +207,8 @@ Public NotInheritable Class Partition
         End Try
     End Function
 
-    Friend Overrides Function WriteSectors(offset As Long, buffer() As Byte, count As Long, flags As Integer, reserved As Integer) As Boolean
-        Return Me.GetChildren()(0).WriteSectors(offset + Me.StartOffset, buffer, count, flags, reserved)
+    Friend Overrides Function WriteSectors(offset As Long, buffer() As Byte, count As Long, bufferOffset As Integer, options As Integer) As Boolean
+        Return Me.GetChildren()(0).WriteSectors(offset + Me.StartOffset, buffer, count, bufferOffset, options)
     End Function
 
     Friend Overrides Function CanSeek() As Boolean
@@ -221,17 +220,16 @@ Public NotInheritable Class Partition
     End Function
 
     ''' <summary>
-    ''' When the flag is true, the child is what FillPattern.cbo builds from disk.gcd(). Otherwise
+    ''' When the flag is true, the child is what FillPattern.cbo builds from disk.GetSourcePath(). Otherwise
     ''' the child is the disk itself, so reads go straight to it.
     ''' </summary>
-    Friend Shared Function Create(offset As Long, size As Long, disk As DiskImage, isParsedFromPartitionTable As Boolean) As Partition
+    Friend Shared Function Create(offset As Long, size As Long, disk As DiskImage, reopenDisk As Boolean) As Partition
         Dim result = New Partition()
         result.thePath = String.Empty
         result.StartOffset = offset
         result.Length = size
-        If isParsedFromPartitionTable Then
-            Dim guid As String = disk.gcd()
-            result.GetChildren().Add(FillPattern.cbo(guid, DiskImage.EntryType.None))
+        If reopenDisk Then
+            result.GetChildren().Add(FillPattern.cbo(disk.GetSourcePath(), DiskImage.AccessMode.None))
         Else
             result.GetChildren().Add(disk)
         End If
@@ -239,7 +237,7 @@ Public NotInheritable Class Partition
         Return result
     End Function
 
-    Friend Shared Sub ScanDisk(disk As DiskImage, finished As AutoResetEvent, results As List(Of CompositeStorage), writeToDisk As Boolean)
+    Friend Shared Sub ScanDisk(disk As DiskImage, finished As AutoResetEvent, results As List(Of CompositeStorage), reopenDisk As Boolean)
         ' The caller must pass an empty list. GPT results are appended first, then those from the
         ' MBR scan.
         Trace.Assert(results.Count = 0, StringTable.bea(2078645529))
@@ -250,7 +248,7 @@ Public NotInheritable Class Partition
                 Return
             End If
 
-            Dim sectorSizeInBytes = CInt(disk.gap)
+            Dim sectorSizeInBytes = CInt(disk.LogicalSectorSize)
             Dim partitions As New List(Of Partition)()
             Dim head As Byte() = New Byte(1048575) {}
             Dim tail As Byte() = New Byte(1048575) {}
@@ -265,8 +263,8 @@ Public NotInheritable Class Partition
                 ' The head area is parsed last on purpose. Each call resets the sector size and
                 ' then overwrites it from any header it finds, so the value left by the head pass
                 ' is the one ScanMbr receives below.
-                ParseGptArea(disk, tailOffset, tail, partitions, sectorSizeInBytes, writeToDisk)
-                ParseGptArea(disk, headOffset, head, partitions, sectorSizeInBytes, writeToDisk)
+                ParseGptArea(disk, tailOffset, tail, partitions, sectorSizeInBytes, reopenDisk)
+                ParseGptArea(disk, headOffset, head, partitions, sectorSizeInBytes, reopenDisk)
                 ' Sorting by start offset puts copies found by both the head and tail scans next
                 ' to each other for the adjacent comparison below.
                 partitions.Sort(AddressOf ComparePartitions)
@@ -287,7 +285,7 @@ Public NotInheritable Class Partition
             End If
 
             ' MBR results are not checked against the GPT list for duplicates.
-            ScanMbr(disk, 0, 0, 0, sectorSizeInBytes, results, writeToDisk)
+            ScanMbr(disk, 0, 0, 0, sectorSizeInBytes, results, reopenDisk)
         Finally
             If finished IsNot Nothing Then
                 finished.[Set]()
@@ -295,7 +293,7 @@ Public NotInheritable Class Partition
         End Try
     End Sub
 
-    Private Shared Sub ScanMbr(disk As DiskImage, contentOffsetFromDisk As Long, extendedStartOffset As Long, recurseCounter As Int32, contentSectorSizeInBytes As Long, results As List(Of CompositeStorage), writeToDisk As Boolean)
+    Private Shared Sub ScanMbr(disk As DiskImage, contentOffsetFromDisk As Long, extendedStartOffset As Long, recurseCounter As Int32, contentSectorSizeInBytes As Long, results As List(Of CompositeStorage), reopenDisk As Boolean)
         ' The chain of extended records is capped at 20 levels, so a record linking back into the
         ' chain cannot recurse forever.
         If recurseCounter > 20 Then
@@ -338,14 +336,14 @@ Public NotInheritable Class Partition
                 ' The first extended entry fixes extendedStartOffset, and every deeper link is
                 ' taken relative to it. An outer extended partition at byte 52428800 with a link
                 ' of 1048576 bytes reads the next record at 53477376.
-                ScanMbr(disk, lba + extendedStartOffset, newStartOffset, recurseCounter + 1, contentSectorSizeInBytes, results, writeToDisk)
+                ScanMbr(disk, lba + extendedStartOffset, newStartOffset, recurseCounter + 1, contentSectorSizeInBytes, results, reopenDisk)
             ElseIf MbrPartitionTypes.ContainsKey(partitionType) Then
                 ' Logical partitions are placed relative to the record that lists them, not to the
                 ' outer extended partition.
-                Dim mbrElement = Create(lba + contentOffsetFromDisk, mbrSizeInSectors, disk, writeToDisk)
-                mbrElement.gap = contentSectorSizeInBytes
-                mbrElement.gaq = disk.gaq
-                mbrElement.gam = MbrPartitionTypes(partitionType)
+                Dim mbrElement = Create(lba + contentOffsetFromDisk, mbrSizeInSectors, disk, reopenDisk)
+                mbrElement.LogicalSectorSize = contentSectorSizeInBytes
+                mbrElement.PhysicalSectorSize = disk.PhysicalSectorSize
+                mbrElement.PartitionTypeName = MbrPartitionTypes(partitionType)
                 ' Entries at depth 0 are primary; any found through an extended chain are marked
                 ' Extended.
                 mbrElement.Kind = IIf(recurseCounter = 0, PartitionKind.Primary, PartitionKind.Extended)
@@ -359,10 +357,10 @@ Public NotInheritable Class Partition
         Next
     End Sub
 
-    Private Shared Sub ParseGptArea(disk As DiskImage, bufferOffset As Long, buffer As Byte(), mbrElements As List(Of Partition), ByRef contentSectorSizeInBytes As Long, writeToDisk As Boolean)
+    Private Shared Sub ParseGptArea(disk As DiskImage, bufferOffset As Long, buffer As Byte(), partitions As List(Of Partition), ByRef contentSectorSizeInBytes As Long, reopenDisk As Boolean)
         ' This is reset first, so a buffer with no acceptable header leaves the disk's own sector
         ' size.
-        contentSectorSizeInBytes = disk.gap
+        contentSectorSizeInBytes = disk.LogicalSectorSize
         ' Headers are only looked for on 512-byte boundaries of the buffer.
         For j As Long = 0 To buffer.Length - 1L Step 512
             ' The single-byte check avoids the string comparison for most sectors.
@@ -374,14 +372,14 @@ Public NotInheritable Class Partition
             Utilities.ReadStructOffset(buffer, j, header)
 
             Dim partitionOffset = bufferOffset + j
-            If partitionOffset Mod header.BlockSize <> 0 Then
+            If partitionOffset Mod header.HeaderLba <> 0 Then
                 Continue For
             End If
 
             ' The header's byte position is divided by the value at header byte 24, which GPT
             ' defines as the header's own LBA, to get the sector size. A header at byte 4096 with
             ' LBA 1 gives 4096; any result other than 512 or 4096 is ignored.
-            Dim contentSectorSize = partitionOffset \ CLng(header.BlockSize)
+            Dim contentSectorSize = partitionOffset \ CLng(header.HeaderLba)
             If contentSectorSize <> 512 And contentSectorSize <> 4096 Then
                 Continue For
             End If
@@ -390,30 +388,30 @@ Public NotInheritable Class Partition
             DiagnosticLogger.LogMessage("StartOffset=0x{0:x}, ContentSectorSize={1}", partitionOffset, contentSectorSize, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         Next
 
-        Dim gpte As New GptEntry()
+        Dim entry As New GptEntry()
         ' Every 128-byte slot of the whole 1 MiB buffer after the first is tried as an entry,
         ' wherever the header points. Only slots passing IsKnownType become partitions.
         For j As Long = 1 * 128 To buffer.Length - 1L Step 128
-            Utilities.ReadStructOffset(buffer, j, gpte)
+            Utilities.ReadStructOffset(buffer, j, entry)
 
-            If Not gpte.IsKnownType() Then
-                If gpte.IsValid() Then
-                    DiagnosticLogger.LogMessage("GPT entry not unused, but format not recognized. guid={0}", gpte.TypeGuidText(), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            If Not entry.IsKnownType() Then
+                If entry.IsValid() Then
+                    DiagnosticLogger.LogMessage("GPT entry not unused, but format not recognized. guid={0}", entry.TypeGuidText(), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                 End If
                 Continue For
             End If
 
             ' With FirstLba 2048, LastLba 206847 and 512-byte sectors, this gives start 1048576
             ' and length 104857600.
-            Dim mbrElement = Create(gpte.FirstLba * contentSectorSizeInBytes, gpte.SectorCount() * contentSectorSizeInBytes, disk, writeToDisk)
-            mbrElement.gap = contentSectorSizeInBytes
-            mbrElement.gaq = disk.gaq
+            Dim gptPartition = Create(entry.FirstLba * contentSectorSizeInBytes, entry.SectorCount() * contentSectorSizeInBytes, disk, reopenDisk)
+            gptPartition.LogicalSectorSize = contentSectorSizeInBytes
+            gptPartition.PhysicalSectorSize = disk.PhysicalSectorSize
             ' The lookup cannot miss because IsKnownType already required the key.
-            mbrElement.gam = GptPartitionTypes(gpte.TypeGuidText())
+            gptPartition.PartitionTypeName = GptPartitionTypes(entry.TypeGuidText())
 
-            mbrElement.Kind = PartitionKind.GPT
-            mbrElements.Add(mbrElement)
-            DiagnosticLogger.LogMessage("PhysicalDiskSource: {0}", mbrElement.ToString(), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            gptPartition.Kind = PartitionKind.GPT
+            partitions.Add(gptPartition)
+            DiagnosticLogger.LogMessage("PhysicalDiskSource: {0}", gptPartition.ToString(), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         Next
     End Sub
 
@@ -422,13 +420,13 @@ Public NotInheritable Class Partition
     ''' which partitions count as equal.
     ''' </summary>
     Public Overrides Function ToString() As String
-        Dim ls As String = "unnamed"
-        If Not String.IsNullOrEmpty(Me.gam) Then
-            ls = Me.gam
+        Dim label As String = "unnamed"
+        If Not String.IsNullOrEmpty(Me.PartitionTypeName) Then
+            label = Me.PartitionTypeName
         End If
         Return String.Format("{0} of {2} on {5}: {1}, {3} bytes, starting at {4}",
                              Me.ShortKindName,
-                             ls,
+                             label,
                              Formatter.FormatSize(Me.Length),
                              Me.Length,
                              Me.StartOffset.ToString("N0"),
@@ -503,7 +501,7 @@ Public NotInheritable Class Partition
         <MarshalAs(UnmanagedType.ByValArray, SizeConst:=8, ArraySubType:=UnmanagedType.U1)>
         Private ReadOnly Signature As Char()
         <FieldOffset(24)>
-        Friend BlockSize As ULong
+        Friend HeaderLba As ULong
     End Class
 
     Friend Enum PartitionKind As Integer

@@ -63,8 +63,8 @@ Friend Module ProgressHelper
         ''' </summary>
         Private Sub mia(ByVal newProgressCntrs As List(Of DiskImage))
             perfSelectedConts = newProgressCntrs
-            samplerSumReadBytes = DiskImage.GetCounter(perfSelectedConts)
-            attemptCPU = DiskImage.gcn(perfSelectedConts)
+            samplerSumReadBytes = DiskImage.GetTotalBytesRead(perfSelectedConts)
+            attemptCPU = DiskImage.GetTotalReadTime(perfSelectedConts)
         End Sub
 
         Friend Sub Report(ByVal currentAmount As Int64, ByVal totalAmount As Int64, ByVal DMS_Parameter As String)
@@ -115,8 +115,8 @@ Friend Module ProgressHelper
                     ' never logged. Its bytes and time count toward the next sample.
                     If attemptDurationSeconds < 1 Then Return
 
-                    Dim diffReadBytes As Int64 = DiskImage.GetCounter(perfSelectedConts) - samplerSumReadBytes
-                    samplerSamplingDuration = DiskImage.gcn(perfSelectedConts).Subtract(attemptCPU)
+                    Dim diffReadBytes As Int64 = DiskImage.GetTotalBytesRead(perfSelectedConts) - samplerSumReadBytes
+                    samplerSamplingDuration = DiskImage.GetTotalReadTime(perfSelectedConts).Subtract(attemptCPU)
                     Dim diffCpuDuration As Double = samplerSamplingDuration.TotalSeconds
                     samplerSamplingDuration = Process.GetCurrentProcess.TotalProcessorTime
                     samplerSamplingDuration = samplerSamplingDuration.Subtract(perfOldSum)
@@ -137,8 +137,8 @@ Friend Module ProgressHelper
                     ' Baselines reset only after a logged sample, so each rate spans exactly one
                     ' logged interval.
                     dieseRunde = Date.Now
-                    samplerSumReadBytes = DiskImage.GetCounter(perfSelectedConts)
-                    attemptCPU = DiskImage.gcn(perfSelectedConts)
+                    samplerSumReadBytes = DiskImage.GetTotalBytesRead(perfSelectedConts)
+                    attemptCPU = DiskImage.GetTotalReadTime(perfSelectedConts)
                     perfOldSum = Process.GetCurrentProcess.TotalProcessorTime
                     ' A Nothing parameter compares equal to String.Empty in VB, so it takes the
                     ' shorter format.

@@ -57,11 +57,11 @@ Friend Class RangeIndex
             Me.length = length
         End Sub
 
-        Friend Function fux() As Long
+        Friend Function GetRangeStart() As Long
             Return start
         End Function
 
-        Friend Function fuz() As Long
+        Friend Function GetRangeLength() As Long
             Return length
         End Function
     End Class

@@ -4,8 +4,8 @@ Imports System.Threading
 Friend NotInheritable Class SparseImageReader
     Inherits DiskImage
 
-    Private _numSectors As Long
-    Private theLongs As Long()
+    Private _numPages As Long
+    Private pageMap As Long()
     Private vdevStream As Stream
     Private readLock As New Formatter.LockHandle()
     Private freeReads As New List(Of PendingRead)
@@ -57,14 +57,14 @@ Friend NotInheritable Class SparseImageReader
 
     Friend Overrides ReadOnly Property UncompressedSize() As Long
         Get
-            Return _numSectors * 4096L
+            Return _numPages * 4096L
         End Get
     End Property
 
     Friend Overrides ReadOnly Property CompressedSize() As Long
         Get
             ' This matches the size of the map file: one 8-byte header plus 8 bytes per page.
-            Return _numSectors * 8L + 8L
+            Return _numPages * 8L + 8L
         End Get
     End Property
 
@@ -87,21 +87,21 @@ Friend NotInheritable Class SparseImageReader
     End Property
 
     Friend Overrides Sub Open(ByVal filePath As String, _
-                         ByVal openMode As DiskImage.EntryType, _
+                         ByVal openMode As DiskImage.AccessMode, _
                          ByVal context As DiskImage.IoContext, _
-                         ByVal expectedGuid As Long, _
+                         ByVal size As Long, _
                          ByVal parent As DiskImage)
         ' Only read-only opening is supported.
-        System.Diagnostics.Trace.Assert(openMode = DiskImage.EntryType.ReadOnlyNormal)
+        System.Diagnostics.Trace.Assert(openMode = DiskImage.AccessMode.ReadOnlyNormal)
 
         Me.thePath = filePath
 
-        Dim hdrBytes() As Byte = System.IO.File.ReadAllBytes(thePath)
+        Dim mapBytes() As Byte = System.IO.File.ReadAllBytes(thePath)
         ' The map file is one 8-byte header followed by one 8-byte entry per 4 KB page. For
         ' example, a 32-byte map gives 3 pages and a capacity of 12288 bytes.
-        Me._numSectors = CLng(hdrBytes.Length \ 8) - 1
-        Me.theLongs = New Int64(CInt(_numSectors - 1)) {}
-        Buffer.BlockCopy(hdrBytes, 8, theLongs, 0, hdrBytes.Length - 8)
+        Me._numPages = CLng(mapBytes.Length \ 8) - 1
+        Me.pageMap = New Int64(CInt(_numPages - 1)) {}
+        Buffer.BlockCopy(mapBytes, 8, pageMap, 0, mapBytes.Length - 8)
 
         Me.vdevStream = New FileStream(StringTable.bea(2078622535), FileMode.Open, FileAccess.Read, FileShare.Read, 4096)
     End Sub
@@ -113,18 +113,18 @@ Friend NotInheritable Class SparseImageReader
 
     Friend Overrides Function IsRangeZero(ByVal offset As Long, _
                                           ByVal count As Long) As Boolean
-        Dim probeLength As Long
+        Dim pageStart As Long
         Dim pageNumber, pageOffset As Long
         Dim readNow As Long
         Do While count > 0
-            probeLength = Formatter.cmh(offset, 4096L)
-            pageNumber = probeLength \ 4096L
-            pageOffset = offset - probeLength
+            pageStart = Formatter.cmh(offset, 4096L)
+            pageNumber = pageStart \ 4096L
+            pageOffset = offset - pageStart
 
             readNow = Math.Min(4096L - pageOffset, count)
             ' Only the map is checked, so a mapped page counts as non-zero even if its stored
             ' bytes are zero. A count of 0 returns True.
-            If CULng(theLongs(CInt(pageNumber))) <> 0 Then
+            If CULng(pageMap(CInt(pageNumber))) <> 0 Then
                 Return False
             End If
 
@@ -134,7 +134,7 @@ Friend NotInheritable Class SparseImageReader
         Return True
     End Function
 
-    Friend Overrides Function ReadSectors(ByVal zoffset As Long, _
+    Friend Overrides Function ReadSectors(ByVal offset As Long, _
                                       ByVal buffer() As Byte, _
                                       ByVal count As Long, _
                                       ByVal bufferOffset As Integer, _
@@ -148,10 +148,10 @@ Friend NotInheritable Class SparseImageReader
         System.Diagnostics.Trace.Assert(bufferOffset + count <= buffer.Length, StringTable.bea(2078644457))
 
         Dim outOfRange As Boolean = False
-        If zoffset < 0 Then
+        If offset < 0 Then
             outOfRange = True
         End If
-        If zoffset + count > imageCapacity Then
+        If offset + count > imageCapacity Then
             outOfRange = True
         End If
         ' The whole requested region is filled before returning False. For example, a 3-byte
@@ -182,15 +182,15 @@ Friend NotInheritable Class SparseImageReader
             ' file reads are issued afterwards in a second pass.
             Do While count > 0
                 Interlocked.Increment(_numPageLookups)
-                pageStart = Formatter.cmh(zoffset, 4096L)
+                pageStart = Formatter.cmh(offset, 4096L)
                 pageNumber = pageStart \ 4096L
-                pageOffset = zoffset - pageStart
+                pageOffset = offset - pageStart
                 ' A request is split at page boundaries. If the page start for offset 5000 is
                 ' 4096, then pageOffset is 904 and the first piece is at most 3192 bytes.
                 readNow = Math.Min(4096L - pageOffset, count)
                 ' A map entry is the page's byte offset in the data file. Zero marks an unmapped
                 ' page, which reads as zeros.
-                pageBase = CULng(theLongs(CInt(pageNumber)))
+                pageBase = CULng(pageMap(CInt(pageNumber)))
                 If pageBase = 0 Then
                     Array.Clear(buffer, bufferOffset, CInt(readNow))
                     Interlocked.Increment(_numZeroPages)
@@ -212,7 +212,7 @@ Friend NotInheritable Class SparseImageReader
                     request.Completed = False
                     pendingReads.Add(request)
                 End If
-                zoffset += readNow
+                offset += readNow
                 bufferOffset = CInt(bufferOffset + readNow)
                 count -= readNow
             Loop

@@ -15,7 +15,7 @@ Friend NotInheritable Class StorageDevice
     Private _vendor As String = StringTable.bea(2078605356)
     Private _model As String = StringTable.bea(2078605356)
     Private _description As String = StringTable.bea(2078605356)
-    Private _status As Byte = 0
+    Private _mediaKind As Byte = 0
     Private _index As Integer = 0
 
     Private ReadOnly _handles As New List(Of IntPtr)
@@ -74,9 +74,9 @@ Friend NotInheritable Class StorageDevice
         End Set
     End Property
 
-    Friend Overrides Sub FillDetailsView(ByVal treeNodeColl As ListView)
+    Friend Overrides Sub FillDetailsView(ByVal list As ListView)
         ' Delegates to the shared helper without adding child nodes.
-        Call ecx(treeNodeColl)  'a physical partition cannot have further levels of trees
+        Call FillDeviceDetails(list)  'a physical partition cannot have further levels of trees
     End Sub
 
     ''' <summary>
@@ -85,18 +85,18 @@ Friend NotInheritable Class StorageDevice
     ''' </summary>
     Friend Overrides ReadOnly Property ImageType As NativeMethods2.MediaKind
         Get
-        ImageType = CType(_status, NativeMethods2.MediaKind)
+        ImageType = CType(_mediaKind, NativeMethods2.MediaKind)
         End Get
     End Property
 
-    Friend Overrides Sub Open(ByVal lvVolumeContents As String, ByVal filterSetStatus As DiskImage.EntryType, ByVal scanMode As DiskImage.IoContext, ByVal ptStartSearchWindow As Long, ByVal bParentTask As DiskImage)
-        _devicePath = lvVolumeContents
-        Call ecz(lvVolumeContents, filterSetStatus, scanMode, ptStartSearchWindow, bParentTask)
+    Friend Overrides Sub Open(ByVal devicePath As String, ByVal mode As DiskImage.AccessMode, ByVal context As DiskImage.IoContext, ByVal size As Long, ByVal parent As DiskImage)
+        _devicePath = devicePath
+        Call OpenDevice(devicePath, mode, context, size, parent)
     End Sub
 
     Friend Overrides ReadOnly Property UncompressedSize As Int64
         Get
-        UncompressedSize = dxg
+        UncompressedSize = DeviceCapacity
         End Get
     End Property
 

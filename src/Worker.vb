@@ -77,7 +77,7 @@ Friend Module Worker
             Progress.dwe = 0
             Progress.dwi = 0
             For Each path As String In CStr(poolName).Split(IO.Path.PathSeparator)
-                Dim disk As DiskImage = FillPattern.cbo(path, DiskImage.EntryType.None)
+                Dim disk As DiskImage = FillPattern.cbo(path, DiskImage.AccessMode.None)
                 If disk Is Nothing Then Throw New IO.FileNotFoundException(Nothing, path)
                 Catalog.fbi.Add(disk)
                 Progress.dwc.Add(0)

@@ -33,24 +33,24 @@ Friend Module WorkerPool
 
   Friend Sub QueueWork(ByVal diskIndex As Integer, ByVal offset As Long, ByVal length As Long, ByVal buffer As Byte(), ByVal bufferOffset As Long)
     Dim disk As DiskImage = Catalog.fbi(diskIndex)
-    Dim request As DiskImage.ph = Nothing
+    Dim request As DiskImage.ReadRequest = Nothing
     ' The request pool is shared by all disks, so taking a request is locked.
-    SyncLock DiskImage.gax
-      request = DiskImage.gax.Rent(0)
+    SyncLock DiskImage.RequestPool
+      request = DiskImage.RequestPool.Rent(0)
     End SyncLock
-    request.gcp = offset
-    request.gcq = length
-    request.gcs = buffer
-    request.gcr = bufferOffset
-    request.gct = Nothing
-    SyncLock disk.gay
-      disk.gay.Add(request)
+    request.ReadOffset = offset
+    request.ReadLength = length
+    request.TargetBuffer = buffer
+    request.TargetOffset = bufferOffset
+    request.UserState = Nothing
+    SyncLock disk.QueuedRequests
+      disk.QueuedRequests.Add(request)
     End SyncLock
   End Sub
 
   Friend Sub ReportAndReset()
     For i As Integer = 0 To Catalog.fbi.Count - 1
-      Catalog.fbi(i).gcl()
+      Catalog.fbi(i).LogReadStatistics()
     Next
     ' Adding 1 to the divisor avoids division by zero when fih is 0; with fig = 10 and fih = 4,
     ' the logged value is 2.
@@ -62,7 +62,7 @@ Friend Module WorkerPool
 
   Friend Sub CompleteAll()
     For i As Integer = 0 To Catalog.fbi.Count - 1
-      Catalog.fbi(i).gck()
+      Catalog.fbi(i).ReleaseSource()
     Next
   End Sub
 
@@ -71,7 +71,7 @@ Friend Module WorkerPool
       ' The 20 ms timeout lets the worker see Utilities.IsActive even when no start signal
       ' arrives.
       If StartSignals(index).WaitOne(20) Then
-        Catalog.fbi(index).gcj()
+        Catalog.fbi(index).ProcessQueuedReads()
         DoneSignals(index).Set()
       End If
     Loop Until Utilities.IsActive

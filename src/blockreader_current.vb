@@ -199,15 +199,15 @@ Friend Module RetryingReader
     ''' <summary>
     ''' container is ByRef because it can be replaced by a new source during recovery, and the
     ''' caller keeps the replacement. Returns True when a read works. Returns False after filling
-    ''' the range with the fill pattern or zeros, or without filling when container.gaw is below
+    ''' the range with the fill pattern or zeros, or without filling when container.LastGoodOffset is below
     ''' zero.
     ''' </summary>
     Friend Function TryReadWithRecovery(ByRef container As DiskImage, ByVal absoluterBGL As Long, ByVal buf() As Byte, ByVal bufferIdx As Long, ByVal zko As Integer, ByVal len As Integer) As Boolean
         ' The first attempt runs without the lock, so successful reads never wait on each other.
         ' Only failures are serialized.
         If container.ReadSectors(absoluterBGL, buf, bufferIdx, zko, len) Then
-            If absoluterBGL Mod container.gak = 0L Then
-                container.gaw = absoluterBGL
+            If absoluterBGL Mod container.ProbeAlignment = 0L Then
+                container.LastGoodOffset = absoluterBGL
             End If
             Return True
         End If
@@ -218,17 +218,17 @@ Friend Module RetryingReader
                 ' The first pass skips the read because the unlocked attempt just failed. Later
                 ' passes retry with a replaced container.
                 If mehrfach1 > 1 AndAlso container.ReadSectors(absoluterBGL, buf, bufferIdx, zko, len) Then
-                    If absoluterBGL Mod container.gak = 0L Then
-                        container.gaw = absoluterBGL
+                    If absoluterBGL Mod container.ProbeAlignment = 0L Then
+                        container.LastGoodOffset = absoluterBGL
                     End If
                     Return True
                 End If
-                If container.gaw < 0L Then
+                If container.LastGoodOffset < 0L Then
                     Return False
                 End If
-                ' If a read at container.gaw still works, the range is filled and no replacement
+                ' If a read at container.LastGoodOffset still works, the range is filled and no replacement
                 ' source is sought.
-                If container.ReadSectors(container.gaw, testBuffer, 1L, 0, 0) Then
+                If container.ReadSectors(container.LastGoodOffset, testBuffer, 1L, 0, 0) Then
                     ' An empty pattern means zero fill. Otherwise the pattern repeats from its
                     ' start; for example, a 3-byte pattern over 7 bytes uses pattern indices
                     ' 0,1,2,0,1,2,0.
@@ -255,7 +255,7 @@ Friend Module RetryingReader
                         Dim LastPath As String = String.Empty
                         If RepairHelper.car(container, LastPath) Then
                             Thread.Sleep(1000)
-                            Replace = FillPattern.cbo(container.gcd(), DiskImage.EntryType.None)
+                            Replace = FillPattern.cbo(container.GetSourcePath(), DiskImage.AccessMode.None)
                             If Not Replace Is Nothing Then
                                 ' The old container gets Unmount before being replaced, and the loop
                                 ' retries the read on the new one.
@@ -264,14 +264,14 @@ Friend Module RetryingReader
                                 Continue While
                             End If
                             Thread.Sleep(2000)
-                            Replace = FillPattern.cbo(container.gcd(), DiskImage.EntryType.None)
+                            Replace = FillPattern.cbo(container.GetSourcePath(), DiskImage.AccessMode.None)
                             If Not Replace Is Nothing Then
                                 container.Unmount()
                                 container = Replace
                                 Continue While
                             End If
                             Thread.Sleep(5000)
-                            Replace = FillPattern.cbo(container.gcd(), DiskImage.EntryType.None)
+                            Replace = FillPattern.cbo(container.GetSourcePath(), DiskImage.AccessMode.None)
                             If Not Replace Is Nothing Then
                                 container.Unmount()
                                 container = Replace

@@ -114,7 +114,7 @@ Public Class BlocksTests
     <InlineData(&H45600, "0:2be00:13800", 3, 30000)> ' lzjb
     <InlineData(&H5CE00, "0:47c00:ca00", 10, 40000)> ' gzip-6
     Public Sub FileBlockOfThePoolReadsBackAndValidates(indirectOffset As Integer, firstAddress As String, method As Integer, last As Integer)
-        disk = FillPattern.cbo(PoolImage(), DiskImage.EntryType.None)
+        disk = FillPattern.cbo(PoolImage(), DiskImage.AccessMode.None)
         Catalog.fbi.Add(disk)
         Catalog.fbs = New Long() {4194304L}
         Dim device As New Catalog.Dnode(Catalog.VdevKind.Simple, 1, 512)
@@ -135,7 +135,7 @@ Public Class BlocksTests
         Assert.Equal(&H20000L, pointer.GetPhysicalSize())
 
         Dim block As Catalog.BlockChecksum = pointer.PrepareRead()
-        disk.gcj()
+        disk.ProcessQueuedReads()
         Try
             Assert.True(BlockPointer.TryReadFromCache(block, 0))
             Assert.Equal(Seq(last, &H20000), Head(block.Data, &H20000))

@@ -125,7 +125,7 @@ Public Class MainWindowTests
         File.WriteAllBytes(image, New Byte(1048575) {})
         Try
             Catalog.fbi.Clear()
-            Catalog.fbi.Add(FillPattern.cbo(image, DiskImage.EntryType.None))
+            Catalog.fbi.Add(FillPattern.cbo(image, DiskImage.AccessMode.None))
             Progress.dwc.Clear()
             Progress.dwc.Add(524288L)
             Progress.dwd.Clear()

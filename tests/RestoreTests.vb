@@ -348,7 +348,7 @@ Public Class RestoreTests
                 source.CopyTo(copy)
             End Using
 
-            disk = FillPattern.cbo(Image, DiskImage.EntryType.Source)
+            disk = FillPattern.cbo(Image, DiskImage.AccessMode.Source)
             Catalog.fbi.Add(disk)
             WorkerPool.StartWorkers()
             ' The label keys are hidden, so the single disk is put in as device 0 by hand.

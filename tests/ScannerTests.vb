@@ -55,7 +55,7 @@ Public Class ScannerTests
     ''' Opens the image as the pool's only disk, with the block reader threads the scan runs on.
     ''' </summary>
     Private Shared Sub OpenDisk(image As String)
-        Catalog.fbi.Add(FillPattern.cbo(image, DiskImage.EntryType.None))
+        Catalog.fbi.Add(FillPattern.cbo(image, DiskImage.AccessMode.None))
         ' The worker threads run until the program ends, so they are started once.
         If Not workersStarted Then WorkerPool.StartWorkers()
         workersStarted = True
@@ -268,7 +268,7 @@ Public Class ScannerTests
         label.CopyTo(data, 16384)
         Dim image As String = Path.Combine(folder, "disk" & Catalog.fbi.Count & ".img")
         IO.File.WriteAllBytes(image, data)
-        Catalog.fbi.Add(FillPattern.cbo(image, DiskImage.EntryType.None))
+        Catalog.fbi.Add(FillPattern.cbo(image, DiskImage.AccessMode.None))
     End Sub
 
     Private Shared Function Members(ParamArray guids As ULong()) As Byte()()

@@ -3,7 +3,7 @@ Imports System.Threading
 
 ''' <summary>
 ''' The readers of disks, images and partitions, through FillPattern.cbo, Partition.ScanDisk,
-''' WorkerPool.QueueWork with DiskImage.gcj and the readers' own ReadSectors, on images the tests write.
+''' WorkerPool.QueueWork with DiskImage.ProcessQueuedReads and the readers' own ReadSectors, on images the tests write.
 ''' </summary>
 Public Class StorageTests
     Implements IDisposable
@@ -25,7 +25,7 @@ Public Class StorageTests
         Directory.Delete(folder, True)
     End Sub
 
-    Private Function Open(path As String, Optional mode As DiskImage.EntryType = DiskImage.EntryType.None) As DiskImage
+    Private Function Open(path As String, Optional mode As DiskImage.AccessMode = DiskImage.AccessMode.None) As DiskImage
         Dim image As DiskImage = FillPattern.cbo(path, mode)
         If image IsNot Nothing Then opened.Add(image)
         Return image
@@ -57,10 +57,10 @@ Public Class StorageTests
         Return file
     End Function
 
-    Private Shared Function Scan(disk As DiskImage, Optional writeToDisk As Boolean = False) As List(Of CompositeStorage)
+    Private Shared Function Scan(disk As DiskImage, Optional reopenDisk As Boolean = False) As List(Of CompositeStorage)
         Dim results As New List(Of CompositeStorage)
         Using finished As New AutoResetEvent(False)
-            Partition.ScanDisk(disk, finished, results, writeToDisk)
+            Partition.ScanDisk(disk, finished, results, reopenDisk)
             Assert.True(finished.WaitOne(0))
         End Using
         Return results
@@ -136,8 +136,8 @@ Public Class StorageTests
         Assert.Equal(New Long() {2 * 1048576, 1048576, 1048576}, found.Select(Function(p) p.UncompressedSize).ToArray())
         Assert.Equal(Partition.PartitionKind.Primary, found(0).Kind)
         Assert.Equal(Partition.PartitionKind.Extended, found(2).Kind)
-        Assert.Equal("Linux filesystem", found(0).gam)
-        Assert.Equal("NTFS, exFAT or HPFS", found(1).gam)
+        Assert.Equal("Linux filesystem", found(0).PartitionTypeName)
+        Assert.Equal("NTFS, exFAT or HPFS", found(1).PartitionTypeName)
         Assert.Same(disk, found(0).GetChildren()(0))
 
         Dim buffer(6) As Byte
@@ -217,7 +217,7 @@ Public Class StorageTests
         Dim dataFile As String = StringTable.bea(2078622535)
         IO.File.WriteAllBytes(dataFile, pages)
         Try
-            Dim image As DiskImage = Open(WriteFile("sparse.map", map), DiskImage.EntryType.ReadOnlyNormal)
+            Dim image As DiskImage = Open(WriteFile("sparse.map", map), DiskImage.AccessMode.ReadOnlyNormal)
 
             Assert.IsType(Of SparseImageReader)(image)
             Assert.Equal(16384L, image.UncompressedSize)
@@ -266,8 +266,8 @@ Public Class StorageTests
     End Class
 
     ''' <summary>
-    ''' Reads queued by WorkerPool.QueueWork are done by the disk's gcj through RetryingReader,
-    ''' which notes the last read at a multiple of gak in gaw.
+    ''' Reads queued by WorkerPool.QueueWork are done by the disk's ProcessQueuedReads through RetryingReader,
+    ''' which notes the last read at a multiple of ProbeAlignment in LastGoodOffset.
     ''' </summary>
     <Fact>
     Public Sub QueuedReadsAreDoneByTheDiskWorker()
@@ -281,13 +281,13 @@ Public Class StorageTests
 
         WorkerPool.QueueWork(0, 1024, 4, aligned, 0)
         WorkerPool.QueueWork(0, 1000, 6, buffer, 2)
-        disk.gcj()
+        disk.ProcessQueuedReads()
 
-        Assert.Empty(disk.gay)
+        Assert.Empty(disk.QueuedRequests)
         Assert.Equal("queued", System.Text.Encoding.ASCII.GetString(buffer, 2, 6))
         Assert.Equal("next", System.Text.Encoding.ASCII.GetString(aligned))
-        Assert.Equal(1024L, disk.gaw)
-        Assert.Equal(10L, DiskImage.GetCounter(Catalog.fbi))
+        Assert.Equal(1024L, disk.LastGoodOffset)
+        Assert.Equal(10L, DiskImage.GetTotalBytesRead(Catalog.fbi))
     End Sub
 
     <Fact>
@@ -354,7 +354,7 @@ Public Class StorageTests
         Dim lengths = DirectCast(t.GetField("chunkLengths", bf).GetValue(store), List(Of Long))
         t.GetField("rawBuffer", bf).SetValue(store, New Byte(CInt(lengths.Max()) - 1) {})
         t.GetField("inflateBuffer", bf).SetValue(store, New Byte(blockSize - 1) {})
-        t.GetField("openMode", bf).SetValue(store, DiskImage.EntryType.Source)
+        t.GetField("openMode", bf).SetValue(store, DiskImage.AccessMode.Source)
         opened.Add(store)
         Return store
     End Function
@@ -421,7 +421,7 @@ Public Class StorageTests
         Next
         Try
             Dim written As New PackedFileStore()
-            written.Open(Path.Combine(folder, stem & ".vdev"), DiskImage.EntryType.Destination, Nothing, plain.Length, Nothing)
+            written.Open(Path.Combine(folder, stem & ".vdev"), DiskImage.AccessMode.Destination, Nothing, plain.Length, Nothing)
             Assert.True(written.WriteSectors(0, plain, plain.Length, 0, 0))
             written.Unmount()
 
