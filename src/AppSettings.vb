@@ -5,9 +5,9 @@ Friend Module AppSettings
     ''' <summary>
     ''' A positive value caps each disk's total at that many GiB on the progress bars; 0 = no cap.
     ''' </summary>
-    Friend dde As Integer = 0
-    Friend ddc As Boolean = False
-    Friend ddb As Boolean = False
+    Friend DiskCapGiB As Integer = 0
+    Friend RequestedIncludeUnnamed As Boolean = False
+    Friend RequestedIgnoreChecksumErrors As Boolean = False
     ''' <summary>
     ''' Keep blocks whose checksum or read failed instead of rejecting them.
     ''' </summary>
@@ -22,12 +22,12 @@ End Module
 ''' Options given on the command line, after the program name: "name value" or a bare "name".
 ''' Names compare without regard to case.
 ''' </summary>
-Friend Module ConfigReader2
+Friend Module CommandLineOptions
 
     ''' <summary>
     ''' True when the option is given with a value; value receives the argument after the name.
     ''' </summary>
-    Friend Function gcw(ByVal name As String, ByRef value As String) As Boolean
+    Friend Function TryGetOptionValue(ByVal name As String, ByRef value As String) As Boolean
         Dim args() As String = Environment.GetCommandLineArgs()
         For i As Integer = 1 To args.Length - 2
             If String.Equals(args(i), name, StringComparison.OrdinalIgnoreCase) Then
@@ -41,7 +41,7 @@ Friend Module ConfigReader2
     ''' <summary>
     ''' True when the switch is given.
     ''' </summary>
-    Friend Function gcy(ByVal name As String) As Boolean
+    Friend Function HasSwitch(ByVal name As String) As Boolean
         Dim args() As String = Environment.GetCommandLineArgs()
         For i As Integer = 1 To args.Length - 1
             If String.Equals(args(i), name, StringComparison.OrdinalIgnoreCase) Then Return True

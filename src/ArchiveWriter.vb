@@ -94,7 +94,7 @@ Friend Module ArchiveWriter
         End If
 
         ' Both stop checks run after the folder is created but before the item is restored.
-        If Utilities.IsActive Then Exit Sub
+        If Utilities.StopRequested Then Exit Sub
 
         If CurrentJob.CancelRequested Then Exit Sub
 
@@ -597,7 +597,7 @@ Friend Module ArchiveWriter
             ' Cancelling returns mid-file. The Finally blocks still close the stream, clear
             ' _WritingFiles and set _WriterIdle.
             If CurrentJob.CancelRequested Then Return
-            If Utilities.IsActive Then Return
+            If Utilities.StopRequested Then Return
           Next
 
           ' If the blocks run out before the full length is written, the rest of the file is
@@ -746,7 +746,7 @@ Friend Module ArchiveWriter
           ParallelLoop.QueueAction(StringTable.bea(2078607161), AddressOf WriteChunks)
         End If
 
-        If CurrentJob.CancelRequested Or Utilities.IsActive Or _ChunkWriteError IsNot Nothing Then Exit Do
+        If CurrentJob.CancelRequested Or Utilities.StopRequested Or _ChunkWriteError IsNot Nothing Then Exit Do
       Loop
 
       ' The running batch must finish before the final batch is queued, so the writes stay in
@@ -767,7 +767,7 @@ Friend Module ArchiveWriter
       If _ChunkWriteError IsNot Nothing Then Throw _ChunkWriteError
 
       ' Cancelling leaves the file short, without the zero-filled tail.
-      If CurrentJob.CancelRequested Or Utilities.IsActive Then Exit Sub
+      If CurrentJob.CancelRequested Or Utilities.StopRequested Then Exit Sub
 
       If remaining > 0 Then
         WriteFill(_OutputStream, ZeroBuffer, remaining)

@@ -63,7 +63,7 @@ Friend Module DiagnosticLogger
   ''' <summary>Enable trace output to file</summary>
   Sub New()
     Dim FileName As String = String.Empty
-    If ConfigReader2.gcw(StringTable.bea(2078625656), FileName) Then
+    If CommandLineOptions.TryGetOptionValue(StringTable.bea(2078625656), FileName) Then
       Try
         ' FileMode.Create truncates any existing log from an earlier run, and FileShare.Read lets
         ' other processes read the log while this process holds it open.
@@ -90,7 +90,7 @@ Friend Module DiagnosticLogger
       WriteTraceLine(StringTable.bea(2078625650), ex.Message, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
     End Try
     '
-    If ConfigReader2.gcy(StringTable.bea(2078625610)) Then
+    If CommandLineOptions.HasSwitch(StringTable.bea(2078625610)) Then
       ' IncludeTimingInfo is read as True until this point, so the system-information lines
       ' written above always carry time stamps, whatever the setting says.
       IncludeTimingInfo = False
@@ -148,26 +148,25 @@ Friend Module DiagnosticLogger
 
   ''' <summary>Format a trace line, prepending the time stamp</summary>
   Private Function FormatTraceLine(Format As String, Arg0 As Object, Arg1 As Object, Arg2 As Object, Arg3 As Object, Arg4 As Object, Arg5 As Object, Arg6 As Object, Arg7 As Object, Arg8 As Object, Arg9 As Object) As String
-    Dim Signature As String
+    Dim line As String
     Try
-      Dim Summary As String
+      Dim timeStamp As String
       Dim Detail As String
-      Dim Time As Date = Date.Now
       ' The time stamp is the time elapsed since the module was initialised, not the time of day,
       ' together with the managed thread id.
-      Dim ts As TimeSpan = Time.Subtract(StartTime)
-      Summary = String.Empty
+      Dim ts As TimeSpan = Date.Now.Subtract(StartTime)
+      timeStamp = String.Empty
       If IncludeTimingInfo Then
-        Summary = String.Format(StringTable.bea(2078624209), ts.Days, ts.Hours, ts.Minutes, ts.Seconds, ts.Milliseconds, System.Threading.Thread.CurrentThread.ManagedThreadId)
+        timeStamp = String.Format(StringTable.bea(2078624209), ts.Days, ts.Hours, ts.Minutes, ts.Seconds, ts.Milliseconds, System.Threading.Thread.CurrentThread.ManagedThreadId)
       End If
       Detail = String.Format(Format, Arg0, Arg1, Arg2, Arg3, Arg4, Arg5, Arg6, Arg7, Arg8, Arg9)
-      Signature = Summary & Detail
+      line = timeStamp & Detail
     Catch ex As Exception
       ' A bad format string or bad arguments produce a line describing the error rather than an
       ' exception, so logging calls never throw from here.
-      Signature = String.Format(StringTable.bea(2078624038), ex.Message, Format, ex.StackTrace)
+      line = String.Format(StringTable.bea(2078624038), ex.Message, Format, ex.StackTrace)
     End Try
-    Return Signature
+    Return line
   End Function
 
   ''' <summary>Write a trace line to the log file, if available</summary>
@@ -189,7 +188,7 @@ Friend Module DiagnosticLogger
   ''' <param name="Format">Format string</param>
   Friend Sub LogPrefixedMessage(Format As String, Arg0 As Object, Arg1 As Object, Arg2 As Object, Arg3 As Object, Arg4 As Object, Arg5 As Object, Arg6 As Object, Arg7 As Object, Arg8 As Object, Arg9 As Object)
     '   Prepend time stamp, and emit message
-    Dim Signature As String = FormatTraceLine(StringTable.bea(2078624226) & Format, Arg0, Arg1, Arg2, Arg3, Arg4, Arg5, Arg6, Arg7, Arg8, Arg9)
+    Dim line As String = FormatTraceLine(StringTable.bea(2078624226) & Format, Arg0, Arg1, Arg2, Arg3, Arg4, Arg5, Arg6, Arg7, Arg8, Arg9)
     Try
       ' The line is formatted a second time inside WriteTraceLine, with a new Date.Now, so the
       ' file copy and the buffered copy can differ in their time stamps by a few milliseconds.
@@ -202,7 +201,7 @@ Friend Module DiagnosticLogger
     SyncLock TraceBuffer
       ' TraceBuffer has its own lock, separate from LogLock, so two threads can put their lines in
       ' a different order in the file than in the buffer.
-      TraceBuffer.AppendLine(Signature)
+      TraceBuffer.AppendLine(line)
     End SyncLock
   End Sub
 
@@ -210,7 +209,7 @@ Friend Module DiagnosticLogger
   ''' <param name="Format">Format string</param>
   Friend Sub LogMessage(Format As String, Optional Arg0 As Object = Nothing, Optional Arg1 As Object = Nothing, Optional Arg2 As Object = Nothing, Optional Arg3 As Object = Nothing, Optional Arg4 As Object = Nothing, Optional Arg5 As Object = Nothing, Optional Arg6 As Object = Nothing, Optional Arg7 As Object = Nothing, Optional Arg8 As Object = Nothing, Optional Arg9 As Object = Nothing)
     '   Prepend time stamp, and emit message
-    Dim Signature As String = FormatTraceLine(Format, Arg0, Arg1, Arg2, Arg3, Arg4, Arg5, Arg6, Arg7, Arg8, Arg9)
+    Dim line As String = FormatTraceLine(Format, Arg0, Arg1, Arg2, Arg3, Arg4, Arg5, Arg6, Arg7, Arg8, Arg9)
     Try
       WriteTraceLine(Format, Arg0, Arg1, Arg2, Arg3, Arg4, Arg5, Arg6, Arg7, Arg8, Arg9)
     Catch
@@ -219,7 +218,7 @@ Friend Module DiagnosticLogger
     '
     '   Accumulate trace list
     SyncLock TraceBuffer
-      TraceBuffer.AppendLine(Signature)
+      TraceBuffer.AppendLine(line)
     End SyncLock
   End Sub
 
@@ -288,11 +287,11 @@ Friend Module DiagnosticLogger
           ' instead of ending the loop; when several objects match, CpuName holds the last one.
           For Each Package As System.Management.ManagementBaseObject In queryCollection
             Try
-              Dim NumCores As String = Package(StringTable.bea(2078624310)).ToString
-              Dim NumLogProc As String = Package(StringTable.bea(2078624281)).ToString
-              Dim MakeModel As String = (NumCores & StringTable.bea(2078611283) & NumLogProc).ToUpperInvariant
+              Dim cpuMake As String = Package(StringTable.bea(2078624310)).ToString
+              Dim cpuModel As String = Package(StringTable.bea(2078624281)).ToString
+              Dim MakeModel As String = (cpuMake & StringTable.bea(2078611283) & cpuModel).ToUpperInvariant
               If MakeModel.Contains(StringTable.bea(2078624277)) Or MakeModel.Contains(StringTable.bea(2078624258)) Or MakeModel.Contains(StringTable.bea(2078624368)) Then
-                CpuName = NumCores & StringTable.bea(2078624363) & NumLogProc
+                CpuName = cpuMake & StringTable.bea(2078624363) & cpuModel
               End If
             Catch
               '   No special handling necessary.
@@ -345,7 +344,6 @@ Friend Module DiagnosticLogger
   Private Sub LogSystemInfo()
     Dim ProductBitness As String
     Dim CpuName As String
-    Dim OsConst As PlatformFiles.PlatformKind
     Dim Header As String = ConfigReader.ReadTextSetting() & StringTable.bea(2078624678) & CStr(ConfigReader.ReadIntSetting()) & StringTable.bea(2078624671)
     '
     '   Get operating system bitness.
@@ -368,8 +366,7 @@ Friend Module DiagnosticLogger
     Dim ProcessorCount As String = StringTable.bea(2078624709)
     '
     '   Dispatch to OS type specific harvester.
-    OsConst = PlatformFiles._platform
-    Select Case OsConst
+    Select Case PlatformFiles._platform
       Case PlatformFiles.PlatformKind.Windows
         ReadWindowsInfo(ProductName, ProcessorCount, OsNameAndVersion, LocaleInfo, CpuName)
       Case PlatformFiles.PlatformKind.Linux
@@ -438,7 +435,7 @@ Friend Module DiagnosticLogger
     '
     '   Number of lines that will print.
     Dim Start As Integer = Skip
-    Dim ColumnBase As Integer = CInt(Formatter.cmh(Skip, CLng(1 * 16)))
+    Dim ColumnBase As Integer = CInt(Formatter.RoundDownToMultiple(Skip, CLng(1 * 16)))
     ' Count is widened so that it runs from ColumnBase to the same last byte. For example, with
     ' Skip 5, Count 20 and a ColumnBase of 0, Count becomes 25.
     Count += Skip - ColumnBase

@@ -14,11 +14,11 @@ Friend NotInheritable Class FormSevenType
         DialogLayout.Apply(Me, _okButton, _cancelButton, New Size(300, 90))
         Controls.Add(_capBox)
         Controls.Add(New Label With {.Text = "GiB per disk (0 = all)", .Dock = DockStyle.Top})
-        _capBox.Value = AppSettings.dde
+        _capBox.Value = AppSettings.DiskCapGiB
     End Sub
 
     Private Sub OnOkClick(ByVal sender As Object, ByVal e As EventArgs) Handles _okButton.Click
-        AppSettings.dde = CInt(_capBox.Value)
+        AppSettings.DiskCapGiB = CInt(_capBox.Value)
     End Sub
 
 End Class
@@ -91,7 +91,7 @@ Friend NotInheritable Class FormTenType
 End Class
 
 ''' <summary>
-''' The password box of ConfirmDialog, under its title.
+''' The password box of PasswordDialog, under its title.
 ''' </summary>
 Friend NotInheritable Class StatusPanel2
     Inherits UserControl

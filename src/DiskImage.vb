@@ -331,8 +331,8 @@ Friend MustInherit Class DeviceBase
 
         Dim started As DateTime = Now
         Try
-            Dim first As Long = Formatter.cmh(offset, LogicalSectorSize)
-            Dim last As Long = Formatter.cmg(offset + count, LogicalSectorSize)
+            Dim first As Long = Formatter.RoundDownToMultiple(offset, LogicalSectorSize)
+            Dim last As Long = Formatter.RoundUpToMultiple(offset + count, LogicalSectorSize)
             Dim wanted As Long = offset + count - first
             SyncLock StreamLock
                 If sectorBuffer.Length < last - first Then

@@ -19,16 +19,16 @@ Friend Module Formatter
     End Function
 
     ''' <summary>
-    ''' Rounds value up to a multiple of multiple: cmg(100, 8) = 104, cmg(13, 4) = 16.
+    ''' Rounds value up to a multiple of multiple: RoundUpToMultiple(100, 8) = 104, RoundUpToMultiple(13, 4) = 16.
     ''' </summary>
-    Friend Function cmg(ByVal value As Long, ByVal multiple As Long) As Long
+    Friend Function RoundUpToMultiple(ByVal value As Long, ByVal multiple As Long) As Long
         Return ((value + multiple - 1L) \ multiple) * multiple
     End Function
 
     ''' <summary>
-    ''' Rounds value down to a multiple of multiple: cmh(5, 16) = 0, cmh(5000, 4096) = 4096.
+    ''' Rounds value down to a multiple of multiple: RoundDownToMultiple(5, 16) = 0, RoundDownToMultiple(5000, 4096) = 4096.
     ''' </summary>
-    Friend Function cmh(ByVal value As Long, ByVal multiple As Long) As Long
+    Friend Function RoundDownToMultiple(ByVal value As Long, ByVal multiple As Long) As Long
         Return (value \ multiple) * multiple
     End Function
 

@@ -60,7 +60,7 @@ Friend Module LabelCache
         For Catalog.fdx = Catalog.fdx To DependencyIndex.PendingChunks.Count - 1
             ' Leaving here skips tracker.Complete, the name pass and the final assignment, so
             ' Catalog.fby stays False. Leaving through Catalog.fbr still runs both of those.
-            If Utilities.IsActive Then
+            If Utilities.StopRequested Then
                 Exit Sub
             End If
             If Catalog.fbr Then
@@ -74,7 +74,7 @@ Friend Module LabelCache
 
         For index = 0 To Catalog.Archives.Count - 1
             If Catalog.Archives(index) IsNot Nothing Then
-                Dim entry As CacheEntry = CType(Catalog.Archives(index), CacheEntry)
+                Dim entry As CacheEntry = Catalog.Archives(index)
                 Dim labelIndex As Integer = entry.ParseIndex()
                 ' labelIndex must lie within the chunk count used to size Catalog.DatasetLabels.
                 If Catalog.DatasetLabels(labelIndex) IsNot Nothing Then
@@ -339,7 +339,7 @@ Friend Module LabelCache
                         Catch ex As Exception
                         End Try
 
-                        Dim match As Matcher.gl = Nothing
+                        Dim match As Matcher.PropertyMatch = Nothing
                         ' A props id of 0 or the default -1 means no props object is looked up.
                         If propsId > 0L Then
                             Dim propsObj As Catalog.Container = ObjectScanner.FindObjectAt(CInt(propsId), 512, blockList, sectorBuffer)
@@ -354,7 +354,7 @@ Friend Module LabelCache
                                 For p = 0 To attrNames.Count - 1
                                     properties.Add(attrNames(p), attrBytes(p))
                                 Next
-                                If Matcher.czn(properties, match) Then
+                                If Matcher.MatchDatasetProperties(properties, match) Then
                                     DiagnosticLogger.LogMessage(StringTable.bea(2078651007), objectName, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                                 End If
                             End If

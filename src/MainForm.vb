@@ -28,7 +28,7 @@ Partial Public Class MainForm
         _totalBytes = 0
 
         For itemIndex As Integer = 0 To Catalog.Archives.Count - 1
-            Dim item As Catalog.ArchiveItem = CType(Catalog.Archives(itemIndex), Catalog.ArchiveItem)
+            Dim item As Catalog.ArchiveItem = Catalog.Archives(itemIndex)
             _totalBytes += item.GetSize()
         Next
         ' A zero total gets its own text instead of a formatted size. _totalBytes also decides
@@ -74,11 +74,11 @@ Partial Public Class MainForm
             For index = 0 To copiedSizes.Count - 1
                 copiedSize = copiedSizes(index)
                 totalSize = Catalog.fbi(index).UncompressedSize()
-                ' A positive AppSettings.dde caps each item's total at that many GiB (1073741824
-                ' bytes each). With dde = 2, a 5 GiB item counts as complete once 2147483648 bytes
+                ' A positive AppSettings.DiskCapGiB caps each item's total at that many GiB (1073741824
+                ' bytes each). With DiskCapGiB = 2, a 5 GiB item counts as complete once 2147483648 bytes
                 ' are copied.
-                If AppSettings.dde > 0 Then
-                    totalSize = Math.Min(totalSize, AppSettings.dde * 1073741824L)
+                If AppSettings.DiskCapGiB > 0 Then
+                    totalSize = Math.Min(totalSize, AppSettings.DiskCapGiB * 1073741824L)
                 End If
                 ' An item whose copied size has reached its total never lowers the minimum, so
                 ' finished items do not hold the bar back.
@@ -122,8 +122,8 @@ Partial Public Class MainForm
             For index = 0 To copiedSizes.Count - 1
                 copiedSize = copiedSizes(index)
                 totalSize = Catalog.fbi(index).UncompressedSize()
-                If AppSettings.dde > 0 Then
-                    totalSize = Math.Min(totalSize, AppSettings.dde * 1073741824L)
+                If AppSettings.DiskCapGiB > 0 Then
+                    totalSize = Math.Min(totalSize, AppSettings.DiskCapGiB * 1073741824L)
                 End If
                 If copiedSize < totalSize Then
                     relCopied = Math.Min(relCopied, copiedSize / totalSize)
@@ -242,7 +242,7 @@ Partial Public Class MainForm
     Private Sub OnFormLoad() Handles PauseButton.Click
         ' Every entry is set to Checked before the list refresh and total recomputation.
         For itemIndex As Integer = 0 To Catalog.Archives.Count - 1
-            Dim item As Catalog.ArchiveItem = CType(Catalog.Archives(itemIndex), Catalog.ArchiveItem)
+            Dim item As Catalog.ArchiveItem = Catalog.Archives(itemIndex)
             item.SetCheckState(Catalog.CheckStateValue.Checked, False)
         Next
         GetFileListView().Refresh()
@@ -254,7 +254,7 @@ Partial Public Class MainForm
     Private Sub OnFormClosed() Handles MinimizeButton.Click
         ' Every entry is set to Unchecked before the list refresh and total recomputation.
         For itemIndex As Integer = 0 To Catalog.Archives.Count - 1
-            Dim item As Catalog.ArchiveItem = CType(Catalog.Archives(itemIndex), Catalog.ArchiveItem)
+            Dim item As Catalog.ArchiveItem = Catalog.Archives(itemIndex)
             item.SetCheckState(Catalog.CheckStateValue.Unchecked, False)
         Next
         GetFileListView().Refresh()
@@ -463,7 +463,7 @@ Partial Public Class MainForm
         ' click, selection and export handlers.
         Dim listItem As New ListViewItem
         e.Item = listItem
-        Dim entry As CacheEntry = CType(Catalog.Archives(e.ItemIndex), CacheEntry)
+        Dim entry As CacheEntry = Catalog.Archives(e.ItemIndex)
         listItem.Tag = entry
         listItem.Text = entry.Meta.Txg.ToString(StringTable.bea(2078617569))
         listItem.SubItems.Add(entry.GetDisplayName())
@@ -502,8 +502,8 @@ Partial Public Class MainForm
 
 
     Private Sub UpdateStatusBar() Handles RefreshTimer.Tick
-        ' No status update is made while Utilities.IsActive is set.
-        If Utilities.IsActive Then Return
+        ' No status update is made while Utilities.StopRequested is set.
+        If Utilities.StopRequested Then Return
         Dim recordCount As Integer
 
         Dim countText As String = String.Empty
@@ -513,7 +513,7 @@ Partial Public Class MainForm
         ' releases it. An empty list leaves the status bar unchanged.
         SyncLock Catalog.Archives
             If Catalog.Archives.Count = 0 Then Return
-            ticks = CType(Catalog.Archives.Last, CacheEntry).Timestamp
+            ticks = Catalog.Archives.Last.Timestamp
 
             ' Only a timestamp above 10 ticks replaces the shown date; otherwise the previous text
             ' stays.
@@ -579,8 +579,8 @@ Partial Public Class MainForm
     Private Sub RunWorkerWithProgress(ByVal poolName As String, ByVal mode As Catalog.RunMode)
         ' Checkbox values are copied into settings before the worker thread starts, so the worker
         ' sees this run's choices.
-        AppSettings.ddc = bwg().Checked
-        AppSettings.ddb = bwi().Checked
+        AppSettings.RequestedIncludeUnnamed = bwg().Checked
+        AppSettings.RequestedIgnoreChecksumErrors = bwi().Checked
         Dim taskN As Integer
         Dim workerThread As Threading.Thread
         Dim startTime As Date = Now

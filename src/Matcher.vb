@@ -24,16 +24,16 @@ Friend Module Matcher
     End Class
 
     ''' <summary>
-    ''' What czn found for a dataset's properties.
+    ''' What MatchDatasetProperties found for a dataset's properties.
     ''' </summary>
-    Friend NotInheritable Class gl
+    Friend NotInheritable Class PropertyMatch
     End Class
 
     ''' <summary>
     ''' Tests a dataset's properties (name to raw value). No rule for a match can be read from the
     ''' code that calls this (it only logs a match), so none matches and result is left as it was.
     ''' </summary>
-    Friend Function czn(ByVal properties As SortedDictionary(Of String, Byte()), ByRef result As gl) As Boolean
+    Friend Function MatchDatasetProperties(ByVal properties As SortedDictionary(Of String, Byte()), ByRef result As PropertyMatch) As Boolean
         Return False
     End Function
 

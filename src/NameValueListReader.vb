@@ -128,7 +128,7 @@ Public NotInheritable Class NameValueListReader
 				End If
 				Dim nameLength As UInteger = ReadUInt32BE(data, CInt(offset + 8UI))
 				Dim name As String = Encoding.ASCII.GetString(data, CInt(offset + 12UI), CInt(nameLength))
-				offset = CUInt(offset + 12L + Formatter.cmg(nameLength, 4L))
+				offset = CUInt(offset + 12L + Formatter.RoundUpToMultiple(nameLength, 4L))
 				Dim valueType As DataType = CType(ReadUInt32BE(data, CInt(offset)), DataType)
 				Dim elementCount As UInteger = ReadUInt32BE(data, CInt(offset + 4UI))
 				offset += 8UI
@@ -161,7 +161,7 @@ Public NotInheritable Class NameValueListReader
 						Dim stringLength As UInteger = ReadUInt32BE(data, CInt(offset))
 						Dim text As String = Encoding.ASCII.GetString(data, CInt(offset + 4UI), CInt(stringLength))
 						WriteLog(StringTable.bea(2078615722), name, StrDup(depth, StringTable.bea(2078617441)), text)
-						offset = CUInt(offset + (4L + Formatter.cmg(stringLength, 4L)))
+						offset = CUInt(offset + (4L + Formatter.RoundUpToMultiple(stringLength, 4L)))
 						If depth = 2 AndAlso name = StringTable.bea(2078615690) Then
 							currentEntry.TypeName = text
 						End If

@@ -208,7 +208,7 @@ Partial Module ObjectScanner
 
         For index As Long = 0 To ObjectsInBlock - 1
             ' Returning False here ends ScanDataset, whose Finally still flushes the batch.
-            If Utilities.IsActive Then Return False
+            If Utilities.StopRequested Then Return False
             Dim objectId As Long = FirstObjectId + index
 
             Dim obj As Catalog.Container = ObjectsInCurrentBlock(CInt(index))

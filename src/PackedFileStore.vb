@@ -486,7 +486,7 @@ Partial Friend NotInheritable Class PackedFileStore
                     Dim chunkOffset As Long
                     Dim stream As System.IO.FileStream
 
-                    chunkBase = Formatter.cmh(offset, blockSize)
+                    chunkBase = Formatter.RoundDownToMultiple(offset, blockSize)
                     chunkOffset = offset - chunkBase
                     chunkIndex = chunkBase \ blockSize
 

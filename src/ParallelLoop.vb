@@ -86,9 +86,9 @@ Friend NotInheritable Class ParallelLoop
             End If
             Do
                 Dim index As Integer = Interlocked.Increment(nextItem)
-                ' Claiming also stops once Utilities.IsActive, leaving the remaining items
+                ' Claiming also stops once Utilities.StopRequested, leaving the remaining items
                 ' unprocessed.
-                If index >= items.Count OrElse Utilities.IsActive Then
+                If index >= items.Count OrElse Utilities.StopRequested Then
                     Exit Do
                 End If
                 itemAction.Invoke(threadResults(threadNo), items(index), threadNo)
@@ -101,7 +101,7 @@ Friend NotInheritable Class ParallelLoop
             ' An AutoResetEvent releases one wait per Set, so each dispatch needs exactly one Set
             ' per thread.
             wakeEvents(threadNo).WaitOne()
-            If Utilities.IsActive Or stopping Then
+            If Utilities.StopRequested Or stopping Then
                 Exit Do
             End If
             Select Case phase
@@ -113,15 +113,15 @@ Friend NotInheritable Class ParallelLoop
                     Throw New Utilities.UnsupportedPlatformException
             End Select
             countdown.Signal()
-        Loop Until Utilities.IsActive Or stopping
+        Loop Until Utilities.StopRequested Or stopping
     End Sub
 
     ''' <summary>
     ''' Returns while the work may still be running. The caller owns the instance and must pass it
-    ''' to Release. Returns Nothing once Utilities.IsActive.
+    ''' to Release. Returns Nothing once Utilities.StopRequested.
     ''' </summary>
     Friend Shared Function RunItems(ByVal label As String, ByVal items As List(Of Object), ByVal init As IndexFunc, ByVal action As ObjectIndexAction, ByVal mode As ExecutionMode) As ParallelLoop
-        If Utilities.IsActive Then
+        If Utilities.StopRequested Then
             Return Nothing
         End If
         Dim result As ParallelLoop
@@ -147,7 +147,7 @@ Friend NotInheritable Class ParallelLoop
     ''' Blocking form: Release waits for all threads before returning.
     ''' </summary>
     Friend Shared Sub RunItemsAndRelease(ByVal label As String, ByVal items As List(Of Object), ByVal init As IndexFunc, ByVal action As ObjectIndexAction, ByVal mode As ExecutionMode)
-        If Not Utilities.IsActive Then
+        If Not Utilities.StopRequested Then
             Dim result As ParallelLoop
             SyncLock pool
                 If pool.Count = 0 Then
@@ -176,7 +176,7 @@ Friend NotInheritable Class ParallelLoop
     ''' range does nothing.
     ''' </summary>
     Friend Shared Sub RunRange(ByVal label As String, ByVal fromIndex As Integer, ByVal toIndex As Integer, ByVal action As RangeAction, ByVal mode As ExecutionMode)
-        If Not Utilities.IsActive Then
+        If Not Utilities.StopRequested Then
             Dim count As Integer = toIndex - fromIndex
             If count > 0 Then
                 If count < 10 * Utilities.ProcessorCount Then
@@ -209,7 +209,7 @@ Friend NotInheritable Class ParallelLoop
     ''' since those cases finish before this returns.
     ''' </summary>
     Friend Shared Function StartRange(ByVal label As String, ByVal fromIndex As Integer, ByVal toIndex As Integer, ByVal action As RangeAction, ByVal mode As ExecutionMode) As ParallelLoop
-        If Utilities.IsActive Then
+        If Utilities.StopRequested Then
             Return Nothing
         End If
         Dim result As ParallelLoop
@@ -254,7 +254,7 @@ Friend NotInheritable Class ParallelLoop
     ''' SplitRange.
     ''' </summary>
     Friend Shared Function BeginRangeSplit(ByVal label As String, ByVal fromIndex As Integer, ByVal toIndex As Integer, ByVal action As RangeAction, ByVal mode As ExecutionMode) As ParallelLoop
-        If Utilities.IsActive Then
+        If Utilities.StopRequested Then
             Return Nothing
         End If
         Dim result As ParallelLoop
@@ -306,7 +306,7 @@ Friend NotInheritable Class ParallelLoop
                 rangeEnd = toIndex
                 ' Each thread takes one block of chunkSize indices. All indices are covered only
                 ' if chunkSize times ProcessorCount reaches the range length.
-                chunkSize = CInt(Formatter.cmg(rangeEnd - rangeStart, Utilities.ProcessorCount) \ Utilities.ProcessorCount)
+                chunkSize = CInt(Formatter.RoundUpToMultiple(rangeEnd - rangeStart, Utilities.ProcessorCount) \ Utilities.ProcessorCount)
                 ' Count one per thread, since each WorkerLoop signals once per dispatch.
                 countdown.Reset(Utilities.ProcessorCount)
                 For t As Integer = 0 To Utilities.ProcessorCount - 1
@@ -332,11 +332,11 @@ Friend NotInheritable Class ParallelLoop
 
     ''' <summary>
     ''' Waits for every thread, then drops items, delegates and per-thread results so a pooled
-    ''' instance holds no references. Does nothing once Utilities.IsActive, and the instance then
+    ''' instance holds no references. Does nothing once Utilities.StopRequested, and the instance then
     ''' stays out of the pool.
     ''' </summary>
     Friend Shared Sub Release(ByVal instance As ParallelLoop)
-        If Not Utilities.IsActive Then
+        If Not Utilities.StopRequested Then
             Trace.Assert(instance.InUse)
             instance.countdown.Wait()
             instance.items = Nothing

@@ -257,7 +257,7 @@ Public NotInheritable Class Partition
                 Dim headOffset As Long = 0
                 ' The tail buffer covers the last MiB, where GPT keeps its backup header and
                 ' entries.
-                Dim tailOffset As Long = Formatter.cmh(disk.UncompressedSize - tail.Length, 512L)
+                Dim tailOffset As Long = Formatter.RoundDownToMultiple(disk.UncompressedSize - tail.Length, 512L)
                 disk.ReadSectors(headOffset, head, head.Length, 0, 0)
                 disk.ReadSectors(tailOffset, tail, tail.Length, 0, 0)
                 ' The head area is parsed last on purpose. Each call resets the sector size and

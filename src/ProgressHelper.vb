@@ -5,8 +5,8 @@ Friend Module ProgressHelper
     Private LastProgName As String = String.Empty
     Private ProgSize As Double = -1
 
-    Friend Sub Report(ByVal prog_Name As String, ByVal progWert As Object, ByVal groesse As Object, ByVal parameter As Object)
-        ResourceCache.GetStore().bbq(ResourceCache.GetResourceStream(), "gu$uG!SQ25", New Object() {prog_Name, progWert, groesse, parameter})
+    Friend Sub Report(ByVal channel As String, ByVal jobName As Object, ByVal fraction As Object, ByVal parameter As Object)
+        ResourceCache.GetStore().bbq(ResourceCache.GetResourceStream(), "gu$uG!SQ25", New Object() {channel, jobName, fraction, parameter})
     End Sub
 
     Friend Function GetLabel() As String
@@ -45,23 +45,23 @@ Friend Module ProgressHelper
 
         Sub New(ByVal x As String, ByVal cc As List(Of DiskImage))
             Me.progName = x
-            mia(cc)
+            TrackImages(cc)
         End Sub
         Sub New(ByVal x As String, ByVal cc As DiskImage)
             Me.progName = x
-            mia(New List(Of DiskImage) From {cc})
+            TrackImages(New List(Of DiskImage) From {cc})
         End Sub
         ''' <summary>
         ''' Missing optional parameters format as empty text.
         ''' </summary>
         Sub New(ByVal y As String, ByVal cntrs As List(Of DiskImage), ByVal parm1 As Object, Optional ByVal parm2 As Object = Nothing, Optional ByVal parm3 As Object = Nothing)
             Me.progName = String.Format(y, parm1, parm2, parm3)
-            mia(cntrs)
+            TrackImages(cntrs)
         End Sub
         ''' <summary>
         ''' Baselines taken here make the first rate cover the time since construction.
         ''' </summary>
-        Private Sub mia(ByVal newProgressCntrs As List(Of DiskImage))
+        Private Sub TrackImages(ByVal newProgressCntrs As List(Of DiskImage))
             perfSelectedConts = newProgressCntrs
             samplerSumReadBytes = DiskImage.GetTotalBytesRead(perfSelectedConts)
             attemptCPU = DiskImage.GetTotalReadTime(perfSelectedConts)
@@ -93,23 +93,22 @@ Friend Module ProgressHelper
                 End If
                 flt_highestProgress = proz_flt_progress
                 ' Whole percent, rounded down: 0.257 gives 25.
-                Dim verschiedeneFarben As Int32 = CInt(Math.Floor(proz_flt_progress * 100))
-                If verschiedeneFarben > 100 Then
-                    verschiedeneFarben = 100
+                Dim wholePercent As Int32 = CInt(Math.Floor(proz_flt_progress * 100))
+                If wholePercent > 100 Then
+                    wholePercent = 100
                 End If
                 '=== Für das äußere Programm bereitstellen ===
                 ProgressHelper.SetProgress(proz_flt_progress)
                 ProgressHelper.Report(StringTable.bea(2078649763), progName, proz_flt_progress, Nothing)
                 ' Logs at most once per whole percent, and never at 100, so there are at most 99
                 ' lines.
-                If (verschiedeneFarben > putProgressValue) AndAlso (verschiedeneFarben < 100) Then
-                    putProgressValue = verschiedeneFarben
-                    Dim samplerDate As TimeSpan = Date.Now.Subtract(progStarted)
+                If (wholePercent > putProgressValue) AndAlso (wholePercent < 100) Then
+                    putProgressValue = wholePercent
+                    Dim elapsed As TimeSpan = Date.Now.Subtract(progStarted)
                     ' Projected total run time: 6 minutes elapsed at 25 percent gives 24 minutes.
-                    Dim samplerProcent_LängeFür_1Prozent_in_Min As Double = samplerDate.TotalMinutes / putProgressValue * 100
+                    Dim projectedTotalMinutes As Double = elapsed.TotalMinutes / putProgressValue * 100
 
-                    Dim sucheZeit2 As Date = Date.Now
-                    Dim samplerSamplingDuration As TimeSpan = sucheZeit2.Subtract(dieseRunde)
+                    Dim samplerSamplingDuration As TimeSpan = Date.Now.Subtract(dieseRunde)
                     Dim attemptDurationSeconds As Double = samplerSamplingDuration.TotalSeconds
                     ' The percent step is already recorded, so a step sampled within one second is
                     ' never logged. Its bytes and time count toward the next sample.
@@ -143,10 +142,10 @@ Friend Module ProgressHelper
                     ' A Nothing parameter compares equal to String.Empty in VB, so it takes the
                     ' shorter format.
                     If DMS_Parameter <> String.Empty Then
-                        DiagnosticLogger.LogMessage(progName & StringTable.bea(2078649837), verschiedeneFarben, samplerProcent_LängeFür_1Prozent_in_Min, DMS_Parameter, dis, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing) 'DMS ausgeben.
+                        DiagnosticLogger.LogMessage(progName & StringTable.bea(2078649837), wholePercent, projectedTotalMinutes, DMS_Parameter, dis, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing) 'DMS ausgeben.
                         Return
                     End If
-                    DiagnosticLogger.LogMessage(progName & StringTable.bea(2078649642), verschiedeneFarben, samplerProcent_LängeFür_1Prozent_in_Min, dis, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing) 'DMS ausgeben.
+                    DiagnosticLogger.LogMessage(progName & StringTable.bea(2078649642), wholePercent, projectedTotalMinutes, dis, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing) 'DMS ausgeben.
                 End If
             End SyncLock
         End Sub

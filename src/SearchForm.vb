@@ -18,9 +18,9 @@ Public NotInheritable Class SearchForm
     End Class
 
     ''' <summary>
-    ''' This is set in OkDialog before any ExecuteCriteriaPet call, and CheckNameMatch reads it.
+    ''' This is set in OkDialog before any ApplyCriteriaToFolder call, and CheckNameMatch reads it.
     ''' </summary>
-    Private FileSearchPattern As SearchOptions
+    Private Criteria As SearchOptions
     Private FileNameRegexList As New List(Of Regex)
 
     Private Sub SearchForm_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
@@ -54,8 +54,8 @@ Public NotInheritable Class SearchForm
             FileNameRegexList.Clear()
             ' A fresh options object is made on each OK, and the regex list was just cleared, so
             ' nothing from a previous run carries over.
-            FileSearchPattern = New SearchOptions
-            With FileSearchPattern
+            Criteria = New SearchOptions
+            With Criteria
 
                 ' These casts rely on each combo's item order matching its enum order. Load makes
                 ' sure no index is -1.
@@ -126,19 +126,19 @@ Public NotInheritable Class SearchForm
                 Exit Sub
             End If
 
-            Select Case FileSearchPattern.Scope
+            Select Case Criteria.Scope
 
                 Case SearchScope.Folder
                     For Index As Integer = 0 To Catalog.Archives.Count - 1
-                        ExecuteCriteriaPet(Catalog.Archives(Index).GetPrimary(), True)
+                        ApplyCriteriaToFolder(Catalog.Archives(Index).GetPrimary(), True)
                     Next
 
                 Case SearchScope.NamedFile
                     Dim NamedMatch As String = NameText.Text.ToUpperInvariant
                     For Index As Integer = 0 To Catalog.Archives.Count - 1
                         ' Comparing upper-cased strings makes this equality case-insensitive.
-                        If CType(Catalog.Archives(Index), CacheEntry).Prefix.ToUpperInvariant = NamedMatch Then
-                            ExecuteCriteriaPet(Catalog.Archives(Index).GetPrimary(), True)
+                        If Catalog.Archives(Index).Prefix.ToUpperInvariant = NamedMatch Then
+                            ApplyCriteriaToFolder(Catalog.Archives(Index).GetPrimary(), True)
                         End If
                     Next
 
@@ -146,23 +146,23 @@ Public NotInheritable Class SearchForm
                     Dim NamedMatch As String = NameText.Text.ToUpperInvariant
                     For Index As Integer = 0 To Catalog.Archives.Count - 1
                         ' Contains with an empty name box is True, so every entry is searched.
-                        If CType(Catalog.Archives(Index), CacheEntry).Prefix.ToUpperInvariant.Contains(NamedMatch) Then
-                            ExecuteCriteriaPet(Catalog.Archives(Index).GetPrimary(), True)
+                        If Catalog.Archives(Index).Prefix.ToUpperInvariant.Contains(NamedMatch) Then
+                            ApplyCriteriaToFolder(Catalog.Archives(Index).GetPrimary(), True)
                         End If
                     Next
 
                 Case SearchScope.SubFile
-                    Dim PetFile As CacheEntry = Nothing
+                    Dim selectedEntry As CacheEntry = Nothing
                     ' The list's selected index is used directly as an index into Catalog.Archives.
                     ' Anything other than exactly one selection shows a message.
-                    If MainForm2.dnv.GetFileListView().SelectedIndices.Count = 1 Then PetFile = CType(Catalog.Archives(MainForm2.dnv.GetFileListView().SelectedIndices.Item(0)), CacheEntry)
-                    If PetFile Is Nothing Then
+                    If MainForm2.dnv.GetFileListView().SelectedIndices.Count = 1 Then selectedEntry = Catalog.Archives(MainForm2.dnv.GetFileListView().SelectedIndices.Item(0))
+                    If selectedEntry Is Nothing Then
                         MessageBox.Show(Me, StringTable.bea(2078632774), String.Empty, MessageBoxButtons.OK)
                         ' Exit Sub skips the OK result, so the dialog stays open. The Finally
                         ' block still disposes the wait form.
                         Exit Sub
                     End If
-                    ExecuteCriteriaPet(PetFile.GetPrimary(), True)
+                    ApplyCriteriaToFolder(selectedEntry.GetPrimary(), True)
 
                 Case SearchScope.SubTree
                     Dim SelPathRoot As Catalog.CatalogNode = Nothing
@@ -171,7 +171,7 @@ Public NotInheritable Class SearchForm
                         MessageBox.Show(Me, StringTable.bea(2078626979), String.Empty, MessageBoxButtons.OK)
                         Exit Sub
                     End If
-                    ExecuteCriteriaPet(SelPathRoot, True)
+                    ApplyCriteriaToFolder(SelPathRoot, True)
 
                 Case Else
                     Throw New Utilities.UnsupportedPlatformException
@@ -187,7 +187,7 @@ Public NotInheritable Class SearchForm
     End Sub
 
     Private Function CheckNameMatch(ByVal FileNameStr As String) As Boolean
-        With FileSearchPattern
+        With Criteria
             Select Case .Match
                 Case MatchMode.MatchAll
                     Return True
@@ -215,12 +215,12 @@ Public NotInheritable Class SearchForm
         End With
     End Function
 
-    Private Sub ExecuteCriteriaPet(ByVal Pet As Catalog.CatalogNode, ByVal ExecAction As Boolean)
+    Private Sub ApplyCriteriaToFolder(ByVal folder As Catalog.CatalogNode, ByVal isTopLevel As Boolean)
 
         ' New Boolean is False. Each flag records whether any child folder or file was seen in
         ' that state.
-        Dim IsFldrSel As Boolean = New Boolean
-        Dim IsFileSel As Boolean = New Boolean
+        Dim anyUnchecked As Boolean = New Boolean
+        Dim anyChecked As Boolean = New Boolean
         Dim IsSelPartial As Boolean = New Boolean
         Dim FldIdx As Integer
         Dim FileIdx As Integer
@@ -228,47 +228,47 @@ Public NotInheritable Class SearchForm
 
         ' In EntryName mode the node's own display name gates everything below it. When it does
         ' not match, nothing changes and this node's total and state stay as they were.
-        If FileSearchPattern.Path <> PathMode.EntryName OrElse CheckNameMatch(Pet.Owner.GetDisplayName()) Then
+        If Criteria.Path <> PathMode.EntryName OrElse CheckNameMatch(folder.Owner.GetDisplayName()) Then
 
             'Iterate through all folders...
-            For FldIdx = 0 To Pet.Children.Count - 1
-                Dim TestFolder As Catalog.CatalogNode = Pet.Children(FldIdx)
+            For FldIdx = 0 To folder.Children.Count - 1
+                Dim TestFolder As Catalog.CatalogNode = folder.Children(FldIdx)
                 ' The recursion runs first so that the child's state read below, and its total
                 ' summed later, are already recomputed.
-                ExecuteCriteriaPet(TestFolder, False)
+                ApplyCriteriaToFolder(TestFolder, False)
                 Select Case TestFolder.GetCheckState()
                     Case Catalog.CheckStateValue.Unchecked
-                        IsFldrSel = True
+                        anyUnchecked = True
                     Case Catalog.CheckStateValue.Indeterminate
                         IsSelPartial = True
                     Case Catalog.CheckStateValue.Checked
-                        IsFileSel = True
+                        anyChecked = True
                     Case Else
                         Throw New Utilities.UnsupportedPlatformException
                 End Select
             Next FldIdx
 
             'Iterate through all files...
-            For FileIdx = 0 To Pet.RecordIds.Count - 1
-                Dim FileNameStr As String = Pet.fnk(FileIdx)
-                Dim PetPassAll As Boolean = False
-                Select Case FileSearchPattern.Path
+            For FileIdx = 0 To folder.RecordIds.Count - 1
+                Dim FileNameStr As String = folder.fnk(FileIdx)
+                Dim namePasses As Boolean = False
+                Select Case Criteria.Path
                     Case PathMode.EntryName
-                        PetPassAll = True
+                        namePasses = True
                     Case PathMode.FileName
-                        PetPassAll = CheckNameMatch(FileNameStr)
+                        namePasses = CheckNameMatch(FileNameStr)
                     Case PathMode.FolderName
-                        PetPassAll = CheckNameMatch(Pet.GetDisplayName())
+                        namePasses = CheckNameMatch(folder.GetDisplayName())
                     Case PathMode.RelativePath
-                        PetPassAll = CheckNameMatch(Pet.fmy() & Path.DirectorySeparatorChar & FileNameStr)
+                        namePasses = CheckNameMatch(folder.fmy() & Path.DirectorySeparatorChar & FileNameStr)
                     Case PathMode.FullPath
-                        PetPassAll = CheckNameMatch(Pet.Owner.GetDisplayName() & Path.DirectorySeparatorChar & Pet.fmy() & Path.DirectorySeparatorChar & FileNameStr)
+                        namePasses = CheckNameMatch(folder.Owner.GetDisplayName() & Path.DirectorySeparatorChar & folder.fmy() & Path.DirectorySeparatorChar & FileNameStr)
                     Case Else
                         Throw New Utilities.UnsupportedPlatformException
                 End Select
-                If PetPassAll Then
-                    Dim TestFileIdx As Integer = Pet.RecordIds(FileIdx)
-                    Select Case FileSearchPattern.Size
+                If namePasses Then
+                    Dim TestFileIdx As Integer = folder.RecordIds(FileIdx)
+                    Select Case Criteria.Size
                         Case SizeFilter.Empty
                             ' Slot is read as a fill percent. Empty needs 0, Incomplete needs
                             ' anything but 0 and 100, Complete needs 100 or more, and Unknown
@@ -287,21 +287,21 @@ Public NotInheritable Class SearchForm
                         Case SizeFilter.Any
                             'Fine...
                     End Select
-                    Select Case FileSearchPattern.Filter
+                    Select Case Criteria.Filter
                         Case FilterKind.Unallocated
                             ' Unallocated skips files whose flu flag is set, and Allocated skips
                             ' files whose flag is clear.
-                            If Pet.flu(FileIdx) Then GoTo NextFile
+                            If folder.flu(FileIdx) Then GoTo NextFile
                         Case FilterKind.Allocated
-                            If Not Pet.flu(FileIdx) Then GoTo NextFile
+                            If Not folder.flu(FileIdx) Then GoTo NextFile
                         Case FilterKind.Either
                             'Fine...
                     End Select
-                    Select Case FileSearchPattern.Action
+                    Select Case Criteria.Action
                         Case ActionKind.Select
-                            Pet.OverrideDefaultStateAt(FileIdx, True, False)
+                            folder.OverrideDefaultStateAt(FileIdx, True, False)
                         Case ActionKind.Deselect
-                            Pet.OverrideDefaultStateAt(FileIdx, False, False)
+                            folder.OverrideDefaultStateAt(FileIdx, False, False)
                         Case Else
                             Throw New Utilities.UnsupportedPlatformException
                     End Select
@@ -310,20 +310,20 @@ NextFile:
             Next FileIdx
 
             'Now calculate the select file total size value for the folder.
-            Pet.flw = 0
+            folder.flw = 0
             ' The total is the sum of Offset for files whose flu flag is set, plus each child
             ' folder's flw. For example, flagged files of 100 and 50 and one child at 200 give
             ' 350. A child skipped by the EntryName gate adds its earlier total.
-            For Index As Integer = 0 To Pet.RecordIds.Count - 1
-                If Pet.flu(Index) Then
-                    Pet.flw += CacheRecord.Pool(Pet.RecordIds(Index)).Offset
-                    IsFileSel = True
+            For Index As Integer = 0 To folder.RecordIds.Count - 1
+                If folder.flu(Index) Then
+                    folder.flw += CacheRecord.Pool(folder.RecordIds(Index)).Offset
+                    anyChecked = True
                 Else
-                    IsFldrSel = True
+                    anyUnchecked = True
                 End If
             Next
-            For Index As Integer = 0 To Pet.Children.Count - 1
-                Pet.flw += Pet.Children(Index).flw
+            For Index As Integer = 0 To folder.Children.Count - 1
+                folder.flw += folder.Children(Index).flw
             Next
 
             'Finally, apply the new selection value onto the folder.
@@ -331,18 +331,18 @@ NextFile:
                 ' A partial child, or a mix of set and clear entries, makes the folder Partial.
                 ' Only set entries make it Selected. A folder with no files and no subfolders ends
                 ' up Deselected.
-                Pet.fmf = Catalog.CheckStateValue.Indeterminate
-            ElseIf (IsFldrSel And IsFileSel) Then
-                Pet.fmf = Catalog.CheckStateValue.Indeterminate
-            ElseIf IsFileSel Then
-                Pet.fmf = Catalog.CheckStateValue.Checked
+                folder.fmf = Catalog.CheckStateValue.Indeterminate
+            ElseIf (anyUnchecked And anyChecked) Then
+                folder.fmf = Catalog.CheckStateValue.Indeterminate
+            ElseIf anyChecked Then
+                folder.fmf = Catalog.CheckStateValue.Checked
             Else
-                Pet.fmf = Catalog.CheckStateValue.Unchecked
+                folder.fmf = Catalog.CheckStateValue.Unchecked
             End If
 
-            ' ExecAction is True only for the starting node, so fnf runs once per top-level call
+            ' isTopLevel is True only for the starting node, so fnf runs once per top-level call
             ' and not for every nested folder.
-            If ExecAction Then Pet.fnf()
+            If isTopLevel Then folder.fnf()
 
         End If
 

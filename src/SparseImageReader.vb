@@ -117,7 +117,7 @@ Friend NotInheritable Class SparseImageReader
         Dim pageNumber, pageOffset As Long
         Dim readNow As Long
         Do While count > 0
-            pageStart = Formatter.cmh(offset, 4096L)
+            pageStart = Formatter.RoundDownToMultiple(offset, 4096L)
             pageNumber = pageStart \ 4096L
             pageOffset = offset - pageStart
 
@@ -182,7 +182,7 @@ Friend NotInheritable Class SparseImageReader
             ' file reads are issued afterwards in a second pass.
             Do While count > 0
                 Interlocked.Increment(_numPageLookups)
-                pageStart = Formatter.cmh(offset, 4096L)
+                pageStart = Formatter.RoundDownToMultiple(offset, 4096L)
                 pageNumber = pageStart \ 4096L
                 pageOffset = offset - pageStart
                 ' A request is split at page boundaries. If the page start for offset 5000 is

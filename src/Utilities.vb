@@ -17,7 +17,7 @@ Module Utilities
 
   Friend CurrentState As LoadState = LoadState.Inactive
 
-  Friend IsActive As Boolean = False
+  Friend StopRequested As Boolean = False
 
   Private LastEventPump As DateTime = Now
 
@@ -238,33 +238,33 @@ Module Utilities
     End If
   End Function
 
-  Friend Function AlignUpWithOffset(ByVal n As Long, ByVal nalign_down As Long, ByVal nblock As Long) As Long
+  Friend Function AlignUpWithOffset(ByVal n As Long, ByVal alignOffset As Long, ByVal nblock As Long) As Long
     Dim n2 As Long = n
-    Dim nalign_down2 As Long = nalign_down
-    If nalign_down2 < 0 Then nalign_down2 += (-nalign_down2 \ nblock + 1) * nblock
+    Dim alignOffset2 As Long = alignOffset
+    If alignOffset2 < 0 Then alignOffset2 += (-alignOffset2 \ nblock + 1) * nblock
     If n2 < 0 Then n2 += (-n2 \ nblock + 1) * nblock
-    If n2 Mod nblock = nalign_down2 Mod nblock Then
+    If n2 Mod nblock = alignOffset2 Mod nblock Then
       Return n
     End If
 
-    Dim c2 As Long = ((n + nblock) - nalign_down) Mod nblock
+    Dim c2 As Long = ((n + nblock) - alignOffset) Mod nblock
     Dim c As Long = n + nblock - c2
-    Trace.Assert(c Mod nblock = nalign_down Mod nblock)
+    Trace.Assert(c Mod nblock = alignOffset Mod nblock)
     Trace.Assert(c >= n)
 
     Return c
   End Function
-  Friend Function AlignDownWithOffset(ByVal n As Long, ByVal nalign_up As Long, ByVal nblock As Long) As Long
+  Friend Function AlignDownWithOffset(ByVal n As Long, ByVal alignOffset As Long, ByVal nblock As Long) As Long
 
-    If n Mod nblock = nalign_up Mod nblock Then
+    If n Mod nblock = alignOffset Mod nblock Then
       Return n
     End If
 
-    Dim c2 As Long = ((n + nblock) - nalign_up) Mod nblock
+    Dim c2 As Long = ((n + nblock) - alignOffset) Mod nblock
     Dim c As Long = n - c2
 
-    If c < nalign_up Then
-      c = nalign_up
+    If c < alignOffset Then
+      c = alignOffset
     End If
 
     Return c
@@ -296,7 +296,7 @@ Module Utilities
   End Function
   Friend Function IsZeroRangeInt(ByVal buf As Byte(), ByVal offset As Long, ByVal cnt As Integer) As Boolean
     Dim i As Integer
-    Dim MustUnmap As Boolean
+    Dim isZero As Boolean
     Dim indostop As Integer
     Dim indostart As Integer
 
@@ -304,14 +304,14 @@ Module Utilities
     indostart = CInt(offset)
     For i = indostart To indostop
       If buf(i) <> 0 Then
-        MustUnmap = False
+        isZero = False
         GoTo Exit_Function
       End If
     Next i
-    MustUnmap = True
+    isZero = True
 
 Exit_Function:
-    Return MustUnmap
+    Return isZero
   End Function
 
 
@@ -355,10 +355,9 @@ Exit_Function:
     Return (i = 0)
   End Function
 
-  Friend Function ComputeCrc32(ByVal buf() As Byte) As UInteger
+  Friend Function ComputeCrc32C(ByVal buf() As Byte) As UInteger
     Using x As New Crc32(&H82F63B78)
-      Dim bytes() As Byte = x.ComputeHash(buf)
-      Return BitConverter.ToUInt32(bytes, 0)
+      Return BitConverter.ToUInt32(x.ComputeHash(buf), 0)
     End Using
   End Function
 
@@ -693,7 +692,7 @@ Exit_Function:
     Return res
   End Function
 
-  Friend Function IsWindowsPlatform() As Boolean
+  Friend Function IsWindows8OrServer2016() As Boolean
     Dim myci As New Microsoft.VisualBasic.Devices.ComputerInfo
     Dim osname As String = myci.OSFullName.ToLower
     Return osname.Contains("windows 8") OrElse osname.Contains("windows server 2016")
@@ -754,7 +753,7 @@ Exit_Function:
         text = System.Text.Encoding.UTF8.GetString(buf)
         enc = System.Text.Encoding.UTF8
       Else
-        Dim NonNullMinimumRatio As Double = 0.1R
+        Dim NullByteMinimumRatio As Double = 0.1R
 
         Dim nullcnt As Integer
 
@@ -764,7 +763,7 @@ Exit_Function:
             nullcnt += 1
           End If
         Next i
-        If nullcnt / maxread > NonNullMinimumRatio Then
+        If nullcnt / maxread > NullByteMinimumRatio Then
           text = System.Text.Encoding.BigEndianUnicode.GetString(buf)
           enc = System.Text.Encoding.BigEndianUnicode
         Else
@@ -775,7 +774,7 @@ Exit_Function:
             End If
           Next i
 
-          If nullcnt / maxread > NonNullMinimumRatio Then
+          If nullcnt / maxread > NullByteMinimumRatio Then
             text = System.Text.Encoding.Unicode.GetString(buf)
             enc = System.Text.Encoding.Unicode
           Else

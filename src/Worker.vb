@@ -40,8 +40,8 @@ Friend Module Worker
         Try
             dog = 1
             dof = 0
-            AppSettings.IgnoreChecksumErrors = AppSettings.ddb
-            AppSettings.IncludeUnnamed = AppSettings.ddc
+            AppSettings.IgnoreChecksumErrors = AppSettings.RequestedIgnoreChecksumErrors
+            AppSettings.IncludeUnnamed = AppSettings.RequestedIncludeUnnamed
             LabelCache.UpdateEntries()
             dog = 2
             ScanObjectSets()
@@ -60,8 +60,8 @@ Friend Module Worker
         Try
             dog = 1
             dof = 0
-            AppSettings.IgnoreChecksumErrors = AppSettings.ddb
-            AppSettings.IncludeUnnamed = AppSettings.ddc
+            AppSettings.IgnoreChecksumErrors = AppSettings.RequestedIgnoreChecksumErrors
+            AppSettings.IncludeUnnamed = AppSettings.RequestedIncludeUnnamed
             Catalog.CurrentPool = poolName
             Catalog.fbi.Clear()
             Catalog.Archives.Clear()
@@ -112,7 +112,7 @@ Friend Module Worker
     End Sub
 
     ''' <summary>
-    ''' Reads every disk, up to AppSettings.dde GiB of it when that is set, through its worker a
+    ''' Reads every disk, up to AppSettings.DiskCapGiB GiB of it when that is set, through its worker a
     ''' MiB at a time, and tries each sector as the start of an object-set header: a block that one
     ''' of the decoders turns into a first object of type DMU_OT_DNODE. found keeps each header once,
     ''' by the checksum of its first block pointer, as the root read from the first place it was
@@ -128,7 +128,7 @@ Friend Module Worker
         doe = 0
         For disk As Integer = 0 To Catalog.fbi.Count - 1
             sizes(disk) = Catalog.fbi(disk).UncompressedSize()
-            If AppSettings.dde > 0 Then sizes(disk) = Math.Min(sizes(disk), AppSettings.dde * 1073741824L)
+            If AppSettings.DiskCapGiB > 0 Then sizes(disk) = Math.Min(sizes(disk), AppSettings.DiskCapGiB * 1073741824L)
             buffers(disk) = New Byte(Piece + raw.Length - 1) {}
         Next
         dof = sizes.Sum()

@@ -19,14 +19,14 @@ Friend Module WorkerPool
   End Sub
 
   ''' <summary>
-  ''' Each Set releases one waiting worker; the waits stop early once Utilities.IsActive is true.
+  ''' Each Set releases one waiting worker; the waits stop early once Utilities.StopRequested is true.
   ''' </summary>
   Friend Sub RunCycle()
     For i As Integer = 0 To Catalog.fbi.Count - 1
       StartSignals(i).Set()
     Next
     For i As Integer = 0 To Catalog.fbi.Count - 1
-      If Utilities.IsActive Then Exit For
+      If Utilities.StopRequested Then Exit For
       DoneSignals(i).WaitOne()
     Next
   End Sub
@@ -68,13 +68,13 @@ Friend Module WorkerPool
 
   Private Sub WorkerLoop(ByVal index As Integer)
     Do
-      ' The 20 ms timeout lets the worker see Utilities.IsActive even when no start signal
+      ' The 20 ms timeout lets the worker see Utilities.StopRequested even when no start signal
       ' arrives.
       If StartSignals(index).WaitOne(20) Then
         Catalog.fbi(index).ProcessQueuedReads()
         DoneSignals(index).Set()
       End If
-    Loop Until Utilities.IsActive
+    Loop Until Utilities.StopRequested
     ' A final Set keeps RunCycle from blocking on a worker that has already exited.
     DoneSignals(index).Set()
   End Sub

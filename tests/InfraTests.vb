@@ -152,7 +152,7 @@ Public Class InfraTests
     ''' </summary>
     <Fact>
     Public Sub Crc32GivesCheckValueAtAnyOffset()
-        Assert.Equal(&HE3069283UI, Utilities.ComputeCrc32(System.Text.Encoding.ASCII.GetBytes("123456789")))
+        Assert.Equal(&HE3069283UI, Utilities.ComputeCrc32C(System.Text.Encoding.ASCII.GetBytes("123456789")))
         Dim padded() As Byte = System.Text.Encoding.ASCII.GetBytes("xx123456789yy")
         Using crc As New Utilities.Crc32(&H82F63B78)
             Assert.Equal(&HE3069283UI, BitConverter.ToUInt32(crc.ComputeHash(padded, 2, 9), 0))
@@ -232,14 +232,14 @@ Public Class InfraTests
     End Sub
 
     ''' <summary>
-    ''' cmg rounds up and cmh rounds down to a multiple; a multiple stays as it is.
+    ''' RoundUpToMultiple rounds up and RoundDownToMultiple rounds down to a multiple; a multiple stays as it is.
     ''' </summary>
     <Fact>
     Public Sub FormatterRoundsToMultiples()
-        Assert.Equal(104L, Formatter.cmg(100, 8))
-        Assert.Equal(96L, Formatter.cmg(96, 8))
-        Assert.Equal(0L, Formatter.cmh(5, 16))
-        Assert.Equal(4096L, Formatter.cmh(8191, 4096))
-        Assert.Equal(8192L, Formatter.cmh(8192, 4096))
+        Assert.Equal(104L, Formatter.RoundUpToMultiple(100, 8))
+        Assert.Equal(96L, Formatter.RoundUpToMultiple(96, 8))
+        Assert.Equal(0L, Formatter.RoundDownToMultiple(5, 16))
+        Assert.Equal(4096L, Formatter.RoundDownToMultiple(8191, 4096))
+        Assert.Equal(8192L, Formatter.RoundDownToMultiple(8192, 4096))
     End Sub
 End Class

@@ -151,14 +151,14 @@ Public Class MainWindowTests
     Public Sub OptionsDialogKeepsItsValueOnlyOnOk()
         _window.Job.Visible = False
         _window.VerifyJob.Visible = True
-        Dim before As Integer = AppSettings.dde
+        Dim before As Integer = AppSettings.DiskCapGiB
         AnswerDialog(Of FormSevenType)(
             Sub(dialog)
                 Descendants(dialog).OfType(Of NumericUpDown)().First().Value = before + 3
                 Press(dialog, DialogResult.Cancel)
             End Sub)
         _window.OptionsButton.PerformClick()
-        Assert.Equal(before, AppSettings.dde)
+        Assert.Equal(before, AppSettings.DiskCapGiB)
 
         AnswerDialog(Of FormSevenType)(
             Sub(dialog)
@@ -166,8 +166,8 @@ Public Class MainWindowTests
                 Press(dialog, DialogResult.OK)
             End Sub)
         _window.OptionsButton.PerformClick()
-        Assert.Equal(before + 3, AppSettings.dde)
-        AppSettings.dde = before
+        Assert.Equal(before + 3, AppSettings.DiskCapGiB)
+        AppSettings.DiskCapGiB = before
     End Sub
 
     <Fact>

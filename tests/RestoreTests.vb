@@ -375,9 +375,9 @@ Public Class RestoreTests
 
         Public Sub Dispose() Implements IDisposable.Dispose
             ' The disk workers stop as they do when the program ends.
-            Utilities.IsActive = True
+            Utilities.StopRequested = True
             Threading.Thread.Sleep(100)
-            Utilities.IsActive = False
+            Utilities.StopRequested = False
             disk.Unmount()
             Catalog.fbi.Clear()
             Catalog.fbs = New Long() {}

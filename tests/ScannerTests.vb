@@ -225,7 +225,7 @@ Public Class ScannerTests
     End Function
 
     Private Shared Function Padded(text As String) As Byte()
-        Dim bytes(CInt(Formatter.cmg(text.Length, 4)) - 1) As Byte
+        Dim bytes(CInt(Formatter.RoundUpToMultiple(text.Length, 4)) - 1) As Byte
         System.Text.Encoding.ASCII.GetBytes(text).CopyTo(bytes, 0)
         Return Word(text.Length).Concat(bytes).ToArray()
     End Function

@@ -28,9 +28,9 @@ Public Class WorkerTests
     ''' </summary>
     Public Sub Dispose() Implements IDisposable.Dispose
         WorkerPool.CompleteAll()
-        Utilities.IsActive = True
+        Utilities.StopRequested = True
         Thread.Sleep(100)
-        Utilities.IsActive = False
+        Utilities.StopRequested = False
         Catalog.fbi.Clear()
         Dim statuses As Object = GetType(BlockMetadataStore).GetField("Statuses", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing)
         statuses.GetType().GetMethod("Clear").Invoke(statuses, Nothing)

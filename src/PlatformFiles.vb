@@ -81,27 +81,27 @@ Friend Module PlatformFiles
         Select Case _platform
             Case PlatformKind.Windows
                 Dim lookingForFileName As String = StringTable.bea(2078605466) & Utilities.HostQueryLabel(rootPath) & StringTable.bea(2078618804)   'prepend path to the drive and look for all files
-                Dim aVictim As New NativeMethods2.FindData
-                Dim firstFile As IntPtr = NativeMethods2.eab(lookingForFileName, aVictim)
+                Dim findData As New NativeMethods2.FindData
+                Dim findHandle As IntPtr = NativeMethods2.eab(lookingForFileName, findData)
                 ' If the handle equals the failure sentinel, the dictionary stays empty and no
                 ' handle is closed.
-                If firstFile.ToInt64 <> NativeMethods2.InvalidHandleValue.ToInt64 Then
+                If findHandle.ToInt64 <> NativeMethods2.InvalidHandleValue.ToInt64 Then
 
                     Dim fileSize As Int64
                     Do
-                        fileSize = CType(aVictim.ebc, Int64)
+                        fileSize = findData.ebc
                         ' Attribute bit 16 marks a directory, which is recorded as -1 instead of a
                         ' size.
-                        If (aVictim.eaq And 16UI) <> 0 Then
+                        If (findData.eaq And 16UI) <> 0 Then
                             fileSize = -1
                         End If
 
                         ' Both names are stored uppercased with the same size, so lookups must
                         ' uppercase too. A repeated name keeps the last entry.
-                        If Not String.IsNullOrEmpty(aVictim.eba) Then fileSizes(aVictim.eba.ToUpperInvariant) = fileSize
-                        If Not String.IsNullOrEmpty(aVictim.ebb) Then fileSizes(aVictim.ebb.ToUpperInvariant) = fileSize
-                    Loop While NativeMethods2.eac(firstFile, aVictim)
-                    NativeMethods2.ead(firstFile)
+                        If Not String.IsNullOrEmpty(findData.eba) Then fileSizes(findData.eba.ToUpperInvariant) = fileSize
+                        If Not String.IsNullOrEmpty(findData.ebb) Then fileSizes(findData.ebb.ToUpperInvariant) = fileSize
+                    Loop While NativeMethods2.eac(findHandle, findData)
+                    NativeMethods2.ead(findHandle)
                 End If
             Case PlatformKind.Linux
                 ' Linux listing always throws.
@@ -128,7 +128,7 @@ Friend Module PlatformFiles
                 Select Case _platform
                     Case PlatformKind.Windows
                         'commence querying the state of the system
-                        _totalMemory = (CType(New Microsoft.VisualBasic.Devices.Computer, Microsoft.VisualBasic.Devices.Computer)).Info.TotalPhysicalMemory
+                        _totalMemory = New Microsoft.VisualBasic.Devices.Computer().Info.TotalPhysicalMemory
                     Case PlatformKind.Linux
                         Try
                             Dim allLines() As String = System.IO.File.ReadAllLines(StringTable.bea(2078649481))
@@ -174,7 +174,7 @@ Friend Module PlatformFiles
             ' Not cached, because available memory changes, so it is queried on every call.
             Select Case _platform
                 Case PlatformKind.Windows
-                    Return (CType(New Microsoft.VisualBasic.Devices.Computer, Microsoft.VisualBasic.Devices.Computer)).Info.AvailablePhysicalMemory
+                    Return New Microsoft.VisualBasic.Devices.Computer().Info.AvailablePhysicalMemory
                 Case PlatformKind.Linux
                     Try
                         Dim allLines() As String = System.IO.File.ReadAllLines(StringTable.bea(2078649481))

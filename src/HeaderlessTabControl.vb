@@ -1,4 +1,4 @@
-Public NotInheritable Class FilteredTabControl
+Public NotInheritable Class HeaderlessTabControl
     Inherits TabControl
 
     Protected Overrides Sub WndProc(ByRef m As Message)

@@ -1,4 +1,4 @@
-Public NotInheritable Class ConfirmDialog
+Public NotInheritable Class PasswordDialog
 
     ''' <summary>
     ''' The designer code sets no icon, so the application icon is applied on load.

@@ -19,18 +19,18 @@ End Interface
 ''' Shadows GetSource to return the typed holder. A caller going through ISourceBase gets only the
 ''' untyped IStatefulValue.
 ''' </summary>
-Friend Interface IGenericProvider(Of T0)
+Friend Interface IGenericProvider(Of T)
     Inherits ISourceBase
-    Shadows Function GetSource() As IValueHolder(Of T0)
+    Shadows Function GetSource() As IValueHolder(Of T)
 End Interface
 
 Friend Interface ISourceBase
     Function GetSource() As IStatefulValue
 End Interface
 
-Friend Interface IValueHolder(Of T0)
+Friend Interface IValueHolder(Of T)
     Inherits IStatefulValue, IInvalidatable
-    Shadows Function GetValue() As T0
+    Shadows Function GetValue() As T
 End Interface
 
 Friend Interface IStatefulValue
