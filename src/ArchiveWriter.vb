@@ -55,7 +55,7 @@ Friend Module ArchiveWriter
     Dim restorePath As String
     Dim index As Integer
     Dim item As Catalog.ArchiveItem
-    Dim mode As FormTwoType.MergeMode
+    Dim mode As RestoreOptionsDialog.MergeMode
     Dim startTime As DateTime = Now
 
     DiagnosticLogger.LogMessage(StringTable.bea(2078612133))
@@ -63,7 +63,7 @@ Friend Module ArchiveWriter
     DiagnosticLogger.LogMessage(StringTable.bea(2078612212), CurrentJob.ExistingAction)
 
     ' The verify settings are logged only under Skip, because only Skip uses them.
-    If CurrentJob.ExistingAction = FormTwoType.ConflictPolicy.Skip Then
+    If CurrentJob.ExistingAction = RestoreOptionsDialog.ConflictPolicy.Skip Then
       DiagnosticLogger.LogMessage(StringTable.bea(2078612186), CurrentJob.VerifyMode)
       DiagnosticLogger.LogMessage(StringTable.bea(2078612163), CurrentJob.FailedAction)
     End If
@@ -81,9 +81,9 @@ Friend Module ArchiveWriter
         ' Files mode gives each item its own subfolder under the root. MergeObjectSets puts every
         ' item straight into the root.
         Select Case mode
-          Case FormTwoType.MergeMode.SeparateObjectSets
+          Case RestoreOptionsDialog.MergeMode.SeparateObjectSets
             restorePath = CurrentJob.DestinationRoot & Utilities.HostQueryLabel(Utilities.SanitizeFileName(item.GetDisplayName()))
-          Case FormTwoType.MergeMode.MergeObjectSets
+          Case RestoreOptionsDialog.MergeMode.MergeObjectSets
             restorePath = CurrentJob.DestinationRoot
           Case Else
             Throw New Utilities.UnsupportedPlatformException()
@@ -110,7 +110,7 @@ Friend Module ArchiveWriter
         End If
       Catch
         DiagnosticLogger.LogMessage(StringTable.bea(2078612067), ex.Message, ex.StackTrace)
-        MainForm2.dnv.Invoke(MainForm2.dnv.bhm, New Object() {ex.Message})
+        MainWindow.Instance.Invoke(MainWindow.Instance.ShowErrorMessage, New Object() {ex.Message})
       End Try
     Finally
 
@@ -124,7 +124,7 @@ Friend Module ArchiveWriter
         End If
       Catch closeEx As Exception
         DiagnosticLogger.LogMessage(StringTable.bea(2078612392), closeEx.Message, closeEx.StackTrace)
-        MainForm2.dnv.Invoke(MainForm2.dnv.bhm, New Object() {closeEx.Message})
+        MainWindow.Instance.Invoke(MainWindow.Instance.ShowErrorMessage, New Object() {closeEx.Message})
       End Try
       DiagnosticLogger.LogMessage(StringTable.bea(2078612470), Now.Subtract(startTime).TotalMinutes, filesRestored, bytesRestored)
       CurrentJob.Finished = True
@@ -222,7 +222,7 @@ Friend Module ArchiveWriter
     ' A block without valid source data is expected to hold the padding it was written with. The
     ' file's range is compared against that pattern one buffer-length at a time.
     pattern = ZeroBuffer
-    If damaged AndAlso CurrentJob.PaddingStyle = FormTwoType.PaddingMode.Damaged Then
+    If damaged AndAlso CurrentJob.PaddingStyle = RestoreOptionsDialog.PaddingMode.Damaged Then
       pattern = DamagedBuffer
     End If
 
@@ -243,8 +243,8 @@ Friend Module ArchiveWriter
 
   End Function
 
-  Private Function VerifyExistingFile(filePath As String, container As Catalog.Container, mode As FormTwoType.VerifyLevel) As Boolean
-    Trace.Assert(mode = FormTwoType.VerifyLevel.All Or mode = FormTwoType.VerifyLevel.NameSizeTail)
+  Private Function VerifyExistingFile(filePath As String, container As Catalog.Container, mode As RestoreOptionsDialog.VerifyLevel) As Boolean
+    Trace.Assert(mode = RestoreOptionsDialog.VerifyLevel.All Or mode = RestoreOptionsDialog.VerifyLevel.NameSizeTail)
     Dim stream As fx.OutputFile
 
     Try
@@ -265,13 +265,13 @@ Friend Module ArchiveWriter
           ' skipped.
           If _CurrentBlock.Length > 0 Then
             Select Case mode
-              Case FormTwoType.VerifyLevel.NameSizeTail
+              Case RestoreOptionsDialog.VerifyLevel.NameSizeTail
                 ' NameSizeTail compares only the block that reaches the end of the file.
                 If _CurrentBlock.Length + _CurrentBlock.Offset >= container.CreateTxg AndAlso Not CompareBlock(stream, _CurrentBlock) Then
                   DiagnosticLogger.LogMessage(StringTable.bea(2078612327), _CurrentBlock)
                   Return False
                 End If
-              Case FormTwoType.VerifyLevel.All
+              Case RestoreOptionsDialog.VerifyLevel.All
                 If Not CompareBlock(stream, _CurrentBlock) Then
                   DiagnosticLogger.LogMessage(StringTable.bea(2078612347), _CurrentBlock)
                   Return False
@@ -295,7 +295,7 @@ Friend Module ArchiveWriter
 
   Friend Sub ResolveAndQueue(record As CacheRecord, folder As String, fileName As String, container As Catalog.Container, usedNames As Dictionary(Of String, Long))
     Dim name, note As String
-    Dim action As FormTwoType.ConflictPolicy
+    Dim action As RestoreOptionsDialog.ConflictPolicy
     Dim baseName, extension As String
     Dim dotIndex As Integer
     Dim sourceName As String
@@ -336,20 +336,20 @@ Friend Module ArchiveWriter
       action = CurrentJob.ExistingAction
       note = String.Empty
 
-      If action = FormTwoType.ConflictPolicy.Skip Then
+      If action = RestoreOptionsDialog.ConflictPolicy.Skip Then
         existingLength = 0
         ' Keys are upper-cased, so name clashes are found without regard to case.
         If usedNames.TryGetValue(name.ToUpperInvariant(), existingLength) Then
           Select Case CurrentJob.VerifyMode
-            Case FormTwoType.VerifyLevel.NameOnly
+            Case RestoreOptionsDialog.VerifyLevel.NameOnly
               note = StringTable.bea(2078606529)
-            Case FormTwoType.VerifyLevel.NameSize
+            Case RestoreOptionsDialog.VerifyLevel.NameSize
               If container.CreateTxg <> existingLength Then
                 action = CurrentJob.FailedAction
                 DiagnosticLogger.LogMessage(StringTable.bea(2078606376), container.CreateTxg, existingLength, name)
                 note = StringTable.bea(2078606338)
               End If
-            Case FormTwoType.VerifyLevel.NameSizeTail, FormTwoType.VerifyLevel.All
+            Case RestoreOptionsDialog.VerifyLevel.NameSizeTail, RestoreOptionsDialog.VerifyLevel.All
               If container.CreateTxg <> existingLength Then
                 action = CurrentJob.FailedAction
                 DiagnosticLogger.LogMessage(StringTable.bea(2078606376), container.CreateTxg, existingLength, name)
@@ -363,12 +363,12 @@ Friend Module ArchiveWriter
         Else
           ' Under Skip, a name with no clash goes through Rename, which keeps it unchanged when it
           ' is free.
-          action = FormTwoType.ConflictPolicy.Rename
+          action = RestoreOptionsDialog.ConflictPolicy.Rename
         End If
       End If
 
       Select Case action
-        Case FormTwoType.ConflictPolicy.Rename
+        Case RestoreOptionsDialog.ConflictPolicy.Rename
           attempt = 0
           ' The loop tries at most 100 numbered names. If the last one is also taken,
           ' Dictionary.Add below throws.
@@ -387,7 +387,7 @@ Friend Module ArchiveWriter
               CurrentJob.LogWriter.WriteLine(StringTable.bea(2078606844), sourceName, folder & name, StringTable.bea(2078606795), note)
             End If
           End If
-        Case FormTwoType.ConflictPolicy.Skip
+        Case RestoreOptionsDialog.ConflictPolicy.Skip
           DiagnosticLogger.LogMessage(StringTable.bea(2078606654), folder & name)
           If CurrentJob.LogWriter IsNot Nothing Then
             CurrentJob.LogWriter.WriteLine(StringTable.bea(2078606625), sourceName, folder & name, StringTable.bea(2078606601))
@@ -397,7 +397,7 @@ Friend Module ArchiveWriter
             CurrentJob.ProgressBytes += record.Offset
           End SyncLock
           Exit Sub
-        Case FormTwoType.ConflictPolicy.Overwrite
+        Case RestoreOptionsDialog.ConflictPolicy.Overwrite
           DiagnosticLogger.LogMessage(StringTable.bea(2078606717), folder & name)
           If CurrentJob.LogWriter IsNot Nothing Then
             CurrentJob.LogWriter.WriteLine(StringTable.bea(2078606844), sourceName, folder & name, StringTable.bea(2078606795), note)
@@ -420,11 +420,11 @@ Friend Module ArchiveWriter
     End If
 
     Dim verify As Boolean = False
-    If CurrentJob.ExistingAction = FormTwoType.ConflictPolicy.Skip Then
+    If CurrentJob.ExistingAction = RestoreOptionsDialog.ConflictPolicy.Skip Then
       Select Case CurrentJob.VerifyMode
-        Case FormTwoType.VerifyLevel.NameOnly, FormTwoType.VerifyLevel.NameSize
+        Case RestoreOptionsDialog.VerifyLevel.NameOnly, RestoreOptionsDialog.VerifyLevel.NameSize
           verify = False
-        Case FormTwoType.VerifyLevel.NameSizeTail, FormTwoType.VerifyLevel.All
+        Case RestoreOptionsDialog.VerifyLevel.NameSizeTail, RestoreOptionsDialog.VerifyLevel.All
           verify = True
         Case Else
           Throw New NotImplementedException()
@@ -574,9 +574,9 @@ Friend Module ArchiveWriter
             _WriteLength = Math.Min(block.Length, remaining)
             If block.Status = Catalog.BlockStatus.Bad Then
               Select Case CurrentJob.PaddingStyle
-                Case FormTwoType.PaddingMode.Zeros
+                Case RestoreOptionsDialog.PaddingMode.Zeros
                   WriteFill(_OutputStream, ZeroBuffer, _WriteLength)
-                Case FormTwoType.PaddingMode.Damaged
+                Case RestoreOptionsDialog.PaddingMode.Damaged
                   WriteFill(_OutputStream, DamagedBuffer, _WriteLength)
                 Case Else
                   Throw New Utilities.UnsupportedPlatformException()
@@ -662,9 +662,9 @@ Friend Module ArchiveWriter
         Try
           If chunk.Damaged Then
             Select Case CurrentJob.PaddingStyle
-              Case FormTwoType.PaddingMode.Zeros
+              Case RestoreOptionsDialog.PaddingMode.Zeros
                 WriteFill(_OutputStream, ZeroBuffer, chunk.Length)
-              Case FormTwoType.PaddingMode.Damaged
+              Case RestoreOptionsDialog.PaddingMode.Damaged
                 WriteFill(_OutputStream, DamagedBuffer, chunk.Length)
               Case Else
                 Throw New Utilities.UnsupportedPlatformException()
@@ -820,11 +820,11 @@ Friend Module ArchiveWriter
     Friend Options As ProgressHelper.ProgressTracker
     Friend CancelRequested As Boolean = False
     Friend Label As String = String.Empty
-    Friend Output As FormTwoType.MergeMode
-    Friend ExistingAction As FormTwoType.ConflictPolicy
-    Friend PaddingStyle As FormTwoType.PaddingMode
-    Friend VerifyMode As FormTwoType.VerifyLevel
-    Friend FailedAction As FormTwoType.ConflictPolicy
+    Friend Output As RestoreOptionsDialog.MergeMode
+    Friend ExistingAction As RestoreOptionsDialog.ConflictPolicy
+    Friend PaddingStyle As RestoreOptionsDialog.PaddingMode
+    Friend VerifyMode As RestoreOptionsDialog.VerifyLevel
+    Friend FailedAction As RestoreOptionsDialog.ConflictPolicy
     Friend LogWriter As StreamWriter
     Friend KeepPartial As Boolean
   End Class

@@ -115,7 +115,7 @@ Friend Module DiagnosticLogger
     ' Finally blocks or finalizers.
     ReportException(e.Exception)
     If TypeOf e.Exception Is OutOfMemoryException Then
-      System.Windows.Forms.MessageBox.Show(MainForm2.dnv, StringTable.bea(2078623954), StringTable.bea(2078623942), System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Error)
+      System.Windows.Forms.MessageBox.Show(MainWindow.Instance, StringTable.bea(2078623954), StringTable.bea(2078623942), System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Error)
     End If
     ' FailFast never returns, so nothing placed after this line would run.
     Environment.FailFast(StringTable.bea(2078623794), e.Exception)
@@ -128,7 +128,7 @@ Friend Module DiagnosticLogger
     ' ExceptionObject is typed as Object; DirectCast fails if a non-Exception object was thrown.
     ReportException(DirectCast(e.ExceptionObject, Exception))
     If TypeOf e.ExceptionObject Is OutOfMemoryException Then
-      System.Windows.Forms.MessageBox.Show(MainForm2.dnv, StringTable.bea(2078623954), StringTable.bea(2078623942), System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Error)
+      System.Windows.Forms.MessageBox.Show(MainWindow.Instance, StringTable.bea(2078623954), StringTable.bea(2078623942), System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Error)
     End If
     Environment.FailFast(StringTable.bea(2078623771), DirectCast(e.ExceptionObject, Exception))
   End Sub

@@ -2,7 +2,7 @@
 ''' The options dialog: the cap, in GiB, on how much of each disk the scan counts (0 = none).
 ''' OK stores it in AppSettings; Cancel leaves it as it was.
 ''' </summary>
-Friend NotInheritable Class FormSevenType
+Friend NotInheritable Class OptionsDialog
     Inherits Form
 
     Private ReadOnly _capBox As New NumericUpDown With {.Maximum = Integer.MaxValue, .Dock = DockStyle.Top}
@@ -26,7 +26,7 @@ End Class
 ''' <summary>
 ''' Takes entries of one kind (Type), one per line, typed or pasted into its text box.
 ''' </summary>
-Friend NotInheritable Class FormEightType
+Friend NotInheritable Class IncludeEntriesDialog
     Inherits Form
 
     Friend Type As Matcher.ImportMode
@@ -50,14 +50,14 @@ Friend NotInheritable Class FormEightType
 End Class
 
 ''' <summary>
-''' Edits a list of names, one per line. cld is the list being edited: it is shown on opening and
-''' replaced on OK. cle holds the defaults, which the defaults button puts back in the box.
+''' Edits a list of names, one per line. EditedNames is the list being edited: it is shown on opening and
+''' replaced on OK. DefaultNames holds the defaults, which the defaults button puts back in the box.
 ''' </summary>
-Friend NotInheritable Class FormTenType
+Friend NotInheritable Class NameListDialog
     Inherits Form
 
-    Friend ReadOnly cle As New List(Of String)
-    Friend ReadOnly cld As New List(Of String)
+    Friend ReadOnly DefaultNames As New List(Of String)
+    Friend ReadOnly EditedNames As New List(Of String)
 
     Private ReadOnly _linesBox As New TextBox With {.Multiline = True, .AcceptsReturn = True, .ScrollBars = ScrollBars.Both, .WordWrap = False, .Dock = DockStyle.Fill}
     Private WithEvents _defaultsButton As New Button With {.Text = "Defaults", .AutoSize = True}
@@ -73,18 +73,18 @@ Friend NotInheritable Class FormTenType
     End Sub
 
     Private Sub OnShown(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Shown
-        _linesBox.Lines = cld.ToArray()
+        _linesBox.Lines = EditedNames.ToArray()
     End Sub
 
     Private Sub OnDefaultsClick(ByVal sender As Object, ByVal e As EventArgs) Handles _defaultsButton.Click
-        _linesBox.Lines = cle.ToArray()
+        _linesBox.Lines = DefaultNames.ToArray()
     End Sub
 
     Private Sub OnOkClick(ByVal sender As Object, ByVal e As EventArgs) Handles _okButton.Click
         ' Blank lines are dropped and the rest trimmed.
-        cld.Clear()
+        EditedNames.Clear()
         For Each line As String In _linesBox.Lines
-            If line.Trim() <> String.Empty Then cld.Add(line.Trim())
+            If line.Trim() <> String.Empty Then EditedNames.Add(line.Trim())
         Next
     End Sub
 
@@ -93,7 +93,7 @@ End Class
 ''' <summary>
 ''' The password box of PasswordDialog, under its title.
 ''' </summary>
-Friend NotInheritable Class StatusPanel2
+Friend NotInheritable Class PasswordPanel
     Inherits UserControl
 
     Private ReadOnly _titleLabel As New Label With {.AutoSize = True, .Dock = DockStyle.Top}

@@ -49,7 +49,7 @@ Partial Public NotInheritable Class MainForm
         Me.DetailsButton = New System.Windows.Forms.Button()
         Me.DetailSplitter = New System.Windows.Forms.SplitContainer()
         Me.BackupJob = New CellTable()
-        Me.FileListView = New FileListPanel()
+        Me.DatasetList = New DatasetListView()
         Me.CountColumn = New System.Windows.Forms.ColumnHeader()
         Me.NameColumn = New System.Windows.Forms.ColumnHeader()
         Me.SizeColumn = New System.Windows.Forms.ColumnHeader()
@@ -66,11 +66,11 @@ Partial Public NotInheritable Class MainForm
         Me.FolderTree = New System.Windows.Forms.TreeView()
         Me.ItemList = New System.Windows.Forms.ListView()
         Me.Job = New CellTable()
-        Me.Session = New CopySession()
+        Me.Session = New SourcePickerControl()
         Me.RecoveryJob = New CellTable()
         Me.StartButton = New System.Windows.Forms.Button()
         Me.HelpActionButton = New System.Windows.Forms.Button()
-        Me.ProgressTracker = New ProgressLabel()
+        Me.ProgressTracker = New StartPageLabel()
         Me.AuditJob = New CellTable()
         Me.SummaryLabel = New System.Windows.Forms.Label()
         Me.DetailLabel = New System.Windows.Forms.Label()
@@ -504,7 +504,7 @@ Partial Public NotInheritable Class MainForm
         Me.BackupJob.ColumnCount = 2
         Me.BackupJob.ColumnStyles.Add(New System.Windows.Forms.ColumnStyle(System.Windows.Forms.SizeType.Percent, 100.0!))
         Me.BackupJob.ColumnStyles.Add(New System.Windows.Forms.ColumnStyle())
-        Me.BackupJob.Controls.Add(Me.FileListView, 0, 1)
+        Me.BackupJob.Controls.Add(Me.DatasetList, 0, 1)
         Me.BackupJob.Controls.Add(Me.CloseButton, 1, 0)
         Me.BackupJob.Controls.Add(Me.HeaderLabel, 0, 0)
         Me.BackupJob.Dock = System.Windows.Forms.DockStyle.Fill
@@ -516,24 +516,24 @@ Partial Public NotInheritable Class MainForm
         Me.BackupJob.Size = New System.Drawing.Size(892, 115)
         Me.BackupJob.TabIndex = 1
         '
-        'FileListView
+        'DatasetList
         '
-        Me.FileListView.Columns.AddRange(New System.Windows.Forms.ColumnHeader() {Me.CountColumn, Me.NameColumn, Me.SizeColumn, Me.DateColumn, Me.ProgressColumn, Me.TargetColumn, Me.StatusColumn, Me.ErrorColumn, Me.PathColumn, Me.SelectColumn})
-        Me.BackupJob.SetColumnSpan(Me.FileListView, 2)
-        Me.FileListView.ContextMenuStrip = Me.cmsImage
-        Me.FileListView.Cursor = System.Windows.Forms.Cursors.Default
-        Me.FileListView.Dock = System.Windows.Forms.DockStyle.Fill
-        Me.FileListView.FullRowSelect = True
-        Me.FileListView.HeaderStyle = System.Windows.Forms.ColumnHeaderStyle.Nonclickable
-        Me.FileListView.HideSelection = False
-        Me.FileListView.Location = New System.Drawing.Point(3, 58)
-        Me.FileListView.Name = "lvPartitions"
-        Me.FileListView.Size = New System.Drawing.Size(886, 54)
-        Me.FileListView.StateImageList = Me.IconList
-        Me.FileListView.TabIndex = 0
-        Me.FileListView.UseCompatibleStateImageBehavior = False
-        Me.FileListView.View = System.Windows.Forms.View.Details
-        Me.FileListView.VirtualMode = True
+        Me.DatasetList.Columns.AddRange(New System.Windows.Forms.ColumnHeader() {Me.CountColumn, Me.NameColumn, Me.SizeColumn, Me.DateColumn, Me.ProgressColumn, Me.TargetColumn, Me.StatusColumn, Me.ErrorColumn, Me.PathColumn, Me.SelectColumn})
+        Me.BackupJob.SetColumnSpan(Me.DatasetList, 2)
+        Me.DatasetList.ContextMenuStrip = Me.cmsImage
+        Me.DatasetList.Cursor = System.Windows.Forms.Cursors.Default
+        Me.DatasetList.Dock = System.Windows.Forms.DockStyle.Fill
+        Me.DatasetList.FullRowSelect = True
+        Me.DatasetList.HeaderStyle = System.Windows.Forms.ColumnHeaderStyle.Nonclickable
+        Me.DatasetList.HideSelection = False
+        Me.DatasetList.Location = New System.Drawing.Point(3, 58)
+        Me.DatasetList.Name = "lvPartitions"
+        Me.DatasetList.Size = New System.Drawing.Size(886, 54)
+        Me.DatasetList.StateImageList = Me.IconList
+        Me.DatasetList.TabIndex = 0
+        Me.DatasetList.UseCompatibleStateImageBehavior = False
+        Me.DatasetList.View = System.Windows.Forms.View.Details
+        Me.DatasetList.VirtualMode = True
         '
         'CountColumn
         '

@@ -39,7 +39,7 @@ Partial Public Class MainForm
             GetSecondaryLabel().Text = String.Format(StringTable.bea(2078607654), Formatter.FormatSize(_totalBytes))
         End If
         GetItemList().Refresh()
-        bnl()
+        UpdateSaveMenuItemEnabled()
 
     End Sub
 
@@ -133,7 +133,7 @@ Partial Public Class MainForm
         End If
         fileRatio = ratio
         If fileRatio > 0.0 Then
-            bar = bvq()
+            bar = GetSearchProgress()
             tip = GetToolTip()
             barRatio = fileRatio
             barValue = CInt((bar.Maximum - bar.Minimum) * barRatio + bar.Minimum)
@@ -145,7 +145,7 @@ Partial Public Class MainForm
                 tipText = percent.ToString(StringTable.bea(2078615176)) & StringTable.bea(2078615169)
                 If tip.GetToolTip(bar) <> tipText Then tip.SetToolTip(bar, tipText)
             End If
-            textLabel = bvs()
+            textLabel = GetSearchRatioLabel()
             labelText = fileRatio.ToString(StringTable.bea(2078607625))
             If textLabel.Text <> labelText Then textLabel.Text = labelText
         End If
@@ -197,7 +197,7 @@ Partial Public Class MainForm
         ' Both counts must be positive before dividing fdx by dwg.
         If Catalog.fdx > 0 AndAlso Progress.dwg > 0 Then
             verifiedRatio = Catalog.fdx / Progress.dwg
-            bar = bwq()
+            bar = GetNamingProgress()
             tip = GetToolTip()
             barRatio = verifiedRatio
             barValue = CInt((bar.Maximum - bar.Minimum) * barRatio + bar.Minimum)
@@ -209,7 +209,7 @@ Partial Public Class MainForm
                 tipText = percent.ToString(StringTable.bea(2078615176)) & StringTable.bea(2078615169)
                 If tip.GetToolTip(bar) <> tipText Then tip.SetToolTip(bar, tipText)
             End If
-            textLabel = bwo()
+            textLabel = GetNamingRatioLabel()
             labelText = verifiedRatio.ToString(StringTable.bea(2078607625))
             If textLabel.Text <> labelText Then textLabel.Text = labelText
         End If
@@ -239,31 +239,31 @@ Partial Public Class MainForm
         ResourceCache.GetStore().bbq(ResourceCache.GetResourceStream(), "gtpoFX4c3+", New Object() {Me, sender, e})
     End Sub
 
-    Private Sub OnFormLoad() Handles PauseButton.Click
+    Private Sub OnCheckAllButtonClick() Handles PauseButton.Click
         ' Every entry is set to Checked before the list refresh and total recomputation.
         For itemIndex As Integer = 0 To Catalog.Archives.Count - 1
             Dim item As Catalog.ArchiveItem = Catalog.Archives(itemIndex)
             item.SetCheckState(Catalog.CheckStateValue.Checked, False)
         Next
-        GetFileListView().Refresh()
+        GetDatasetList().Refresh()
 
         UpdateTotalSize()
-        bnj()
+        SyncCheckStates()
     End Sub
 
-    Private Sub OnFormClosed() Handles MinimizeButton.Click
+    Private Sub OnUncheckAllButtonClick() Handles MinimizeButton.Click
         ' Every entry is set to Unchecked before the list refresh and total recomputation.
         For itemIndex As Integer = 0 To Catalog.Archives.Count - 1
             Dim item As Catalog.ArchiveItem = Catalog.Archives(itemIndex)
             item.SetCheckState(Catalog.CheckStateValue.Unchecked, False)
         Next
-        GetFileListView().Refresh()
+        GetDatasetList().Refresh()
 
         UpdateTotalSize()
-        bnj()
+        SyncCheckStates()
     End Sub
 
-    Private Sub OnFolderSelectionChanged(ByVal sender As Object, ByVal e As EventArgs) Handles FileListView.SelectedIndexChanged
+    Private Sub OnDatasetSelectionChanged(ByVal sender As Object, ByVal e As EventArgs) Handles DatasetList.SelectedIndexChanged
         ' EndUpdate sits in Finally so the early Return on no selection still ends the update.
         ' Tree and item list are cleared first, so no selection leaves both empty. Only the first
         ' selected row is shown.
@@ -272,11 +272,11 @@ Partial Public Class MainForm
             GetFolderTree().Nodes.Clear()
             GetItemList().Items.Clear()
 
-            If GetFileListView().SelectedIndices.Count = 0 Then Return
+            If GetDatasetList().SelectedIndices.Count = 0 Then Return
 
-            Dim entry As CacheEntry = CType(GetFileListView().Items(GetFileListView().SelectedIndices(0)).Tag, CacheEntry)
+            Dim entry As CacheEntry = CType(GetDatasetList().Items(GetDatasetList().SelectedIndices(0)).Tag, CacheEntry)
             Dim rootNode As New TreeNode
-            bng(rootNode, entry.GetPrimary())
+            FillTreeNode(rootNode, entry.GetPrimary())
 
             GetFolderTree().Nodes.Add(rootNode)
             rootNode.Expand()
@@ -286,10 +286,10 @@ Partial Public Class MainForm
 
     End Sub
 
-    Private Sub OnListItemMouseDown(ByVal sender As Object, ByVal e As MouseEventArgs) Handles FileListView.MouseDown
+    Private Sub OnListItemMouseDown(ByVal sender As Object, ByVal e As MouseEventArgs) Handles DatasetList.MouseDown
         If e.Button = MouseButtons.Left Then
 
-            Dim hitInfo As ListViewHitTestInfo = GetFileListView().HitTest(e.Location)
+            Dim hitInfo As ListViewHitTestInfo = GetDatasetList().HitTest(e.Location)
             ' Only a left click on the state image toggles the check state; clicks elsewhere on
             ' the row do nothing here.
             If hitInfo.Item IsNot Nothing AndAlso hitInfo.Location = ListViewHitTestLocations.StateImage Then
@@ -313,41 +313,41 @@ Partial Public Class MainForm
                 If listItem.Selected AndAlso GetFolderTree().Nodes.Count > 0 Then UpdateNodeCheckStates(GetFolderTree().Nodes(0))
 
                 UpdateTotalSize()
-                bnj()
-                GetFileListView().Refresh()
+                SyncCheckStates()
+                GetDatasetList().Refresh()
             End If
         End If
     End Sub
 
     Private Sub OnEditTrackersClick(ByVal sender As Object, ByVal e As EventArgs) Handles miDestMountPointEdit.Click
-        Using dlg As FormTenType = New FormTenType
+        Using dlg As NameListDialog = New NameListDialog
             dlg.Text = StringTable.bea(2078608033)
             ' The dialog gets the defaults plus the current list. The current list is replaced,
             ' and OnTrackersChanged run, only on OK; a cancel leaves it as it was.
-            dlg.cle.AddRange(_defaultTrackers)
-            dlg.cld.AddRange(_trackerList)
+            dlg.DefaultNames.AddRange(_defaultTrackers)
+            dlg.EditedNames.AddRange(_trackerList)
             If dlg.ShowDialog() = DialogResult.OK Then
                 _trackerList.Clear()
-                _trackerList.AddRange(dlg.cld)
+                _trackerList.AddRange(dlg.EditedNames)
                 OnTrackersChanged()
             End If
         End Using
 
-        GetFileListView().Refresh()
+        GetDatasetList().Refresh()
     End Sub
 
     Private Sub OnTrackersChanged()
         ResourceCache.GetStore().bbq(ResourceCache.GetResourceStream(), "gu$uG&)#\8", New Object() {Me})
     End Sub
 
-    Private Sub OnBeforeSaveMenuOpening(ByVal sender As Object, ByVal e As EventArgs) Handles CancelActionButton.Click
+    Private Sub OnActionsButtonClick(ByVal sender As Object, ByVal e As EventArgs) Handles CancelActionButton.Click
         ' Saving is offered only when the summed size is positive.
         GetSaveMenuItem().Enabled = _totalBytes > 0
         Utilities.ShowMenuBelow(GetCancelButton(), GetContextMenu())
     End Sub
 
 
-    Private Sub WriteNodeReport(ByVal file As IO.StreamWriter, ByVal directory As String, ByVal addDate As ULong, ByVal node As Catalog.CatalogNode, ByVal relPath As String, ByVal forDatasetFile As Boolean)
+    Private Sub WriteNodeReport(ByVal file As IO.StreamWriter, ByVal datasetName As String, ByVal datasetTxg As ULong, ByVal node As Catalog.CatalogNode, ByVal relPath As String, ByVal checkedOnly As Boolean)
         ' Each level prefixes a separator, so paths of top-level entries start with the separator
         ' character.
         Dim nodePath As String = relPath & System.IO.Path.DirectorySeparatorChar & node.GetDisplayName()
@@ -356,10 +356,10 @@ Partial Public Class MainForm
         ' export, subfolders in Unchecked state are skipped with their whole subtree, and files only
         ' where flu is true.
         For i As Integer = 0 To node.Children.Count - 1
-            If Not forDatasetFile OrElse node.Children(i).GetCheckState() <> Catalog.CheckStateValue.Unchecked Then WriteNodeReport(file, directory, addDate, node.Children(i), nodePath, forDatasetFile)
+            If Not checkedOnly OrElse node.Children(i).GetCheckState() <> Catalog.CheckStateValue.Unchecked Then WriteNodeReport(file, datasetName, datasetTxg, node.Children(i), nodePath, checkedOnly)
         Next
         For index = 0 To node.RecordIds.Count - 1
-            If Not forDatasetFile OrElse node.flu(index) Then
+            If Not checkedOnly OrElse node.flu(index) Then
                 Dim obj As CacheRecord = CacheRecord.Pool(node.RecordIds(index))
                 Dim objSize As Long = obj.Offset
                 Dim objModifDate As ULong = obj.Length
@@ -369,12 +369,12 @@ Partial Public Class MainForm
                 ' line.
                 Dim modifDate As DateTime = New DateTime(CLng(objModifDate))
                 Dim addD As DateTime = New DateTime(CLng(objHash))
-                file.WriteLine(StringTable.bea(2078608097), node.RecordIds(index), directory, nodePath, node.fnk(index), objSize, modifDate.ToString(StringTable.bea(2078605855)), addD.ToString(StringTable.bea(2078605855)), objBirthTxg, addDate)
+                file.WriteLine(StringTable.bea(2078608097), node.RecordIds(index), datasetName, nodePath, node.fnk(index), objSize, modifDate.ToString(StringTable.bea(2078605855)), addD.ToString(StringTable.bea(2078605855)), objBirthTxg, datasetTxg)
             End If
         Next
     End Sub
 
-    Private Sub ExportReport(ByVal forDatasetFile As Boolean)
+    Private Sub ExportReport(ByVal checkedOnly As Boolean)
         If GetSaveDialog().ShowDialog(Me) = Windows.Forms.DialogResult.OK Then
             Dim file As IO.StreamWriter
             Try
@@ -389,10 +389,10 @@ Partial Public Class MainForm
             ' The file is closed even when writing fails.
             Try
                 file.WriteLine(StringTable.bea(2078607891))
-                For listIdx As Integer = 0 To GetFileListView().Items.Count - 1
-                    Dim dataset = DirectCast(GetFileListView().Items(listIdx).Tag, CacheEntry)
+                For listIdx As Integer = 0 To GetDatasetList().Items.Count - 1
+                    Dim dataset = DirectCast(GetDatasetList().Items(listIdx).Tag, CacheEntry)
                     Dim datasetPath As String = dataset.GetDisplayName()
-                    WriteNodeReport(file, datasetPath, dataset.Meta.Txg, dataset.GetPrimary(), String.Empty, forDatasetFile)
+                    WriteNodeReport(file, datasetPath, dataset.Meta.Txg, dataset.GetPrimary(), String.Empty, checkedOnly)
                 Next
             Finally
                 file.Close()
@@ -426,15 +426,15 @@ Partial Public Class MainForm
     End Sub
 
     Private Sub OnOptionsClick(ByVal sender As Object, ByVal e As EventArgs) Handles OptionsButton.Click
-        Using dlg As FormSevenType = New FormSevenType
+        Using dlg As OptionsDialog = New OptionsDialog
             dlg.ShowDialog()
         End Using
         ' The refresh is wrapped in BeginUpdate/EndUpdate so option changes redraw the list once.
-        GetFileListView().BeginUpdate()
-        GetFileListView().Refresh()
-        GetFileListView().EndUpdate()
+        GetDatasetList().BeginUpdate()
+        GetDatasetList().Refresh()
+        GetDatasetList().EndUpdate()
 
-        bnj()
+        SyncCheckStates()
     End Sub
 
     Private Sub OnItemDoubleClick()
@@ -457,7 +457,7 @@ Partial Public Class MainForm
         ResourceCache.GetStore().bbq(ResourceCache.GetResourceStream(), "gtgiEZJ!r2", New Object() {Me})
     End Sub
 
-    Private Sub OnRetrieveVirtualItem(ByVal sender As Object, ByVal e As RetrieveVirtualItemEventArgs) Handles FileListView.RetrieveVirtualItem
+    Private Sub OnRetrieveVirtualItem(ByVal sender As Object, ByVal e As RetrieveVirtualItemEventArgs) Handles DatasetList.RetrieveVirtualItem
         ' Virtual mode: a new item is built on each request from Catalog.Archives at the requested
         ' index. The sub-item order must match the column order, and Tag carries the entry for the
         ' click, selection and export handlers.
@@ -501,7 +501,7 @@ Partial Public Class MainForm
     End Sub
 
 
-    Private Sub UpdateStatusBar() Handles RefreshTimer.Tick
+    Private Sub UpdateScanStatusLabels() Handles RefreshTimer.Tick
         ' No status update is made while Utilities.StopRequested is set.
         If Utilities.StopRequested Then Return
         Dim recordCount As Integer
@@ -550,8 +550,8 @@ Partial Public Class MainForm
         ResourceCache.GetStore().bbq(ResourceCache.GetResourceStream(), "gtgiEcIpoA", New Object() {Me, sender, e})
     End Sub
 
-    Private Sub RestoreTreeState()
-        GetFileListView().Refresh()
+    Private Sub RefreshCheckImages()
+        GetDatasetList().Refresh()
         Dim itemIndex As Integer
         Dim nodeIndex As Integer
         Dim selectedNode As Catalog.CatalogNode
@@ -579,8 +579,8 @@ Partial Public Class MainForm
     Private Sub RunWorkerWithProgress(ByVal poolName As String, ByVal mode As Catalog.RunMode)
         ' Checkbox values are copied into settings before the worker thread starts, so the worker
         ' sees this run's choices.
-        AppSettings.RequestedIncludeUnnamed = bwg().Checked
-        AppSettings.RequestedIgnoreChecksumErrors = bwi().Checked
+        AppSettings.RequestedIncludeUnnamed = GetIncludeUnnamedCheckBox().Checked
+        AppSettings.RequestedIgnoreChecksumErrors = GetIgnoreChecksumErrorsCheckBox().Checked
         Dim taskN As Integer
         Dim workerThread As Threading.Thread
         Dim startTime As Date = Now

@@ -8,14 +8,14 @@ End Class
 ''' <summary>
 ''' The list of found datasets. It runs in virtual mode: its rows are built on request.
 ''' </summary>
-Friend Class FileListPanel
+Friend Class DatasetListView
     Inherits ListView
 End Class
 
 ''' <summary>
 ''' The label that heads the start page.
 ''' </summary>
-Friend Class ProgressLabel
+Friend Class StartPageLabel
     Inherits Label
 End Class
 
@@ -39,7 +39,7 @@ End Class
 ''' <summary>
 ''' The source part of the start page, with its four display switches.
 ''' </summary>
-Friend Class CopySession
+Friend Class SourcePickerControl
     Inherits UserControl
 
     Private _exz, _eyg, _exu, _exs As Boolean
@@ -64,6 +64,6 @@ End Class
 ''' <summary>
 ''' The running main window, for the parts of the program that show or marshal through it.
 ''' </summary>
-Friend Module MainForm2
-    Friend dnv As MainForm
+Friend Module MainWindow
+    Friend Instance As MainForm
 End Module

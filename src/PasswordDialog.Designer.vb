@@ -25,7 +25,7 @@ Partial Public Class PasswordDialog
         Me.ButtonPanel = New System.Windows.Forms.TableLayoutPanel()
         Me.CancelButton = New System.Windows.Forms.Button()
         Me.OkButton = New System.Windows.Forms.Button()
-        Me.StatusPanel = New StatusPanel2()
+        Me.StatusPanel = New PasswordPanel()
         Me.ButtonPanel.SuspendLayout()
         Me.SuspendLayout()
         '
@@ -97,5 +97,5 @@ Partial Public Class PasswordDialog
     Friend WithEvents ButtonPanel As System.Windows.Forms.TableLayoutPanel
     Friend WithEvents OkButton As System.Windows.Forms.Button
     Friend Shadows WithEvents CancelButton As System.Windows.Forms.Button
-    Friend WithEvents StatusPanel As StatusPanel2
+    Friend WithEvents StatusPanel As PasswordPanel
 End Class

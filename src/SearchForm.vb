@@ -155,7 +155,7 @@ Public NotInheritable Class SearchForm
                     Dim selectedEntry As CacheEntry = Nothing
                     ' The list's selected index is used directly as an index into Catalog.Archives.
                     ' Anything other than exactly one selection shows a message.
-                    If MainForm2.dnv.GetFileListView().SelectedIndices.Count = 1 Then selectedEntry = Catalog.Archives(MainForm2.dnv.GetFileListView().SelectedIndices.Item(0))
+                    If MainWindow.Instance.GetDatasetList().SelectedIndices.Count = 1 Then selectedEntry = Catalog.Archives(MainWindow.Instance.GetDatasetList().SelectedIndices.Item(0))
                     If selectedEntry Is Nothing Then
                         MessageBox.Show(Me, StringTable.bea(2078632774), String.Empty, MessageBoxButtons.OK)
                         ' Exit Sub skips the OK result, so the dialog stays open. The Finally
@@ -166,7 +166,7 @@ Public NotInheritable Class SearchForm
 
                 Case SearchScope.SubTree
                     Dim SelPathRoot As Catalog.CatalogNode = Nothing
-                    If MainForm2.dnv.GetFolderTree().SelectedNode IsNot Nothing Then SelPathRoot = CType(MainForm2.dnv.GetFolderTree().SelectedNode.Tag, Catalog.CatalogNode)
+                    If MainWindow.Instance.GetFolderTree().SelectedNode IsNot Nothing Then SelPathRoot = CType(MainWindow.Instance.GetFolderTree().SelectedNode.Tag, Catalog.CatalogNode)
                     If SelPathRoot Is Nothing Then
                         MessageBox.Show(Me, StringTable.bea(2078626979), String.Empty, MessageBoxButtons.OK)
                         Exit Sub

@@ -249,7 +249,7 @@ Friend Module RetryingReader
                 ' dialog.
                 If Interactive AndAlso container.ImageType() = NativeMethods2.MediaKind.Usb Then
                     Dim Meldung As Form
-                    Meldung = Utilities.HostQueryForm(StringTable.bea(2078650144), MainForm2.dnv)
+                    Meldung = Utilities.HostQueryForm(StringTable.bea(2078650144), MainWindow.Instance)
                     Try
                         Utilities.PumpEventsIfDue()
                         Dim LastPath As String = String.Empty
@@ -289,13 +289,13 @@ Friend Module RetryingReader
                 End If
                 ' The user can be asked again and again until a read works or no replacement is
                 ' chosen.
-                Dim dialog As FormNineType = New FormNineType
+                Dim dialog As SourceReplacementDialog = New SourceReplacementDialog
                 Try
-                    dialog.dwr = container
-                    Utilities.HostApplyForms(dialog, MainForm2.dnv)
+                    dialog.LostSource = container
+                    Utilities.HostApplyForms(dialog, MainWindow.Instance)
 
                     dialog.ShowDialog()
-                    If dialog.dws Is Nothing Then
+                    If dialog.Replacement Is Nothing Then
                         If FillPattern.cbd.Length = 0 Then
                             NativeMethods.ZeroFill(buf, zko, CInt(bufferIdx))
                         Else
@@ -308,7 +308,7 @@ Friend Module RetryingReader
                         Return False
                     Else
                         container.Unmount()
-                        container = dialog.dws
+                        container = dialog.Replacement
                     End If
                 Finally
                     dialog?.Dispose()

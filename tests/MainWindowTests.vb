@@ -27,7 +27,7 @@ Public Class MainWindowTests
 
         Dim app As New My.MyApplication()
         GetType(My.MyApplication).GetMethod("OnCreateMainForm", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(app, Nothing)
-        _window = MainForm2.dnv
+        _window = MainWindow.Instance
         _window.Show()
     End Sub
 
@@ -48,7 +48,7 @@ Public Class MainWindowTests
     Private Sub ShowBrowsePage()
         _window.Job.Visible = False
         _window.SourceJob.Visible = True
-        _window.FileListView.VirtualListSize = Catalog.Archives.Count
+        _window.DatasetList.VirtualListSize = Catalog.Archives.Count
     End Sub
 
     ''' <summary>
@@ -81,14 +81,14 @@ Public Class MainWindowTests
     Public Sub StartCreatesMainWindowOnFirstPage()
         Assert.True(_window.Job.Visible)
         Assert.False(_window.SourceJob.Visible)
-        Assert.Equal(10, _window.GetFileListView().Columns.Count)
+        Assert.Equal(10, _window.GetDatasetList().Columns.Count)
         Assert.Same(_window.MainContextMenu, _window.GetContextMenu())
     End Sub
 
     <Fact>
     Public Sub TickingDatasetsUpdatesTheirImagesTreeAndTotal()
         ShowBrowsePage()
-        _window.FileListView.Items(0).Selected = True
+        _window.DatasetList.Items(0).Selected = True
         Assert.Equal("pool/data", _window.FolderTree.Nodes(0).Text)
 
         _window.miProperties.PerformClick()
@@ -135,7 +135,7 @@ Public Class MainWindowTests
             GetType(Timer).GetMethod("OnTick", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(_window.RefreshTimer, {EventArgs.Empty})
 
             Assert.Equal(500, _window.OverallProgress.Value)
-            Assert.Equal(_window.bvq().Maximum, _window.bvq().Value)
+            Assert.Equal(_window.GetSearchProgress().Maximum, _window.GetSearchProgress().Value)
             Assert.Equal(750, _window.PrimaryProgress.Value)
             Assert.Contains(Progress.dwf & StringTable.bea(2078608234) & Progress.dwe, _window.TotalLabel.Text)
         Finally
@@ -152,7 +152,7 @@ Public Class MainWindowTests
         _window.Job.Visible = False
         _window.VerifyJob.Visible = True
         Dim before As Integer = AppSettings.DiskCapGiB
-        AnswerDialog(Of FormSevenType)(
+        AnswerDialog(Of OptionsDialog)(
             Sub(dialog)
                 Descendants(dialog).OfType(Of NumericUpDown)().First().Value = before + 3
                 Press(dialog, DialogResult.Cancel)
@@ -160,7 +160,7 @@ Public Class MainWindowTests
         _window.OptionsButton.PerformClick()
         Assert.Equal(before, AppSettings.DiskCapGiB)
 
-        AnswerDialog(Of FormSevenType)(
+        AnswerDialog(Of OptionsDialog)(
             Sub(dialog)
                 Descendants(dialog).OfType(Of NumericUpDown)().First().Value = before + 3
                 Press(dialog, DialogResult.OK)
@@ -174,7 +174,7 @@ Public Class MainWindowTests
     Public Sub EntriesDialogAddsTypedLinesToTheList()
         _window.Job.Visible = False
         _window.tlpCreateDestinationDirectory.Visible = True
-        AnswerDialog(Of FormEightType)(
+        AnswerDialog(Of IncludeEntriesDialog)(
             Sub(dialog)
                 dialog.GetLinesTextBox().Text = "first" & vbCrLf & "   " & vbCrLf & "second"
                 Press(dialog, DialogResult.OK)
@@ -182,7 +182,7 @@ Public Class MainWindowTests
         _window.btnDestinationAddHash.PerformClick()
         Assert.Equal(2, _window.lvHash.Items.Count)
 
-        AnswerDialog(Of FormEightType)(
+        AnswerDialog(Of IncludeEntriesDialog)(
             Sub(dialog)
                 dialog.GetLinesTextBox().Text = "third"
                 Press(dialog, DialogResult.Cancel)

@@ -66,7 +66,7 @@ Public Class RestoreTests
     <Fact>
     Public Sub CheckedFilesOfTheScannedDatasetAreWrittenWithTheirBytes()
         Dim job As ArchiveWriter.ExtractJob
-        Using dialog As New FormTwoType
+        Using dialog As New RestoreOptionsDialog
             dialog.Show()
             CType(dialog.Controls(0), TableLayoutPanel).GetControlFromPosition(1, 0).Text = target
             CType(dialog.AcceptButton, Button).PerformClick()
@@ -94,20 +94,20 @@ Public Class RestoreTests
     ''' </summary>
     <Fact>
     Public Sub SkipKeepsOnlyFilesThatPassTheVerify()
-        Run(New ArchiveWriter.ExtractJob With {.ExistingAction = FormTwoType.ConflictPolicy.Overwrite})
+        Run(New ArchiveWriter.ExtractJob With {.ExistingAction = RestoreOptionsDialog.ConflictPolicy.Overwrite})
         Dim readme As String = Restored("readme.txt")
         Dim data As String = Restored("data.bin")
         IO.File.WriteAllText(readme, "HELLO POOL" & vbLf)
         IO.File.WriteAllBytes(data, New Byte(99) {})
 
-        Run(New ArchiveWriter.ExtractJob With {.VerifyMode = FormTwoType.VerifyLevel.NameSize, .FailedAction = FormTwoType.ConflictPolicy.Rename})
+        Run(New ArchiveWriter.ExtractJob With {.VerifyMode = RestoreOptionsDialog.VerifyLevel.NameSize, .FailedAction = RestoreOptionsDialog.ConflictPolicy.Rename})
         Assert.Single(Directory.GetFiles(Path.GetDirectoryName(readme)))
         Assert.Equal(100L, New FileInfo(data).Length)
         Assert.Equal(DataBin(), IO.File.ReadAllBytes(Beside(data)))
 
         IO.File.Delete(Beside(data))
         IO.File.WriteAllBytes(data, DataBin())
-        Run(New ArchiveWriter.ExtractJob With {.VerifyMode = FormTwoType.VerifyLevel.All, .FailedAction = FormTwoType.ConflictPolicy.Rename})
+        Run(New ArchiveWriter.ExtractJob With {.VerifyMode = RestoreOptionsDialog.VerifyLevel.All, .FailedAction = RestoreOptionsDialog.ConflictPolicy.Rename})
         Assert.Equal("HELLO POOL" & vbLf, IO.File.ReadAllText(readme))
         Assert.Equal("hello pool" & vbLf, IO.File.ReadAllText(Beside(readme)))
         Assert.Single(Directory.GetFiles(Path.GetDirectoryName(data)))
@@ -117,15 +117,15 @@ Public Class RestoreTests
     ''' Rename writes the file beside one of the same name, which stays; Overwrite replaces it.
     ''' </summary>
     <Theory>
-    <InlineData(CInt(FormTwoType.ConflictPolicy.Rename))>
-    <InlineData(CInt(FormTwoType.ConflictPolicy.Overwrite))>
+    <InlineData(CInt(RestoreOptionsDialog.ConflictPolicy.Rename))>
+    <InlineData(CInt(RestoreOptionsDialog.ConflictPolicy.Overwrite))>
     Public Sub ExistingFilesAreRenamedOrOverwritten(policy As Integer)
-        Run(New ArchiveWriter.ExtractJob With {.ExistingAction = FormTwoType.ConflictPolicy.Overwrite})
+        Run(New ArchiveWriter.ExtractJob With {.ExistingAction = RestoreOptionsDialog.ConflictPolicy.Overwrite})
         Dim readme As String = Restored("readme.txt")
         IO.File.WriteAllText(readme, "old")
 
-        Run(New ArchiveWriter.ExtractJob With {.ExistingAction = CType(policy, FormTwoType.ConflictPolicy)})
-        If policy = FormTwoType.ConflictPolicy.Rename Then
+        Run(New ArchiveWriter.ExtractJob With {.ExistingAction = CType(policy, RestoreOptionsDialog.ConflictPolicy)})
+        If policy = RestoreOptionsDialog.ConflictPolicy.Rename Then
             Assert.Equal("old", IO.File.ReadAllText(readme))
             Assert.Equal("hello pool" & vbLf, IO.File.ReadAllText(Beside(readme)))
         Else
@@ -148,7 +148,7 @@ Public Class RestoreTests
         docs.NameIds.Add(NameTable.Intern("README.TXT"))
         docs.OverrideDefaultStateAt(docs.RecordIds.Count - 1, True, True)
         Try
-            Run(New ArchiveWriter.ExtractJob With {.ExistingAction = FormTwoType.ConflictPolicy.Overwrite})
+            Run(New ArchiveWriter.ExtractJob With {.ExistingAction = RestoreOptionsDialog.ConflictPolicy.Overwrite})
         Finally
             docs.RecordIds.RemoveAt(docs.RecordIds.Count - 1)
             docs.NameIds.RemoveAt(docs.NameIds.Count - 1)
@@ -167,10 +167,10 @@ Public Class RestoreTests
     ''' does not count data.bin's bytes as restored.
     ''' </summary>
     <Theory>
-    <InlineData(CInt(FormTwoType.ConflictPolicy.Overwrite))>
-    <InlineData(CInt(FormTwoType.ConflictPolicy.Skip))>
+    <InlineData(CInt(RestoreOptionsDialog.ConflictPolicy.Overwrite))>
+    <InlineData(CInt(RestoreOptionsDialog.ConflictPolicy.Skip))>
     Public Sub AFileThatCannotBeWrittenIsReportedAsFailed(policy As Integer)
-        Run(New ArchiveWriter.ExtractJob With {.ExistingAction = FormTwoType.ConflictPolicy.Overwrite})
+        Run(New ArchiveWriter.ExtractJob With {.ExistingAction = RestoreOptionsDialog.ConflictPolicy.Overwrite})
         Dim readme As String = Restored("readme.txt")
         Dim data As String = Restored("data.bin")
         For Each file As String In {readme, data}
@@ -180,12 +180,12 @@ Public Class RestoreTests
         Dim trace As System.Text.StringBuilder = CType(GetType(DiagnosticLogger).GetField("TraceBuffer", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), System.Text.StringBuilder)
         Dim before As Integer = trace.Length
         Try
-            Dim job As ArchiveWriter.ExtractJob = Run(New ArchiveWriter.ExtractJob With {.ExistingAction = CType(policy, FormTwoType.ConflictPolicy), .VerifyMode = FormTwoType.VerifyLevel.All, .FailedAction = FormTwoType.ConflictPolicy.Overwrite})
+            Dim job As ArchiveWriter.ExtractJob = Run(New ArchiveWriter.ExtractJob With {.ExistingAction = CType(policy, RestoreOptionsDialog.ConflictPolicy), .VerifyMode = RestoreOptionsDialog.VerifyLevel.All, .FailedAction = RestoreOptionsDialog.ConflictPolicy.Overwrite})
 
             Dim failed As String = StringTable.bea(2078606872)
             Dim logged As String = trace.ToString(before, trace.Length - before)
             Assert.Equal(2, (logged.Length - logged.Replace(failed, String.Empty).Length) \ failed.Length)
-            If policy = FormTwoType.ConflictPolicy.Overwrite Then Assert.True(job.ProgressBytes < job.TotalBytes)
+            If policy = RestoreOptionsDialog.ConflictPolicy.Overwrite Then Assert.True(job.ProgressBytes < job.TotalBytes)
         Finally
             IO.File.Delete(readme)
             IO.File.Delete(data)
@@ -197,8 +197,8 @@ Public Class RestoreTests
     ''' pattern, by the batch writer and by the direct writer that verified restores use.
     ''' </summary>
     <Theory>
-    <InlineData(CInt(FormTwoType.PaddingMode.Zeros), CInt(FormTwoType.VerifyLevel.NameSize))>
-    <InlineData(CInt(FormTwoType.PaddingMode.Damaged), CInt(FormTwoType.VerifyLevel.All))>
+    <InlineData(CInt(RestoreOptionsDialog.PaddingMode.Zeros), CInt(RestoreOptionsDialog.VerifyLevel.NameSize))>
+    <InlineData(CInt(RestoreOptionsDialog.PaddingMode.Damaged), CInt(RestoreOptionsDialog.VerifyLevel.All))>
     Public Sub UnreadableBlocksArePadded(padding As Integer, verify As Integer)
         Dim blocks As New List(Of BlockRecord)
         TreeSolver.SolveRoot(pool.Dataset.Meta, blocks, False)
@@ -208,7 +208,7 @@ Public Class RestoreTests
         Next
         Flip(100)
         Try
-            Run(New ArchiveWriter.ExtractJob With {.PaddingStyle = CType(padding, FormTwoType.PaddingMode), .VerifyMode = CType(verify, FormTwoType.VerifyLevel)})
+            Run(New ArchiveWriter.ExtractJob With {.PaddingStyle = CType(padding, RestoreOptionsDialog.PaddingMode), .VerifyMode = CType(verify, RestoreOptionsDialog.VerifyLevel)})
         Finally
             ' The block is good again, and the program forgets that it was bad.
             Flip(100)
@@ -216,7 +216,7 @@ Public Class RestoreTests
         End Try
 
         Dim expected(19999) As Byte
-        If padding = FormTwoType.PaddingMode.Damaged Then Array.Copy(ArchiveWriter.DamagedBuffer, expected, expected.Length)
+        If padding = RestoreOptionsDialog.PaddingMode.Damaged Then Array.Copy(ArchiveWriter.DamagedBuffer, expected, expected.Length)
         Assert.Equal(expected, IO.File.ReadAllBytes(Restored("data.bin")))
         Assert.Equal("hello pool" & vbLf, IO.File.ReadAllText(Restored("readme.txt")))
     End Sub
@@ -291,7 +291,7 @@ Public Class RestoreTests
         window.Show()
         Try
             Dim tick As Reflection.MethodInfo = GetType(MainForm).GetMethod("OnUpdateTimerTick", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
-            Dim job As New ArchiveWriter.ExtractJob With {.TotalBytes = 4000, .ProgressBytes = 1000, .Label = "restoring", .ExistingAction = FormTwoType.ConflictPolicy.Skip, .Output = FormTwoType.MergeMode.MergeObjectSets, .Options = New ProgressHelper.ProgressTracker("restore", Catalog.fbi)}
+            Dim job As New ArchiveWriter.ExtractJob With {.TotalBytes = 4000, .ProgressBytes = 1000, .Label = "restoring", .ExistingAction = RestoreOptionsDialog.ConflictPolicy.Skip, .Output = RestoreOptionsDialog.MergeMode.MergeObjectSets, .Options = New ProgressHelper.ProgressTracker("restore", Catalog.fbi)}
             ArchiveWriter.CurrentJob = job
             window.UpdateTimer.Start()
             Dim bar As ProgressBar = window.TotalProgress

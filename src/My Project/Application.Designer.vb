@@ -9,8 +9,8 @@ Namespace My
         End Sub
 
         Protected Overrides Sub OnCreateMainForm()
-            Global.MainForm2.dnv = New Global.MainForm()
-            Me.MainForm = Global.MainForm2.dnv
+            Global.MainWindow.Instance = New Global.MainForm()
+            Me.MainForm = Global.MainWindow.Instance
         End Sub
     End Class
 End Namespace

@@ -2,7 +2,7 @@ Partial Class MainForm
     Inherits System.Windows.Forms.Form
 
     Friend WithEvents Job As CellTable
-    Friend WithEvents Session As CopySession
+    Friend WithEvents Session As SourcePickerControl
     Friend WithEvents StartButton As System.Windows.Forms.Button
     Friend WithEvents SourceJob As CellTable
     Friend WithEvents MainSplitter As System.Windows.Forms.SplitContainer
@@ -22,13 +22,13 @@ Partial Class MainForm
     Friend WithEvents PrimaryJob As CellTable
     Friend WithEvents PauseButton As System.Windows.Forms.Button
     Friend WithEvents FolderDialog As System.Windows.Forms.FolderBrowserDialog
-    Friend WithEvents ProgressTracker As ProgressLabel
+    Friend WithEvents ProgressTracker As StartPageLabel
     Friend WithEvents PrimaryProgress As System.Windows.Forms.ProgressBar
     Friend WithEvents PrimaryLabel As System.Windows.Forms.Label
     Friend WithEvents SecondaryProgress As System.Windows.Forms.ProgressBar
     Friend WithEvents SecondaryLabel As System.Windows.Forms.Label
     Friend WithEvents DetailSplitter As System.Windows.Forms.SplitContainer
-    Friend WithEvents FileListView As FileListPanel
+    Friend WithEvents DatasetList As DatasetListView
     Friend WithEvents NameColumn As System.Windows.Forms.ColumnHeader
     Friend WithEvents SizeColumn As System.Windows.Forms.ColumnHeader
     Friend WithEvents DateColumn As System.Windows.Forms.ColumnHeader
@@ -153,7 +153,7 @@ Partial Class MainForm
     ''' own thread, and the progress page follows it until it is finished.
     ''' </summary>
     Private Sub OnSaveClick(sender As Object, e As EventArgs) Handles SaveMenuItem.Click
-        Using dlg As New FormTwoType
+        Using dlg As New RestoreOptionsDialog
             If dlg.ShowDialog(Me) <> DialogResult.OK Then Return
             Dim job As ArchiveWriter.ExtractJob = dlg.Job
             For Each item As Catalog.ArchiveItem In Catalog.Archives
@@ -166,7 +166,7 @@ Partial Class MainForm
             ArchiveWriter.CurrentJob = job
         End Using
         Call New Threading.Thread(AddressOf ArchiveWriter.ExtractAll) With {.IsBackground = True}.Start()
-        bnd(AuditJob)
+        ShowPage(AuditJob)
         UpdateTimer.Start()
     End Sub
 
@@ -179,7 +179,7 @@ Partial Class MainForm
             dlg.ShowDialog(Me)
         End Using
         UpdateTotalSize()
-        bnj()
+        SyncCheckStates()
     End Sub
 
     Private Sub OnAbortRestoreClick(sender As Object, e As EventArgs) Handles AbortButton.Click
@@ -189,14 +189,14 @@ Partial Class MainForm
     ''' <summary>
     ''' Shows a message on the window's thread; the restore thread calls it through Invoke.
     ''' </summary>
-    Friend ReadOnly bhm As Action(Of String) = Sub(text As String) MessageBox.Show(Me, text, Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
+    Friend ReadOnly ShowErrorMessage As Action(Of String) = Sub(text As String) MessageBox.Show(Me, text, Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
 
     ''' <summary>
     ''' Fills a tree node from an item: its name, the item in Tag and its check image. A node whose
     ''' item has children gets one empty child, so the tree shows it as expandable and
     ''' BeforeExpand builds the real children.
     ''' </summary>
-    Private Sub bng(ByVal node As TreeNode, ByVal item As Catalog.ArchiveItem)
+    Private Sub FillTreeNode(ByVal node As TreeNode, ByVal item As Catalog.ArchiveItem)
         node.Text = item.GetDisplayName()
         node.Tag = item
         node.StateImageIndex = item.GetCheckState()
@@ -207,7 +207,7 @@ Partial Class MainForm
     ''' <summary>
     ''' Shows one page of the window and hides the others.
     ''' </summary>
-    Private Sub bnd(ByVal page As CellTable)
+    Private Sub ShowPage(ByVal page As CellTable)
         For Each other As Control In New Control() {Job, SourceJob, AuditJob, tlpCreateDestinationDirectory, VerifyJob}
             other.Visible = other Is page
         Next
@@ -217,19 +217,19 @@ Partial Class MainForm
     ''' <summary>
     ''' Brings the folder tree and the file checkboxes in line with the check states.
     ''' </summary>
-    Private Sub bnj()
-        RestoreTreeState()
+    Private Sub SyncCheckStates()
+        RefreshCheckImages()
     End Sub
 
     ''' <summary>
     ''' Saving is offered only while something is selected.
     ''' </summary>
-    Private Sub bnl()
+    Private Sub UpdateSaveMenuItemEnabled()
         GetSaveMenuItem().Enabled = _totalBytes > 0
     End Sub
 
-    Friend Function GetFileListView() As FileListPanel
-        Return FileListView
+    Friend Function GetDatasetList() As DatasetListView
+        Return DatasetList
     End Function
 
     Friend Function GetFolderTree() As System.Windows.Forms.TreeView
@@ -260,11 +260,11 @@ Partial Class MainForm
         Return SpeedLabel
     End Function
 
-    Friend Function bvq() As System.Windows.Forms.ProgressBar
+    Friend Function GetSearchProgress() As System.Windows.Forms.ProgressBar
         Return trbReservedSpace
     End Function
 
-    Friend Function bvs() As System.Windows.Forms.Label
+    Friend Function GetSearchRatioLabel() As System.Windows.Forms.Label
         Return lblReservedAmount
     End Function
 
@@ -280,11 +280,11 @@ Partial Class MainForm
         Return PrimaryProgress
     End Function
 
-    Friend Function bwq() As System.Windows.Forms.ProgressBar
+    Friend Function GetNamingProgress() As System.Windows.Forms.ProgressBar
         Return lblReadonlyEntries
     End Function
 
-    Friend Function bwo() As System.Windows.Forms.Label
+    Friend Function GetNamingRatioLabel() As System.Windows.Forms.Label
         Return lblDirtyReadonlyAmount
     End Function
 
@@ -324,11 +324,11 @@ Partial Class MainForm
         Return TotalLabel
     End Function
 
-    Friend Function bwg() As System.Windows.Forms.CheckBox
+    Friend Function GetIncludeUnnamedCheckBox() As System.Windows.Forms.CheckBox
         Return chkAllowDestinationOverwrite
     End Function
 
-    Friend Function bwi() As System.Windows.Forms.CheckBox
+    Friend Function GetIgnoreChecksumErrorsCheckBox() As System.Windows.Forms.CheckBox
         Return chkAllowDestinationErrased
     End Function
 
@@ -355,7 +355,7 @@ Partial Class MainForm
         e.Node.Nodes.Clear()
         For Each child As Catalog.ArchiveItem In item.cuc()
             Dim node As New System.Windows.Forms.TreeNode()
-            bng(node, child)
+            FillTreeNode(node, child)
             e.Node.Nodes.Add(node)
         Next
     End Sub
@@ -405,11 +405,11 @@ Partial Class MainForm
                 ' Every ConflictPolicy value must have a case here, because any other value
                 ' throws. A new policy needs its own text added.
                 Select Case ArchiveWriter.CurrentJob.ExistingAction
-                    Case FormTwoType.ConflictPolicy.Overwrite
+                    Case RestoreOptionsDialog.ConflictPolicy.Overwrite
                         mode = StringTable.bea(2078635988)
-                    Case FormTwoType.ConflictPolicy.Skip
+                    Case RestoreOptionsDialog.ConflictPolicy.Skip
                         mode = StringTable.bea(2078635829)
-                    Case FormTwoType.ConflictPolicy.Rename
+                    Case RestoreOptionsDialog.ConflictPolicy.Rename
                         mode = StringTable.bea(2078635795)
                     Case Else
                         Throw New Utilities.UnsupportedPlatformException()
@@ -418,9 +418,9 @@ Partial Class MainForm
                 mode &= StringTable.bea(2078635901)
                 ' Every MergeMode value must have a case here, because any other value throws.
                 Select Case ArchiveWriter.CurrentJob.Output
-                    Case FormTwoType.MergeMode.SeparateObjectSets
+                    Case RestoreOptionsDialog.MergeMode.SeparateObjectSets
                         mode &= StringTable.bea(2078635860)
-                    Case FormTwoType.MergeMode.MergeObjectSets
+                    Case RestoreOptionsDialog.MergeMode.MergeObjectSets
                         mode &= StringTable.bea(2078635881)
                     Case Else
                         Throw New Utilities.UnsupportedPlatformException()
@@ -439,10 +439,10 @@ Partial Class MainForm
                     .Options.Complete()
                     LogWriter.StopRefresh()
                     UpdateTimer.Stop()
-                    bnd(SourceJob)
+                    ShowPage(SourceJob)
                     ' The form closes itself only when Utilities.CurrentState is nonzero.
                     ' Otherwise it stays open showing the final figures.
-                    If Utilities.CurrentState <> 0 Then
+                    If Utilities.CurrentState <> Utilities.LoadState.Inactive Then
                         Close()
                     End If
                 End If

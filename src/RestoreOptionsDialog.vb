@@ -5,7 +5,7 @@ Imports System.IO
 ''' to a file that is already there, and what unreadable ranges are padded with. On OK the choices
 ''' are in Job, which ArchiveWriter reads as CurrentJob once the items are added.
 ''' </summary>
-Friend NotInheritable Class FormTwoType
+Friend NotInheritable Class RestoreOptionsDialog
     Inherits Form
 
     ''' <summary>

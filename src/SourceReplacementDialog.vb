@@ -1,12 +1,12 @@
 ''' <summary>
-''' Shown when a source stops answering: names the source (dwr) and takes the path of another
-''' copy. dws is the opened replacement, or Nothing when the user gives up.
+''' Shown when a source stops answering: names the source (LostSource) and takes the path of another
+''' copy. Replacement is the opened replacement, or Nothing when the user gives up.
 ''' </summary>
-Friend Class FormNineType
+Friend Class SourceReplacementDialog
     Inherits Form
 
-    Friend dwr As DiskImage
-    Friend dws As DiskImage
+    Friend LostSource As DiskImage
+    Friend Replacement As DiskImage
 
     Private ReadOnly sourceLabel As New Label()
     Private ReadOnly pathBox As New TextBox()
@@ -41,9 +41,9 @@ Friend Class FormNineType
 
     Protected Overrides Sub OnShown(e As EventArgs)
         MyBase.OnShown(e)
-        If dwr IsNot Nothing Then
-            sourceLabel.Text = String.Format("""{0}"" cannot be read any more. Where is another copy of it?", dwr.Details)
-            pathBox.Text = dwr.GetSourcePath()
+        If LostSource IsNot Nothing Then
+            sourceLabel.Text = String.Format("""{0}"" cannot be read any more. Where is another copy of it?", LostSource.Details)
+            pathBox.Text = LostSource.GetSourcePath()
         End If
     End Sub
 
@@ -57,8 +57,8 @@ Friend Class FormNineType
     End Sub
 
     Private Sub OnAccept(sender As Object, e As EventArgs)
-        dws = FillPattern.cbo(pathBox.Text, DiskImage.AccessMode.None)
-        If dws Is Nothing Then
+        Replacement = FillPattern.cbo(pathBox.Text, DiskImage.AccessMode.None)
+        If Replacement Is Nothing Then
             MessageBox.Show(Me, String.Format("""{0}"" cannot be opened.", pathBox.Text), Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
             Return
         End If

@@ -9,7 +9,7 @@ Partial Public NotInheritable Class MainForm
     Private _components As System.ComponentModel.IContainer
 
     Private Sub ImportEntries(mode As Matcher.ImportMode)
-        Dim dlg As New FormEightType()
+        Dim dlg As New IncludeEntriesDialog()
         Try
             dlg.Type = mode
             If dlg.ShowDialog() <> DialogResult.OK Then
@@ -84,21 +84,21 @@ Partial Public NotInheritable Class MainForm
         ResourceCache.GetStore().Execute(ResourceCache.GetResourceStream(), "gtpoF+PGIG", args)
     End Sub
 
-    Private Sub UpdateButtonsEnabled(sender As Object, e As System.ComponentModel.CancelEventArgs) Handles cmsImage.Opening
+    Private Sub OnDatasetMenuOpening(sender As Object, e As System.ComponentModel.CancelEventArgs) Handles cmsImage.Opening
         ' enable/disable context menu items
-        Dim hasSelection As Boolean = GetFileListView().SelectedIndices.Count > 0
+        Dim hasSelection As Boolean = GetDatasetList().SelectedIndices.Count > 0
         ' Check and Uncheck stay enabled only while at least one file is selected.
         GetCheckMenuItem().Enabled = hasSelection
         GetUncheckMenuItem().Enabled = hasSelection
     End Sub
 
-    Private Sub ToggleSelectedItems(check As Boolean)
+    Private Sub SetSelectedItemsCheckState(check As Boolean)
         ' enter mode where many items can be checked/unchecked at once
-        GetFileListView().BeginUpdate()
+        GetDatasetList().BeginUpdate()
 
         ' check/uncheck all items selected
-        For Each index As Integer In GetFileListView().SelectedIndices
-            Dim item As ListViewItem = GetFileListView().Items(index)
+        For Each index As Integer In GetDatasetList().SelectedIndices
+            Dim item As ListViewItem = GetDatasetList().Items(index)
             Dim entry As Catalog.ArchiveItem = DirectCast(item.Tag, Catalog.ArchiveItem)
             ' Each selected entry takes the state asked for, Checked or Unchecked, whatever state
             ' it had. Any other state value throws.
@@ -116,14 +116,14 @@ Partial Public NotInheritable Class MainForm
         Next
 
         ' leave mode where many items can be checked/unchecked at once
-        GetFileListView().EndUpdate()
+        GetDatasetList().EndUpdate()
 
         ' update the total size of the selected items
         UpdateTotalSize()
     End Sub
 
     Private Sub CheckSelectedItems(sender As Object, e As EventArgs) Handles miProperties.Click
-        ToggleSelectedItems(True)
+        SetSelectedItemsCheckState(True)
     End Sub
 
     Private Sub ImportFromFileClick(sender As Object, e As EventArgs) Handles OpenMenuItem.Click
@@ -142,7 +142,7 @@ Partial Public NotInheritable Class MainForm
         End If
 
         ' lock list view against redrawing while the user is importing something
-        GetFileListView().BeginUpdate()
+        GetDatasetList().BeginUpdate()
 
         ' The outer Finally pairs EndUpdate with BeginUpdate and recomputes sizes and tree states
         ' even when the import fails. Lines applied before a bad line stay applied.
@@ -225,7 +225,7 @@ Partial Public NotInheritable Class MainForm
         Finally
             dlg.Dispose()
             ' unlock list view
-            GetFileListView().EndUpdate()
+            GetDatasetList().EndUpdate()
 
             ' update total size of selected items
             UpdateTotalSize()
