@@ -39,7 +39,7 @@ Friend Module ArchiveWriter
   Private _SolveContainers As New List(Of Catalog.Container)
   Private _SolveBlocks As New List(Of List(Of BlockRecord))
   Private _VerifyBlocks As New List(Of BlockRecord)
-  Private _VerifyChecksums As New List(Of Catalog.BlockChecksum)
+  Private _VerifyChecksums As New List(Of Catalog.BlockRead)
   Private _ChunksFilling As New List(Of WriteChunk)
   Private _ChunksWriting As New List(Of WriteChunk)
   Private _ChunkWriterBusy As Boolean = False
@@ -98,7 +98,7 @@ Friend Module ArchiveWriter
 
         If CurrentJob.CancelRequested Then Exit Sub
 
-        item.cuh(restorePath, filesRestored, bytesRestored)
+        item.RestoreChecked(restorePath, filesRestored, bytesRestored)
       Next
 
     Catch ex As Exception
@@ -250,15 +250,15 @@ Friend Module ArchiveWriter
     Try
       stream = New fx.OutputFile(filePath, FileMode.Open, FileAccess.Read)
       Try
-        _BlockReader.fol(container, True)
-        Do While _BlockReader.fom(_CurrentBlock)
+        _BlockReader.StartObject(container, True)
+        Do While _BlockReader.ReadNext(_CurrentBlock)
           ' Cancelling reports the file as matching, so it is left in place.
           If CurrentJob.CancelRequested Then Return True
 
           ' The last block is clipped to the container length. For example, a length of 1000 with
           ' a block at 896 of size 256 leaves 104 bytes.
-          If _CurrentBlock.Offset + _CurrentBlock.Length > container.CreateTxg Then
-            _CurrentBlock.Length = container.CreateTxg - _CurrentBlock.Offset
+          If _CurrentBlock.Offset + _CurrentBlock.Length > container.FileLength Then
+            _CurrentBlock.Length = container.FileLength - _CurrentBlock.Offset
           End If
 
           ' Blocks that start at or past the end end up with a non-positive length and are
@@ -267,7 +267,7 @@ Friend Module ArchiveWriter
             Select Case mode
               Case RestoreOptionsDialog.VerifyLevel.NameSizeTail
                 ' NameSizeTail compares only the block that reaches the end of the file.
-                If _CurrentBlock.Length + _CurrentBlock.Offset >= container.CreateTxg AndAlso Not CompareBlock(stream, _CurrentBlock) Then
+                If _CurrentBlock.Length + _CurrentBlock.Offset >= container.FileLength AndAlso Not CompareBlock(stream, _CurrentBlock) Then
                   DiagnosticLogger.LogMessage(StringTable.bea(2078612327), _CurrentBlock)
                   Return False
                 End If
@@ -330,7 +330,7 @@ Friend Module ArchiveWriter
         extension = String.Empty
       End If
 
-      sourceName = record.Source.GetDisplayName() & Path.DirectorySeparatorChar & record.Range.fmy() & Path.DirectorySeparatorChar & fileName
+      sourceName = record.Source.GetDisplayName() & Path.DirectorySeparatorChar & record.Range.GetPath() & Path.DirectorySeparatorChar & fileName
 
       name = fileName
       action = CurrentJob.ExistingAction
@@ -344,15 +344,15 @@ Friend Module ArchiveWriter
             Case RestoreOptionsDialog.VerifyLevel.NameOnly
               note = StringTable.bea(2078606529)
             Case RestoreOptionsDialog.VerifyLevel.NameSize
-              If container.CreateTxg <> existingLength Then
+              If container.FileLength <> existingLength Then
                 action = CurrentJob.FailedAction
-                DiagnosticLogger.LogMessage(StringTable.bea(2078606376), container.CreateTxg, existingLength, name)
+                DiagnosticLogger.LogMessage(StringTable.bea(2078606376), container.FileLength, existingLength, name)
                 note = StringTable.bea(2078606338)
               End If
             Case RestoreOptionsDialog.VerifyLevel.NameSizeTail, RestoreOptionsDialog.VerifyLevel.All
-              If container.CreateTxg <> existingLength Then
+              If container.FileLength <> existingLength Then
                 action = CurrentJob.FailedAction
-                DiagnosticLogger.LogMessage(StringTable.bea(2078606376), container.CreateTxg, existingLength, name)
+                DiagnosticLogger.LogMessage(StringTable.bea(2078606376), container.FileLength, existingLength, name)
                 note = StringTable.bea(2078606338)
               ElseIf Not VerifyExistingFile(folder & name, container, CurrentJob.VerifyMode) Then
                 action = CurrentJob.FailedAction
@@ -513,7 +513,7 @@ Friend Module ArchiveWriter
 
       Parallel.For(0, _VerifyBlocks.Count,
         Sub(blockIndex As Integer)
-          Dim verifyChecksum As Catalog.BlockChecksum = _VerifyChecksums(blockIndex)
+          Dim verifyChecksum As Catalog.BlockRead = _VerifyChecksums(blockIndex)
           Dim verifyBlock As BlockRecord = _VerifyBlocks(blockIndex)
           ' The block is marked Good if its data comes from the cache or can be repaired from a
           ' mirror; otherwise it is marked Bad.
@@ -708,12 +708,12 @@ Friend Module ArchiveWriter
       _OutputStream = New fx.OutputFile(targetPath, FileMode.Create, FileAccess.Write, New Date(CLng(record.Length)), New Date(CLng(record.Checksum)))
       remaining = record.Offset
       ' The size limit here is 4 TiB.
-      _BlockReader.fol(container, record.Offset < 4398046511104L)
+      _BlockReader.StartObject(container, record.Offset < 4398046511104L)
 
       Do While remaining > 0
         chunk = New WriteChunk()
         chunk.Block = BlockRecord.Pool.Rent()
-        If Not _BlockReader.fom(chunk.Block) Then Exit Do
+        If Not _BlockReader.ReadNext(chunk.Block) Then Exit Do
 
         chunk.Length = Math.Min(chunk.Block.Length, remaining)
         If chunk.Block.Pointer Is Nothing Then
@@ -797,11 +797,11 @@ Friend Module ArchiveWriter
     Friend Source As Catalog.Container
     Friend DestinationPath As String
     Friend Blocks As New List(Of BlockRecord)
-    Friend Checksums As New List(Of Catalog.BlockChecksum)
+    Friend Checksums As New List(Of Catalog.BlockRead)
   End Class
 
   Private Class WriteChunk
-    Friend Checksum As Catalog.BlockChecksum
+    Friend Checksum As Catalog.BlockRead
     Friend Block As BlockRecord
     Friend Length As Long
     Friend Damaged As Boolean

@@ -67,15 +67,15 @@ Friend NotInheritable Class CacheEntry
     ''' Takes the state and the checked bytes of the root folder.
     ''' </summary>
     Friend Sub Refresh()
-        fmf = Primary.fmf
-        flw = Primary.flw
+        StoredCheckState = Primary.StoredCheckState
+        CheckedBytes = Primary.CheckedBytes
     End Sub
 
-    Friend Overrides Function cuc() As IEnumerable(Of Catalog.ArchiveItem)
+    Friend Overrides Function GetChildItems() As IEnumerable(Of Catalog.ArchiveItem)
         Return New Catalog.ArchiveItem() {Primary}
     End Function
 
-    Friend Overrides Sub cuh(ByVal restorePath As String, ByRef files As Long, ByRef bytes As Long)
-        Primary.cuh(restorePath, files, bytes)
+    Friend Overrides Sub RestoreChecked(ByVal restorePath As String, ByRef files As Long, ByRef bytes As Long)
+        Primary.RestoreChecked(restorePath, files, bytes)
     End Sub
 End Class

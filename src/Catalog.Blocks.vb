@@ -8,10 +8,10 @@ Partial Module Catalog
     ''' Top-level devices by their id in the pool configuration, which is the device number of a
     ''' block address.
     ''' </summary>
-    Friend Devices As New Dictionary(Of Long, Dnode)
+    Friend Devices As New Dictionary(Of Long, TopLevelDevice)
 
     ''' <summary>
-    ''' Compression codes of the properties word. DMU_OT_NEWTYPE is the embedded-data flag that
+    ''' Compression codes of the properties word. EmbeddedFlag is the embedded-data flag that
     ''' shares the byte with them.
     ''' </summary>
     Friend Enum CompressionType
@@ -29,13 +29,13 @@ Partial Module Catalog
         ZIO_COMPRESS_ZLE = 14
         ZIO_COMPRESS_LZ4 = 15
         ZIO_COMPRESS_ZSTD = 16
-        DMU_OT_NEWTYPE = &H80
+        EmbeddedFlag = &H80
     End Enum
 
     ''' <summary>
     ''' On-disk object type codes. DMU_OT_DSL_DATASET is the dataset directory object (its bonus
     ''' starts with the creation time and the head object number), DMU_OT_DSL_OBJSET the head object
-    ''' whose block pointer sits 128 bytes into its bonus, and DMU_OT_UNKNOWN_1 the metadata name/value
+    ''' whose block pointer sits 128 bytes into its bonus, and DMU_OTN_ZAP_METADATA the metadata name/value
     ''' object type that either of them becomes once it carries attributes.
     ''' </summary>
     Friend Enum ObjectType
@@ -54,7 +54,7 @@ Partial Module Catalog
         DMU_OT_SA = 44
         DMU_OT_SA_ATTR_REGISTRATION = 46
         DMU_OT_SA_ATTR_LAYOUTS = 47
-        DMU_OT_UNKNOWN_1 = &HC4
+        DMU_OTN_ZAP_METADATA = &HC4
     End Enum
 
     Friend Enum DataSecurity
@@ -78,13 +78,13 @@ Partial Module Catalog
     End Enum
 
     ''' <summary>
-    ''' One column of a block on a top-level device: fkt is the child column, fks the byte offset on
-    ''' that child, fkv 0 for a data column and 1 for a parity column, Size the bytes it holds.
+    ''' One column of a block on a top-level device: ChildIndex is the child column, ChildOffset the byte offset on
+    ''' that child, ParityFlag 0 for a data column and 1 for a parity column, Size the bytes it holds.
     ''' </summary>
-    Friend Structure ObjectSlot
-        Friend fkt As Integer
-        Friend fks As Long
-        Friend fkv As Integer
+    Friend Structure DeviceColumn
+        Friend ChildIndex As Integer
+        Friend ChildOffset As Long
+        Friend ParityFlag As Integer
         Friend Size As Long
     End Structure
 
@@ -117,7 +117,7 @@ Partial Module Catalog
     ''' A block read: the bytes as read from disk (RawData, Length of them asked for) and the bytes
     ''' once decompressed (Data, at least the pointer's physical size).
     ''' </summary>
-    Friend NotInheritable Class BlockChecksum
+    Friend NotInheritable Class BlockRead
         Friend Pointer As BlockPointer
         Friend Data() As Byte
         Friend RawData() As Byte
@@ -129,8 +129,8 @@ Partial Module Catalog
     ''' <summary>
     ''' A block that needs no read: Data holds the pointer's physical size when there is a pointer.
     ''' </summary>
-    Friend Function NewBlock(pointer As BlockPointer) As BlockChecksum
-        Dim block As New BlockChecksum
+    Friend Function NewBlock(pointer As BlockPointer) As BlockRead
+        Dim block As New BlockRead
 
         block.Pointer = pointer
         If pointer IsNot Nothing Then block.Data = RentBuffer(CInt(pointer.GetPhysicalSize()))
@@ -140,7 +140,7 @@ Partial Module Catalog
     ''' <summary>
     ''' Returns a block's buffers to BufferPool. Releasing the same block again does nothing.
     ''' </summary>
-    Friend Sub ReleaseResidual(block As BlockChecksum)
+    Friend Sub ReleaseResidual(block As BlockRead)
         If block Is Nothing Then Return
 
         SyncLock BufferPool.PoolLock
@@ -171,7 +171,7 @@ Partial Module Catalog
     End Function
 
     ''' <summary>
-    ''' Checksum kinds that Dnode.Validate checks, with or without the folded flag.
+    ''' Checksum kinds that TopLevelDevice.Validate checks, with or without the folded flag.
     ''' </summary>
     Friend Function SupportedKinds(kind As Integer) As Boolean
         Select Case CType(kind And Not ChildWriter.CompressionKind.ZIO_CHECKSUM_FOLDED, ChildWriter.CompressionKind)
@@ -200,8 +200,8 @@ Partial Module Catalog
     ''' parity columns and sector shift. Parity columns come first; the data columns after them hold
     ''' the block in order. A device without parity gives one data column at the offset itself.
     ''' </summary>
-    Friend Function ffg(offset As Long, size As Long, columns As Integer, parity As Integer, shift As Integer) As List(Of ObjectSlot)
-        Dim slots As New List(Of ObjectSlot)
+    Friend Function MapColumns(offset As Long, size As Long, columns As Integer, parity As Integer, shift As Integer) As List(Of DeviceColumn)
+        Dim slots As New List(Of DeviceColumn)
         Dim unit As Long = 1L << shift
         Dim firstSector As Long = offset >> shift
         Dim sectors As Long = (size + unit - 1L) >> shift
@@ -214,14 +214,14 @@ Partial Module Catalog
         Dim usedColumns As Long = If(rows = 0, longColumns, CLng(columns))
 
         For c As Integer = 0 To CInt(usedColumns) - 1
-            Dim slot As ObjectSlot
-            slot.fkt = firstColumn + c
-            slot.fks = rowOffset
-            If slot.fkt >= columns Then
-                slot.fkt -= columns
-                slot.fks += unit
+            Dim slot As DeviceColumn
+            slot.ChildIndex = firstColumn + c
+            slot.ChildOffset = rowOffset
+            If slot.ChildIndex >= columns Then
+                slot.ChildIndex -= columns
+                slot.ChildOffset += unit
             End If
-            slot.fkv = If(c < parity, 1, 0)
+            slot.ParityFlag = If(c < parity, 1, 0)
             slot.Size = If(c < longColumns, rows + 1L, rows) << shift
             slots.Add(slot)
         Next
@@ -229,14 +229,14 @@ Partial Module Catalog
         ' With single parity, every other megabyte swaps the parity column with the first data
         ' column, so parity is spread over all children.
         If parity = 1 AndAlso slots.Count > 1 AndAlso (offset And (1L << 20)) <> 0 Then
-            Dim parityColumn As ObjectSlot = slots(0)
-            Dim dataColumn As ObjectSlot = slots(1)
-            Dim swapped As Integer = parityColumn.fkt
-            Dim swappedOffset As Long = parityColumn.fks
-            parityColumn.fkt = dataColumn.fkt
-            parityColumn.fks = dataColumn.fks
-            dataColumn.fkt = swapped
-            dataColumn.fks = swappedOffset
+            Dim parityColumn As DeviceColumn = slots(0)
+            Dim dataColumn As DeviceColumn = slots(1)
+            Dim swapped As Integer = parityColumn.ChildIndex
+            Dim swappedOffset As Long = parityColumn.ChildOffset
+            parityColumn.ChildIndex = dataColumn.ChildIndex
+            parityColumn.ChildOffset = dataColumn.ChildOffset
+            dataColumn.ChildIndex = swapped
+            dataColumn.ChildOffset = swappedOffset
             slots(0) = parityColumn
             slots(1) = dataColumn
         End If
@@ -245,25 +245,25 @@ Partial Module Catalog
     End Function
 
     ''' <summary>
-    ''' One top-level device of the pool: fib its kind (the parity count), fic its child count,
-    ''' fid the disk index in fbi of each child (-1 when missing).
+    ''' One top-level device of the pool: ParityCount its kind (the parity count), ChildCount its child count,
+    ''' ChildDisks the disk index in PoolDisks of each child (-1 when missing).
     ''' </summary>
-    Friend NotInheritable Class Dnode
+    Friend NotInheritable Class TopLevelDevice
         ''' <summary>
         ''' Bytes asked for by ReadBlock and the number of ReadBlock calls, since the last report.
         ''' </summary>
-        Friend Shared fig As Long
-        Friend Shared fih As Long
+        Friend Shared RequestedBytes As Long
+        Friend Shared RequestCount As Long
 
-        Friend fib As VdevKind
-        Friend fic As Integer
-        Friend fid() As Long
+        Friend ParityCount As VdevKind
+        Friend ChildCount As Integer
+        Friend ChildDisks() As Long
         Private ReadOnly SectorShift As Integer
 
         Friend Sub New(kind As VdevKind, width As Integer, sectorSize As Integer)
-            fib = kind
-            fic = width
-            ReDim fid(width - 1)
+            ParityCount = kind
+            ChildCount = width
+            ReDim ChildDisks(width - 1)
             Do While (1 << SectorShift) < sectorSize
                 SectorShift += 1
             Loop
@@ -272,7 +272,7 @@ Partial Module Catalog
         ''' <summary>
         ''' The sector shift: 9 for 512-byte sectors, 12 for 4096-byte ones.
         ''' </summary>
-        Friend Function fiz() As Integer
+        Friend Function GetSectorShift() As Integer
             Return SectorShift
         End Function
 
@@ -280,26 +280,26 @@ Partial Module Catalog
         ''' Queues the read of size bytes at a device offset into RawData. The bytes are there after
         ''' the next WorkerPool.RunCycle. Children that are missing are not read.
         ''' </summary>
-        Friend Function ReadBlock(offset As Long, pointer As BlockPointer, size As Long) As BlockChecksum
-            Dim block As BlockChecksum = NewBlock(pointer)
-            Dim slots As List(Of ObjectSlot) = ffg(offset, size, fic, fib, fiz())
+        Friend Function ReadBlock(offset As Long, pointer As BlockPointer, size As Long) As BlockRead
+            Dim block As BlockRead = NewBlock(pointer)
+            Dim slots As List(Of DeviceColumn) = MapColumns(offset, size, ChildCount, ParityCount, GetSectorShift())
             Dim position As Long = 0
 
             ' The data columns may hold more than size: the block rounded up to whole sectors.
-            For Each slot As ObjectSlot In slots
-                If slot.fkv = 0 Then position += slot.Size
+            For Each slot As DeviceColumn In slots
+                If slot.ParityFlag = 0 Then position += slot.Size
             Next
 
             block.RawData = RentBuffer(CInt(Math.Max(size, position)))
             block.Length = size
-            Threading.Interlocked.Add(fig, size)
-            Threading.Interlocked.Increment(fih)
+            Threading.Interlocked.Add(RequestedBytes, size)
+            Threading.Interlocked.Increment(RequestCount)
 
             position = 0
-            For Each slot As ObjectSlot In slots
-                If slot.fkv <> 0 Then Continue For
-                Dim disk As Integer = CInt(fid(slot.fkt))
-                If disk >= 0 Then WorkerPool.QueueWork(disk, slot.fks + fbs(disk), slot.Size, block.RawData, position)
+            For Each slot As DeviceColumn In slots
+                If slot.ParityFlag <> 0 Then Continue For
+                Dim disk As Integer = CInt(ChildDisks(slot.ChildIndex))
+                If disk >= 0 Then WorkerPool.QueueWork(disk, slot.ChildOffset + DiskDataOffsets(disk), slot.Size, block.RawData, position)
                 position += slot.Size
             Next
 
@@ -311,7 +311,7 @@ Partial Module Catalog
         ''' name, checks the joined bytes against the gang block's own pointer and decompresses them
         ''' into Data.
         ''' </summary>
-        Friend Function ReadGang(block As BlockChecksum) As Boolean
+        Friend Function ReadGang(block As BlockRead) As Boolean
             Dim pointer As BlockPointer = block.Pointer
             Dim joined() As Byte = RentBuffer(CInt(pointer.GetLogicalSize()))
             Dim position As Long = 0
@@ -320,7 +320,7 @@ Partial Module Catalog
                 Dim member As BlockPointer = BlockPointer.Decode(block.RawData, index * 128, True)
                 If member Is BlockPointer.Empty OrElse member.IsHole() Then Continue For
 
-                Dim part As BlockChecksum = member.PrepareRead()
+                Dim part As BlockRead = member.PrepareRead()
                 WorkerPool.RunCycle()
                 Try
                     If Not (BlockPointer.TryReadFromCache(part, 0) OrElse BlockPointer.TryRepairFromMirror(part, 0)) Then Return False
@@ -346,7 +346,7 @@ Partial Module Catalog
         ''' words. With the folded flag, words 2 and 3 hold a MAC: only words 0 and 1 are compared,
         ''' and for fletcher sums they hold word 0 xor word 2 and word 1 xor word 3.
         ''' </summary>
-        Friend Function Validate(block As BlockChecksum, mode As Integer) As Boolean
+        Friend Function Validate(block As BlockRead, mode As Integer) As Boolean
             Dim pointer As BlockPointer = block.Pointer
             If pointer Is Nothing OrElse block.RawData Is Nothing OrElse pointer.DataChecksum Is Nothing Then Return False
 

@@ -9,15 +9,15 @@ Partial Module Catalog
     ''' <summary>
     ''' The opened member disks or images of the pool, in the order their index is used everywhere.
     ''' </summary>
-    Friend fbi As New List(Of DiskImage)
+    Friend PoolDisks As New List(Of DiskImage)
     ''' <summary>
     ''' Per disk, the disk itself first and then its mirror partners.
     ''' </summary>
-    Friend fdh As List(Of Integer)() = New List(Of Integer)(-1) {}
+    Friend DiskMirrors As List(Of Integer)() = New List(Of Integer)(-1) {}
     ''' <summary>
     ''' Per disk, the byte offset where its data area starts.
     ''' </summary>
-    Friend fbs As Long() = New Long(-1) {}
+    Friend DiskDataOffsets As Long() = New Long(-1) {}
     ''' <summary>
     ''' The datasets found, one per row of the main window's list.
     ''' </summary>
@@ -29,27 +29,27 @@ Partial Module Catalog
     ''' <summary>
     ''' Pending chunks done by the naming pass; it resumes from here.
     ''' </summary>
-    Friend fdx As Integer
+    Friend NamedChunkCount As Integer
     ''' <summary>
     ''' The naming pass has finished (also held True for one lookup of it).
     ''' </summary>
-    Friend fby As Boolean
+    Friend NamingDone As Boolean
     ''' <summary>
     ''' Asks the naming pass to stop after the current chunk.
     ''' </summary>
-    Friend fbr As Boolean
+    Friend StopNaming As Boolean
     ''' <summary>
     ''' Set when the user aborts the run.
     ''' </summary>
-    Friend fbp As Boolean
+    Friend AbortRequested As Boolean
     ''' <summary>
     ''' The mode of the last run that finished.
     ''' </summary>
-    Friend fdv As RunMode
+    Friend LastRunMode As RunMode
     ''' <summary>
     ''' Times on disk count seconds from this moment.
     ''' </summary>
-    Friend ReadOnly fbt As New Date(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc)
+    Friend ReadOnly UnixEpoch As New Date(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc)
     ''' <summary>
     ''' The pool being scanned, for the log.
     ''' </summary>
@@ -61,12 +61,12 @@ Partial Module Catalog
     Friend SampleOffset As Long = 0
 
     ''' <summary>
-    ''' The passes the main window starts: csn and cso run a worker, csl none.
+    ''' The passes the main window starts: ResumeRun and FullRun run a worker, NoRun none.
     ''' </summary>
     Friend Enum RunMode
-        csl
-        csn
-        cso
+        NoRun
+        ResumeRun
+        FullRun
     End Enum
 
     ''' <summary>
@@ -81,7 +81,7 @@ Partial Module Catalog
     ''' <summary>
     ''' Returns every buffer of the list; Nothing entries are passed over. The caller clears the list.
     ''' </summary>
-    Friend Sub ReleaseBuffers(ByVal buffers As List(Of BlockChecksum))
+    Friend Sub ReleaseBuffers(ByVal buffers As List(Of BlockRead))
         For i As Integer = 0 To buffers.Count - 1
             If buffers(i) IsNot Nothing Then ReleaseResidual(buffers(i))
         Next
@@ -107,17 +107,17 @@ Partial Module Catalog
         ''' <summary>
         ''' The type of the bonus area.
         ''' </summary>
-        Friend fow As ObjectType
+        Friend BonusKind As ObjectType
         Friend level As Integer
-        Friend sectors_per_block As Long
-        Friend bytes_per_child As Long
-        Friend bytes_per_block As Long
+        Friend PointersPerBlock As Long
+        Friend DataBlockSize As Long
+        Friend LogicalLength As Long
         Friend block_pointers As BlockPointer() = New BlockPointer(-1) {}
-        Friend DataUnits As Integer
+        Friend PointerCount As Integer
         ''' <summary>
         ''' Offset of the bonus area from the start of the object.
         ''' </summary>
-        Friend fpf As Integer
+        Friend BonusOffset As Integer
         Friend ObjectSize As Long
         ''' <summary>
         ''' The newest birth txg of the top-level block pointers (their FillCount word holds it).
@@ -126,18 +126,18 @@ Partial Module Catalog
         ''' <summary>
         ''' Where a dataset root was read from; Nothing for objects parsed out of a block.
         ''' </summary>
-        Friend Reference As ChildRef
+        Friend Reference As BlockLocation
         Friend ParentId As Long
         Friend Flags As ULong
         ''' <summary>
         ''' Modification and creation time of a file, in ticks (the restore sets them on the file).
         ''' </summary>
-        Friend UpdateTxg As ULong
-        Friend ChangeTxg As ULong
+        Friend ModifiedTicks As ULong
+        Friend CreationTicks As ULong
         ''' <summary>
         ''' The byte length of a file (a volume's size for a volume).
         ''' </summary>
-        Friend CreateTxg As Long
+        Friend FileLength As Long
         Private Header As ULong
 
         Private Const ZnodeBonus As Integer = 17
@@ -149,12 +149,12 @@ Partial Module Catalog
         End Function
 
         Friend Function GetEndOffset() As Long
-            Return bytes_per_block
+            Return LogicalLength
         End Function
 
         ''' <summary>
         ''' Reads the object at offset. Nothing when the slot holds no object. With useRemaps a
-        ''' system attribute bonus is read through ObjectScanner.IdRemap and LayoutRemap, which hold
+        ''' system attribute bonus is read through ObjectScanner.SaAttributeLengths and SaLayouts, which hold
         ''' the tables of the dataset being scanned.
         ''' </summary>
         Friend Shared Function Parse(ByVal data As Byte(), ByVal offset As Long, ByVal mode As ReadMode, ByVal useRemaps As Boolean) As Container
@@ -176,26 +176,26 @@ Partial Module Catalog
             Dim result As New Container
             result.Header = BitConverter.ToUInt64(data, position)
             result.Kind = CType(kind, ObjectType)
-            result.fow = CType(bonusType, ObjectType)
+            result.BonusKind = CType(bonusType, ObjectType)
             result.level = levels
-            result.sectors_per_block = If(levels > 1, 1L << (indirectShift - 7), 1L)
-            result.bytes_per_child = blockSize
+            result.PointersPerBlock = If(levels > 1, 1L << (indirectShift - 7), 1L)
+            result.DataBlockSize = blockSize
             ' The logical size is the blocks up to the last one written; it is capped at Long.MaxValue.
-            If lastBlock < CULng(Long.MaxValue \ blockSize) Then result.bytes_per_block = CLng(lastBlock + 1UL) * blockSize Else result.bytes_per_block = Long.MaxValue
+            If lastBlock < CULng(Long.MaxValue \ blockSize) Then result.LogicalLength = CLng(lastBlock + 1UL) * blockSize Else result.LogicalLength = Long.MaxValue
             result.ObjectSize = CLng(BitConverter.ToUInt64(data, position + 24) And &H7FFFFFFFFFFFFFFFUL)
-            result.DataUnits = pointers
-            result.fpf = 64 + pointers * 128
+            result.PointerCount = pointers
+            result.BonusOffset = 64 + pointers * 128
             result.block_pointers = New BlockPointer(pointers - 1) {}
             For i As Integer = 0 To pointers - 1
                 result.block_pointers(i) = BlockPointer.Decode(data, position + 64 + i * 128, False)
                 If result.block_pointers(i).FillCount > result.Txg Then result.Txg = result.block_pointers(i).FillCount
             Next
 
-            Dim bonus As Integer = position + result.fpf
+            Dim bonus As Integer = position + result.BonusOffset
             If bonusType = ZnodeBonus AndAlso bonusLength >= 128 Then
-                result.UpdateTxg = ToTicks(data, bonus + 16)
-                result.ChangeTxg = ToTicks(data, bonus + 48)
-                result.CreateTxg = CLng(BitConverter.ToUInt64(data, bonus + 80) And &H7FFFFFFFFFFFFFFFUL)
+                result.ModifiedTicks = ToTicks(data, bonus + 16)
+                result.CreationTicks = ToTicks(data, bonus + 48)
+                result.FileLength = CLng(BitConverter.ToUInt64(data, bonus + 80) And &H7FFFFFFFFFFFFFFFUL)
                 result.ParentId = CLng(BitConverter.ToUInt64(data, bonus + 88) And &H7FFFFFFFFFFFFFFFUL)
                 result.Flags = BitConverter.ToUInt64(data, bonus + 120)
             ElseIf bonusType = SaBonus AndAlso useRemaps Then
@@ -211,7 +211,7 @@ Partial Module Catalog
             Dim seconds As ULong = BitConverter.ToUInt64(data, position)
             Dim nanoseconds As ULong = BitConverter.ToUInt64(data, position + 8)
             If seconds > 253402300799UL - 62135596800UL OrElse nanoseconds >= 1000000000UL Then Return 0UL
-            Return CULng(fbt.Ticks) + seconds * 10000000UL + nanoseconds \ 100UL
+            Return CULng(UnixEpoch.Ticks) + seconds * 10000000UL + nanoseconds \ 100UL
         End Function
 
         ''' <summary>
@@ -225,14 +225,14 @@ Partial Module Catalog
             Dim info As Integer = BitConverter.ToUInt16(data, bonus + 4)
             Dim layoutId As Integer = info And &H3FF
             Dim layout As List(Of Long) = Nothing
-            If Not ObjectScanner.LayoutRemap.TryGetValue(layoutId, layout) Then Return
+            If Not ObjectScanner.SaLayouts.TryGetValue(layoutId, layout) Then Return
 
             Dim lengths As Integer() = Nothing
             SyncLock Cache
                 If Not Cache.TryGetValue(layoutId, lengths) Then
                     lengths = New Integer(layout.Count - 1) {}
                     For i As Integer = 0 To layout.Count - 1
-                        If Not ObjectScanner.IdRemap.TryGetValue(CInt(layout(i)), lengths(i)) Then Return
+                        If Not ObjectScanner.SaAttributeLengths.TryGetValue(CInt(layout(i)), lengths(i)) Then Return
                     Next
                     Cache.Add(layoutId, lengths)
                 End If
@@ -249,11 +249,11 @@ Partial Module Catalog
                 If position + length > bonus + bonusLength Then Return
                 Select Case layout(i)
                     Case 1
-                        UpdateTxg = ToTicks(data, position)
+                        ModifiedTicks = ToTicks(data, position)
                     Case 3
-                        ChangeTxg = ToTicks(data, position)
+                        CreationTicks = ToTicks(data, position)
                     Case 6
-                        CreateTxg = CLng(BitConverter.ToUInt64(data, position) And &H7FFFFFFFFFFFFFFFUL)
+                        FileLength = CLng(BitConverter.ToUInt64(data, position) And &H7FFFFFFFFFFFFFFFUL)
                     Case 7
                         ParentId = CLng(BitConverter.ToUInt64(data, position) And &H7FFFFFFFFFFFFFFFUL)
                     Case 11
@@ -269,13 +269,13 @@ Partial Module Catalog
         ''' that it fills), and its first object is the root. When the block cannot be read, the
         ''' root has no blocks.
         ''' </summary>
-        Friend Shared Function fpv(ByVal reference As ChildRef) As Container
+        Friend Shared Function ReadRoot(ByVal reference As BlockLocation) As Container
             Dim result As Container = Nothing
             Dim raw As Byte() = New Byte(4095) {}
-            If reference.cho >= 0 AndAlso reference.cho < fbi.Count AndAlso fbi(reference.cho).ReadSectors(reference.chp, raw, raw.Length, 0, 0) Then
+            If reference.DiskNumber >= 0 AndAlso reference.DiskNumber < PoolDisks.Count AndAlso PoolDisks(reference.DiskNumber).ReadSectors(reference.DiskOffset, raw, raw.Length, 0, 0) Then
                 For Each size As Integer In New Integer() {1024, 2048, 4096}
                     Dim data As Byte() = New Byte(size - 1) {}
-                    If Decompressor.Decompress(reference.chq, raw, data, size) >= 512 Then
+                    If Decompressor.Decompress(reference.CompressionCode, raw, data, size) >= 512 Then
                         result = Parse(data, 0, ReadMode.Normal, False)
                         Exit For
                     End If
@@ -298,18 +298,18 @@ Partial Module Catalog
         ''' <summary>
         ''' The stored check state.
         ''' </summary>
-        Friend fmf As CheckStateValue = CheckStateValue.Unchecked
+        Friend StoredCheckState As CheckStateValue = CheckStateValue.Unchecked
         ''' <summary>
         ''' Bytes of the checked files below the item.
         ''' </summary>
-        Friend flw As Long
+        Friend CheckedBytes As Long
 
         Friend Function GetCheckState() As CheckStateValue
-            Return fmf
+            Return StoredCheckState
         End Function
 
         Friend Function GetSize() As Long
-            Return flw
+            Return CheckedBytes
         End Function
 
         ''' <summary>
@@ -320,12 +320,12 @@ Partial Module Catalog
         ''' <summary>
         ''' The items shown below this one in the folder tree.
         ''' </summary>
-        Friend MustOverride Function cuc() As IEnumerable(Of ArchiveItem)
+        Friend MustOverride Function GetChildItems() As IEnumerable(Of ArchiveItem)
         ''' <summary>
         ''' Restores the checked files below the item into restorePath through
         ''' ArchiveWriter.ResolveAndQueue, counting files and bytes.
         ''' </summary>
-        Friend MustOverride Sub cuh(ByVal restorePath As String, ByRef files As Long, ByRef bytes As Long)
+        Friend MustOverride Sub RestoreChecked(ByVal restorePath As String, ByRef files As Long, ByRef bytes As Long)
     End Class
 
     ''' <summary>
@@ -349,13 +349,13 @@ Partial Module Catalog
         ''' Figures of the subtree, set by Complete: folders, files, named files, unnamed files,
         ''' bytes of all files, bytes of the largest file, and the depth of the deepest folder.
         ''' </summary>
-        Friend flz As Integer
-        Friend fma As Integer
-        Friend fmb As Integer
-        Friend fmc As Integer
-        Friend flv As Long
-        Friend flx As Long
-        Friend fme As Integer
+        Friend FolderCount As Integer
+        Friend FileCount As Integer
+        Friend NamedFileCount As Integer
+        Friend UnnamedFileCount As Integer
+        Friend FileBytes As Long
+        Friend LargestFileBytes As Long
+        Friend MaxDepth As Integer
         Private Name As String
         Private Parent As CatalogNode
         Private ReadOnly Checked As New List(Of Boolean)
@@ -393,7 +393,7 @@ Partial Module Catalog
         ''' <summary>
         ''' The folder's path below the dataset's root folder.
         ''' </summary>
-        Friend Function fmy() As String
+        Friend Function GetPath() As String
             Dim path As String = String.Empty
             Dim node As CatalogNode = Me
             While node.Parent IsNot Nothing
@@ -406,7 +406,7 @@ Partial Module Catalog
         ''' <summary>
         ''' The name of the index-th file; the object id for a file without name.
         ''' </summary>
-        Friend Function fnk(ByVal index As Integer) As String
+        Friend Function FileNameAt(ByVal index As Integer) As String
             If NameIds(index) < 0 Then Return (-NameIds(index)).ToString()
             Return NameTable.GetText(NameIds(index))
         End Function
@@ -414,7 +414,7 @@ Partial Module Catalog
         ''' <summary>
         ''' Whether the index-th file is checked.
         ''' </summary>
-        Friend Function flu(ByVal index As Integer) As Boolean
+        Friend Function IsFileChecked(ByVal index As Integer) As Boolean
             Return index < Checked.Count AndAlso Checked(index)
         End Function
 
@@ -429,7 +429,7 @@ Partial Module Catalog
             Checked(index) = selected
             If propagate Then
                 Refresh()
-                fnf()
+                RefreshAncestors()
             End If
         End Sub
 
@@ -442,13 +442,13 @@ Partial Module Catalog
                 child.SetCheckState(state, False)
             Next
             Refresh()
-            If propagate Then fnf()
+            If propagate Then RefreshAncestors()
         End Sub
 
         ''' <summary>
         ''' Brings the folders above this one and the dataset in line with its state.
         ''' </summary>
-        Friend Sub fnf()
+        Friend Sub RefreshAncestors()
             Dim node As CatalogNode = Parent
             While node IsNot Nothing
                 node.Refresh()
@@ -463,30 +463,30 @@ Partial Module Catalog
         Private Sub Refresh()
             Dim anyChecked As Boolean = False
             Dim anyUnchecked As Boolean = False
-            flw = 0
+            CheckedBytes = 0
             For i As Integer = 0 To RecordIds.Count - 1
-                If flu(i) Then
-                    flw += CacheRecord.Pool(RecordIds(i)).Offset
+                If IsFileChecked(i) Then
+                    CheckedBytes += CacheRecord.Pool(RecordIds(i)).Offset
                     anyChecked = True
                 Else
                     anyUnchecked = True
                 End If
             Next
             For Each child As CatalogNode In Children
-                flw += child.flw
-                If child.fmf <> CheckStateValue.Unchecked Then anyChecked = True
-                If child.fmf <> CheckStateValue.Checked Then anyUnchecked = True
+                CheckedBytes += child.CheckedBytes
+                If child.StoredCheckState <> CheckStateValue.Unchecked Then anyChecked = True
+                If child.StoredCheckState <> CheckStateValue.Checked Then anyUnchecked = True
             Next
             If Not anyChecked Then
-                fmf = CheckStateValue.Unchecked
+                StoredCheckState = CheckStateValue.Unchecked
             ElseIf anyUnchecked Then
-                fmf = CheckStateValue.Indeterminate
+                StoredCheckState = CheckStateValue.Indeterminate
             Else
-                fmf = CheckStateValue.Checked
+                StoredCheckState = CheckStateValue.Checked
             End If
         End Sub
 
-        Friend Overrides Function cuc() As IEnumerable(Of ArchiveItem)
+        Friend Overrides Function GetChildItems() As IEnumerable(Of ArchiveItem)
             Return Children
         End Function
 
@@ -495,28 +495,28 @@ Partial Module Catalog
         ''' </summary>
         Friend Sub Complete()
             SortEntries()
-            flz = 0
-            fma = RecordIds.Count
-            fmb = 0
-            fmc = 0
-            flv = 0
-            flx = 0
-            fme = 0
+            FolderCount = 0
+            FileCount = RecordIds.Count
+            NamedFileCount = 0
+            UnnamedFileCount = 0
+            FileBytes = 0
+            LargestFileBytes = 0
+            MaxDepth = 0
             For i As Integer = 0 To RecordIds.Count - 1
-                If NameIds(i) < 0 Then fmc += 1 Else fmb += 1
+                If NameIds(i) < 0 Then UnnamedFileCount += 1 Else NamedFileCount += 1
                 Dim length As Long = CacheRecord.Pool(RecordIds(i)).Offset
-                flv += length
-                flx = Math.Max(flx, length)
+                FileBytes += length
+                LargestFileBytes = Math.Max(LargestFileBytes, length)
             Next
             For Each child As CatalogNode In Children
                 child.Complete()
-                flz += child.flz + 1
-                fma += child.fma
-                fmb += child.fmb
-                fmc += child.fmc
-                flv += child.flv
-                flx = Math.Max(flx, child.flx)
-                fme = Math.Max(fme, child.fme + 1)
+                FolderCount += child.FolderCount + 1
+                FileCount += child.FileCount
+                NamedFileCount += child.NamedFileCount
+                UnnamedFileCount += child.UnnamedFileCount
+                FileBytes += child.FileBytes
+                LargestFileBytes = Math.Max(LargestFileBytes, child.LargestFileBytes)
+                MaxDepth = Math.Max(MaxDepth, child.MaxDepth + 1)
             Next
         End Sub
 
@@ -538,7 +538,7 @@ Partial Module Catalog
             Dim keys(RecordIds.Count - 1) As String
             Dim order(RecordIds.Count - 1) As Integer
             For i As Integer = 0 To RecordIds.Count - 1
-                keys(i) = fnk(i)
+                keys(i) = FileNameAt(i)
                 order(i) = i
             Next
             Array.Sort(keys, order, StringComparer.OrdinalIgnoreCase)
@@ -548,7 +548,7 @@ Partial Module Catalog
             For i As Integer = 0 To order.Length - 1
                 records.Add(RecordIds(order(i)))
                 names.Add(NameIds(order(i)))
-                flags.Add(flu(order(i)))
+                flags.Add(IsFileChecked(order(i)))
             Next
             RecordIds = records
             NameIds = names
@@ -556,7 +556,7 @@ Partial Module Catalog
             Checked.AddRange(flags)
         End Sub
 
-        Friend Overrides Sub cuh(ByVal restorePath As String, ByRef files As Long, ByRef bytes As Long)
+        Friend Overrides Sub RestoreChecked(ByVal restorePath As String, ByRef files As Long, ByRef bytes As Long)
             Dim blocks As New List(Of BlockRecord)
             If Owner IsNot Nothing Then TreeSolver.SolveRoot(Owner.Meta, blocks, False)
             Try
@@ -579,16 +579,16 @@ Partial Module Catalog
                 usedNames(Path.GetFileName(existing).ToUpperInvariant()) = New FileInfo(existing).Length
             Next
             For i As Integer = 0 To RecordIds.Count - 1
-                If Not flu(i) Then Continue For
+                If Not IsFileChecked(i) Then Continue For
                 Dim record As CacheRecord = CacheRecord.Pool(RecordIds(i))
                 Dim source As Container = ObjectScanner.FindObjectAt(CInt(record.Id \ 512UL), 512, blocks, Nothing)
-                If source IsNot Nothing Then source.CreateTxg = record.Offset
-                ArchiveWriter.ResolveAndQueue(record, folder, fnk(i), source, usedNames)
+                If source IsNot Nothing Then source.FileLength = record.Offset
+                ArchiveWriter.ResolveAndQueue(record, folder, FileNameAt(i), source, usedNames)
                 files += 1
                 bytes += record.Offset
             Next
             For Each child As CatalogNode In Children
-                If child.fmf <> CheckStateValue.Unchecked Then child.Restore(folder & Utilities.SanitizeFileName(child.GetDisplayName()), blocks, files, bytes)
+                If child.StoredCheckState <> CheckStateValue.Unchecked Then child.Restore(folder & Utilities.SanitizeFileName(child.GetDisplayName()), blocks, files, bytes)
             Next
         End Sub
     End Class
@@ -611,7 +611,7 @@ Partial Module Catalog
             Friend Level As Integer
         End Class
 
-        Friend Sub fol(ByVal container As Container, ByVal wholeTree As Boolean)
+        Friend Sub StartObject(ByVal container As Container, ByVal wholeTree As Boolean)
             ObjectScanner.ReleaseBlocks(Blocks)
             Pending.Clear()
             Source = container
@@ -627,7 +627,7 @@ Partial Module Catalog
         ''' <summary>
         ''' Copies the next block into target; False after the last.
         ''' </summary>
-        Friend Function fom(ByVal target As BlockRecord) As Boolean
+        Friend Function ReadNext(ByVal target As BlockRecord) As Boolean
             If Position < Blocks.Count Then
                 Dim block As BlockRecord = Blocks(Position)
                 Position += 1
@@ -637,7 +637,7 @@ Partial Module Catalog
                 target.Length = block.Length
                 Return True
             End If
-            Do While Pending.Count > 0 AndAlso NextOffset < Source.bytes_per_block
+            Do While Pending.Count > 0 AndAlso NextOffset < Source.LogicalLength
                 Dim top As Frame = Pending(Pending.Count - 1)
                 If top.Index >= top.Pointers.Length Then
                     Pending.RemoveAt(Pending.Count - 1)
@@ -645,9 +645,9 @@ Partial Module Catalog
                 End If
                 Dim pointer As BlockPointer = top.Pointers(top.Index)
                 top.Index += 1
-                Dim span As Long = Source.bytes_per_child
+                Dim span As Long = Source.DataBlockSize
                 For i As Integer = 2 To top.Level
-                    span *= Source.sectors_per_block
+                    span *= Source.PointersPerBlock
                 Next
                 Dim children As BlockPointer() = Nothing
                 If top.Level > 1 AndAlso pointer IsNot Nothing AndAlso Not pointer.IsHole() Then
@@ -680,14 +680,14 @@ Partial Module Catalog
         ''' </summary>
         Private Function ReadIndirect(ByVal pointer As BlockPointer) As BlockPointer()
             Dim children As BlockPointer() = BlockMetadataStore.ReadBlock(pointer)
-            If children IsNot Nothing AndAlso children.Length = Source.sectors_per_block Then Return children
+            If children IsNot Nothing AndAlso children.Length = Source.PointersPerBlock Then Return children
             children = Nothing
-            Dim buffer As BlockChecksum = pointer.PrepareRead()
+            Dim buffer As BlockRead = pointer.PrepareRead()
             WorkerPool.RunCycle()
             Try
-                If pointer.GetPhysicalSize() = Source.sectors_per_block * 128L AndAlso (BlockPointer.TryReadFromCache(buffer, 0) OrElse BlockPointer.TryRepairFromMirror(buffer, 0)) Then
-                    children = New BlockPointer(CInt(Source.sectors_per_block - 1L)) {}
-                    BlockPointer.DecodeAll(buffer.Data, children, CInt(Source.sectors_per_block))
+                If pointer.GetPhysicalSize() = Source.PointersPerBlock * 128L AndAlso (BlockPointer.TryReadFromCache(buffer, 0) OrElse BlockPointer.TryRepairFromMirror(buffer, 0)) Then
+                    children = New BlockPointer(CInt(Source.PointersPerBlock - 1L)) {}
+                    BlockPointer.DecodeAll(buffer.Data, children, CInt(Source.PointersPerBlock))
                     BlockMetadataStore.WriteBlock(pointer, children)
                 End If
             Finally

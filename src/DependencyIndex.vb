@@ -1,20 +1,20 @@
 Friend Module DependencyIndex
-  Friend Chunks As New List(Of ChildRef)()
+  Friend Chunks As New List(Of BlockLocation)()
   Friend ChunkIds As New List(Of ULong)()
-  Friend PendingChunks As New List(Of ChildRef)()
+  Friend PendingChunks As New List(Of BlockLocation)()
   Friend ChunkLinks As New PartitionedDictionary(Of ULong, List(Of Wide128))()
   Friend ForwardLinks As New PartitionedDictionary(Of Wide128, List(Of Wide128))()
   Friend BackLinks As New PartitionedDictionary(Of Wide128, List(Of Wide128))()
 
   ''' <summary>
-  ''' Sorts by Txg descending, then by Reference.chp and Reference.cho ascending.
+  ''' Sorts by Txg descending, then by Reference.DiskOffset and Reference.DiskNumber ascending.
   ''' </summary>
   Friend Function CompareContainers(ByVal a As Catalog.Container, ByVal b As Catalog.Container) As Integer
     Dim result As Integer = -a.Txg.CompareTo(b.Txg)
     If result <> 0 Then Return result
-    result = a.Reference.chp.CompareTo(b.Reference.chp)
+    result = a.Reference.DiskOffset.CompareTo(b.Reference.DiskOffset)
     If result <> 0 Then Return result
-    result = a.Reference.cho.CompareTo(b.Reference.cho)
+    result = a.Reference.DiskNumber.CompareTo(b.Reference.DiskNumber)
     Return result
   End Function
 

@@ -201,7 +201,7 @@ Public MustInherit Class DiskImage
     ''' <summary>
     ''' Runs on this disk's worker thread (WorkerPool): does every queued read, through
     ''' RetryingReader, and hands the requests back to the pool. A source that RetryingReader
-    ''' replaced also takes this one's place in Catalog.fbi.
+    ''' replaced also takes this one's place in Catalog.PoolDisks.
     ''' </summary>
     Friend Sub ProcessQueuedReads()
         Dim container As DiskImage = Me
@@ -217,9 +217,9 @@ Public MustInherit Class DiskImage
             End SyncLock
         Next
         If container IsNot Me Then
-            Dim index As Integer = Catalog.fbi.IndexOf(Me)
+            Dim index As Integer = Catalog.PoolDisks.IndexOf(Me)
             If index >= 0 Then
-                Catalog.fbi(index) = container
+                Catalog.PoolDisks(index) = container
             End If
         End If
     End Sub

@@ -23,11 +23,11 @@ Friend Module LabelCache
 
     ''' <summary>
     ''' Rebuilds dataset names for all pending chunks, then copies each located name and creation
-    ''' time into the cache entries. Catalog.fby is False while this runs and is set True only on a
+    ''' time into the cache entries. Catalog.NamingDone is False while this runs and is set True only on a
     ''' full pass.
     ''' </summary>
     Friend Sub UpdateEntries()
-        Catalog.fby = False
+        Catalog.NamingDone = False
 
         ' Holds one slot per chunk so that the chunk positions stored in locationIndex can index
         ' it directly. It is sized only while empty; a later change in chunk count does not resize
@@ -51,23 +51,23 @@ Friend Module LabelCache
             End If
         Next
 
-        Dim tracker As New ProgressHelper.ProgressTracker(StringTable.bea(2078650514), Catalog.fbi)
-        Progress.dwg = DependencyIndex.PendingChunks.Count
+        Dim tracker As New ProgressHelper.ProgressTracker(StringTable.bea(2078650514), Catalog.PoolDisks)
+        Progress.NamingChunkTotal = DependencyIndex.PendingChunks.Count
 
-        ' The loop counter is the shared field Catalog.fdx and starts from its current value, not
+        ' The loop counter is the shared field Catalog.NamedChunkCount and starts from its current value, not
         ' zero. A run left through Exit Sub or Exit For resumes at the same pending chunk on the
         ' next call.
-        For Catalog.fdx = Catalog.fdx To DependencyIndex.PendingChunks.Count - 1
+        For Catalog.NamedChunkCount = Catalog.NamedChunkCount To DependencyIndex.PendingChunks.Count - 1
             ' Leaving here skips tracker.Complete, the name pass and the final assignment, so
-            ' Catalog.fby stays False. Leaving through Catalog.fbr still runs both of those.
+            ' Catalog.NamingDone stays False. Leaving through Catalog.StopNaming still runs both of those.
             If Utilities.StopRequested Then
                 Exit Sub
             End If
-            If Catalog.fbr Then
+            If Catalog.StopNaming Then
                 Exit For
             End If
-            ProcessContainer(Catalog.Container.fpv(DependencyIndex.PendingChunks(Catalog.fdx)))
-            tracker.Report(CLng(Catalog.fdx), Progress.dwg, String.Empty)
+            ProcessContainer(Catalog.Container.ReadRoot(DependencyIndex.PendingChunks(Catalog.NamedChunkCount)))
+            tracker.Report(CLng(Catalog.NamedChunkCount), Progress.NamingChunkTotal, String.Empty)
         Next
 
         tracker.Complete()
@@ -112,7 +112,7 @@ Friend Module LabelCache
             End If
         Next
 
-        Catalog.fby = True
+        Catalog.NamingDone = True
     End Sub
 
     ''' <summary>
@@ -165,8 +165,8 @@ Friend Module LabelCache
 
                 If attrName = StringTable.bea(2078650391) OrElse attrName = StringTable.bea(2078650495) Then
                     Dim child As Catalog.Container = ObjectScanner.FindObjectAt(CInt(values(attr)), 512, blockList, Nothing)
-                    ' Only children of type DMU_OT_UNKNOWN_1 have their attributes dumped.
-                    If child IsNot Nothing AndAlso child.Kind = Catalog.ObjectType.DMU_OT_UNKNOWN_1 Then
+                    ' Only children of type DMU_OTN_ZAP_METADATA have their attributes dumped.
+                    If child IsNot Nothing AndAlso child.Kind = Catalog.ObjectType.DMU_OTN_ZAP_METADATA Then
                         childNames.Clear()
                         childValues.Clear()
                         childBytes.Clear()
@@ -210,7 +210,7 @@ Friend Module LabelCache
                         ' lookup may come between them.
                         Dim obj As Catalog.Container = ObjectScanner.FindObjectAt(sector, 512, blockList, sectorBuffer)
                         If obj IsNot Nothing Then
-                            DiagnosticLogger.LogMessage(StringTable.bea(2078650878), sector, obj.Kind, obj.fow, Formatter.FormatSize(obj.GetEndOffset()), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                            DiagnosticLogger.LogMessage(StringTable.bea(2078650878), sector, obj.Kind, obj.BonusKind, Formatter.FormatSize(obj.GetEndOffset()), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
                             Select Case obj.Kind
                                 Case Catalog.ObjectType.DMU_OT_OBJSET_SNAP_MAP
@@ -245,11 +245,11 @@ Friend Module LabelCache
                                     ObjectScanner.DirectoryIds.Add(sector)
 
                                 Case Catalog.ObjectType.DMU_OT_DSL_DATASET
-                                    Utilities.ReadStructOffset(sectorBuffer, obj.fpf, currentBlock)
+                                    Utilities.ReadStructOffset(sectorBuffer, obj.BonusOffset, currentBlock)
                                     DiagnosticLogger.LogMessage(StringTable.bea(2078650680), currentBlock, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
                                 Case Catalog.ObjectType.DMU_OT_DSL_OBJSET
-                                    Utilities.ReadStructOffset(sectorBuffer, obj.fpf, currentDataset)
+                                    Utilities.ReadStructOffset(sectorBuffer, obj.BonusOffset, currentDataset)
                                     DiagnosticLogger.LogMessage(StringTable.bea(2078650680), currentDataset, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
                                 Case Catalog.ObjectType.DMU_OT_DSL_PROPS
@@ -281,24 +281,24 @@ Friend Module LabelCache
                     Dim createdTicks As ULong = 0UL
                     DiagnosticLogger.LogMessage(StringTable.bea(2078650633), objectName, objectId, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
-                    ' Catalog.fby is held True only for this one lookup and set back to False
+                    ' Catalog.NamingDone is held True only for this one lookup and set back to False
                     ' right after.
-                    Catalog.fby = True
+                    Catalog.NamingDone = True
                     Dim dirObj As Catalog.Container = ObjectScanner.FindObjectAt(CInt(objectId), 512, blockList, sectorBuffer)
-                    Catalog.fby = False
+                    Catalog.NamingDone = False
 
                     If dirObj Is Nothing Then
                         DiagnosticLogger.LogMessage(StringTable.bea(2078650734), DiagnosticLogger.FormatHexDump(sectorBuffer), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                     Else
-                        DiagnosticLogger.LogMessage(StringTable.bea(2078650703), objectId, dirObj.Kind, dirObj.fow, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                        DiagnosticLogger.LogMessage(StringTable.bea(2078650703), objectId, dirObj.Kind, dirObj.BonusKind, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
                         Dim propsId As Long = -1L
                         Dim kind As Catalog.ObjectType = dirObj.Kind
-                        ' Only DSL_DATASET and DMU_OT_UNKNOWN_1 objects go on. The latter also
+                        ' Only DSL_DATASET and DMU_OTN_ZAP_METADATA objects go on. The latter also
                         ' supplies the props object number from one of its attributes, and every
                         ' other kind is skipped.
                         If kind <> Catalog.ObjectType.DMU_OT_DSL_DATASET Then
-                            If kind = Catalog.ObjectType.DMU_OT_UNKNOWN_1 Then
+                            If kind = Catalog.ObjectType.DMU_OTN_ZAP_METADATA Then
                                 DiagnosticLogger.LogMessage(StringTable.bea(2078651031), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
                                 If DiagnosticLogger.IsFileLogging Then
@@ -329,13 +329,13 @@ Friend Module LabelCache
                         ' Reads the dataset block from sectorBuffer as it holds dirObj's sector.
                         ' This must run before the props and head lookups below overwrite the
                         ' buffer.
-                        Utilities.ReadStructOffset(sectorBuffer, dirObj.fpf, currentBlock)
+                        Utilities.ReadStructOffset(sectorBuffer, dirObj.BonusOffset, currentBlock)
 
                         Try
-                            ' Version is taken as seconds after Catalog.fbt. For example, 86400
+                            ' Version is taken as seconds after Catalog.UnixEpoch. For example, 86400
                             ' gives one day later. A value outside the DateTime range throws,
                             ' which leaves createdTicks at 0.
-                            createdTicks = CULng(Catalog.fbt.AddSeconds(CDbl(currentBlock.Version)).Ticks)
+                            createdTicks = CULng(Catalog.UnixEpoch.AddSeconds(CDbl(currentBlock.Version)).Ticks)
                         Catch ex As Exception
                         End Try
 
@@ -372,28 +372,28 @@ Friend Module LabelCache
                                 DiagnosticLogger.LogMessage(StringTable.bea(2078651316), headId, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                             Else
                                 Select Case headObj.Kind
-                                    Case Catalog.ObjectType.DMU_OT_DSL_OBJSET, Catalog.ObjectType.DMU_OT_UNKNOWN_1
+                                    Case Catalog.ObjectType.DMU_OT_DSL_OBJSET, Catalog.ObjectType.DMU_OTN_ZAP_METADATA
                                         ' The head pointer starts 128 bytes past the head object's
                                         ' start in sectorBuffer.
-                                        headPointer.Populate(sectorBuffer, headObj.fpf + 128, False, True)
+                                        headPointer.Populate(sectorBuffer, headObj.BonusOffset + 128, False, True)
 
                                         Dim location As New LocationEntry()
                                         location.NameOffset = NameTable.Intern(objectName)
                                         location.TimeTicks = createdTicks
 
-                                        Dim children As New List(Of ChildRef)()
+                                        Dim children As New List(Of BlockLocation)()
                                         For addressIndex = 0 To headPointer.GetAddressCount() - 1
                                             Dim address As Catalog.DiskAddress = headPointer.GetAddress(addressIndex)
                                             ' Addresses with a zero fqy or a zero fqw are skipped.
                                             If address.AllocatedSize <> 0 AndAlso address.Offset <> 0L Then
-                                                Dim device As Catalog.Dnode = Nothing
+                                                Dim device As Catalog.TopLevelDevice = Nothing
                                                 If Catalog.Devices.TryGetValue(CLng(address.DeviceId), device) Then
                                                     ' fqw counts 512-byte sectors, so multiplying by 512
                                                     ' gives a byte offset. For example, fqw = 100 gives
                                                     ' 51200.
-                                                    Dim slots As List(Of Catalog.ObjectSlot) = Catalog.ffg(address.Offset * 512L, headPointer.GetLogicalSize(), device.fic, device.fib, device.fiz())
+                                                    Dim slots As List(Of Catalog.DeviceColumn) = Catalog.MapColumns(address.Offset * 512L, headPointer.GetLogicalSize(), device.ChildCount, device.ParityCount, device.GetSectorShift())
 
-                                                    ' A slot whose fkv is 0 counts as primary. With
+                                                    ' A slot whose ParityFlag is 0 counts as primary. With
                                                     ' exactly one primary, every slot is used and slots
                                                     ' with a negative target are skipped. Otherwise only
                                                     ' primary slots are looked at, and the first one
@@ -402,40 +402,40 @@ Friend Module LabelCache
                                                     ' no primary slot, nothing is added.
                                                     Dim primaryCount As Integer = 0
                                                     For s = 0 To slots.Count - 1
-                                                        If CInt(slots(s).fkv) = 0 Then
+                                                        If CInt(slots(s).ParityFlag) = 0 Then
                                                             primaryCount += 1
                                                         End If
                                                     Next
 
                                                     For s = 0 To slots.Count - 1
-                                                        Dim slot As Catalog.ObjectSlot = slots(s)
-                                                        If primaryCount = 1 OrElse CInt(slots(s).fkv) = 0 Then
-                                                            Dim target As Integer = CInt(device.fid(CInt(slot.fkt)))
+                                                        Dim slot As Catalog.DeviceColumn = slots(s)
+                                                        If primaryCount = 1 OrElse CInt(slots(s).ParityFlag) = 0 Then
+                                                            Dim target As Integer = CInt(device.ChildDisks(CInt(slot.ChildIndex)))
                                                             If target < 0 Then
-                                                                If primaryCount = 1 OrElse CInt(slot.fkv) <> 0 Then
+                                                                If primaryCount = 1 OrElse CInt(slot.ParityFlag) <> 0 Then
                                                                     Continue For
                                                                 End If
                                                                 Exit For
                                                             End If
 
-                                                            Dim first As New ChildRef()
-                                                            first.chq = headPointer.ObjectKind
-                                                            first.cho = target
-                                                            ' The key offset is the slot's fks plus the
-                                                            ' per-target base in Catalog.fbs. It must come out
+                                                            Dim first As New BlockLocation()
+                                                            first.CompressionCode = headPointer.ObjectKind
+                                                            first.DiskNumber = target
+                                                            ' The key offset is the slot's ChildOffset plus the
+                                                            ' per-target base in Catalog.DiskDataOffsets. It must come out
                                                             ' the same as the Wide128 links that filled
                                                             ' locationIndex, or no lookup will hit.
-                                                            first.chp = slot.fks + Catalog.fbs(target)
+                                                            first.DiskOffset = slot.ChildOffset + Catalog.DiskDataOffsets(target)
                                                             children.Add(first)
 
-                                                            ' Entries of Catalog.fdh(target) from index 1 on
+                                                            ' Entries of Catalog.DiskMirrors(target) from index 1 on
                                                             ' each get their own reference, offset by their own
-                                                            ' Catalog.fbs base. Index 0 is not added here.
-                                                            For mirror = 1 To Catalog.fdh(target).Count - 1
-                                                                Dim copy As New ChildRef()
-                                                                copy.chq = headPointer.ObjectKind
-                                                                copy.cho = Catalog.fdh(target)(mirror)
-                                                                copy.chp = slot.fks + Catalog.fbs(Catalog.fdh(target)(mirror))
+                                                            ' Catalog.DiskDataOffsets base. Index 0 is not added here.
+                                                            For mirror = 1 To Catalog.DiskMirrors(target).Count - 1
+                                                                Dim copy As New BlockLocation()
+                                                                copy.CompressionCode = headPointer.ObjectKind
+                                                                copy.DiskNumber = Catalog.DiskMirrors(target)(mirror)
+                                                                copy.DiskOffset = slot.ChildOffset + Catalog.DiskDataOffsets(Catalog.DiskMirrors(target)(mirror))
                                                                 children.Add(copy)
                                                             Next
 
@@ -449,10 +449,10 @@ Friend Module LabelCache
                                         Next
 
                                         For c = 0 To children.Count - 1
-                                            Dim childRef As ChildRef = children(c)
+                                            Dim BlockLocation As BlockLocation = children(c)
                                             ' The key is built from the device index and the
                                             ' absolute byte offset.
-                                            Dim key As New Wide128(CULng(childRef.cho), CULng(childRef.chp))
+                                            Dim key As New Wide128(CULng(BlockLocation.DiskNumber), CULng(BlockLocation.DiskOffset))
                                             Dim labelIndex As Integer
                                             If locationIndex.TryGetValue(key, labelIndex) Then
                                                 ' One LocationEntry instance is stored for every

@@ -162,7 +162,7 @@ Partial Class MainForm
                     job.TotalBytes += item.GetSize()
                 End If
             Next
-            job.Options = New ProgressHelper.ProgressTracker(SaveMenuItem.Text, Catalog.fbi)
+            job.Options = New ProgressHelper.ProgressTracker(SaveMenuItem.Text, Catalog.PoolDisks)
             ArchiveWriter.CurrentJob = job
         End Using
         Call New Threading.Thread(AddressOf ArchiveWriter.ExtractAll) With {.IsBackground = True}.Start()
@@ -201,7 +201,7 @@ Partial Class MainForm
         node.Tag = item
         node.StateImageIndex = item.GetCheckState()
         node.Nodes.Clear()
-        If item.cuc().Any() Then node.Nodes.Add(New TreeNode())
+        If item.GetChildItems().Any() Then node.Nodes.Add(New TreeNode())
     End Sub
 
     ''' <summary>
@@ -353,7 +353,7 @@ Partial Class MainForm
         ' Clearing first keeps repeated expansion from duplicating children and drops whatever
         ' nodes were there before.
         e.Node.Nodes.Clear()
-        For Each child As Catalog.ArchiveItem In item.cuc()
+        For Each child As Catalog.ArchiveItem In item.GetChildItems()
             Dim node As New System.Windows.Forms.TreeNode()
             FillTreeNode(node, child)
             e.Node.Nodes.Add(node)

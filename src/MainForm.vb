@@ -58,7 +58,7 @@ Partial Public Class MainForm
         Dim tipText As String
         Dim textLabel As Label
         Dim labelText As String
-        Dim copiedSizes As List(Of Long) = Progress.dwc
+        Dim copiedSizes As List(Of Long) = Progress.DiskBytesRead
         Dim index As Integer
         Dim totalSize As Long
         Dim relCopied As Double = 1.0
@@ -66,14 +66,14 @@ Partial Public Class MainForm
         Dim copiedSize As Long
 
         ' Overall copy ratio is the smallest copied/total fraction over all items, so the bar
-        ' shows the slowest item. If the per-item list and Catalog.fbi differ in length, the ratio
+        ' shows the slowest item. If the per-item list and Catalog.PoolDisks differ in length, the ratio
         ' is 0 and the bar below keeps its previous value. Two empty lists leave the ratio at 1.0.
-        If copiedSizes.Count <> Catalog.fbi.Count Then
+        If copiedSizes.Count <> Catalog.PoolDisks.Count Then
             ratio = 0.0
         Else
             For index = 0 To copiedSizes.Count - 1
                 copiedSize = copiedSizes(index)
-                totalSize = Catalog.fbi(index).UncompressedSize()
+                totalSize = Catalog.PoolDisks(index).UncompressedSize()
                 ' A positive AppSettings.DiskCapGiB caps each item's total at that many GiB (1073741824
                 ' bytes each). With DiskCapGiB = 2, a 5 GiB item counts as complete once 2147483648 bytes
                 ' are copied.
@@ -112,16 +112,16 @@ Partial Public Class MainForm
             If textLabel.Text <> labelText Then textLabel.Text = labelText
         End If
 
-        ' Same minimum-fraction rule as above, applied to Progress.dwd for the second bar.
+        ' Same minimum-fraction rule as above, applied to Progress.DiskBytesSearched for the second bar.
         ' relCopied must be reset to 1.0 first, or the first pass's minimum would carry over.
-        copiedSizes = Progress.dwd
+        copiedSizes = Progress.DiskBytesSearched
         relCopied = 1.0
-        If copiedSizes.Count <> Catalog.fbi.Count Then
+        If copiedSizes.Count <> Catalog.PoolDisks.Count Then
             ratio = 0.0
         Else
             For index = 0 To copiedSizes.Count - 1
                 copiedSize = copiedSizes(index)
-                totalSize = Catalog.fbi(index).UncompressedSize()
+                totalSize = Catalog.PoolDisks(index).UncompressedSize()
                 If AppSettings.DiskCapGiB > 0 Then
                     totalSize = Math.Min(totalSize, AppSettings.DiskCapGiB * 1073741824L)
                 End If
@@ -150,10 +150,10 @@ Partial Public Class MainForm
             If textLabel.Text <> labelText Then textLabel.Text = labelText
         End If
 
-        ' Runs only when both copy ratios are exactly 1.0. The file bar is filled when Catalog.fdx
+        ' Runs only when both copy ratios are exactly 1.0. The file bar is filled when Catalog.NamedChunkCount
         ' is positive; otherwise it switches to marquee style.
         If overallRatio = 1.0 AndAlso fileRatio = 1.0 Then
-            If Catalog.fdx > 0 Then
+            If Catalog.NamedChunkCount > 0 Then
                 GetFileProgress().Style = ProgressBarStyle.Continuous
                 bar = GetFileProgress()
                 tip = GetToolTip()
@@ -178,9 +178,9 @@ Partial Public Class MainForm
             End If
         End If
 
-        ' Guarded only on the numerator. The ratio is dwf / dwe as a Double.
-        If Progress.dwf > 0 Then
-            primaryRatio = Progress.dwf / Progress.dwe
+        ' Guarded only on the numerator. The ratio is ObjectSlotsScanned / ObjectSlotsFound as a Double.
+        If Progress.ObjectSlotsScanned > 0 Then
+            primaryRatio = Progress.ObjectSlotsScanned / Progress.ObjectSlotsFound
             bar = GetPrimaryProgress()
             tip = GetToolTip()
             barRatio = primaryRatio
@@ -194,9 +194,9 @@ Partial Public Class MainForm
                 If tip.GetToolTip(bar) <> tipText Then tip.SetToolTip(bar, tipText)
             End If
         End If
-        ' Both counts must be positive before dividing fdx by dwg.
-        If Catalog.fdx > 0 AndAlso Progress.dwg > 0 Then
-            verifiedRatio = Catalog.fdx / Progress.dwg
+        ' Both counts must be positive before dividing NamedChunkCount by NamingChunkTotal.
+        If Catalog.NamedChunkCount > 0 AndAlso Progress.NamingChunkTotal > 0 Then
+            verifiedRatio = Catalog.NamedChunkCount / Progress.NamingChunkTotal
             bar = GetNamingProgress()
             tip = GetToolTip()
             barRatio = verifiedRatio
@@ -214,8 +214,8 @@ Partial Public Class MainForm
             If textLabel.Text <> labelText Then textLabel.Text = labelText
         End If
 
-        If Progress.dwi > 0 Then
-            repairedRatio = Progress.dwi / Progress.dwh
+        If Progress.ObjectSetsScanned > 0 Then
+            repairedRatio = Progress.ObjectSetsScanned / Progress.ObjectSetsFound
             bar = GetSecondaryProgress()
             tip = GetToolTip()
             barRatio = repairedRatio
@@ -354,12 +354,12 @@ Partial Public Class MainForm
 
         ' Subfolders are written before the folder's own files, depth first. For the checked-only
         ' export, subfolders in Unchecked state are skipped with their whole subtree, and files only
-        ' where flu is true.
+        ' where IsFileChecked is true.
         For i As Integer = 0 To node.Children.Count - 1
             If Not checkedOnly OrElse node.Children(i).GetCheckState() <> Catalog.CheckStateValue.Unchecked Then WriteNodeReport(file, datasetName, datasetTxg, node.Children(i), nodePath, checkedOnly)
         Next
         For index = 0 To node.RecordIds.Count - 1
-            If Not checkedOnly OrElse node.flu(index) Then
+            If Not checkedOnly OrElse node.IsFileChecked(index) Then
                 Dim obj As CacheRecord = CacheRecord.Pool(node.RecordIds(index))
                 Dim objSize As Long = obj.Offset
                 Dim objModifDate As ULong = obj.Length
@@ -369,7 +369,7 @@ Partial Public Class MainForm
                 ' line.
                 Dim modifDate As DateTime = New DateTime(CLng(objModifDate))
                 Dim addD As DateTime = New DateTime(CLng(objHash))
-                file.WriteLine(StringTable.bea(2078608097), node.RecordIds(index), datasetName, nodePath, node.fnk(index), objSize, modifDate.ToString(StringTable.bea(2078605855)), addD.ToString(StringTable.bea(2078605855)), objBirthTxg, datasetTxg)
+                file.WriteLine(StringTable.bea(2078608097), node.RecordIds(index), datasetName, nodePath, node.FileNameAt(index), objSize, modifDate.ToString(StringTable.bea(2078605855)), addD.ToString(StringTable.bea(2078605855)), objBirthTxg, datasetTxg)
             End If
         Next
     End Sub
@@ -419,10 +419,10 @@ Partial Public Class MainForm
     End Sub
 
     Private Sub OnAbortClick(ByVal sender As Object, ByVal e As EventArgs) Handles RetryButton.Click
-        ' Sets the Catalog.fbp flag and disables the retry button.
+        ' Sets the Catalog.AbortRequested flag and disables the retry button.
         DiagnosticLogger.LogMessage(StringTable.bea(2078607939), Nothing, Nothing)
         GetRetryButton().Enabled = False
-        Catalog.fbp = True
+        Catalog.AbortRequested = True
     End Sub
 
     Private Sub OnOptionsClick(ByVal sender As Object, ByVal e As EventArgs) Handles OptionsButton.Click
@@ -467,13 +467,13 @@ Partial Public Class MainForm
         listItem.Tag = entry
         listItem.Text = entry.Meta.Txg.ToString(StringTable.bea(2078617569))
         listItem.SubItems.Add(entry.GetDisplayName())
-        listItem.SubItems.Add(entry.GetPrimary().flz.ToString())
-        listItem.SubItems.Add(entry.GetPrimary().fma.ToString())
-        listItem.SubItems.Add(entry.GetPrimary().fmb.ToString())
-        listItem.SubItems.Add(entry.GetPrimary().fmc.ToString())
-        listItem.SubItems.Add(Formatter.FormatSize(entry.GetPrimary().flv))
-        listItem.SubItems.Add(Formatter.FormatSize(entry.GetPrimary().flx))
-        listItem.SubItems.Add(entry.GetPrimary().fme.ToString())
+        listItem.SubItems.Add(entry.GetPrimary().FolderCount.ToString())
+        listItem.SubItems.Add(entry.GetPrimary().FileCount.ToString())
+        listItem.SubItems.Add(entry.GetPrimary().NamedFileCount.ToString())
+        listItem.SubItems.Add(entry.GetPrimary().UnnamedFileCount.ToString())
+        listItem.SubItems.Add(Formatter.FormatSize(entry.GetPrimary().FileBytes))
+        listItem.SubItems.Add(Formatter.FormatSize(entry.GetPrimary().LargestFileBytes))
+        listItem.SubItems.Add(entry.GetPrimary().MaxDepth.ToString())
         listItem.SubItems.Add(entry.LinkCount.ToString())
         listItem.StateImageIndex = entry.GetCheckState()
     End Sub
@@ -535,7 +535,7 @@ Partial Public Class MainForm
         End If
 
         GetRateLabel().Text = StringTable.bea(2078608184) & _lastDateText
-        GetTotalLabel().Text = StringTable.bea(2078608166) & countText & StringTable.bea(2078608140) & Progress.dwf & StringTable.bea(2078608234) & Progress.dwe & StringTable.bea(2078608229)
+        GetTotalLabel().Text = StringTable.bea(2078608166) & countText & StringTable.bea(2078608140) & Progress.ObjectSlotsScanned & StringTable.bea(2078608234) & Progress.ObjectSlotsFound & StringTable.bea(2078608229)
     End Sub
 
     Private Sub OnSortColumnClick(ByVal sender As Object, ByVal e As EventArgs)
@@ -564,9 +564,9 @@ Partial Public Class MainForm
             selectedNode = CType(GetFolderTree().SelectedNode.Tag, Catalog.CatalogNode)
             If selectedNode IsNot Nothing Then
                 ' Item list rows are expected to match fls one for one and in the same order; each
-                ' row's checkbox is set from flu at the same index.
+                ' row's checkbox is set from IsFileChecked at the same index.
                 For itemIndex = 0 To selectedNode.RecordIds.Count - 1
-                    GetItemList().Items(itemIndex).Checked = selectedNode.flu(itemIndex)
+                    GetItemList().Items(itemIndex).Checked = selectedNode.IsFileChecked(itemIndex)
                 Next
             End If
         End If
@@ -586,20 +586,20 @@ Partial Public Class MainForm
         Dim startTime As Date = Now
         ' Cleared before the thread starts, so a message left from an earlier run cannot be read
         ' as this run's failure.
-        Worker.doh = String.Empty
+        Worker.ErrorMessage = String.Empty
         taskN = 0
         Select Case mode
-            ' csl is not a runnable mode and is rejected before any thread is created.
-            Case Catalog.RunMode.csl
+            ' NoRun is not a runnable mode and is rejected before any thread is created.
+            Case Catalog.RunMode.NoRun
                 Throw New ArgumentException
-            Case Catalog.RunMode.csn
+            Case Catalog.RunMode.ResumeRun
                 DiagnosticLogger.LogMessage(StringTable.bea(2078635252))
                 taskN = 2
-                workerThread = New Threading.Thread(AddressOf Worker.dpb)
-            Case Catalog.RunMode.cso
+                workerThread = New Threading.Thread(AddressOf Worker.ResumeScan)
+            Case Catalog.RunMode.FullRun
                 taskN = 7
                 DiagnosticLogger.LogMessage(StringTable.bea(2078635211))
-                workerThread = New Threading.Thread(AddressOf Worker.dpd)
+                workerThread = New Threading.Thread(AddressOf Worker.ScanPool)
             Case Else
                 Throw New Utilities.UnsupportedPlatformException
         End Select
@@ -612,12 +612,12 @@ Partial Public Class MainForm
             ' Join(100) waits at most 100 ms per pass, and DoEvents keeps the dialog painting and
             ' responsive while the worker runs on its own thread.
             Do
-                ' When dof is zero the format without the fraction is used, so no doe / dof is
+                ' When StepTotal is zero the format without the fraction is used, so no StepProgress / StepTotal is
                 ' computed.
-                If Worker.dof = 0 Then
-                    localText = String.Format(StringTable.bea(2078635025), Worker.dog, taskN)
+                If Worker.StepTotal = 0 Then
+                    localText = String.Format(StringTable.bea(2078635025), Worker.CurrentStep, taskN)
                 Else
-                    localText = String.Format(StringTable.bea(2078635121), Worker.dog, taskN, Worker.doe / Worker.dof)
+                    localText = String.Format(StringTable.bea(2078635121), Worker.CurrentStep, taskN, Worker.StepProgress / Worker.StepTotal)
                 End If
                 If lbl.Text <> localText Then lbl.Text = localText
 
@@ -627,16 +627,16 @@ Partial Public Class MainForm
         End Using
 
         ' A non-empty message after the worker ends means failure: the form closes, and
-        ' Catalog.fdv is not set nor the view reloaded.
-        If Worker.doh <> String.Empty Then
-            MessageBox.Show(Me, StringTable.bea(2078635086) & Worker.doh, StringTable.bea(2078621656), MessageBoxButtons.OK, MessageBoxIcon.Error)
-            DiagnosticLogger.LogMessage(StringTable.bea(2078635514), Worker.doh)
+        ' Catalog.LastRunMode is not set nor the view reloaded.
+        If Worker.ErrorMessage <> String.Empty Then
+            MessageBox.Show(Me, StringTable.bea(2078635086) & Worker.ErrorMessage, StringTable.bea(2078621656), MessageBoxButtons.OK, MessageBoxIcon.Error)
+            DiagnosticLogger.LogMessage(StringTable.bea(2078635514), Worker.ErrorMessage)
             Close()
             Return
         End If
 
         DiagnosticLogger.LogMessage(StringTable.bea(2078635480), (Now.Subtract(startTime)).TotalSeconds)
-        Catalog.fdv = mode
+        Catalog.LastRunMode = mode
         ReloadItemsView()
     End Sub
 

@@ -89,7 +89,7 @@ Public NotInheritable Class NameValueListReader
 		Dim buffer As Byte()
 		Dim offset As Integer
 
-		Dim disk As DiskImage = Catalog.fbi(diskIndex)
+		Dim disk As DiskImage = Catalog.PoolDisks(diskIndex)
 		WriteLog(StringTable.bea(2078617563), disk.Summary())
 		buffer = New Byte(131071) {}
 		disk.ReadSectors(131072L, buffer, buffer.Length, 0, 0)
@@ -209,7 +209,7 @@ Public NotInheritable Class NameValueListReader
 
 	Friend Shared Sub ResolveEntries()
 		Dim kind As Catalog.VdevKind
-		For diskIndex As Integer = 0 To Catalog.fbi.Count - 1
+		For diskIndex As Integer = 0 To Catalog.PoolDisks.Count - 1
 			currentDisk = diskIndex
 			ReadLabel(currentDisk)
 		Next
@@ -237,11 +237,11 @@ Public NotInheritable Class NameValueListReader
 			WriteLog(StringTable.bea(2078615996), entries(i).ToString())
 		Next
 
-		Catalog.fdh = New List(Of Integer)(Catalog.fbi.Count - 1) {}
-		For i As Integer = 0 To Catalog.fbi.Count - 1
+		Catalog.DiskMirrors = New List(Of Integer)(Catalog.PoolDisks.Count - 1) {}
+		For i As Integer = 0 To Catalog.PoolDisks.Count - 1
 			Dim group As New List(Of Integer)()
 			group.Add(i)
-			Catalog.fdh(i) = group
+			Catalog.DiskMirrors(i) = group
 		Next
 
 		For i As Integer = 0 To entries.Count - 1
@@ -260,7 +260,7 @@ Public NotInheritable Class NameValueListReader
 								If first <> second Then
 									Dim secondDisk As Integer = 0
 									If diskByGuid.TryGetValue(entry.Children(second), secondDisk) Then
-										Catalog.fdh(firstDisk).Add(secondDisk)
+										Catalog.DiskMirrors(firstDisk).Add(secondDisk)
 									End If
 								End If
 							Next
@@ -274,28 +274,28 @@ Public NotInheritable Class NameValueListReader
 			If kind = 0 Then
 				width = 1
 			End If
-			Dim node As New Catalog.Dnode(kind, width, 1 << CInt(entry.SizeShift))
+			Dim node As New Catalog.TopLevelDevice(kind, width, 1 << CInt(entry.SizeShift))
 			For c As Integer = 0 To entry.Children.Count - 1
 				Dim disk As Integer = 0
 				If diskByGuid.TryGetValue(entry.Children(c), disk) Then
-					node.fid(Math.Min(c, width - 1)) = disk
+					node.ChildDisks(Math.Min(c, width - 1)) = disk
 					If kind <> 0 Then
 						Continue For
 					End If
 					Exit For
 				End If
-				node.fid(Math.Min(c, width - 1)) = -1L
+				node.ChildDisks(Math.Min(c, width - 1)) = -1L
 			Next
 			Catalog.Devices(CLng(entry.Guid)) = node
 		Next
 
-		For Each pair As KeyValuePair(Of Long, Catalog.Dnode) In Catalog.Devices
+		For Each pair As KeyValuePair(Of Long, Catalog.TopLevelDevice) In Catalog.Devices
 			WriteLog(StringTable.bea(2078615967), pair.Key, pair.Value)
 		Next
 
-		Catalog.fbs = New Long(Catalog.fbi.Count - 1) {}
-		For i As Integer = 0 To Catalog.fbi.Count - 1
-			Catalog.fbs(i) = 4194304L
+		Catalog.DiskDataOffsets = New Long(Catalog.PoolDisks.Count - 1) {}
+		For i As Integer = 0 To Catalog.PoolDisks.Count - 1
+			Catalog.DiskDataOffsets(i) = 4194304L
 		Next
 	End Sub
 

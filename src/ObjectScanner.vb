@@ -6,7 +6,7 @@ Partial Module ObjectScanner
     Private RootNode As Catalog.CatalogNode
     Private BlockCount As Integer
     Private ProcessedCount As Integer
-    Private CurrentBuffer As Catalog.BlockChecksum
+    Private CurrentBuffer As Catalog.BlockRead
     Private RootObjectId As Integer
     Private MaxTxg As ULong
     Private FirstObjectId As Integer
@@ -23,16 +23,16 @@ Partial Module ObjectScanner
     ''' </summary>
     Friend DeferredBlockIds(-1) As List(Of Integer)
     Private BatchBlocks As List(Of BlockRecord) = New List(Of BlockRecord)()
-    Private BatchBuffers As List(Of Catalog.BlockChecksum) = New List(Of Catalog.BlockChecksum)()
+    Private BatchBuffers As List(Of Catalog.BlockRead) = New List(Of Catalog.BlockRead)()
     Private BatchReadFailed As List(Of Boolean) = New List(Of Boolean)()
     Private UsedRanges As New RangeIndex
     Private SortedIds As New List(Of Integer)
     Private GroupBlocks As List(Of List(Of BlockRecord)) = New List(Of List(Of BlockRecord))
-    Private GroupBuffers As List(Of List(Of Catalog.BlockChecksum)) = New List(Of List(Of Catalog.BlockChecksum))
+    Private GroupBuffers As List(Of List(Of Catalog.BlockRead)) = New List(Of List(Of Catalog.BlockRead))
     Friend FlushSignal As New AutoResetEvent(False)
     Private ReadOnly AttributeLock As Formatter.LockHandle = New Formatter.LockHandle()
     Private ReadOnly AttrBlocks As List(Of BlockRecord) = New List(Of BlockRecord)()
-    Private ReadOnly AttrBuffers As List(Of Catalog.BlockChecksum) = New List(Of Catalog.BlockChecksum)()
+    Private ReadOnly AttrBuffers As List(Of Catalog.BlockRead) = New List(Of Catalog.BlockRead)()
     Private LeafBuffer(-1) As Byte
     Private LeafNames As List(Of String) = New List(Of String)
     Private LeafValues As List(Of ULong) = New List(Of ULong)
@@ -80,8 +80,8 @@ Partial Module ObjectScanner
     Friend ReadOnly NameGroups As New List(Of List(Of String))
     Friend ReadOnly ValueGroups As New List(Of List(Of ULong))
     Friend ReadOnly BytesGroups As New List(Of List(Of Byte()))
-    Friend ReadOnly IdRemap As New Dictionary(Of Integer, Integer)
-    Friend ReadOnly LayoutRemap As New Dictionary(Of Integer, List(Of Long))
+    Friend ReadOnly SaAttributeLengths As New Dictionary(Of Integer, Integer)
+    Friend ReadOnly SaLayouts As New Dictionary(Of Integer, List(Of Long))
     Friend FallbackBlocks As New List(Of BlockRecord)
     Private SearchKey As New BlockRecord
 
@@ -90,7 +90,7 @@ Partial Module ObjectScanner
     ''' checksum errors are ignored. Object ids come from byte offsets in 512-byte slots: a block at
     ''' offset 16384 with length 16384 holds objects 32 to 63.
     ''' </summary>
-    Private Function ProcessBlock(ByVal blockIndex As Integer, ByVal block As BlockRecord, ByVal buffer As Catalog.BlockChecksum, ByVal readFailed As Boolean, ByVal snapshot As CacheEntry) As Boolean
+    Private Function ProcessBlock(ByVal blockIndex As Integer, ByVal block As BlockRecord, ByVal buffer As Catalog.BlockRead, ByVal readFailed As Boolean, ByVal snapshot As CacheEntry) As Boolean
         If block.Pointer Is Nothing Then Return block.Status = Catalog.BlockStatus.Good Or AppSettings.IgnoreChecksumErrors
 
         If readFailed Then Return AppSettings.IgnoreChecksumErrors
@@ -174,7 +174,7 @@ Partial Module ObjectScanner
                     OutOfRangeRefs = True
                 End If
                 ' Registration must be read before layouts. ReadAttributeLayouts rejects
-                ' everything while IdRemap is empty and drops layouts that name unregistered ids.
+                ' everything while SaAttributeLengths is empty and drops layouts that name unregistered ids.
                 If layouts IsNot Nothing AndAlso registry IsNot Nothing Then
                     ReadAttributeRegistration(registry, metadata)
                     ReadAttributeLayouts(layouts, metadata)
@@ -227,8 +227,8 @@ Partial Module ObjectScanner
                     DirectoryIds.Add(CInt(objectId))
                     DirectoryObjects.Add(obj)
                 Case Catalog.ObjectType.DMU_OT_PLAIN_FILE_CONTENTS
-                    If obj.UpdateTxg > metadata.MaxTxg Then metadata.MaxTxg = obj.UpdateTxg
-                    If obj.ChangeTxg > metadata.MaxTxg Then metadata.MaxTxg = obj.ChangeTxg
+                    If obj.ModifiedTicks > metadata.MaxTxg Then metadata.MaxTxg = obj.ModifiedTicks
+                    If obj.CreationTicks > metadata.MaxTxg Then metadata.MaxTxg = obj.CreationTicks
                     ' MaxTxg counts every file. Only ids equal to SampleOffset modulo
                     ' SampleInterval get a record and a parent entry.
                     If objectId Mod Catalog.SampleInterval = Catalog.SampleOffset Then
@@ -267,9 +267,9 @@ Partial Module ObjectScanner
     Private Function RegisterRecord(ByVal offset As Long, ByVal obj As Catalog.Container, ByVal key As Wide128) As Integer
         Dim record As New CacheRecord
         record.Id = CULng(offset)
-        record.Offset = obj.CreateTxg
-        record.Length = obj.UpdateTxg
-        record.Checksum = obj.ChangeTxg
+        record.Offset = obj.FileLength
+        record.Length = obj.ModifiedTicks
+        record.Checksum = obj.CreationTicks
         Dim recordId As Integer
         SyncLock CacheRecord.Pool
             If CacheRecord.RankMap.TryGetValue(key, recordId) Then Return recordId
@@ -420,7 +420,7 @@ Partial Module ObjectScanner
 
     Private Sub ReadBatchBlock(ByVal index As Integer, ByVal slot As Integer)
         Dim block As BlockRecord = BatchBlocks(index)
-        Dim buffer As Catalog.BlockChecksum = BatchBuffers(index)
+        Dim buffer As Catalog.BlockRead = BatchBuffers(index)
         If Not BlockPointer.TryReadFromCache(buffer, slot) AndAlso Not BlockPointer.TryRepairFromMirror(buffer, slot) Then BatchReadFailed(index) = True
     End Sub
 
@@ -438,7 +438,7 @@ Partial Module ObjectScanner
         Dim block As BlockRecord
         Dim bytesRead As Long
         Dim label As String
-        Dim counterAtStart As Long = DiskImage.GetTotalBytesRead(Catalog.fbi)
+        Dim counterAtStart As Long = DiskImage.GetTotalBytesRead(Catalog.PoolDisks)
         bytesRead = 0
         Dim startTime As Date = Now
         node = root
@@ -463,8 +463,8 @@ Partial Module ObjectScanner
         Try
             Catalog.Container.Cache.Clear()
             snapshot.Meta = root
-            IdRemap.Clear()
-            LayoutRemap.Clear()
+            SaAttributeLengths.Clear()
+            SaLayouts.Clear()
             OutOfRangeRefs = False
 
             PendingIds.Clear()
@@ -516,12 +516,12 @@ Partial Module ObjectScanner
                 Dim first As BlockMetadataStore.BlockMetadata = PendingMetadata(0)
                 If first.AttributeIds IsNot Nothing Then
                     For Each entry As KeyValuePair(Of Integer, Integer) In first.AttributeIds
-                        IdRemap(entry.Key) = entry.Value
+                        SaAttributeLengths(entry.Key) = entry.Value
                     Next
                 End If
                 If first.AttributeLayouts IsNot Nothing Then
                     For Each entry As KeyValuePair(Of Integer, List(Of Long)) In first.AttributeLayouts
-                        LayoutRemap(entry.Key) = entry.Value
+                        SaLayouts(entry.Key) = entry.Value
                     Next
                 End If
             End If
@@ -626,7 +626,7 @@ Partial Module ObjectScanner
                 Next
             End Sub)
 
-        DiagnosticLogger.LogMessage(StringTable.Get(2078653044), datasetIndex, snapshot.GetDisplayName(), 0, Now.Subtract(startTime).TotalSeconds, Formatter.FormatSize(DiskImage.GetTotalBytesRead(Catalog.fbi) - counterAtStart), Formatter.FormatSize(bytesRead), ActiveSnapshots.Count, CDbl(ProcessedCount) / CDbl(BlockCount))
+        DiagnosticLogger.LogMessage(StringTable.Get(2078653044), datasetIndex, snapshot.GetDisplayName(), 0, Now.Subtract(startTime).TotalSeconds, Formatter.FormatSize(DiskImage.GetTotalBytesRead(Catalog.PoolDisks) - counterAtStart), Formatter.FormatSize(bytesRead), ActiveSnapshots.Count, CDbl(ProcessedCount) / CDbl(BlockCount))
 
         If Catalog.DatasetLabels(datasetIndex) IsNot Nothing Then
             Dim location As LabelCache.LocationEntry = Catalog.DatasetLabels(datasetIndex)
@@ -635,17 +635,17 @@ Partial Module ObjectScanner
             If snapshot.Timestamp = 0 Then snapshot.Timestamp = location.TimeTicks
         End If
 
-        ' Remaps are copied, not shared, because IdRemap and LayoutRemap are cleared for the next
+        ' Remaps are copied, not shared, because SaAttributeLengths and SaLayouts are cleared for the next
         ' dataset.
         If found Then
             Trace.Assert(snapshot.IndexMap.Count = 0)
             Trace.Assert(snapshot.Groups.Count = 0)
 
-            For Each pair As KeyValuePair(Of Integer, Integer) In IdRemap
+            For Each pair As KeyValuePair(Of Integer, Integer) In SaAttributeLengths
                 snapshot.IndexMap.Add(pair.Key, pair.Value)
             Next
 
-            For Each pair As KeyValuePair(Of Integer, List(Of Long)) In LayoutRemap
+            For Each pair As KeyValuePair(Of Integer, List(Of Long)) In SaLayouts
                 snapshot.Groups.Add(pair.Key, New List(Of Long)(pair.Value))
             Next
 
@@ -680,7 +680,7 @@ Partial Module ObjectScanner
         ' group list belongs to objects(i).
         Do While GroupBlocks.Count < objects.Count
             GroupBlocks.Add(New List(Of BlockRecord))
-            GroupBuffers.Add(New List(Of Catalog.BlockChecksum))
+            GroupBuffers.Add(New List(Of Catalog.BlockRead))
             NameGroups.Add(New List(Of String))
             ValueGroups.Add(New List(Of ULong))
             BytesGroups.Add(New List(Of Byte()))
@@ -742,21 +742,21 @@ Partial Module ObjectScanner
         TempValues.Clear()
         ReadObjectAttributes(properties, TempNames, TempValues, Nothing)
 
-        Dim createTxg As Long = 0
+        Dim volumeSize As Long = 0
         For i As Integer = 0 To TempNames.Count - 1
             Dim value As Long = CLng(TempValues(i))
             Dim name As String = TempNames(i)
-            If name = StringTable.Get(2078653423) Then createTxg = value
+            If name = StringTable.Get(2078653423) Then volumeSize = value
             DiagnosticLogger.LogMessage(StringTable.Get(2078653402), name, value)
         Next
 
         Dim volume As Catalog.Container = ObjectsInCurrentBlock(1)
         If volume IsNot Nothing AndAlso volume.Kind = Catalog.ObjectType.DMU_OT_ZVOL Then
-            volume.CreateTxg = createTxg
+            volume.FileLength = volumeSize
             Dim recordId As Integer = RegisterRecord(block.Offset + 512, volume, ObjectChecksums(1))
             RecordEntries.Add(1L << 32 Or recordId)
             ParentEntries.Add(1L << 32 Or RootObjectId)
-            Dim label As String = StringTable.Get(2078653242) & Formatter.FormatSize(createTxg).Replace(" "c, "_"c)
+            Dim label As String = StringTable.Get(2078653242) & Formatter.FormatSize(volumeSize).Replace(" "c, "_"c)
             NameEntries.Add(1L << 32 Or NameTable.Intern(label))
         End If
     End Sub
@@ -775,7 +775,7 @@ Partial Module ObjectScanner
             If attributeLength = 65535 Then attributeLength = -1
             ' Both the live map and the block metadata get the entry, so a later scan can restore
             ' it from block 0's metadata.
-            IdRemap(attributeId) = attributeLength
+            SaAttributeLengths(attributeId) = attributeLength
             If metadata.AttributeIds Is Nothing Then metadata.AttributeIds = New Dictionary(Of Integer, Integer)
             metadata.AttributeIds(attributeId) = attributeLength
         Next
@@ -784,7 +784,7 @@ Partial Module ObjectScanner
     Private Sub ReadAttributeLayouts(ByVal layouts As Catalog.Container, ByVal metadata As BlockMetadataStore.BlockMetadata)
         If layouts.Kind <> Catalog.ObjectType.DMU_OT_SA_ATTR_LAYOUTS Then Return
 
-        If IdRemap.Count = 0 Then
+        If SaAttributeLengths.Count = 0 Then
             DiagnosticLogger.LogMessage(StringTable.Get(2078653238))
             Return
         End If
@@ -811,7 +811,7 @@ Partial Module ObjectScanner
                 For j As Integer = 0 To attributes.Length - 1
                     Dim attributeId As Integer = attributes(j)
                     ' A layout with any unregistered attribute is dropped whole.
-                    If Not IdRemap.ContainsKey(attributeId) Then
+                    If Not SaAttributeLengths.ContainsKey(attributeId) Then
                         DiagnosticLogger.LogMessage(StringTable.Get(2078653264), attributeId)
                         unknown = True
                         Exit For
@@ -821,7 +821,7 @@ Partial Module ObjectScanner
                 If unknown Then Continue For
 
                 ' Add to map of currently defined System Attribute Layouts.
-                LayoutRemap(layoutId) = layout
+                SaLayouts(layoutId) = layout
                 ' Add to staging area to ultimately be merged with other staging areas and then saved to the ZFS object.
                 If metadata.AttributeLayouts Is Nothing Then metadata.AttributeLayouts = New Dictionary(Of Integer, List(Of Long))
                 metadata.AttributeLayouts(layoutId) = layout
@@ -928,15 +928,15 @@ Partial Module ObjectScanner
         Return total + 1
     End Function
 
-    Private Sub ReadAttributeBlocks(ByVal blocks As List(Of BlockRecord), ByVal buffers As List(Of Catalog.BlockChecksum), ByVal names As List(Of String), ByVal values As List(Of ULong), ByVal data As List(Of Byte()))
+    Private Sub ReadAttributeBlocks(ByVal blocks As List(Of BlockRecord), ByVal buffers As List(Of Catalog.BlockRead), ByVal names As List(Of String), ByVal values As List(Of ULong), ByVal data As List(Of Byte()))
         Trace.Assert(values Is Nothing OrElse values.Count = names.Count, StringTable.Get(2078647442))
         Trace.Assert(data Is Nothing OrElse data.Count = names.Count, StringTable.Get(2078647425))
         Trace.Assert(blocks.Count = buffers.Count, StringTable.Get(2078647536))
 
-        Dim kind As FeatureFlag
+        Dim kind As ZapBlockType
         For i As Integer = 0 To blocks.Count - 1
             Dim block As BlockRecord = blocks(i)
-            Dim buffer As Catalog.BlockChecksum = buffers(i)
+            Dim buffer As Catalog.BlockRead = buffers(i)
             ' A Nothing buffer means the block had no pointer or its attributes were already
             ' appended from the cache.
             If buffer Is Nothing Then Continue For
@@ -955,15 +955,15 @@ Partial Module ObjectScanner
 
                 ' The ZAP kind is read only from the first block. Later blocks are parsed with
                 ' that same kind, since they are leaves without that header.
-                If i = 0 Then kind = CType(BitConverter.ToUInt64(LeafBuffer, 0), FeatureFlag)
+                If i = 0 Then kind = CType(BitConverter.ToUInt64(LeafBuffer, 0), ZapBlockType)
 
                 LeafNames.Clear()
                 LeafValues.Clear()
                 LeafBytes.Clear()
                 Select Case kind
-                    Case FeatureFlag.ZapHeader
+                    Case ZapBlockType.ZapHeader
                         ParseFatZap(LeafBuffer, CInt(block.Length), LeafNames, LeafValues, LeafBytes)
-                    Case FeatureFlag.ZapMicro
+                    Case ZapBlockType.ZapMicro
                         ParseMicroZap(LeafBuffer, CInt(block.Length), LeafNames, LeafValues, LeafBytes)
                 End Select
 
@@ -1469,7 +1469,7 @@ Partial Module ObjectScanner
     ''' <summary>
     ''' The hashed buffer is a 40-byte little-endian header (signature, create txg, object size,
     ''' object id, absolute offset) followed by the object's bytes after its first 64. With
-    ''' DataUnits of 3 that is 384 + 40 = 424 bytes, capped by what remains in the block. Because
+    ''' PointerCount of 3 that is 384 + 40 = 424 bytes, capped by what remains in the block. Because
     ''' the id and offset are hashed too, identical content at two places gives two keys.
     ''' </summary>
     Private Sub LoadObject(ByVal index As Integer, ByVal slot As Integer)
@@ -1486,7 +1486,7 @@ Partial Module ObjectScanner
         ' ChunkBuffers holds one buffer per slot and only grows. ProcessBlock always passes slot
         ' 0.
         Dim buffer As Byte() = CacheRecord.ChunkBuffers(slot)
-        Dim length As Long = obj.DataUnits * 128
+        Dim length As Long = obj.PointerCount * 128
         length = Math.Min(length, data.Length - position - 64L) + 40L
 
         If buffer.Length < length Then
@@ -1497,7 +1497,7 @@ Partial Module ObjectScanner
         Array.Copy(data, position + 64L, buffer, 40L, length - 40L)
 
         PutUInt64(buffer, 0, CULng(obj.Signature()))
-        PutUInt64(buffer, 8, CULng(obj.CreateTxg))
+        PutUInt64(buffer, 8, CULng(obj.FileLength))
         PutUInt64(buffer, 16, CULng(obj.ObjectSize))
         PutUInt64(buffer, 24, CULng(objectId))
         PutUInt64(buffer, 32, absoluteOffset)

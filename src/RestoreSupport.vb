@@ -60,7 +60,7 @@ Friend NotInheritable Class TransferManager
   ''' A text given as prefix goes in front of the rate.
   ''' </summary>
   Friend Shared Sub dlm(ByVal target As Label, ByVal prefix As String)
-    Dim bytes As Long = DiskImage.GetTotalBytesRead(Catalog.fbi)
+    Dim bytes As Long = DiskImage.GetTotalBytesRead(Catalog.PoolDisks)
     Dim seconds As Double = Date.Now.Subtract(_lastTime).TotalSeconds
     Dim text As String = String.Empty
     ' A count that falls belongs to other disks; the rate starts again from there.

@@ -24,19 +24,19 @@ Friend NotInheritable Class BlockRecord
 End Class
 
 ''' <summary>
-''' Where a block was found: its compression, the disk (index into Catalog.fbi) and the byte
+''' Where a block was found: its compression, the disk (index into Catalog.PoolDisks) and the byte
 ''' offset on that disk.
 ''' </summary>
-Friend NotInheritable Class ChildRef
-    Friend chq As Catalog.CompressionType
-    Friend cho As Integer
-    Friend chp As Long
+Friend NotInheritable Class BlockLocation
+    Friend CompressionCode As Catalog.CompressionType
+    Friend DiskNumber As Integer
+    Friend DiskOffset As Long
 End Class
 
 ''' <summary>
 ''' The kind word at the start of a name/value list's first block.
 ''' </summary>
-Friend Enum FeatureFlag As ULong
+Friend Enum ZapBlockType As ULong
     ZapHeader = &H8000000000000001UL
     ZapMicro = &H8000000000000003UL
 End Enum

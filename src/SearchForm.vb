@@ -250,7 +250,7 @@ Public NotInheritable Class SearchForm
 
             'Iterate through all files...
             For FileIdx = 0 To folder.RecordIds.Count - 1
-                Dim FileNameStr As String = folder.fnk(FileIdx)
+                Dim FileNameStr As String = folder.FileNameAt(FileIdx)
                 Dim namePasses As Boolean = False
                 Select Case Criteria.Path
                     Case PathMode.EntryName
@@ -260,9 +260,9 @@ Public NotInheritable Class SearchForm
                     Case PathMode.FolderName
                         namePasses = CheckNameMatch(folder.GetDisplayName())
                     Case PathMode.RelativePath
-                        namePasses = CheckNameMatch(folder.fmy() & Path.DirectorySeparatorChar & FileNameStr)
+                        namePasses = CheckNameMatch(folder.GetPath() & Path.DirectorySeparatorChar & FileNameStr)
                     Case PathMode.FullPath
-                        namePasses = CheckNameMatch(folder.Owner.GetDisplayName() & Path.DirectorySeparatorChar & folder.fmy() & Path.DirectorySeparatorChar & FileNameStr)
+                        namePasses = CheckNameMatch(folder.Owner.GetDisplayName() & Path.DirectorySeparatorChar & folder.GetPath() & Path.DirectorySeparatorChar & FileNameStr)
                     Case Else
                         Throw New Utilities.UnsupportedPlatformException
                 End Select
@@ -289,11 +289,11 @@ Public NotInheritable Class SearchForm
                     End Select
                     Select Case Criteria.Filter
                         Case FilterKind.Unallocated
-                            ' Unallocated skips files whose flu flag is set, and Allocated skips
+                            ' Unallocated skips files whose IsFileChecked flag is set, and Allocated skips
                             ' files whose flag is clear.
-                            If folder.flu(FileIdx) Then GoTo NextFile
+                            If folder.IsFileChecked(FileIdx) Then GoTo NextFile
                         Case FilterKind.Allocated
-                            If Not folder.flu(FileIdx) Then GoTo NextFile
+                            If Not folder.IsFileChecked(FileIdx) Then GoTo NextFile
                         Case FilterKind.Either
                             'Fine...
                     End Select
@@ -310,20 +310,20 @@ NextFile:
             Next FileIdx
 
             'Now calculate the select file total size value for the folder.
-            folder.flw = 0
-            ' The total is the sum of Offset for files whose flu flag is set, plus each child
-            ' folder's flw. For example, flagged files of 100 and 50 and one child at 200 give
+            folder.CheckedBytes = 0
+            ' The total is the sum of Offset for files whose IsFileChecked flag is set, plus each child
+            ' folder's CheckedBytes. For example, flagged files of 100 and 50 and one child at 200 give
             ' 350. A child skipped by the EntryName gate adds its earlier total.
             For Index As Integer = 0 To folder.RecordIds.Count - 1
-                If folder.flu(Index) Then
-                    folder.flw += CacheRecord.Pool(folder.RecordIds(Index)).Offset
+                If folder.IsFileChecked(Index) Then
+                    folder.CheckedBytes += CacheRecord.Pool(folder.RecordIds(Index)).Offset
                     anyChecked = True
                 Else
                     anyUnchecked = True
                 End If
             Next
             For Index As Integer = 0 To folder.Children.Count - 1
-                folder.flw += folder.Children(Index).flw
+                folder.CheckedBytes += folder.Children(Index).CheckedBytes
             Next
 
             'Finally, apply the new selection value onto the folder.
@@ -331,18 +331,18 @@ NextFile:
                 ' A partial child, or a mix of set and clear entries, makes the folder Partial.
                 ' Only set entries make it Selected. A folder with no files and no subfolders ends
                 ' up Deselected.
-                folder.fmf = Catalog.CheckStateValue.Indeterminate
+                folder.StoredCheckState = Catalog.CheckStateValue.Indeterminate
             ElseIf (anyUnchecked And anyChecked) Then
-                folder.fmf = Catalog.CheckStateValue.Indeterminate
+                folder.StoredCheckState = Catalog.CheckStateValue.Indeterminate
             ElseIf anyChecked Then
-                folder.fmf = Catalog.CheckStateValue.Checked
+                folder.StoredCheckState = Catalog.CheckStateValue.Checked
             Else
-                folder.fmf = Catalog.CheckStateValue.Unchecked
+                folder.StoredCheckState = Catalog.CheckStateValue.Unchecked
             End If
 
-            ' isTopLevel is True only for the starting node, so fnf runs once per top-level call
+            ' isTopLevel is True only for the starting node, so RefreshAncestors runs once per top-level call
             ' and not for every nested folder.
-            If isTopLevel Then folder.fnf()
+            If isTopLevel Then folder.RefreshAncestors()
 
         End If
 

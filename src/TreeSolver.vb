@@ -8,11 +8,11 @@ Friend Module TreeSolver
   'In this way, the routine can run again without allocating new memory.
 
   ''' Reusable tree nodes
-  Private node_pool As New ShardedObjectPool(Of TreeNode2)(64)
+  Private node_pool As New ShardedObjectPool(Of BlockTreeNode)(64)
   ''' Root node of each tree being solved
-  Private queue As New List(Of TreeNode2)
+  Private TreeRoots As New List(Of BlockTreeNode)
   ''' Blocks pending decoding from physical storage
-  Private ReadOnly blocks_pending_decode As New List(Of TreeNode2)
+  Private ReadOnly blocks_pending_decode As New List(Of BlockTreeNode)
   ''' Single root passed on by SolveRoot
   Private single_roots As New List(Of Catalog.Container)
   ''' Single target list passed on by SolveRoot
@@ -27,7 +27,7 @@ Friend Module TreeSolver
   ''' unexpanded node on each path is queued, and recursion stops when this_level reaches the
   ''' object's level.
   ''' </summary>
-  Private Sub Onto_queue(ByVal this_object As Catalog.Container, ByVal p As TreeNode2, ByVal this_level As Int32)
+  Private Sub Onto_queue(ByVal this_object As Catalog.Container, ByVal p As BlockTreeNode, ByVal this_level As Int32)
     'Enqueue the referenced Block
     If p IsNot Nothing AndAlso this_level <> this_object.level Then
       If p.Expanded Then
@@ -36,7 +36,7 @@ Friend Module TreeSolver
           Onto_queue(this_object, p._children(i), this_level + 1)
         Next
       Else
-        'Block is a leaf so add to queue
+        'Block is a leaf so add to TreeRoots
         blocks_pending_decode.Add(p)
       End If
     End If
@@ -49,9 +49,9 @@ Friend Module TreeSolver
   ''' </summary>
   Private Sub Get_Known_Block(ByVal K As Int32, ByVal Known_Blocks_Index As Int32)
 
-    Dim next_level As TreeNode2
+    Dim next_level As BlockTreeNode
     Dim blockdata() As BlockPointer
-    Dim bk As TreeNode2 = blocks_pending_decode(K)
+    Dim bk As BlockTreeNode = blocks_pending_decode(K)
     Dim obj As Catalog.Container = bk._spec
 
     With bk
@@ -67,16 +67,16 @@ Friend Module TreeSolver
 
           blockdata = BlockMetadataStore.ReadBlock(._blocks(ptr_item))
 
-          ' A stored block is accepted only when it holds exactly sectors_per_block pointers, for
-          ' example 8 entries when sectors_per_block is 8.
-          If blockdata IsNot Nothing AndAlso blockdata.Length = obj.sectors_per_block Then
+          ' A stored block is accepted only when it holds exactly PointersPerBlock pointers, for
+          ' example 8 entries when PointersPerBlock is 8.
+          If blockdata IsNot Nothing AndAlso blockdata.Length = obj.PointersPerBlock Then
 
             ._states(ptr_item) = Catalog.BlockStatus.Good
             next_level = node_pool.Rent(Known_Blocks_Index)
-            next_level.Assign(obj, blockdata, CInt(obj.sectors_per_block), Known_Blocks_Index)
+            next_level.Assign(obj, blockdata, CInt(obj.PointersPerBlock), Known_Blocks_Index)
             ._children(ptr_item) = next_level
 
-          ElseIf blockdata IsNot Nothing AndAlso blockdata.Length <> obj.sectors_per_block Then
+          ElseIf blockdata IsNot Nothing AndAlso blockdata.Length <> obj.PointersPerBlock Then
             'Data is corrupt so overwrite now
             BlockMetadataStore.WriteBlock(._blocks(ptr_item), Nothing)
             ' Unknown sends this entry through PrepareRead and the cache or mirror read later in
@@ -98,7 +98,7 @@ Friend Module TreeSolver
   ''' Runs sequentially after the parallel read. Only Unknown entries get a pending read in
   ''' _results, and Size_pass_2 consumes it.
   ''' </summary>
-  Private Sub Ptr_Size_Pass_1(ByVal p As TreeNode2)
+  Private Sub Ptr_Size_Pass_1(ByVal p As BlockTreeNode)
 
     For i As Int32 = 0 To p.GetCount() - 1
       Select Case p._states(i)
@@ -115,9 +115,9 @@ Friend Module TreeSolver
   ''' isbad is only ever set, never cleared, so once any block fails it stays True for the rest of
   ''' SolveTree.
   ''' </summary>
-  Private Sub Size_pass_2(ByVal this_object As Catalog.Container, ByVal bw As TreeNode2, ByVal this_level As Int32, ByRef isbad As Boolean)
+  Private Sub Size_pass_2(ByVal this_object As Catalog.Container, ByVal bw As BlockTreeNode, ByVal this_level As Int32, ByRef isbad As Boolean)
 
-    Dim bytes() As BlockPointer, p2 As TreeNode2
+    Dim bytes() As BlockPointer, p2 As BlockTreeNode
     'Store data bytes into existing data structure
     If bw IsNot Nothing AndAlso this_level <> this_object.level Then
 
@@ -135,10 +135,10 @@ Friend Module TreeSolver
           If bw._results(ptr_item) IsNot Nothing Then
 
             ' OrElse short-circuits: a wrong physical size skips both reads, and the mirror is
-            ' tried only after the cache fails. The expected size is sectors_per_block * 128, for
+            ' tried only after the cache fails. The expected size is PointersPerBlock * 128, for
             ' example 8 * 128 = 1024.
             If (bw._results(ptr_item).pointer IsNot Nothing AndAlso
-                  bw._results(ptr_item).pointer.GetPhysicalSize() <> this_object.sectors_per_block * 128L) OrElse
+                  bw._results(ptr_item).pointer.GetPhysicalSize() <> this_object.PointersPerBlock * 128L) OrElse
                 (Not BlockPointer.TryReadFromCache(bw._results(ptr_item), ptr_item) AndAlso Not BlockPointer.TryRepairFromMirror(bw._results(ptr_item), ptr_item)) Then
 
               bw._states(ptr_item) = Catalog.BlockStatus.Bad
@@ -148,15 +148,15 @@ Friend Module TreeSolver
 
               bw._states(ptr_item) = Catalog.BlockStatus.Good
 
-              ' The upper bound is count - 1, so the array holds exactly sectors_per_block
+              ' The upper bound is count - 1, so the array holds exactly PointersPerBlock
               ' pointers, which is what Get_Known_Block accepts on a later run.
-              bytes = New BlockPointer(CInt(this_object.sectors_per_block - 1L)) {}
+              bytes = New BlockPointer(CInt(this_object.PointersPerBlock - 1L)) {}
 
-              BlockPointer.DecodeAll(bw._results(ptr_item).data, bytes, CInt(this_object.sectors_per_block))
+              BlockPointer.DecodeAll(bw._results(ptr_item).data, bytes, CInt(this_object.PointersPerBlock))
 
               ' Rented from slot 0 with _level 0, so cleanup returns it to slot 0.
               p2 = node_pool.Rent(0)
-              p2.Assign(this_object, bytes, CInt(this_object.sectors_per_block), 0)
+              p2.Assign(this_object, bytes, CInt(this_object.PointersPerBlock), 0)
 
               bw._children(ptr_item) = p2
               'Save corrected data back to device
@@ -184,7 +184,7 @@ Friend Module TreeSolver
   ''' posn is the running byte offset shared across the recursion. Every path stops once posn
   ''' reaches map_size, so the last record may run past the end.
   ''' </summary>
-  Private Sub Get_Decoded_Block(ByVal this_object As Catalog.Container, ByVal p As TreeNode2, ByVal list_ As List(Of BlockRecord), ByVal ptr__level As Int32, ByRef posn As Long, ByVal map_size As Long)
+  Private Sub Get_Decoded_Block(ByVal this_object As Catalog.Container, ByVal p As BlockTreeNode, ByVal list_ As List(Of BlockRecord), ByVal ptr__level As Int32, ByRef posn As Long, ByVal map_size As Long)
 
     Dim i As Int32, UB As BlockRecord
 
@@ -198,10 +198,10 @@ Friend Module TreeSolver
           UB = BlockRecord.Pool.Rent()
           UB.pointer = Nothing
           UB.Offset = posn
-          ' A missing child stands for its whole subtree. For example, bytes_per_child 4096 and
-          ' sectors_per_block 8, two levels up, gives 4096 * 8^2 = 262144 bytes. The ^ result is a
+          ' A missing child stands for its whole subtree. For example, DataBlockSize 4096 and
+          ' PointersPerBlock 8, two levels up, gives 4096 * 8^2 = 262144 bytes. The ^ result is a
           ' Double, which CLng rounds.
-          UB.length = CLng(this_object.bytes_per_child * this_object.sectors_per_block ^ (this_object.level - ptr__level))
+          UB.length = CLng(this_object.DataBlockSize * this_object.PointersPerBlock ^ (this_object.level - ptr__level))
           UB.status = p._states(i)
           list_.Add(UB)
           'Advance position + bounds check
@@ -221,7 +221,7 @@ Friend Module TreeSolver
         'Leaf node: enumerate actual data
         UB = BlockRecord.Pool.Rent()
         UB.Offset = posn
-        UB.length = this_object.bytes_per_child
+        UB.length = this_object.DataBlockSize
         UB.status = p._states(K)
         If p._blocks(K) Is Nothing OrElse p._blocks(K).IsHole() Then
           UB.pointer = Nothing
@@ -248,7 +248,7 @@ Friend Module TreeSolver
   ''' Children are released first because Clear wipes _children. _level survives Clear, so the node
   ''' goes back to the slot it was rented from.
   ''' </summary>
-  Private Sub Cleanup_Unwanted_Bw(ByVal p As TreeNode2)
+  Private Sub Cleanup_Unwanted_Bw(ByVal p As BlockTreeNode)
     For i As Int32 = 0 To p.GetChildCount() - 1
       If p._children(i) IsNot Nothing Then Cleanup_Unwanted_Bw(p._children(i))
     Next
@@ -264,12 +264,12 @@ Friend Module TreeSolver
 
     Trace.Assert(pending_getBlock.Count >= tree_depth, StringTable.GetString(2078648063))
     Trace.Assert(sublists.Count >= tree_depth, StringTable.GetString(2078648042))
-    ' queue must start empty so that queue(L) lines up with pending_getBlock(L).
-    Trace.Assert(queue.Count = 0, StringTable.GetString(2078648037))
+    ' TreeRoots must start empty so that TreeRoots(L) lines up with pending_getBlock(L).
+    Trace.Assert(TreeRoots.Count = 0, StringTable.GetString(2078648037))
 
     Dim L As Int32, II As Int32, list_ As List(Of BlockRecord)
     Dim posn As Long, JJJ As Int32, KKK As Int32
-    Dim bk As TreeNode2
+    Dim bk As BlockTreeNode
 
 
     For L = 0 To tree_depth - 1
@@ -279,14 +279,14 @@ Friend Module TreeSolver
 
     If failFastOnError Then Trace.Assert(tree_depth = 1, "Fail-fast enabled with non-single tree_depth")
 
-    'Init queue with starting point
+    'Init TreeRoots with starting point
     Dim highestLevel As Int32 = 0
     Dim Has_new_info As Boolean = False
     For L = 0 To tree_depth - 1
 
       bk = node_pool.Rent(0)
       bk.Initialize(pending_getBlock(L), 0)
-      queue.Add(bk)
+      TreeRoots.Add(bk)
 
       highestLevel = Math.Max(CInt(pending_getBlock(L).level), highestLevel)
     Next L
@@ -301,7 +301,7 @@ Friend Module TreeSolver
     For JJJ = 1 To KKK
 
       For kp As Int32 = 0 To tree_depth - 1
-        Onto_queue(pending_getBlock(kp), queue(kp), 1)
+        Onto_queue(pending_getBlock(kp), TreeRoots(kp), 1)
       Next
 
       ' Order within a pass: stored reads, then pending reads are prepared, then the worker cycle,
@@ -318,7 +318,7 @@ Friend Module TreeSolver
       WorkerPool.RunCycle()
 
       For sz As Int32 = 0 To tree_depth - 1
-        Size_pass_2(pending_getBlock(sz), queue(sz), 1, Has_new_info)
+        Size_pass_2(pending_getBlock(sz), TreeRoots(sz), 1, Has_new_info)
       Next sz
       'Leave immediately if there was a bad Block.
       If Has_new_info Then
@@ -335,8 +335,8 @@ Friend Module TreeSolver
       For II = 0 To tree_depth - 1
         list_ = sublists(II)
         ' Listing stops at the object's byte size.
-        posn = pending_getBlock(II).bytes_per_block
-        Get_Decoded_Block(pending_getBlock(II), queue(II), list_, 1, 0L, posn)
+        posn = pending_getBlock(II).LogicalLength
+        Get_Decoded_Block(pending_getBlock(II), TreeRoots(II), list_, 1, 0L, posn)
       Next II
       ' Statuses still Unknown are resolved only after the whole tree has been listed.
       ParallelLoop.RunRange("Enumerating unknown BLOCK Pointers", 0, unknown_block_ptrs.Count, AddressOf Check_given_block, ParallelLoop.ExecutionMode.Default)
@@ -345,9 +345,9 @@ Friend Module TreeSolver
     ' All nodes return to the pool and the shared lists are emptied, so the next call's assertions
     ' hold.
     For II = 0 To tree_depth - 1
-      Cleanup_Unwanted_Bw(queue(II))
+      Cleanup_Unwanted_Bw(TreeRoots(II))
     Next II
-    queue.Clear()
+    TreeRoots.Clear()
     unknown_block_ptrs.Clear()
 
     'Always return an answer if allowed to always fix or only fix the data we have
@@ -402,7 +402,7 @@ Friend Module TreeSolver
   ''' <summary>
   ''' One node of the Block tree: the pointers it holds, their status and the child nodes decoded from them
   ''' </summary>
-  Private NotInheritable Class TreeNode2
+  Private NotInheritable Class BlockTreeNode
     ''' <summary>
     ''' Arrays only grow in Assign and never shrink, so Length can exceed the count. Use GetCount
     ''' for bounds.
@@ -411,8 +411,8 @@ Friend Module TreeSolver
     Friend _spec As Catalog.Container
     Private _count As Int32
     Friend Expanded As Boolean
-    Friend _results As Catalog.BlockChecksum() = New Catalog.BlockChecksum(-1) {}
-    Friend _children As TreeNode2() = New TreeNode2(-1) {}
+    Friend _results As Catalog.BlockRead() = New Catalog.BlockRead(-1) {}
+    Friend _children As BlockTreeNode() = New BlockTreeNode(-1) {}
     Friend _states As Catalog.BlockStatus() = New Catalog.BlockStatus(-1) {}
     Friend _level As Int32
 
@@ -437,13 +437,13 @@ Friend Module TreeSolver
         _blocks = New BlockPointer(GetCount() - 1) {}
       End If
       If _results.Length < GetCount() Then
-        _results = New Catalog.BlockChecksum(GetCount() - 1) {}
+        _results = New Catalog.BlockRead(GetCount() - 1) {}
       End If
       If _states.Length < GetCount() Then
         _states = New Catalog.BlockStatus(GetCount() - 1) {}
       End If
       If _children.Length < GetChildCount() Then
-        _children = New TreeNode2(GetChildCount() - 1) {}
+        _children = New BlockTreeNode(GetChildCount() - 1) {}
       End If
       ' Copies references: the node owns its array but shares the BlockPointer objects.
       Array.Copy(blocks, _blocks, count)

@@ -2,17 +2,17 @@
 ''' The figures of the scan that the progress page reads.
 ''' </summary>
 Friend Module Progress
-    ''' <summary>Bytes of each disk of Catalog.fbi that the header search has read, and searched.</summary>
-    Friend dwc As New List(Of Long)
-    Friend dwd As New List(Of Long)
+    ''' <summary>Bytes of each disk of Catalog.PoolDisks that the header search has read, and searched.</summary>
+    Friend DiskBytesRead As New List(Of Long)
+    Friend DiskBytesSearched As New List(Of Long)
     ''' <summary>Object slots of the object sets scanned, and of all object sets found.</summary>
-    Friend dwf As Long
-    Friend dwe As Long
-    ''' <summary>Chunks to check in all; Catalog.fdx counts those done.</summary>
-    Friend dwg As Long
-    ''' <summary>Object sets scanned, and found in all. The scan resumes at dwi.</summary>
-    Friend dwi As Long
-    Friend dwh As Long
+    Friend ObjectSlotsScanned As Long
+    Friend ObjectSlotsFound As Long
+    ''' <summary>Chunks to check in all; Catalog.NamedChunkCount counts those done.</summary>
+    Friend NamingChunkTotal As Long
+    ''' <summary>Object sets scanned, and found in all. The scan resumes at ObjectSetsScanned.</summary>
+    Friend ObjectSetsScanned As Long
+    Friend ObjectSetsFound As Long
 End Module
 
 ''' <summary>
@@ -20,12 +20,12 @@ End Module
 ''' </summary>
 Friend Module Worker
     ''' <summary>The message of a failed run; empty when the run went well.</summary>
-    Friend doh As String = String.Empty
+    Friend ErrorMessage As String = String.Empty
     ''' <summary>The step that runs now.</summary>
-    Friend dog As Integer
-    ''' <summary>Progress within the step: doe of dof. dof is 0 while the step has no measure.</summary>
-    Friend doe As Long
-    Friend dof As Long
+    Friend CurrentStep As Integer
+    ''' <summary>Progress within the step: StepProgress of StepTotal. StepTotal is 0 while the step has no measure.</summary>
+    Friend StepProgress As Long
+    Friend StepTotal As Long
 
     ''' <summary>
     ''' The codes the header search tries at each sector, one for each decoder of Decompressor.
@@ -33,20 +33,20 @@ Friend Module Worker
     Private ReadOnly SearchCodes As Catalog.CompressionType() = {Catalog.CompressionType.ZIO_COMPRESS_OFF, Catalog.CompressionType.ZIO_COMPRESS_LZJB, Catalog.CompressionType.ZIO_COMPRESS_GZIP_1, Catalog.CompressionType.ZIO_COMPRESS_ZLE, Catalog.CompressionType.ZIO_COMPRESS_LZ4, Catalog.CompressionType.ZIO_COMPRESS_ZSTD}
 
     ''' <summary>
-    ''' Goes on with a run on the pool that dpd opened: the naming pass from Catalog.fdx on, then
-    ''' the object sets from Progress.dwi on.
+    ''' Goes on with a run on the pool that ScanPool opened: the naming pass from Catalog.NamedChunkCount on, then
+    ''' the object sets from Progress.ObjectSetsScanned on.
     ''' </summary>
-    Friend Sub dpb(ByVal poolName As Object)
+    Friend Sub ResumeScan(ByVal poolName As Object)
         Try
-            dog = 1
-            dof = 0
+            CurrentStep = 1
+            StepTotal = 0
             AppSettings.IgnoreChecksumErrors = AppSettings.RequestedIgnoreChecksumErrors
             AppSettings.IncludeUnnamed = AppSettings.RequestedIncludeUnnamed
             LabelCache.UpdateEntries()
-            dog = 2
+            CurrentStep = 2
             ScanObjectSets()
         Catch ex As Exception
-            doh = ex.Message
+            ErrorMessage = ex.Message
         End Try
     End Sub
 
@@ -56,58 +56,58 @@ Friend Module Worker
     ''' for object-set headers, indexes those, names the datasets, scans each object set, and logs
     ''' the disks' read figures.
     ''' </summary>
-    Friend Sub dpd(ByVal poolName As Object)
+    Friend Sub ScanPool(ByVal poolName As Object)
         Try
-            dog = 1
-            dof = 0
+            CurrentStep = 1
+            StepTotal = 0
             AppSettings.IgnoreChecksumErrors = AppSettings.RequestedIgnoreChecksumErrors
             AppSettings.IncludeUnnamed = AppSettings.RequestedIncludeUnnamed
             Catalog.CurrentPool = poolName
-            Catalog.fbi.Clear()
+            Catalog.PoolDisks.Clear()
             Catalog.Archives.Clear()
             Catalog.DatasetLabels.Clear()
-            Catalog.fdx = 0
+            Catalog.NamedChunkCount = 0
             DependencyIndex.Chunks.Clear()
             DependencyIndex.ChunkIds.Clear()
             DependencyIndex.PendingChunks.Clear()
             DependencyIndex.ChunkLinks.Clear()
-            Progress.dwc.Clear()
-            Progress.dwd.Clear()
-            Progress.dwf = 0
-            Progress.dwe = 0
-            Progress.dwi = 0
+            Progress.DiskBytesRead.Clear()
+            Progress.DiskBytesSearched.Clear()
+            Progress.ObjectSlotsScanned = 0
+            Progress.ObjectSlotsFound = 0
+            Progress.ObjectSetsScanned = 0
             For Each path As String In CStr(poolName).Split(IO.Path.PathSeparator)
                 Dim disk As DiskImage = FillPattern.cbo(path, DiskImage.AccessMode.None)
                 If disk Is Nothing Then Throw New IO.FileNotFoundException(Nothing, path)
-                Catalog.fbi.Add(disk)
-                Progress.dwc.Add(0)
-                Progress.dwd.Add(0)
+                Catalog.PoolDisks.Add(disk)
+                Progress.DiskBytesRead.Add(0)
+                Progress.DiskBytesSearched.Add(0)
             Next
             WorkerPool.StartWorkers()
 
-            dog = 2
+            CurrentStep = 2
             NameValueListReader.ResolveEntries()
 
-            dog = 3
+            CurrentStep = 3
             Dim found As New Dictionary(Of ULong, Catalog.Container)
             SearchDisks(found)
 
-            dog = 4
-            dof = 0
+            CurrentStep = 4
+            StepTotal = 0
             IndexChunks(found)
 
-            dog = 5
-            dof = 0
+            CurrentStep = 5
+            StepTotal = 0
             LabelCache.UpdateEntries()
 
-            dog = 6
+            CurrentStep = 6
             ScanObjectSets()
 
-            dog = 7
-            dof = 0
+            CurrentStep = 7
+            StepTotal = 0
             WorkerPool.ReportAndReset()
         Catch ex As Exception
-            doh = ex.Message
+            ErrorMessage = ex.Message
         End Try
     End Sub
 
@@ -120,34 +120,34 @@ Friend Module Worker
     ''' </summary>
     Private Sub SearchDisks(ByVal found As Dictionary(Of ULong, Catalog.Container))
         Const Piece As Integer = 1048576
-        Dim sizes(Catalog.fbi.Count - 1) As Long
-        Dim buffers As Byte()() = New Byte(Catalog.fbi.Count - 1)() {}
+        Dim sizes(Catalog.PoolDisks.Count - 1) As Long
+        Dim buffers As Byte()() = New Byte(Catalog.PoolDisks.Count - 1)() {}
         Dim raw(4095) As Byte
         Dim header(1023) As Byte
-        dof = 0
-        doe = 0
-        For disk As Integer = 0 To Catalog.fbi.Count - 1
-            sizes(disk) = Catalog.fbi(disk).UncompressedSize()
+        StepTotal = 0
+        StepProgress = 0
+        For disk As Integer = 0 To Catalog.PoolDisks.Count - 1
+            sizes(disk) = Catalog.PoolDisks(disk).UncompressedSize()
             If AppSettings.DiskCapGiB > 0 Then sizes(disk) = Math.Min(sizes(disk), AppSettings.DiskCapGiB * 1073741824L)
             buffers(disk) = New Byte(Piece + raw.Length - 1) {}
         Next
-        dof = sizes.Sum()
+        StepTotal = sizes.Sum()
 
         For position As Long = 0 To sizes.Max() - 1 Step Piece
-            If Catalog.fbp Then Return
+            If Catalog.AbortRequested Then Return
             ' A piece is read with one header's length of the next one, up to the end of the disk.
-            For disk As Integer = 0 To Catalog.fbi.Count - 1
+            For disk As Integer = 0 To Catalog.PoolDisks.Count - 1
                 If position >= sizes(disk) Then Continue For
-                Dim length As Long = Math.Min(buffers(disk).Length, Catalog.fbi(disk).UncompressedSize() - position)
+                Dim length As Long = Math.Min(buffers(disk).Length, Catalog.PoolDisks(disk).UncompressedSize() - position)
                 Array.Clear(buffers(disk), CInt(length), CInt(buffers(disk).Length - length))
                 WorkerPool.QueueWork(disk, position, length, buffers(disk), 0)
             Next
             WorkerPool.RunCycle()
 
-            For disk As Integer = 0 To Catalog.fbi.Count - 1
+            For disk As Integer = 0 To Catalog.PoolDisks.Count - 1
                 If position >= sizes(disk) Then Continue For
                 Dim length As Long = Math.Min(Piece, sizes(disk) - position)
-                Progress.dwc(disk) = position + length
+                Progress.DiskBytesRead(disk) = position + length
                 For offset As Integer = 0 To CInt(length) - 512 Step 512
                     Array.Copy(buffers(disk), offset, raw, 0, raw.Length)
                     For Each code As Catalog.CompressionType In SearchCodes
@@ -156,7 +156,7 @@ Friend Module Worker
                         Dim first As Catalog.Container = Catalog.Container.Parse(header, 0, Catalog.Container.ReadMode.Normal, False)
                         If first Is Nothing OrElse first.Kind <> Catalog.ObjectType.DMU_OT_DNODE Then Continue For
 
-                        Dim root As Catalog.Container = Catalog.Container.fpv(New ChildRef With {.chq = code, .cho = disk, .chp = position + offset})
+                        Dim root As Catalog.Container = Catalog.Container.ReadRoot(New BlockLocation With {.CompressionCode = code, .DiskNumber = disk, .DiskOffset = position + offset})
                         Dim id As ULong = first.block_pointers(0).Checksum.Low
                         Dim links As List(Of Wide128) = Nothing
                         If Not DependencyIndex.ChunkLinks.TryGetValue(id, links) Then
@@ -168,15 +168,15 @@ Friend Module Worker
                         Exit For
                     Next
                 Next
-                Progress.dwd(disk) = position + length
-                doe += length
+                Progress.DiskBytesSearched(disk) = position + length
+                StepProgress += length
             Next
         Next
     End Sub
 
     ''' <summary>
     ''' Fills DependencyIndex: the headers found, newest first, become the chunks (the object sets
-    ''' to scan, Progress.dwh of them); the pool's own object set of each uberblock the labels hold,
+    ''' to scan, Progress.ObjectSetsFound of them); the pool's own object set of each uberblock the labels hold,
     ''' at the first copy that a known device maps to a disk, becomes a pending chunk for the naming
     ''' pass.
     ''' </summary>
@@ -186,37 +186,37 @@ Friend Module Worker
         For Each id As ULong In ids
             DependencyIndex.Chunks.Add(found(id).Reference)
             DependencyIndex.ChunkIds.Add(id)
-            Progress.dwe += ObjectSlots(found(id))
+            Progress.ObjectSlotsFound += ObjectSlots(found(id))
         Next
-        Progress.dwh = DependencyIndex.Chunks.Count
+        Progress.ObjectSetsFound = DependencyIndex.Chunks.Count
 
         Dim seen As New HashSet(Of ULong)
         For Each pointer As BlockPointer In NameValueListReader.rootPointers
             If Not seen.Add(pointer.FillCount) Then Continue For
             For index As Integer = 0 To pointer.GetAddressCount() - 1
                 Dim address As Catalog.DiskAddress = pointer.GetAddress(index)
-                Dim device As Catalog.Dnode = Nothing
+                Dim device As Catalog.TopLevelDevice = Nothing
                 If address.AllocatedSize = 0 OrElse Not Catalog.Devices.TryGetValue(address.DeviceId, device) Then Continue For
-                Dim slot As Catalog.ObjectSlot = Catalog.ffg(address.Offset * 512L, pointer.GetLogicalSize(), device.fic, device.fib, device.fiz()).First(Function(s) s.fkv = 0)
-                Dim target As Integer = CInt(device.fid(slot.fkt))
+                Dim slot As Catalog.DeviceColumn = Catalog.MapColumns(address.Offset * 512L, pointer.GetLogicalSize(), device.ChildCount, device.ParityCount, device.GetSectorShift()).First(Function(s) s.ParityFlag = 0)
+                Dim target As Integer = CInt(device.ChildDisks(slot.ChildIndex))
                 If target < 0 Then Continue For
-                DependencyIndex.PendingChunks.Add(New ChildRef With {.chq = pointer.ObjectKind, .cho = target, .chp = slot.fks + Catalog.fbs(target)})
+                DependencyIndex.PendingChunks.Add(New BlockLocation With {.CompressionCode = pointer.ObjectKind, .DiskNumber = target, .DiskOffset = slot.ChildOffset + Catalog.DiskDataOffsets(target)})
                 Exit For
             Next
         Next
     End Sub
 
     ''' <summary>
-    ''' Scans the object sets from Progress.dwi on: each root whose block tree loads is scanned into
+    ''' Scans the object sets from Progress.ObjectSetsScanned on: each root whose block tree loads is scanned into
     ''' a dataset of Catalog.Archives, whose folders are then sorted.
     ''' </summary>
     Private Sub ScanObjectSets()
-        dof = 0
-        doe = Progress.dwi
-        dof = DependencyIndex.Chunks.Count
-        For index As Integer = CInt(Progress.dwi) To DependencyIndex.Chunks.Count - 1
-            If Catalog.fbp Then Return
-            Dim root As Catalog.Container = Catalog.Container.fpv(DependencyIndex.Chunks(index))
+        StepTotal = 0
+        StepProgress = Progress.ObjectSetsScanned
+        StepTotal = DependencyIndex.Chunks.Count
+        For index As Integer = CInt(Progress.ObjectSetsScanned) To DependencyIndex.Chunks.Count - 1
+            If Catalog.AbortRequested Then Return
+            Dim root As Catalog.Container = Catalog.Container.ReadRoot(DependencyIndex.Chunks(index))
             Dim count As Integer = Catalog.Archives.Count
             If ObjectScanner.TryLoadObject(root) Then
                 ObjectScanner.AllBlocks.Clear()
@@ -228,9 +228,9 @@ Friend Module Worker
                     ObjectScanner.FlushPending()
                 End If
             End If
-            Progress.dwf += ObjectSlots(root)
-            Progress.dwi = index + 1
-            doe = index + 1
+            Progress.ObjectSlotsScanned += ObjectSlots(root)
+            Progress.ObjectSetsScanned = index + 1
+            StepProgress = index + 1
         Next
     End Sub
 

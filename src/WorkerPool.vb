@@ -5,10 +5,10 @@ Friend Module WorkerPool
   Private DoneSignals As AutoResetEvent() = New AutoResetEvent(-1) {}
 
   Friend Sub StartWorkers()
-    Trace.Assert(Catalog.fbi.Count > 0, StringTable.bea(2078647971))
-    StartSignals = New AutoResetEvent(Catalog.fbi.Count - 1) {}
-    DoneSignals = New AutoResetEvent(Catalog.fbi.Count - 1) {}
-    For i As Integer = 0 To Catalog.fbi.Count - 1
+    Trace.Assert(Catalog.PoolDisks.Count > 0, StringTable.bea(2078647971))
+    StartSignals = New AutoResetEvent(Catalog.PoolDisks.Count - 1) {}
+    DoneSignals = New AutoResetEvent(Catalog.PoolDisks.Count - 1) {}
+    For i As Integer = 0 To Catalog.PoolDisks.Count - 1
       StartSignals(i) = New AutoResetEvent(False)
       DoneSignals(i) = New AutoResetEvent(False)
       ' The index is passed through Start, so each thread gets its own value rather than a shared
@@ -22,17 +22,17 @@ Friend Module WorkerPool
   ''' Each Set releases one waiting worker; the waits stop early once Utilities.StopRequested is true.
   ''' </summary>
   Friend Sub RunCycle()
-    For i As Integer = 0 To Catalog.fbi.Count - 1
+    For i As Integer = 0 To Catalog.PoolDisks.Count - 1
       StartSignals(i).Set()
     Next
-    For i As Integer = 0 To Catalog.fbi.Count - 1
+    For i As Integer = 0 To Catalog.PoolDisks.Count - 1
       If Utilities.StopRequested Then Exit For
       DoneSignals(i).WaitOne()
     Next
   End Sub
 
   Friend Sub QueueWork(ByVal diskIndex As Integer, ByVal offset As Long, ByVal length As Long, ByVal buffer As Byte(), ByVal bufferOffset As Long)
-    Dim disk As DiskImage = Catalog.fbi(diskIndex)
+    Dim disk As DiskImage = Catalog.PoolDisks(diskIndex)
     Dim request As DiskImage.ReadRequest = Nothing
     ' The request pool is shared by all disks, so taking a request is locked.
     SyncLock DiskImage.RequestPool
@@ -49,20 +49,20 @@ Friend Module WorkerPool
   End Sub
 
   Friend Sub ReportAndReset()
-    For i As Integer = 0 To Catalog.fbi.Count - 1
-      Catalog.fbi(i).LogReadStatistics()
+    For i As Integer = 0 To Catalog.PoolDisks.Count - 1
+      Catalog.PoolDisks(i).LogReadStatistics()
     Next
-    ' Adding 1 to the divisor avoids division by zero when fih is 0; with fig = 10 and fih = 4,
+    ' Adding 1 to the divisor avoids division by zero when RequestCount is 0; with RequestedBytes = 10 and RequestCount = 4,
     ' the logged value is 2.
-    DiagnosticLogger.LogMessage(StringTable.bea(2078647965), Catalog.Dnode.fig / (Catalog.Dnode.fih + 1L), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+    DiagnosticLogger.LogMessage(StringTable.bea(2078647965), Catalog.TopLevelDevice.RequestedBytes / (Catalog.TopLevelDevice.RequestCount + 1L), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
     ' Zeroing the counters makes each report cover only the period since the last one.
-    Catalog.Dnode.fig = 0L
-    Catalog.Dnode.fih = 0L
+    Catalog.TopLevelDevice.RequestedBytes = 0L
+    Catalog.TopLevelDevice.RequestCount = 0L
   End Sub
 
   Friend Sub CompleteAll()
-    For i As Integer = 0 To Catalog.fbi.Count - 1
-      Catalog.fbi(i).ReleaseSource()
+    For i As Integer = 0 To Catalog.PoolDisks.Count - 1
+      Catalog.PoolDisks(i).ReleaseSource()
     Next
   End Sub
 
@@ -71,7 +71,7 @@ Friend Module WorkerPool
       ' The 20 ms timeout lets the worker see Utilities.StopRequested even when no start signal
       ' arrives.
       If StartSignals(index).WaitOne(20) Then
-        Catalog.fbi(index).ProcessQueuedReads()
+        Catalog.PoolDisks(index).ProcessQueuedReads()
         DoneSignals(index).Set()
       End If
     Loop Until Utilities.StopRequested

@@ -4,7 +4,7 @@ Imports System.Runtime.InteropServices
 ''' <summary>
 ''' Block pointers, checksums and decompression: BlockPointer.Decode on the shared pool image
 ''' (tests/data/pool.img.gz, made with zfs-fuse), the read path PrepareRead / TryReadFromCache with
-''' Dnode.Validate, and Decompressor for every method it offers.
+''' TopLevelDevice.Validate, and Decompressor for every method it offers.
 ''' </summary>
 Public Class BlocksTests
     Implements IDisposable
@@ -26,8 +26,8 @@ Public Class BlocksTests
 
     Public Sub Dispose() Implements IDisposable.Dispose
         If disk IsNot Nothing Then disk.Unmount()
-        Catalog.fbi.Clear()
-        Catalog.fbs = New Long() {}
+        Catalog.PoolDisks.Clear()
+        Catalog.DiskDataOffsets = New Long() {}
         Catalog.Devices.Clear()
         Directory.Delete(folder, True)
     End Sub
@@ -115,10 +115,10 @@ Public Class BlocksTests
     <InlineData(&H5CE00, "0:47c00:ca00", 10, 40000)> ' gzip-6
     Public Sub FileBlockOfThePoolReadsBackAndValidates(indirectOffset As Integer, firstAddress As String, method As Integer, last As Integer)
         disk = FillPattern.cbo(PoolImage(), DiskImage.AccessMode.None)
-        Catalog.fbi.Add(disk)
-        Catalog.fbs = New Long() {4194304L}
-        Dim device As New Catalog.Dnode(Catalog.VdevKind.Simple, 1, 512)
-        device.fid(0) = 0
+        Catalog.PoolDisks.Add(disk)
+        Catalog.DiskDataOffsets = New Long() {4194304L}
+        Dim device As New Catalog.TopLevelDevice(Catalog.VdevKind.Simple, 1, 512)
+        device.ChildDisks(0) = 0
         Catalog.Devices(0) = device
 
         ' The level-1 block (zdb -ddddd: "0 L1 0:<indirectOffset>:400 4000L/400P"), lzjb like all
@@ -134,7 +134,7 @@ Public Class BlocksTests
         Assert.Equal(CType(method, Catalog.CompressionType), pointer.ObjectKind)
         Assert.Equal(&H20000L, pointer.GetPhysicalSize())
 
-        Dim block As Catalog.BlockChecksum = pointer.PrepareRead()
+        Dim block As Catalog.BlockRead = pointer.PrepareRead()
         disk.ProcessQueuedReads()
         Try
             Assert.True(BlockPointer.TryReadFromCache(block, 0))
@@ -171,9 +171,9 @@ Public Class BlocksTests
         BitConverter.GetBytes(w1).CopyTo(record, &H68)
         BitConverter.GetBytes(w2).CopyTo(record, &H70)
         BitConverter.GetBytes(w3).CopyTo(record, &H78)
-        Dim block As Catalog.BlockChecksum = Catalog.NewBlock(BlockPointer.Decode(record, 0, True))
+        Dim block As Catalog.BlockRead = Catalog.NewBlock(BlockPointer.Decode(record, 0, True))
         block.RawData = data
-        Dim device As New Catalog.Dnode(Catalog.VdevKind.Simple, 1, 512)
+        Dim device As New Catalog.TopLevelDevice(Catalog.VdevKind.Simple, 1, 512)
 
         Assert.True(device.Validate(block, 0))
         data(9) = CByte(data(9) Xor &H10)

@@ -124,25 +124,25 @@ Public Class MainWindowTests
         Dim image As String = Path.GetTempFileName()
         File.WriteAllBytes(image, New Byte(1048575) {})
         Try
-            Catalog.fbi.Clear()
-            Catalog.fbi.Add(FillPattern.cbo(image, DiskImage.AccessMode.None))
-            Progress.dwc.Clear()
-            Progress.dwc.Add(524288L)
-            Progress.dwd.Clear()
-            Progress.dwd.Add(1048576L)
-            Progress.dwf = 3
-            Progress.dwe = 4
+            Catalog.PoolDisks.Clear()
+            Catalog.PoolDisks.Add(FillPattern.cbo(image, DiskImage.AccessMode.None))
+            Progress.DiskBytesRead.Clear()
+            Progress.DiskBytesRead.Add(524288L)
+            Progress.DiskBytesSearched.Clear()
+            Progress.DiskBytesSearched.Add(1048576L)
+            Progress.ObjectSlotsScanned = 3
+            Progress.ObjectSlotsFound = 4
             GetType(Timer).GetMethod("OnTick", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(_window.RefreshTimer, {EventArgs.Empty})
 
             Assert.Equal(500, _window.OverallProgress.Value)
             Assert.Equal(_window.GetSearchProgress().Maximum, _window.GetSearchProgress().Value)
             Assert.Equal(750, _window.PrimaryProgress.Value)
-            Assert.Contains(Progress.dwf & StringTable.bea(2078608234) & Progress.dwe, _window.TotalLabel.Text)
+            Assert.Contains(Progress.ObjectSlotsScanned & StringTable.bea(2078608234) & Progress.ObjectSlotsFound, _window.TotalLabel.Text)
         Finally
-            Catalog.fbi(0).Unmount()
-            Catalog.fbi.Clear()
-            Progress.dwc.Clear()
-            Progress.dwd.Clear()
+            Catalog.PoolDisks(0).Unmount()
+            Catalog.PoolDisks.Clear()
+            Progress.DiskBytesRead.Clear()
+            Progress.DiskBytesSearched.Clear()
             File.Delete(image)
         End Try
     End Sub

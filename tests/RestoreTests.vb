@@ -141,7 +141,7 @@ Public Class RestoreTests
     <Fact>
     Public Sub OverwriteTakesTwoFilesOfOneName()
         Dim docs As Catalog.CatalogNode = pool.Dataset.Secondary
-        Do Until Enumerable.Range(0, docs.RecordIds.Count).Any(Function(i) docs.fnk(i) = "readme.txt")
+        Do Until Enumerable.Range(0, docs.RecordIds.Count).Any(Function(i) docs.FileNameAt(i) = "readme.txt")
             docs = docs.Children.Single()
         Loop
         docs.RecordIds.Add(docs.RecordIds(0))
@@ -291,7 +291,7 @@ Public Class RestoreTests
         window.Show()
         Try
             Dim tick As Reflection.MethodInfo = GetType(MainForm).GetMethod("OnUpdateTimerTick", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
-            Dim job As New ArchiveWriter.ExtractJob With {.TotalBytes = 4000, .ProgressBytes = 1000, .Label = "restoring", .ExistingAction = RestoreOptionsDialog.ConflictPolicy.Skip, .Output = RestoreOptionsDialog.MergeMode.MergeObjectSets, .Options = New ProgressHelper.ProgressTracker("restore", Catalog.fbi)}
+            Dim job As New ArchiveWriter.ExtractJob With {.TotalBytes = 4000, .ProgressBytes = 1000, .Label = "restoring", .ExistingAction = RestoreOptionsDialog.ConflictPolicy.Skip, .Output = RestoreOptionsDialog.MergeMode.MergeObjectSets, .Options = New ProgressHelper.ProgressTracker("restore", Catalog.PoolDisks)}
             ArchiveWriter.CurrentJob = job
             window.UpdateTimer.Start()
             Dim bar As ProgressBar = window.TotalProgress
@@ -349,17 +349,17 @@ Public Class RestoreTests
             End Using
 
             disk = FillPattern.cbo(Image, DiskImage.AccessMode.Source)
-            Catalog.fbi.Add(disk)
+            Catalog.PoolDisks.Add(disk)
             WorkerPool.StartWorkers()
             ' The label keys are hidden, so the single disk is put in as device 0 by hand.
-            Dim device As New Catalog.Dnode(Catalog.VdevKind.Simple, 1, 512)
-            device.fid(0) = 0
+            Dim device As New Catalog.TopLevelDevice(Catalog.VdevKind.Simple, 1, 512)
+            device.ChildDisks(0) = 0
             Catalog.Devices(0) = device
-            Catalog.fbs = New Long() {4194304L}
-            Catalog.fdh = New List(Of Integer)() {New List(Of Integer) From {0}}
+            Catalog.DiskDataOffsets = New Long() {4194304L}
+            Catalog.DiskMirrors = New List(Of Integer)() {New List(Of Integer) From {0}}
 
-            Dim reference As New ChildRef With {.chq = Catalog.CompressionType.ZIO_COMPRESS_LZJB, .cho = 0, .chp = ObjectSetOffset}
-            Dim root As Catalog.Container = Catalog.Container.fpv(reference)
+            Dim reference As New BlockLocation With {.CompressionCode = Catalog.CompressionType.ZIO_COMPRESS_LZJB, .DiskNumber = 0, .DiskOffset = ObjectSetOffset}
+            Dim root As Catalog.Container = Catalog.Container.ReadRoot(reference)
             ' As the scan pass joins them: the root's blocks, and nothing left from an earlier run.
             ObjectScanner.TryLoadObject(root)
             ObjectScanner.AllBlocks.Clear()
@@ -379,8 +379,8 @@ Public Class RestoreTests
             Threading.Thread.Sleep(100)
             Utilities.StopRequested = False
             disk.Unmount()
-            Catalog.fbi.Clear()
-            Catalog.fbs = New Long() {}
+            Catalog.PoolDisks.Clear()
+            Catalog.DiskDataOffsets = New Long() {}
             Catalog.Devices.Clear()
             Catalog.Archives.Clear()
             Catalog.DatasetLabels.Clear()

@@ -28,13 +28,13 @@ Public Class ScannerTests
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        For Each disk As DiskImage In Catalog.fbi
+        For Each disk As DiskImage In Catalog.PoolDisks
             disk.Unmount()
         Next
-        Catalog.fbi.Clear()
+        Catalog.PoolDisks.Clear()
         Catalog.Devices.Clear()
-        Catalog.fbs = New Long() {}
-        Catalog.fdh = New List(Of Integer)() {}
+        Catalog.DiskDataOffsets = New Long() {}
+        Catalog.DiskMirrors = New List(Of Integer)() {}
         Catalog.DatasetLabels.Clear()
         Catalog.Archives.Clear()
         Directory.Delete(folder, True)
@@ -55,7 +55,7 @@ Public Class ScannerTests
     ''' Opens the image as the pool's only disk, with the block reader threads the scan runs on.
     ''' </summary>
     Private Shared Sub OpenDisk(image As String)
-        Catalog.fbi.Add(FillPattern.cbo(image, DiskImage.AccessMode.None))
+        Catalog.PoolDisks.Add(FillPattern.cbo(image, DiskImage.AccessMode.None))
         ' The worker threads run until the program ends, so they are started once.
         If Not workersStarted Then WorkerPool.StartWorkers()
         workersStarted = True
@@ -66,11 +66,11 @@ Public Class ScannerTests
     ''' its keys not hidden texts.
     ''' </summary>
     Private Shared Sub UseDiskAsDevice0()
-        Dim device As New Catalog.Dnode(Catalog.VdevKind.Simple, 1, 512)
-        device.fid(0) = 0
+        Dim device As New Catalog.TopLevelDevice(Catalog.VdevKind.Simple, 1, 512)
+        device.ChildDisks(0) = 0
         Catalog.Devices(0) = device
-        Catalog.fbs = New Long() {DataStart}
-        Catalog.fdh = New List(Of Integer)() {New List(Of Integer) From {0}}
+        Catalog.DiskDataOffsets = New Long() {DataStart}
+        Catalog.DiskMirrors = New List(Of Integer)() {New List(Of Integer) From {0}}
     End Sub
 
     ''' <summary>
@@ -78,11 +78,11 @@ Public Class ScannerTests
     ''' on disk), as the scan reads it.
     ''' </summary>
     Private Shared Function ObjectSetRoot(offset As Long) As Catalog.Container
-        Dim reference As New ChildRef()
-        reference.chq = Catalog.CompressionType.ZIO_COMPRESS_LZJB
-        reference.cho = 0
-        reference.chp = DataStart + offset
-        Return Catalog.Container.fpv(reference)
+        Dim reference As New BlockLocation()
+        reference.CompressionCode = Catalog.CompressionType.ZIO_COMPRESS_LZJB
+        reference.DiskNumber = 0
+        reference.DiskOffset = DataStart + offset
+        Return Catalog.Container.ReadRoot(reference)
     End Function
 
     Private Shared Function Solve(obj As Catalog.Container, failFast As Boolean) As List(Of BlockRecord)
@@ -107,7 +107,7 @@ Public Class ScannerTests
     End Function
 
     Private Shared Function Files(node As Catalog.CatalogNode) As String()
-        Return Enumerable.Range(0, node.RecordIds.Count).Select(Function(i) node.fnk(i)).ToArray()
+        Return Enumerable.Range(0, node.RecordIds.Count).Select(Function(i) node.FileNameAt(i)).ToArray()
     End Function
 
     Private Shared Function FileSize(node As Catalog.CatalogNode, index As Integer) As Long
@@ -136,8 +136,8 @@ Public Class ScannerTests
         Assert.Equal(26UL, newest.FillCount)
         Assert.Equal("0:84a00:200", newest.GetAddress(0).ToString())
         ' The disk is its own mirror group and its data starts after the labels and boot area.
-        Assert.Equal(New Integer() {0}, Catalog.fdh(0).ToArray())
-        Assert.Equal(New Long() {DataStart}, Catalog.fbs)
+        Assert.Equal(New Integer() {0}, Catalog.DiskMirrors(0).ToArray())
+        Assert.Equal(New Long() {DataStart}, Catalog.DiskDataOffsets)
     End Sub
 
     <Fact>
@@ -150,7 +150,7 @@ Public Class ScannerTests
         Dim extents As List(Of BlockRecord) = Solve(numbers, True)
 
         Assert.Equal(Catalog.ObjectType.DMU_OT_PLAIN_FILE_CONTENTS, numbers.Kind)
-        Assert.Equal(228894L, numbers.CreateTxg)
+        Assert.Equal(228894L, numbers.FileLength)
         Assert.Equal(New Long() {0, 131072}, extents.Select(Function(b) b.Offset).ToArray())
         Assert.Equal(New Long() {131072, 131072}, extents.Select(Function(b) b.Length).ToArray())
         Assert.All(extents, Sub(b) Assert.Equal(Catalog.BlockStatus.Good, b.Status))
@@ -266,9 +266,9 @@ Public Class ScannerTests
         Dim unread As Byte() = Pair("holes", NameValueListReader.DataType.DATA_TYPE_UINT64_ARRAY, 2, New Byte(15) {})
         Dim label As Byte() = New Byte() {1, 1, 0, 0}.Concat(NvList(unread, Number(GuidKey, guid), Lists("tree", tree))).ToArray()
         label.CopyTo(data, 16384)
-        Dim image As String = Path.Combine(folder, "disk" & Catalog.fbi.Count & ".img")
+        Dim image As String = Path.Combine(folder, "disk" & Catalog.PoolDisks.Count & ".img")
         IO.File.WriteAllBytes(image, data)
-        Catalog.fbi.Add(FillPattern.cbo(image, DiskImage.AccessMode.None))
+        Catalog.PoolDisks.Add(FillPattern.cbo(image, DiskImage.AccessMode.None))
     End Sub
 
     Private Shared Function Members(ParamArray guids As ULong()) As Byte()()
@@ -287,14 +287,14 @@ Public Class ScannerTests
 
         NameValueListReader.ResolveEntries()
 
-        Dim device As Catalog.Dnode = Assert.Single(Catalog.Devices).Value
+        Dim device As Catalog.TopLevelDevice = Assert.Single(Catalog.Devices).Value
         Assert.Equal(7L, Catalog.Devices.Keys.Single())
-        Assert.Equal(Catalog.VdevKind.Simple, device.fib)
-        Assert.Equal(New Long() {0}, device.fid)
-        Assert.Equal(12, device.fiz())
-        Assert.Equal(New Integer() {0, 1}, Catalog.fdh(0).ToArray())
-        Assert.Equal(New Integer() {1, 0}, Catalog.fdh(1).ToArray())
-        Assert.Equal(New Long() {DataStart, DataStart}, Catalog.fbs)
+        Assert.Equal(Catalog.VdevKind.Simple, device.ParityCount)
+        Assert.Equal(New Long() {0}, device.ChildDisks)
+        Assert.Equal(12, device.GetSectorShift())
+        Assert.Equal(New Integer() {0, 1}, Catalog.DiskMirrors(0).ToArray())
+        Assert.Equal(New Integer() {1, 0}, Catalog.DiskMirrors(1).ToArray())
+        Assert.Equal(New Long() {DataStart, DataStart}, Catalog.DiskDataOffsets)
     End Sub
 
     ''' <summary>
@@ -308,11 +308,11 @@ Public Class ScannerTests
 
         NameValueListReader.ResolveEntries()
 
-        Dim device As Catalog.Dnode = Catalog.Devices(2)
-        Assert.Equal(1, CInt(device.fib))
-        Assert.Equal(3, device.fic)
-        Assert.Equal(New Long() {-1, 1, 0}, device.fid)
-        Assert.Equal(New Integer() {0}, Catalog.fdh(0).ToArray())
+        Dim device As Catalog.TopLevelDevice = Catalog.Devices(2)
+        Assert.Equal(1, CInt(device.ParityCount))
+        Assert.Equal(3, device.ChildCount)
+        Assert.Equal(New Long() {-1, 1, 0}, device.ChildDisks)
+        Assert.Equal(New Integer() {0}, Catalog.DiskMirrors(0).ToArray())
     End Sub
 
 #End Region
@@ -475,9 +475,9 @@ Public Class ScannerTests
         Dim reader As New Catalog.BlockReader()
         Dim walked As New List(Of String)
 
-        reader.fol(file, False)
+        reader.StartObject(file, False)
         Dim extent As New BlockRecord()
-        While reader.fom(extent)
+        While reader.ReadNext(extent)
             walked.Add(extent.Offset & "+" & extent.Length & " " & (extent.Pointer IsNot Nothing) & " " & extent.Status.ToString())
         End While
 
@@ -490,7 +490,7 @@ Public Class ScannerTests
 
     Private Shared Function Microzap(ParamArray entries As KeyValuePair(Of String, Long)()) As Byte()
         Dim data(511) As Byte
-        BitConverter.GetBytes(CULng(FeatureFlag.ZapMicro)).CopyTo(data, 0)
+        BitConverter.GetBytes(CULng(ZapBlockType.ZapMicro)).CopyTo(data, 0)
         For i As Integer = 0 To entries.Length - 1
             BitConverter.GetBytes(entries(i).Value).CopyTo(data, 64 + i * 64)
             System.Text.Encoding.UTF8.GetBytes(entries(i).Key).CopyTo(data, 64 + i * 64 + 14)
@@ -537,11 +537,11 @@ Public Class ScannerTests
         Assert.Equal("sub", [sub].GetDisplayName())
         Assert.Equal({"b.txt"}, Files([sub]))
         Dim deep As Catalog.CatalogNode = Assert.Single([sub].Children)
-        Assert.Equal("sub" & Path.DirectorySeparatorChar & "deep", deep.fmy())
+        Assert.Equal("sub" & Path.DirectorySeparatorChar & "deep", deep.GetPath())
         Assert.Equal({"c.txt"}, Files(deep))
         Assert.Equal(25L, FileSize(deep, 0))
         ' The figures of the whole tree: folders, files, bytes, largest file, depth.
-        Assert.Equal({2L, 3, 175, 100, 2}, {top.flz, top.fma, top.flv, top.flx, top.fme})
+        Assert.Equal({2L, 3, 175, 100, 2}, {top.FolderCount, top.FileCount, top.FileBytes, top.LargestFileBytes, top.MaxDepth})
     End Sub
 
     ''' <summary>
@@ -618,7 +618,7 @@ Public Class ScannerTests
         Assert.Equal({Catalog.CheckStateValue.Unchecked, Catalog.CheckStateValue.Unchecked, Catalog.CheckStateValue.Unchecked},
                      {deep.GetCheckState(), docs.GetCheckState(), dataset.GetCheckState()})
         Assert.Equal(0L, dataset.GetSize())
-        Assert.False(deep.flu(0))
+        Assert.False(deep.IsFileChecked(0))
     End Sub
 
     ''' <summary>
@@ -633,7 +633,7 @@ Public Class ScannerTests
         dataset.GetPrimary().Complete()
 
         Assert.Equal({"a", "b"}, Files(docs))
-        Assert.Equal({False, True}, {docs.flu(0), docs.flu(1)})
+        Assert.Equal({False, True}, {docs.IsFileChecked(0), docs.IsFileChecked(1)})
         Assert.Equal(50L, docs.GetSize())
     End Sub
 

@@ -21,7 +21,7 @@ Public Class StorageTests
             image.Unmount()
         Next
         FillPattern.cbd = New Byte() {}
-        Catalog.fbi.Clear()
+        Catalog.PoolDisks.Clear()
         Directory.Delete(folder, True)
     End Sub
 
@@ -275,7 +275,7 @@ Public Class StorageTests
         PutAt(data, 1000, Text("queued"))
         PutAt(data, 1024, Text("next"))
         Dim disk As DiskImage = Open(WriteFile("queue.dd", data))
-        Catalog.fbi.Add(disk)
+        Catalog.PoolDisks.Add(disk)
         Dim buffer(9) As Byte
         Dim aligned(3) As Byte
 
@@ -287,7 +287,7 @@ Public Class StorageTests
         Assert.Equal("queued", System.Text.Encoding.ASCII.GetString(buffer, 2, 6))
         Assert.Equal("next", System.Text.Encoding.ASCII.GetString(aligned))
         Assert.Equal(1024L, disk.LastGoodOffset)
-        Assert.Equal(10L, DiskImage.GetTotalBytesRead(Catalog.fbi))
+        Assert.Equal(10L, DiskImage.GetTotalBytesRead(Catalog.PoolDisks))
     End Sub
 
     <Fact>

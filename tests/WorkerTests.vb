@@ -2,7 +2,7 @@ Imports System.IO.Compression
 Imports System.Threading
 
 ''' <summary>
-''' The scan as the main window starts it (RunWorkerWithProgress: a thread on Worker.dpd, started
+''' The scan as the main window starts it (RunWorkerWithProgress: a thread on Worker.ScanPool, started
 ''' with the pool's path), on the shared pool image (tests/data/pool.img.gz, made with zfs-fuse).
 ''' </summary>
 Public Class WorkerTests
@@ -22,7 +22,7 @@ Public Class WorkerTests
     End Sub
 
     ''' <summary>
-    ''' Closes the disks and lets the disk workers that dpd started see the end flag. The scan
+    ''' Closes the disks and lets the disk workers that ScanPool started see the end flag. The scan
     ''' marked every block it could not read (no device known) Bad for the life of the process; the
     ''' marks go, so later tests on the same image can read those blocks.
     ''' </summary>
@@ -31,15 +31,15 @@ Public Class WorkerTests
         Utilities.StopRequested = True
         Thread.Sleep(100)
         Utilities.StopRequested = False
-        Catalog.fbi.Clear()
+        Catalog.PoolDisks.Clear()
         Dim statuses As Object = GetType(BlockMetadataStore).GetField("Statuses", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing)
         statuses.GetType().GetMethod("Clear").Invoke(statuses, Nothing)
         Directory.Delete(folder, True)
     End Sub
 
     Private Shared Sub RunScan(pool As String)
-        Worker.doh = String.Empty
-        Dim workerThread As New Thread(AddressOf Worker.dpd)
+        Worker.ErrorMessage = String.Empty
+        Dim workerThread As New Thread(AddressOf Worker.ScanPool)
         workerThread.Start(pool)
         Assert.True(workerThread.Join(120000))
     End Sub
@@ -60,29 +60,29 @@ Public Class WorkerTests
 
         RunScan(image)
 
-        Assert.Equal(String.Empty, Worker.doh)
-        Assert.Equal(7, Worker.dog)
-        Assert.Equal(1, Catalog.fbi.Count)
-        Assert.Equal(New Long() {64 * 1048576L}, Progress.dwc.ToArray())
-        Assert.Equal(New Long() {64 * 1048576L}, Progress.dwd.ToArray())
+        Assert.Equal(String.Empty, Worker.ErrorMessage)
+        Assert.Equal(7, Worker.CurrentStep)
+        Assert.Equal(1, Catalog.PoolDisks.Count)
+        Assert.Equal(New Long() {64 * 1048576L}, Progress.DiskBytesRead.ToArray())
+        Assert.Equal(New Long() {64 * 1048576L}, Progress.DiskBytesSearched.ToArray())
 
         Assert.Equal(19, DependencyIndex.Chunks.Count)
         Assert.Equal(DependencyIndex.Chunks.Count, DependencyIndex.ChunkIds.Count)
-        Dim newest As ChildRef = DependencyIndex.Chunks(0)
-        Assert.Equal(Catalog.CompressionType.ZIO_COMPRESS_LZJB, newest.chq)
-        Assert.Equal(&H484A00L, newest.chp)
-        Assert.Equal(26UL, Catalog.Container.fpv(newest).Txg)
+        Dim newest As BlockLocation = DependencyIndex.Chunks(0)
+        Assert.Equal(Catalog.CompressionType.ZIO_COMPRESS_LZJB, newest.CompressionCode)
+        Assert.Equal(&H484A00L, newest.DiskOffset)
+        Assert.Equal(26UL, Catalog.Container.ReadRoot(newest).Txg)
         Assert.Equal(New ULong() {&H484A00UL, &H1004A00UL, &H1B84A00UL}, DependencyIndex.ChunkLinks(DependencyIndex.ChunkIds(0)).Select(Function(link) link.Low).ToArray())
-        Dim txgs As ULong() = DependencyIndex.Chunks.Select(Function(chunk) Catalog.Container.fpv(chunk).Txg).ToArray()
+        Dim txgs As ULong() = DependencyIndex.Chunks.Select(Function(chunk) Catalog.Container.ReadRoot(chunk).Txg).ToArray()
         Assert.Equal(txgs.OrderByDescending(Function(txg) txg).ToArray(), txgs)
 
         Assert.Empty(Catalog.Devices)
         Assert.NotEmpty(NameValueListReader.rootPointers)
         Assert.Empty(DependencyIndex.PendingChunks)
         Assert.Equal(DependencyIndex.Chunks.Count, Catalog.DatasetLabels.Count)
-        Assert.Equal(19L, Progress.dwh)
-        Assert.Equal(19L, Progress.dwi)
-        Assert.Equal(Progress.dwe, Progress.dwf)
+        Assert.Equal(19L, Progress.ObjectSetsFound)
+        Assert.Equal(19L, Progress.ObjectSetsScanned)
+        Assert.Equal(Progress.ObjectSlotsFound, Progress.ObjectSlotsScanned)
         Assert.Empty(Catalog.Archives)
     End Sub
 
@@ -90,8 +90,8 @@ Public Class WorkerTests
     Public Sub MissingImageEndsTheRunWithAMessage()
         RunScan(Path.Combine(folder, "absent.img"))
 
-        Assert.NotEqual(String.Empty, Worker.doh)
-        Assert.Equal(1, Worker.dog)
-        Assert.Empty(Catalog.fbi)
+        Assert.NotEqual(String.Empty, Worker.ErrorMessage)
+        Assert.Equal(1, Worker.CurrentStep)
+        Assert.Empty(Catalog.PoolDisks)
     End Sub
 End Class
