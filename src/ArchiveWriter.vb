@@ -8,11 +8,11 @@ Friend Module ArchiveWriter
   ''' Both WritePendingFiles and WriteDirect use this one shared stream, so the two must never run
   ''' at the same time. The _WriterIdle waits in QueueFile and ProcessPendingFiles keep them apart.
   ''' </summary>
-  Private _OutputStream As fx.OutputFile
+  Private _OutputStream As RestoreFiles.OutputFile
   Private _WriteLength As Long
   Private _ReadOffset As Long
   Private _ReadLength As Long
-  Private _ReadStream As fx.OutputFile
+  Private _ReadStream As RestoreFiles.OutputFile
   Private _QueuedBytes As Long
   ''' <summary>
   ''' WriteFill writes these buffers in pieces of at most 131072 bytes. For example, 300000 bytes
@@ -34,7 +34,7 @@ Friend Module ArchiveWriter
   ''' The threshold is the larger of 128 MiB and 1/64 of physical memory. For example, 16 GiB of RAM
   ''' gives 256 MiB, while 4 GiB gives only 64 MiB, so 128 MiB applies.
   ''' </summary>
-  Private ReadOnly _MemoryThreshold As Long = Math.Max(128 * 1048576L, CLng(MyProjectHost.GetQa().Info.TotalPhysicalMemory) \ 64L)
+  Private ReadOnly _MemoryThreshold As Long = Math.Max(128 * 1048576L, CLng(MyProjectHost.GetComputer().Info.TotalPhysicalMemory) \ 64L)
   Private ReadOnly _MaxPendingFiles As Integer = 10000
   Private _SolveContainers As New List(Of Catalog.Container)
   Private _SolveBlocks As New List(Of List(Of BlockRecord))
@@ -129,7 +129,7 @@ Friend Module ArchiveWriter
       DiagnosticLogger.LogMessage(StringTable.bea(2078612470), Now.Subtract(startTime).TotalMinutes, filesRestored, bytesRestored)
       CurrentJob.Finished = True
 
-      ProcessFinalizer.cwr()
+      ProcessFinalizer.CollectGarbage()
 
     End Try
 
@@ -145,7 +145,7 @@ Friend Module ArchiveWriter
 
   End Sub
 
-  Private Sub WriteFill(stream As fx.OutputFile, buffer As Byte(), length As Long)
+  Private Sub WriteFill(stream As RestoreFiles.OutputFile, buffer As Byte(), length As Long)
     ' A write error ends the fill and goes on to the caller, which reports the file as failed.
     Do While length > 0
       Dim count As Long = Math.Min(buffer.Length, length)
@@ -168,7 +168,7 @@ Friend Module ArchiveWriter
 
   End Sub
 
-  Private Function CompareBlock(stream As fx.OutputFile, block As BlockRecord) As Boolean
+  Private Function CompareBlock(stream As RestoreFiles.OutputFile, block As BlockRecord) As Boolean
     Dim chunk As Long
     Dim size As Integer
     Dim remaining, offset As Long
@@ -245,10 +245,10 @@ Friend Module ArchiveWriter
 
   Private Function VerifyExistingFile(filePath As String, container As Catalog.Container, mode As RestoreOptionsDialog.VerifyLevel) As Boolean
     Trace.Assert(mode = RestoreOptionsDialog.VerifyLevel.All Or mode = RestoreOptionsDialog.VerifyLevel.NameSizeTail)
-    Dim stream As fx.OutputFile
+    Dim stream As RestoreFiles.OutputFile
 
     Try
-      stream = New fx.OutputFile(filePath, FileMode.Open, FileAccess.Read)
+      stream = New RestoreFiles.OutputFile(filePath, FileMode.Open, FileAccess.Read)
       Try
         _BlockReader.StartObject(container, True)
         Do While _BlockReader.ReadNext(_CurrentBlock)
@@ -565,7 +565,7 @@ Friend Module ArchiveWriter
         pending = _WritingFiles(i)
         Try
           _OutputStream = Nothing
-          _OutputStream = New fx.OutputFile(pending.DestinationPath, FileMode.Create, FileAccess.Write, New Date(CLng(pending.Entry.Length)), New Date(CLng(pending.Entry.Checksum)))
+          _OutputStream = New RestoreFiles.OutputFile(pending.DestinationPath, FileMode.Create, FileAccess.Write, New Date(CLng(pending.Entry.Length)), New Date(CLng(pending.Entry.Checksum)))
           remaining = pending.Entry.Offset
           For j = 0 To pending.Blocks.Count - 1
             Dim block As BlockRecord = pending.Blocks(j)
@@ -705,7 +705,7 @@ Friend Module ArchiveWriter
     Try
       _OutputStream = Nothing
       _ChunkWriteError = Nothing
-      _OutputStream = New fx.OutputFile(targetPath, FileMode.Create, FileAccess.Write, New Date(CLng(record.Length)), New Date(CLng(record.Checksum)))
+      _OutputStream = New RestoreFiles.OutputFile(targetPath, FileMode.Create, FileAccess.Write, New Date(CLng(record.Length)), New Date(CLng(record.Checksum)))
       remaining = record.Offset
       ' The size limit here is 4 TiB.
       _BlockReader.StartObject(container, record.Offset < 4398046511104L)
@@ -817,7 +817,7 @@ Friend Module ArchiveWriter
     Friend Finished As Boolean = False
     Friend TotalBytes As Long = 0
     Friend ProgressBytes As Long = 0
-    Friend Options As ProgressHelper.ProgressTracker
+    Friend ProgressReporter As ProgressHelper.ProgressTracker
     Friend CancelRequested As Boolean = False
     Friend Label As String = String.Empty
     Friend Output As RestoreOptionsDialog.MergeMode

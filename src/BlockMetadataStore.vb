@@ -65,7 +65,7 @@ Friend Module BlockMetadataStore
     ''' <summary>
     ''' The pointers decoded from an indirect block, or Nothing.
     ''' </summary>
-    Friend Function ReadBlock(pointer As BlockPointer) As BlockPointer()
+    Friend Function GetIndirectPointers(pointer As BlockPointer) As BlockPointer()
         Dim pointers() As BlockPointer = Nothing
         Indirect.TryGetValue(pointer, pointers)
         Return pointers
@@ -74,7 +74,7 @@ Friend Module BlockMetadataStore
     ''' <summary>
     ''' Nothing forgets the block.
     ''' </summary>
-    Friend Sub WriteBlock(pointer As BlockPointer, pointers() As BlockPointer)
+    Friend Sub SetIndirectPointers(pointer As BlockPointer, pointers() As BlockPointer)
         Dim removed() As BlockPointer = Nothing
         If pointers Is Nothing Then
             Indirect.TryRemove(pointer, removed)

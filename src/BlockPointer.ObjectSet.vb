@@ -9,7 +9,7 @@ Friend NotInheritable Class BlockPointer
    Friend PhysicalBirth As UInt64
    Friend LogicalSizeUnits, PhysicalSizeUnits As Int64
    Friend ObjectKind As Catalog.CompressionType
-   Friend CompressionType As ChildWriter.CompressionKind
+   Friend CompressionType As ChecksumInfo.ChecksumKind
    Friend ObjectType As Catalog.ObjectType
    Friend Level As Integer
    Friend IsDeduplicated As Boolean
@@ -159,7 +159,7 @@ Friend NotInheritable Class BlockPointer
       PhysicalSizeUnits = CLng(word And &HFFFFUL)
       LogicalSizeUnits = CLng((word >> &H10) And &HFFFFUL)
       ObjectKind = CType((word >> &H20) And &HFFUL, Catalog.CompressionType)
-      CompressionType = CType((word >> &H28) And &HFFUL, ChildWriter.CompressionKind)
+      CompressionType = CType((word >> &H28) And &HFFUL, ChecksumInfo.ChecksumKind)
       ObjectType = CType((word >> &H30) And &HFFUL, Catalog.ObjectType)
       Level = CInt((word >> &H38) And &HFFUL)
 
@@ -252,7 +252,7 @@ Friend NotInheritable Class BlockPointer
             ' of the level byte), and keeps the rest of the properties word.
             FolderedChecksum = word And &HBFFF00FFFFFFFFFFUL
 
-            CompressionType = CType(CompressionType Or ChildWriter.CompressionKind.ZIO_CHECKSUM_FOLDED, ChildWriter.CompressionKind)
+            CompressionType = CType(CompressionType Or ChecksumInfo.ChecksumKind.ZIO_CHECKSUM_FOLDED, ChecksumInfo.ChecksumKind)
 
          End If
 

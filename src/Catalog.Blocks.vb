@@ -174,9 +174,9 @@ Partial Module Catalog
     ''' Checksum kinds that TopLevelDevice.Validate checks, with or without the folded flag.
     ''' </summary>
     Friend Function SupportedKinds(kind As Integer) As Boolean
-        Select Case CType(kind And Not ChildWriter.CompressionKind.ZIO_CHECKSUM_FOLDED, ChildWriter.CompressionKind)
-            Case ChildWriter.CompressionKind.ZIO_CHECKSUM_OFF, ChildWriter.CompressionKind.ZIO_CHECKSUM_FLETCHER_2,
-                 ChildWriter.CompressionKind.ZIO_CHECKSUM_FLETCHER_4, ChildWriter.CompressionKind.ZIO_CHECKSUM_SHA256
+        Select Case CType(kind And Not ChecksumInfo.ChecksumKind.ZIO_CHECKSUM_FOLDED, ChecksumInfo.ChecksumKind)
+            Case ChecksumInfo.ChecksumKind.ZIO_CHECKSUM_OFF, ChecksumInfo.ChecksumKind.ZIO_CHECKSUM_FLETCHER_2,
+                 ChecksumInfo.ChecksumKind.ZIO_CHECKSUM_FLETCHER_4, ChecksumInfo.ChecksumKind.ZIO_CHECKSUM_SHA256
                 Return True
         End Select
         Return False
@@ -350,15 +350,15 @@ Partial Module Catalog
             Dim pointer As BlockPointer = block.Pointer
             If pointer Is Nothing OrElse block.RawData Is Nothing OrElse pointer.DataChecksum Is Nothing Then Return False
 
-            Dim folded As Boolean = (pointer.CompressionType And ChildWriter.CompressionKind.ZIO_CHECKSUM_FOLDED) <> 0
+            Dim folded As Boolean = (pointer.CompressionType And ChecksumInfo.ChecksumKind.ZIO_CHECKSUM_FOLDED) <> 0
             Dim size As Integer = CInt(Math.Min(pointer.GetLogicalSize(), block.RawData.Length))
             Dim words(3) As UInt64
 
-            Select Case CType(pointer.CompressionType And Not ChildWriter.CompressionKind.ZIO_CHECKSUM_FOLDED, ChildWriter.CompressionKind)
-                Case ChildWriter.CompressionKind.ZIO_CHECKSUM_OFF
+            Select Case CType(pointer.CompressionType And Not ChecksumInfo.ChecksumKind.ZIO_CHECKSUM_FOLDED, ChecksumInfo.ChecksumKind)
+                Case ChecksumInfo.ChecksumKind.ZIO_CHECKSUM_OFF
                     Return True
 
-                Case ChildWriter.CompressionKind.ZIO_CHECKSUM_FLETCHER_2
+                Case ChecksumInfo.ChecksumKind.ZIO_CHECKSUM_FLETCHER_2
                     For index As Integer = 0 To size - 16 Step 16
                         words(0) = AddWrapped(words(0), BitConverter.ToUInt64(block.RawData, index))
                         words(1) = AddWrapped(words(1), BitConverter.ToUInt64(block.RawData, index + 8))
@@ -370,7 +370,7 @@ Partial Module Catalog
                         words(1) = words(1) Xor words(3)
                     End If
 
-                Case ChildWriter.CompressionKind.ZIO_CHECKSUM_FLETCHER_4
+                Case ChecksumInfo.ChecksumKind.ZIO_CHECKSUM_FLETCHER_4
                     Dim foldedLow, foldedHigh As UInt64
                     NativeMethods.Fl4f(block.RawData, size, words(0), words(1), words(2), words(3), foldedLow, foldedHigh)
                     If folded Then
@@ -378,7 +378,7 @@ Partial Module Catalog
                         words(1) = foldedHigh
                     End If
 
-                Case ChildWriter.CompressionKind.ZIO_CHECKSUM_SHA256
+                Case ChecksumInfo.ChecksumKind.ZIO_CHECKSUM_SHA256
                     Dim digest() As Byte
                     Using hash As Security.Cryptography.SHA256 = Security.Cryptography.SHA256.Create()
                         digest = hash.ComputeHash(block.RawData, 0, size)

@@ -25,7 +25,7 @@ Partial Module Catalog
     ''' <summary>
     ''' Name and creation time per dataset index (one slot per DependencyIndex.Chunks entry).
     ''' </summary>
-    Friend DatasetLabels As New List(Of LabelCache.LocationEntry)
+    Friend DatasetLabels As New List(Of LabelCache.DatasetLabel)
     ''' <summary>
     ''' Pending chunks done by the naming pass; it resumes from here.
     ''' </summary>
@@ -679,7 +679,7 @@ Partial Module Catalog
         ''' The pointers of an indirect block, from the store or read; Nothing when unreadable.
         ''' </summary>
         Private Function ReadIndirect(ByVal pointer As BlockPointer) As BlockPointer()
-            Dim children As BlockPointer() = BlockMetadataStore.ReadBlock(pointer)
+            Dim children As BlockPointer() = BlockMetadataStore.GetIndirectPointers(pointer)
             If children IsNot Nothing AndAlso children.Length = Source.PointersPerBlock Then Return children
             children = Nothing
             Dim buffer As BlockRead = pointer.PrepareRead()
@@ -688,7 +688,7 @@ Partial Module Catalog
                 If pointer.GetPhysicalSize() = Source.PointersPerBlock * 128L AndAlso (BlockPointer.TryReadFromCache(buffer, 0) OrElse BlockPointer.TryRepairFromMirror(buffer, 0)) Then
                     children = New BlockPointer(CInt(Source.PointersPerBlock - 1L)) {}
                     BlockPointer.DecodeAll(buffer.Data, children, CInt(Source.PointersPerBlock))
-                    BlockMetadataStore.WriteBlock(pointer, children)
+                    BlockMetadataStore.SetIndirectPointers(pointer, children)
                 End If
             Finally
                 ReleaseResidual(buffer)

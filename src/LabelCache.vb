@@ -7,7 +7,7 @@ Friend Module LabelCache
     ''' Module-level buffers and lists are reused between calls and cleared before each use, so two
     ''' calls must not run at once.
     ''' </summary>
-    Private currentBlock As New DataBlock()
+    Private dirBonus As New DirectoryBonus()
     Private headPointer As New BlockPointer()
     Private sectorBuffer As Byte() = New Byte(511) {}
     Private blockList As New List(Of BlockRecord)()
@@ -78,16 +78,16 @@ Friend Module LabelCache
                 Dim labelIndex As Integer = entry.ParseIndex()
                 ' labelIndex must lie within the chunk count used to size Catalog.DatasetLabels.
                 If Catalog.DatasetLabels(labelIndex) IsNot Nothing Then
-                    Dim location As LocationEntry = Catalog.DatasetLabels(labelIndex)
-                    DiagnosticLogger.LogMessage(StringTable.bea(2078650617), location.NameOffset, labelIndex, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                    Dim location As DatasetLabel = Catalog.DatasetLabels(labelIndex)
+                    DiagnosticLogger.LogMessage(StringTable.bea(2078650617), location.NameTableId, labelIndex, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
                     Dim name As String
-                    ' A NameOffset of -1 and a packed value of 0 both mean no name, and both give
+                    ' A NameTableId of -1 and a packed value of 0 both mean no name, and both give
                     ' an empty prefix.
-                    If location.NameOffset = -1 Then
+                    If location.NameTableId = -1 Then
                         name = String.Empty
                     Else
-                        Dim packed As ULong = NameTable.Entries(location.NameOffset)
+                        Dim packed As ULong = NameTable.Entries(location.NameTableId)
                         If packed = 0 Then
                             name = String.Empty
                         Else
@@ -160,7 +160,7 @@ Friend Module LabelCache
                 DiagnosticLogger.LogMessage(StringTable.bea(2078650549), attrName, values(attr), BitConverter.ToString(raw(attr)), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
                 If attrName = StringTable.bea(2078650423) Then
-                    ChildWriter.cly(raw(attr))
+                    ChecksumInfo.SetRootValue(raw(attr))
                 End If
 
                 If attrName = StringTable.bea(2078650391) OrElse attrName = StringTable.bea(2078650495) Then
@@ -245,8 +245,8 @@ Friend Module LabelCache
                                     ObjectScanner.DirectoryIds.Add(sector)
 
                                 Case Catalog.ObjectType.DMU_OT_DSL_DATASET
-                                    Utilities.ReadStructOffset(sectorBuffer, obj.BonusOffset, currentBlock)
-                                    DiagnosticLogger.LogMessage(StringTable.bea(2078650680), currentBlock, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                                    Utilities.ReadStructOffset(sectorBuffer, obj.BonusOffset, dirBonus)
+                                    DiagnosticLogger.LogMessage(StringTable.bea(2078650680), dirBonus, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
                                 Case Catalog.ObjectType.DMU_OT_DSL_OBJSET
                                     Utilities.ReadStructOffset(sectorBuffer, obj.BonusOffset, currentDataset)
@@ -329,13 +329,13 @@ Friend Module LabelCache
                         ' Reads the dataset block from sectorBuffer as it holds dirObj's sector.
                         ' This must run before the props and head lookups below overwrite the
                         ' buffer.
-                        Utilities.ReadStructOffset(sectorBuffer, dirObj.BonusOffset, currentBlock)
+                        Utilities.ReadStructOffset(sectorBuffer, dirObj.BonusOffset, dirBonus)
 
                         Try
-                            ' Version is taken as seconds after Catalog.UnixEpoch. For example, 86400
+                            ' CreationSeconds is taken as seconds after Catalog.UnixEpoch. For example, 86400
                             ' gives one day later. A value outside the DateTime range throws,
                             ' which leaves createdTicks at 0.
-                            createdTicks = CULng(Catalog.UnixEpoch.AddSeconds(CDbl(currentBlock.Version)).Ticks)
+                            createdTicks = CULng(Catalog.UnixEpoch.AddSeconds(CDbl(dirBonus.CreationSeconds)).Ticks)
                         Catch ex As Exception
                         End Try
 
@@ -360,10 +360,10 @@ Friend Module LabelCache
                             End If
                         End If
 
-                        ' The Checksum field of the dataset block holds the object number of the
+                        ' The HeadObjectId field of the dataset block holds the object number of the
                         ' dataset's head object. Its bits are taken as they are, so a damaged value
                         ' above the signed maximum reads as negative.
-                        Dim headId As Long = BitConverter.ToInt64(BitConverter.GetBytes(currentBlock.Checksum), 0)
+                        Dim headId As Long = BitConverter.ToInt64(BitConverter.GetBytes(dirBonus.HeadObjectId), 0)
                         If headId < 0L Then
                             DiagnosticLogger.LogMessage(StringTable.bea(2078650952), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                         Else
@@ -377,8 +377,8 @@ Friend Module LabelCache
                                         ' start in sectorBuffer.
                                         headPointer.Populate(sectorBuffer, headObj.BonusOffset + 128, False, True)
 
-                                        Dim location As New LocationEntry()
-                                        location.NameOffset = NameTable.Intern(objectName)
+                                        Dim location As New DatasetLabel()
+                                        location.NameTableId = NameTable.Intern(objectName)
                                         location.TimeTicks = createdTicks
 
                                         Dim children As New List(Of BlockLocation)()
@@ -455,16 +455,16 @@ Friend Module LabelCache
                                             Dim key As New Wide128(CULng(BlockLocation.DiskNumber), CULng(BlockLocation.DiskOffset))
                                             Dim labelIndex As Integer
                                             If locationIndex.TryGetValue(key, labelIndex) Then
-                                                ' One LocationEntry instance is stored for every
+                                                ' One DatasetLabel instance is stored for every
                                                 ' chunk this dataset reaches. A later dataset that
                                                 ' reaches the same chunk replaces it.
                                                 Catalog.DatasetLabels(labelIndex) = location
 
                                                 Dim labelName As String
-                                                If location.NameOffset = -1 Then
+                                                If location.NameTableId = -1 Then
                                                     labelName = String.Empty
                                                 Else
-                                                    Dim packed As ULong = NameTable.Entries(location.NameOffset)
+                                                    Dim packed As ULong = NameTable.Entries(location.NameTableId)
                                                     If packed = 0 Then
                                                         labelName = String.Empty
                                                     Else
@@ -529,12 +529,12 @@ Friend Module LabelCache
 
     ''' <summary>
     ''' Thirteen ULongs, 104 bytes, read directly from sector bytes, so the field offsets must match
-    ''' the on-disk layout. Version supplies the creation time and Checksum the head object number.
+    ''' the on-disk layout. CreationSeconds supplies the creation time and HeadObjectId the head object number.
     ''' </summary>
     <StructLayout(LayoutKind.Explicit, Pack:=1)>
-    Private NotInheritable Class DataBlock
-        <FieldOffset(0)> Friend Version As ULong
-        <FieldOffset(8)> Friend Checksum As ULong
+    Private NotInheritable Class DirectoryBonus
+        <FieldOffset(0)> Friend CreationSeconds As ULong
+        <FieldOffset(8)> Friend HeadObjectId As ULong
         <FieldOffset(16)> Friend Length As ULong
         <FieldOffset(24)> Friend Flags As ULong
         <FieldOffset(32)> Friend Offset As ULong
@@ -548,20 +548,20 @@ Friend Module LabelCache
         <FieldOffset(96)> Friend Reserved7 As ULong
 
         Public Overrides Function ToString() As String
-            Return String.Format(StringTable.bea(2078652286), Checksum, Length, Offset, Generation)
+            Return String.Format(StringTable.bea(2078652286), HeadObjectId, Length, Offset, Generation)
         End Function
     End Class
 
     ''' <summary>
-    ''' Two entries are equal when their NameOffset matches; TimeTicks does not take part.
+    ''' Two entries are equal when their NameTableId matches; TimeTicks does not take part.
     ''' </summary>
-    Friend NotInheritable Class LocationEntry
-        Friend NameOffset As Integer
+    Friend NotInheritable Class DatasetLabel
+        Friend NameTableId As Integer
         Friend TimeTicks As ULong
 
         Public Overrides Function Equals(obj As Object) As Boolean
-            Dim other As LocationEntry = CType(obj, LocationEntry)
-            If NameOffset <> other.NameOffset Then
+            Dim other As DatasetLabel = CType(obj, DatasetLabel)
+            If NameTableId <> other.NameTableId Then
                 Return False
             Else
                 Return True

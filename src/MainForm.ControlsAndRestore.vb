@@ -162,7 +162,7 @@ Partial Class MainForm
                     job.TotalBytes += item.GetSize()
                 End If
             Next
-            job.Options = New ProgressHelper.ProgressTracker(SaveMenuItem.Text, Catalog.PoolDisks)
+            job.ProgressReporter = New ProgressHelper.ProgressTracker(SaveMenuItem.Text, Catalog.PoolDisks)
             ArchiveWriter.CurrentJob = job
         End Using
         Call New Threading.Thread(AddressOf ArchiveWriter.ExtractAll) With {.IsBackground = True}.Start()
@@ -361,7 +361,7 @@ Partial Class MainForm
     End Sub
 
     Private Sub OnUpdateTimerTick(sender As Object, e As EventArgs) Handles UpdateTimer.Tick
-        _transferManager.dlm(DetailLabel, Nothing)
+        _transferManager.ShowTransferRate(DetailLabel, Nothing)
         ' All job fields below are read while holding the job's lock, so they match each other as
         ' long as the writer takes the same lock.
         SyncLock ArchiveWriter.CurrentJob
@@ -393,7 +393,7 @@ Partial Class MainForm
                         tip.SetToolTip(bar, tipText)
                     End If
                 End If
-                .Options.Report(.ProgressBytes, .TotalBytes, String.Empty)
+                .ProgressReporter.Report(.ProgressBytes, .TotalBytes, String.Empty)
 
                 Dim target As System.Windows.Forms.Label = StatusText
                 Dim newText As String = .Label
@@ -436,7 +436,7 @@ Partial Class MainForm
                 ' Stopping UpdateTimer inside this handler makes the finish steps run on only one
                 ' tick.
                 If .Finished Then
-                    .Options.Complete()
+                    .ProgressReporter.Complete()
                     LogWriter.StopRefresh()
                     UpdateTimer.Stop()
                     ShowPage(SourceJob)

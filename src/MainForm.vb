@@ -44,7 +44,7 @@ Partial Public Class MainForm
     End Sub
 
     Private Sub RefreshProgressBars(ByVal sender As Object, ByVal e As EventArgs) Handles RefreshTimer.Tick
-        _transferManager.dlm(GetEtaLabel(), Nothing)
+        _transferManager.ShowTransferRate(GetEtaLabel(), Nothing)
         Dim overallRatio As Double
         Dim fileRatio As Double
         Dim primaryRatio As Double

@@ -37,8 +37,8 @@ Public NotInheritable Class NameValueListReader
 	Private Shared diskByGuid As New Dictionary(Of ULong, Integer)
 	Private Shared currentDisk As Integer
 	Private Shared spareValue As ULong
-	Private Shared entries As New List(Of ListEntry)
-	Private Shared currentEntry As ListEntry
+	Private Shared entries As New List(Of DeviceEntry)
+	Private Shared currentEntry As DeviceEntry
 	Friend Shared rootPointers As New List(Of BlockPointer)
 
 	Private Shared Sub WriteLog(format As String, Optional arg0 As Object = Nothing, Optional arg1 As Object = Nothing, Optional arg2 As Object = Nothing, Optional arg3 As Object = Nothing, Optional arg4 As Object = Nothing, Optional arg5 As Object = Nothing, Optional arg6 As Object = Nothing, Optional arg7 As Object = Nothing, Optional arg8 As Object = Nothing, Optional arg9 As Object = Nothing)
@@ -142,10 +142,10 @@ Public NotInheritable Class NameValueListReader
 						End If
 						If depth = 2 Then
 							If name = StringTable.bea(2078614211) Then
-								currentEntry.Guid = value
+								currentEntry.DeviceNumber = value
 							End If
 							If name = StringTable.bea(2078617428) Then
-								currentEntry.Mode = CInt(value)
+								currentEntry.ParityCount = CInt(value)
 							End If
 							If name = StringTable.bea(2078617410) Then
 								currentEntry.SizeShift = value
@@ -167,7 +167,7 @@ Public NotInheritable Class NameValueListReader
 						End If
 					Case DataType.DATA_TYPE_NVLIST
 						If depth = 1 Then
-							currentEntry = New ListEntry()
+							currentEntry = New DeviceEntry()
 						End If
 						WriteLog(StringTable.bea(2078615685), name)
 						ParseList(data, offset, depth + 1)
@@ -176,7 +176,7 @@ Public NotInheritable Class NameValueListReader
 						End If
 					Case DataType.DATA_TYPE_NVLIST_ARRAY
 						If depth = 1 Then
-							currentEntry = New ListEntry()
+							currentEntry = New DeviceEntry()
 						End If
 						For index As Integer = 0 To CInt(elementCount - 1)
 							If offset >= CUInt(data.Length) Then
@@ -222,7 +222,7 @@ Public NotInheritable Class NameValueListReader
 		Next
 
 		Dim seen As New HashSet(Of String)()
-		Dim uniqueEntries As New List(Of ListEntry)()
+		Dim uniqueEntries As New List(Of DeviceEntry)()
 		For i As Integer = 0 To entries.Count - 1
 			If entries(i).Children.Count <> 0 AndAlso Not seen.Contains(entries(i).ToString()) Then
 				uniqueEntries.Add(entries(i))
@@ -245,12 +245,12 @@ Public NotInheritable Class NameValueListReader
 		Next
 
 		For i As Integer = 0 To entries.Count - 1
-			Dim entry As ListEntry = entries(i)
+			Dim entry As DeviceEntry = entries(i)
 			Select Case entry.TypeName
 				Case StringTable.bea(2078615743)
 					kind = Catalog.VdevKind.Simple
 				Case StringTable.bea(2078615990)
-					kind = CType(entry.Mode, Catalog.VdevKind)
+					kind = CType(entry.ParityCount, Catalog.VdevKind)
 				Case StringTable.bea(2078615970)
 					kind = Catalog.VdevKind.Simple
 					For first As Integer = 0 To entry.Children.Count - 1
@@ -286,7 +286,7 @@ Public NotInheritable Class NameValueListReader
 				End If
 				node.ChildDisks(Math.Min(c, width - 1)) = -1L
 			Next
-			Catalog.Devices(CLng(entry.Guid)) = node
+			Catalog.Devices(CLng(entry.DeviceNumber)) = node
 		Next
 
 		For Each pair As KeyValuePair(Of Long, Catalog.TopLevelDevice) In Catalog.Devices
@@ -299,25 +299,25 @@ Public NotInheritable Class NameValueListReader
 		Next
 	End Sub
 
-	Private NotInheritable Class ListEntry
-		Implements IComparable(Of ListEntry)
+	Private NotInheritable Class DeviceEntry
+		Implements IComparable(Of DeviceEntry)
 
-		Friend Guid As ULong
+		Friend DeviceNumber As ULong
 		Friend Children As New List(Of ULong)
 		Friend TypeName As String = String.Empty
-		Friend Mode As Integer = 0
+		Friend ParityCount As Integer = 0
 		Friend SizeShift As ULong = 0UL
 
 		Public Overrides Function ToString() As String
-			Dim text As String = String.Format(StringTable.bea(2078617479), New Object() {Me.Guid, Me.TypeName, Me.Mode, 1 << CInt(Me.SizeShift)})
+			Dim text As String = String.Format(StringTable.bea(2078617479), New Object() {Me.DeviceNumber, Me.TypeName, Me.ParityCount, 1 << CInt(Me.SizeShift)})
 			For index As Integer = 0 To Me.Children.Count - 1
 				text = text & StringTable.bea(2078615192) & Me.Children(index).ToString(StringTable.bea(2078617569))
 			Next
 			Return text
 		End Function
 
-		Public Function CompareTo(other As ListEntry) As Integer Implements IComparable(Of ListEntry).CompareTo
-			Return Me.Guid.CompareTo(other.Guid)
+		Public Function CompareTo(other As DeviceEntry) As Integer Implements IComparable(Of DeviceEntry).CompareTo
+			Return Me.DeviceNumber.CompareTo(other.DeviceNumber)
 		End Function
 	End Class
 

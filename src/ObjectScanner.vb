@@ -445,7 +445,7 @@ Partial Module ObjectScanner
         label = StringTable.Get(2078652917)
 
         If Catalog.DatasetLabels(datasetIndex) IsNot Nothing Then
-            label = LookupName(Catalog.DatasetLabels(datasetIndex).NameOffset)
+            label = LookupName(Catalog.DatasetLabels(datasetIndex).NameTableId)
         End If
 
         DiagnosticLogger.LogMessage(StringTable.Get(2078652901), label, node.Reference, node.Kind, Formatter.FormatSize(node.GetEndOffset()), node.Txg, datasetIndex)
@@ -629,8 +629,8 @@ Partial Module ObjectScanner
         DiagnosticLogger.LogMessage(StringTable.Get(2078653044), datasetIndex, snapshot.GetDisplayName(), 0, Now.Subtract(startTime).TotalSeconds, Formatter.FormatSize(DiskImage.GetTotalBytesRead(Catalog.PoolDisks) - counterAtStart), Formatter.FormatSize(bytesRead), ActiveSnapshots.Count, CDbl(ProcessedCount) / CDbl(BlockCount))
 
         If Catalog.DatasetLabels(datasetIndex) IsNot Nothing Then
-            Dim location As LabelCache.LocationEntry = Catalog.DatasetLabels(datasetIndex)
-            snapshot.Prefix = LookupName(location.NameOffset)
+            Dim location As LabelCache.DatasetLabel = Catalog.DatasetLabels(datasetIndex)
+            snapshot.Prefix = LookupName(location.NameTableId)
             ' The label time is used when no txg was found.
             If snapshot.Timestamp = 0 Then snapshot.Timestamp = location.TimeTicks
         End If

@@ -1,6 +1,6 @@
 Imports System.IO
 
-Friend Module fx
+Friend Module RestoreFiles
 
   ''' <summary>
   ''' A file that the restore writes, or reads back to verify. A file opened with two dates gets
@@ -59,7 +59,7 @@ Friend NotInheritable Class TransferManager
   ''' <summary>
   ''' A text given as prefix goes in front of the rate.
   ''' </summary>
-  Friend Shared Sub dlm(ByVal target As Label, ByVal prefix As String)
+  Friend Shared Sub ShowTransferRate(ByVal target As Label, ByVal prefix As String)
     Dim bytes As Long = DiskImage.GetTotalBytesRead(Catalog.PoolDisks)
     Dim seconds As Double = Date.Now.Subtract(_lastTime).TotalSeconds
     Dim text As String = String.Empty
@@ -79,7 +79,7 @@ End Class
 ''' </summary>
 Friend Module ProcessFinalizer
 
-  Friend Sub cwr()
+  Friend Sub CollectGarbage()
     GC.Collect()
     GC.WaitForPendingFinalizers()
   End Sub
@@ -93,7 +93,7 @@ Friend Module MyProjectHost
 
   Private ReadOnly _computer As New Microsoft.VisualBasic.Devices.Computer()
 
-  Friend Function GetQa() As Microsoft.VisualBasic.Devices.Computer
+  Friend Function GetComputer() As Microsoft.VisualBasic.Devices.Computer
     Return _computer
   End Function
 

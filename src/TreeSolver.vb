@@ -65,7 +65,7 @@ Friend Module TreeSolver
 
         Else
 
-          blockdata = BlockMetadataStore.ReadBlock(._blocks(ptr_item))
+          blockdata = BlockMetadataStore.GetIndirectPointers(._blocks(ptr_item))
 
           ' A stored block is accepted only when it holds exactly PointersPerBlock pointers, for
           ' example 8 entries when PointersPerBlock is 8.
@@ -78,7 +78,7 @@ Friend Module TreeSolver
 
           ElseIf blockdata IsNot Nothing AndAlso blockdata.Length <> obj.PointersPerBlock Then
             'Data is corrupt so overwrite now
-            BlockMetadataStore.WriteBlock(._blocks(ptr_item), Nothing)
+            BlockMetadataStore.SetIndirectPointers(._blocks(ptr_item), Nothing)
             ' Unknown sends this entry through PrepareRead and the cache or mirror read later in
             ' the same discovery pass.
             ._states(ptr_item) = Catalog.BlockStatus.Unknown
@@ -160,7 +160,7 @@ Friend Module TreeSolver
 
               bw._children(ptr_item) = p2
               'Save corrected data back to device
-              BlockMetadataStore.WriteBlock(bw._blocks(ptr_item), bytes)
+              BlockMetadataStore.SetIndirectPointers(bw._blocks(ptr_item), bytes)
             End If
 
             'Clean up

@@ -94,7 +94,7 @@ Public Class BlocksTests
         Assert.False(pointer.GetAddress(0).IsGang)
         Assert.Equal(0, pointer.Level)
         Assert.Equal(11, CInt(pointer.ObjectType))
-        Assert.Equal(ChildWriter.CompressionKind.ZIO_CHECKSUM_FLETCHER_4, pointer.CompressionType)
+        Assert.Equal(ChecksumInfo.ChecksumKind.ZIO_CHECKSUM_FLETCHER_4, pointer.CompressionType)
         Assert.Equal(Catalog.CompressionType.ZIO_COMPRESS_LZJB, pointer.ObjectKind)
         ' The program's physical size is zdb's L (the size once decompressed), its logical size zdb's P.
         Assert.Equal(&H800L, pointer.GetPhysicalSize())

@@ -291,7 +291,7 @@ Public Class RestoreTests
         window.Show()
         Try
             Dim tick As Reflection.MethodInfo = GetType(MainForm).GetMethod("OnUpdateTimerTick", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
-            Dim job As New ArchiveWriter.ExtractJob With {.TotalBytes = 4000, .ProgressBytes = 1000, .Label = "restoring", .ExistingAction = RestoreOptionsDialog.ConflictPolicy.Skip, .Output = RestoreOptionsDialog.MergeMode.MergeObjectSets, .Options = New ProgressHelper.ProgressTracker("restore", Catalog.PoolDisks)}
+            Dim job As New ArchiveWriter.ExtractJob With {.TotalBytes = 4000, .ProgressBytes = 1000, .Label = "restoring", .ExistingAction = RestoreOptionsDialog.ConflictPolicy.Skip, .Output = RestoreOptionsDialog.MergeMode.MergeObjectSets, .ProgressReporter = New ProgressHelper.ProgressTracker("restore", Catalog.PoolDisks)}
             ArchiveWriter.CurrentJob = job
             window.UpdateTimer.Start()
             Dim bar As ProgressBar = window.TotalProgress

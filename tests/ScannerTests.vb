@@ -342,7 +342,7 @@ Public Class ScannerTests
             BitConverter.GetBytes(CULng(sectors)).CopyTo(pointer, 0)
             BitConverter.GetBytes(CULng(nextSector)).CopyTo(pointer, 8)
             Dim properties As ULong = CULng(sectors - 1) Or CULng(sectors - 1) << 16 Or CULng(Catalog.CompressionType.ZIO_COMPRESS_OFF) << 32 Or
-                CULng(ChildWriter.CompressionKind.ZIO_CHECKSUM_SHA256) << 40 Or CULng(type) << 48 Or CULng(level) << 56
+                CULng(ChecksumInfo.ChecksumKind.ZIO_CHECKSUM_SHA256) << 40 Or CULng(type) << 48 Or CULng(level) << 56
             BitConverter.GetBytes(properties).CopyTo(pointer, &H30)
             BitConverter.GetBytes(5UL).CopyTo(pointer, &H50)
             Dim digest As Byte()
