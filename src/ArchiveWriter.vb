@@ -177,7 +177,7 @@ Friend Module ArchiveWriter
     size = CInt(block.Length)
     ' Both buffers are sized to the larger of the logical and physical block size, so either read
     ' fits.
-    If block.Pointer IsNot Nothing Then size = CInt(Math.Max(size, block.Pointer.GetPhysicalSize()))
+    If block.Pointer IsNot Nothing Then size = CInt(Math.Max(size, block.Pointer.GetDecompressedSize()))
     If _VerifyBuffer.Length < size Then _VerifyBuffer = New Byte(size - 1) {}
     If _ReadBuffer.Length < size Then _ReadBuffer = New Byte(size - 1) {}
 

@@ -56,7 +56,7 @@ Friend Module BlockMetadataStore
         Dim status As Catalog.BlockStatus = GetStatus(pointer)
         If status <> Catalog.BlockStatus.Unknown Then Return status
 
-        Dim buffer(CInt(Math.Max(pointer.GetPhysicalSize(), 1L) - 1L)) As Byte
+        Dim buffer(CInt(Math.Max(pointer.GetDecompressedSize(), 1L) - 1L)) As Byte
         status = If(pointer.TryReadValidated(buffer), Catalog.BlockStatus.Good, Catalog.BlockStatus.Bad)
         SetStatus(pointer, status)
         Return status

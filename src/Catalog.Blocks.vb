@@ -133,7 +133,7 @@ Partial Module Catalog
         Dim block As New BlockRead
 
         block.Pointer = pointer
-        If pointer IsNot Nothing Then block.Data = RentBuffer(CInt(pointer.GetPhysicalSize()))
+        If pointer IsNot Nothing Then block.Data = RentBuffer(CInt(pointer.GetDecompressedSize()))
         Return block
     End Function
 
@@ -313,7 +313,7 @@ Partial Module Catalog
         ''' </summary>
         Friend Function ReadGang(block As BlockRead) As Boolean
             Dim pointer As BlockPointer = block.Pointer
-            Dim joined() As Byte = RentBuffer(CInt(pointer.GetLogicalSize()))
+            Dim joined() As Byte = RentBuffer(CInt(pointer.GetStoredSize()))
             Dim position As Long = 0
 
             For index As Integer = 0 To 2
@@ -324,7 +324,7 @@ Partial Module Catalog
                 WorkerPool.RunCycle()
                 Try
                     If Not (BlockPointer.TryReadFromCache(part, 0) OrElse BlockPointer.TryRepairFromMirror(part, 0)) Then Return False
-                    Dim length As Long = Math.Min(member.GetPhysicalSize(), joined.Length - position)
+                    Dim length As Long = Math.Min(member.GetDecompressedSize(), joined.Length - position)
                     Array.Copy(part.Data, 0L, joined, position, length)
                     position += length
                 Finally
@@ -338,7 +338,7 @@ Partial Module Catalog
             block.RawData = joined
 
             If Not Validate(block, 0) Then Return False
-            Return Decompressor.Decompress(pointer.ObjectKind, joined, block.Data, CInt(pointer.GetPhysicalSize())) = pointer.GetPhysicalSize()
+            Return Decompressor.Decompress(pointer.CompressionMethod, joined, block.Data, CInt(pointer.GetDecompressedSize())) = pointer.GetDecompressedSize()
         End Function
 
         ''' <summary>
@@ -350,11 +350,11 @@ Partial Module Catalog
             Dim pointer As BlockPointer = block.Pointer
             If pointer Is Nothing OrElse block.RawData Is Nothing OrElse pointer.DataChecksum Is Nothing Then Return False
 
-            Dim folded As Boolean = (pointer.CompressionType And ChecksumInfo.ChecksumKind.ZIO_CHECKSUM_FOLDED) <> 0
-            Dim size As Integer = CInt(Math.Min(pointer.GetLogicalSize(), block.RawData.Length))
+            Dim folded As Boolean = (pointer.ChecksumMethod And ChecksumInfo.ChecksumKind.ZIO_CHECKSUM_FOLDED) <> 0
+            Dim size As Integer = CInt(Math.Min(pointer.GetStoredSize(), block.RawData.Length))
             Dim words(3) As UInt64
 
-            Select Case CType(pointer.CompressionType And Not ChecksumInfo.ChecksumKind.ZIO_CHECKSUM_FOLDED, ChecksumInfo.ChecksumKind)
+            Select Case CType(pointer.ChecksumMethod And Not ChecksumInfo.ChecksumKind.ZIO_CHECKSUM_FOLDED, ChecksumInfo.ChecksumKind)
                 Case ChecksumInfo.ChecksumKind.ZIO_CHECKSUM_OFF
                     Return True
 
@@ -372,7 +372,7 @@ Partial Module Catalog
 
                 Case ChecksumInfo.ChecksumKind.ZIO_CHECKSUM_FLETCHER_4
                     Dim foldedLow, foldedHigh As UInt64
-                    NativeMethods.Fl4f(block.RawData, size, words(0), words(1), words(2), words(3), foldedLow, foldedHigh)
+                    NativeMethods.Fletcher4Folded(block.RawData, size, words(0), words(1), words(2), words(3), foldedLow, foldedHigh)
                     If folded Then
                         words(0) = foldedLow
                         words(1) = foldedHigh

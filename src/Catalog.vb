@@ -120,7 +120,7 @@ Partial Module Catalog
         Friend BonusOffset As Integer
         Friend ObjectSize As Long
         ''' <summary>
-        ''' The newest birth txg of the top-level block pointers (their FillCount word holds it).
+        ''' The newest birth txg of the top-level block pointers (their BirthTxg word holds it).
         ''' </summary>
         Friend Txg As ULong
         ''' <summary>
@@ -188,7 +188,7 @@ Partial Module Catalog
             result.block_pointers = New BlockPointer(pointers - 1) {}
             For i As Integer = 0 To pointers - 1
                 result.block_pointers(i) = BlockPointer.Decode(data, position + 64 + i * 128, False)
-                If result.block_pointers(i).FillCount > result.Txg Then result.Txg = result.block_pointers(i).FillCount
+                If result.block_pointers(i).BirthTxg > result.Txg Then result.Txg = result.block_pointers(i).BirthTxg
             Next
 
             Dim bonus As Integer = position + result.BonusOffset
@@ -685,7 +685,7 @@ Partial Module Catalog
             Dim buffer As BlockRead = pointer.PrepareRead()
             WorkerPool.RunCycle()
             Try
-                If pointer.GetPhysicalSize() = Source.PointersPerBlock * 128L AndAlso (BlockPointer.TryReadFromCache(buffer, 0) OrElse BlockPointer.TryRepairFromMirror(buffer, 0)) Then
+                If pointer.GetDecompressedSize() = Source.PointersPerBlock * 128L AndAlso (BlockPointer.TryReadFromCache(buffer, 0) OrElse BlockPointer.TryRepairFromMirror(buffer, 0)) Then
                     children = New BlockPointer(CInt(Source.PointersPerBlock - 1L)) {}
                     BlockPointer.DecodeAll(buffer.Data, children, CInt(Source.PointersPerBlock))
                     BlockMetadataStore.SetIndirectPointers(pointer, children)

@@ -26,7 +26,7 @@ Friend Module Decompressor
                     Dim status As NativeLz4.Lz4Status
                     Select Case PlatformFiles._platform
                         Case PlatformFiles.PlatformKind.Windows
-                            status = CType(NativeMethods.Dd4(buf, dest, srcPos, destPos, CInt(compressedSize), dest.Length), NativeLz4.Lz4Status)
+                            status = CType(NativeMethods.Lz4Decompress(buf, dest, srcPos, destPos, CInt(compressedSize), dest.Length), NativeLz4.Lz4Status)
                         Case PlatformFiles.PlatformKind.Linux
                             status = NativeLz4.Decompress(buf, dest, srcPos, destPos, CInt(compressedSize))
                         Case Else
@@ -38,13 +38,13 @@ Friend Module Decompressor
                 End If
 
             Case Catalog.CompressionType.ZIO_COMPRESS_LZJB
-                LzDecompressor.Decompress(buf, 0, dest, buf.Length, roundedDestLen)
+                LzjbDecompressor.Decompress(buf, 0, dest, buf.Length, roundedDestLen)
                 Return roundedDestLen
 
             Case Catalog.CompressionType.ZIO_COMPRESS_ZLE
-                ' Dd3 takes roundedDestLen as its output bound, so that bound has to fit in dest.
+                ' ZleDecompress takes roundedDestLen as its output bound, so that bound has to fit in dest.
                 Trace.Assert(roundedDestLen <= dest.Length)
-                NativeMethods.Dd3(buf, dest, buf.Length, roundedDestLen)
+                NativeMethods.ZleDecompress(buf, dest, buf.Length, roundedDestLen)
                 Return roundedDestLen
 
             Case Catalog.CompressionType.ZIO_COMPRESS_GZIP_1,
@@ -72,14 +72,14 @@ Friend Module Decompressor
         Try
             ' This reads index 0 whatever s_len is; on little-endian hosts bytes 12 34 give
             ' 0x3412.
-            Dim GzipMagic As UInt16 = BitConverter.ToUInt16(src, 0)
-            If Not Catalog.GzipSupported(CInt(GzipMagic)) Then
+            Dim zlibHeader As UInt16 = BitConverter.ToUInt16(src, 0)
+            If Not Catalog.GzipSupported(CInt(zlibHeader)) Then
                 Array.Clear(dest, 0, dest.Length)
                 Return 0
             End If
             Dim rv As Integer = 0
             Using dstream = New IO.MemoryStream(src, False),
-                 compressStream = New IO.MemoryStream()
+                 outputStream = New IO.MemoryStream()
                 ' Skips the two header bytes checked above, because DeflateStream reads raw
                 ' deflate data without that two-byte wrapper.
                 dstream.Seek(s_len + 2, IO.SeekOrigin.Begin)
@@ -91,17 +91,17 @@ Friend Module Decompressor
                         If ic = 0 Then Exit Do
                         rv += ic
                         ' A chunk that takes the total past d_len is written only up to d_len,
-                        ' so compressStream holds at most d_len bytes.
+                        ' so outputStream holds at most d_len bytes.
                         If rv > d_len Then
-                            compressStream.Write(arr, 0, ic - (rv - d_len))
+                            outputStream.Write(arr, 0, ic - (rv - d_len))
                             Exit Do
                         End If
-                        compressStream.Write(arr, 0, ic)
+                        outputStream.Write(arr, 0, ic)
                     Loop
                     ' GetBuffer returns the backing array, which can be longer than Length, so
                     ' only result bytes are copied out.
-                    Dim buff = compressStream.GetBuffer()
-                    result = CInt(Math.Min(compressStream.Length, d_len))
+                    Dim buff = outputStream.GetBuffer()
+                    result = CInt(Math.Min(outputStream.Length, d_len))
                     Array.Copy(buff, 0, dest, 0, result)
                 End Using
             End Using

@@ -8,7 +8,7 @@ Imports System.Threading
 Public MustInherit Class DiskImage
 
     ''' <summary>
-    ''' How a source is opened. None lets FillPattern.cbo choose the usual read mode.
+    ''' How a source is opened. None lets FillPattern.OpenDiskImage choose the usual read mode.
     ''' </summary>
     Friend Enum AccessMode
         None
@@ -112,7 +112,7 @@ Public MustInherit Class DiskImage
 
     Friend MustOverride ReadOnly Property FormatKind As ImageFormat
 
-    Friend Overridable ReadOnly Property ImageType As NativeMethods2.MediaKind
+    Friend Overridable ReadOnly Property ImageType As Kernel32Methods.MediaKind
         Get
             Return Nothing
         End Get
@@ -192,7 +192,7 @@ Public MustInherit Class DiskImage
     End Sub
 
     ''' <summary>
-    ''' The key FillPattern.cbo opens this source again from.
+    ''' The key FillPattern.OpenDiskImage opens this source again from.
     ''' </summary>
     Friend Function GetSourcePath() As String
         Return thePath
@@ -284,8 +284,8 @@ Friend MustInherit Class DeviceBase
             Const FILE_SHARE_WRITE As UInteger = 2
             Const GENERIC_READ As UInteger = &H80000000UI
             Const OPEN_EXISTING As UInteger = 3
-            Dim h As IntPtr = NativeMethods2.CreateFile(path, GENERIC_READ, FILE_SHARE_READ + FILE_SHARE_WRITE, IntPtr.Zero, OPEN_EXISTING, 0, IntPtr.Zero)
-            If h = NativeMethods2.InvalidHandleValue Then
+            Dim h As IntPtr = Kernel32Methods.CreateFile(path, GENERIC_READ, FILE_SHARE_READ + FILE_SHARE_WRITE, IntPtr.Zero, OPEN_EXISTING, 0, IntPtr.Zero)
+            If h = Kernel32Methods.InvalidHandleValue Then
                 Throw New IOException(String.Format("Cannot open ""{0}"".", path))
             End If
             deviceStream = New FileStream(New Microsoft.Win32.SafeHandles.SafeFileHandle(h, True), FileAccess.Read)
@@ -319,11 +319,11 @@ Friend MustInherit Class DeviceBase
     ''' </summary>
     Friend Overrides Function ReadSectors(offset As Long, buffer As Byte(), count As Long, bufferOffset As Integer, options As Integer) As Boolean
         If offset < 0 OrElse offset + count > DeviceCapacity OrElse deviceStream Is Nothing Then
-            If FillPattern.cbd.Length = 0 Then
+            If FillPattern.PatternBytes.Length = 0 Then
                 Array.Clear(buffer, bufferOffset, CInt(count))
             Else
                 For position As Long = 0 To count - 1
-                    buffer(CInt(bufferOffset + position)) = FillPattern.cbd(CInt(position Mod FillPattern.cbd.Length))
+                    buffer(CInt(bufferOffset + position)) = FillPattern.PatternBytes(CInt(position Mod FillPattern.PatternBytes.Length))
                 Next
             End If
             Return False

@@ -6,14 +6,14 @@ Friend Module FillPattern
     ''' <summary>
     ''' Repeated over every byte that cannot be read; empty means zeros.
     ''' </summary>
-    Friend cbd As Byte() = New Byte() {}
+    Friend PatternBytes As Byte() = New Byte() {}
 
     ''' <summary>
     ''' Opens path as the source it is: a device (\\.\... or /dev/...) or a plain image file as a
     ''' StorageDevice, a .vdev file as a PackedFileStore, and with ReadOnlyNormal a sparse map as
     ''' a SparseImageReader. None opens for reading. Nothing when the source is not there.
     ''' </summary>
-    Friend Function cbo(path As String, mode As DiskImage.AccessMode) As DiskImage
+    Friend Function OpenDiskImage(path As String, mode As DiskImage.AccessMode) As DiskImage
         If String.IsNullOrEmpty(path) Then
             Return Nothing
         End If
@@ -53,7 +53,7 @@ Friend Module RepairHelper
     ''' Waits, up to a minute, for a source that went away (an unplugged USB disk) to come back.
     ''' True when its path answers again; lastPath is the path waited for.
     ''' </summary>
-    Friend Function car(container As DiskImage, ByRef lastPath As String) As Boolean
+    Friend Function WaitForSourceToReturn(container As DiskImage, ByRef lastPath As String) As Boolean
         lastPath = container.GetSourcePath()
         If String.IsNullOrEmpty(lastPath) Then
             Return False

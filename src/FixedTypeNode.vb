@@ -13,9 +13,9 @@ Friend MustInherit Class FixedTypeNode
     End Set
   End Property
 
-  Friend Overrides ReadOnly Property ImageType As NativeMethods2.MediaKind
+  Friend Overrides ReadOnly Property ImageType As Kernel32Methods.MediaKind
     Get
-      Return NativeMethods2.MediaKind.Fixed
+      Return Kernel32Methods.MediaKind.Fixed
     End Get
   End Property
 

@@ -387,11 +387,11 @@ Friend Module LabelCache
                                             ' Addresses with a zero fqy or a zero fqw are skipped.
                                             If address.AllocatedSize <> 0 AndAlso address.Offset <> 0L Then
                                                 Dim device As Catalog.TopLevelDevice = Nothing
-                                                If Catalog.Devices.TryGetValue(CLng(address.DeviceId), device) Then
+                                                If Catalog.Devices.TryGetValue(address.DeviceId, device) Then
                                                     ' fqw counts 512-byte sectors, so multiplying by 512
                                                     ' gives a byte offset. For example, fqw = 100 gives
                                                     ' 51200.
-                                                    Dim slots As List(Of Catalog.DeviceColumn) = Catalog.MapColumns(address.Offset * 512L, headPointer.GetLogicalSize(), device.ChildCount, device.ParityCount, device.GetSectorShift())
+                                                    Dim slots As List(Of Catalog.DeviceColumn) = Catalog.MapColumns(address.Offset * 512L, headPointer.GetStoredSize(), device.ChildCount, device.ParityCount, device.GetSectorShift())
 
                                                     ' A slot whose ParityFlag is 0 counts as primary. With
                                                     ' exactly one primary, every slot is used and slots
@@ -419,7 +419,7 @@ Friend Module LabelCache
                                                             End If
 
                                                             Dim first As New BlockLocation()
-                                                            first.CompressionCode = headPointer.ObjectKind
+                                                            first.CompressionCode = headPointer.CompressionMethod
                                                             first.DiskNumber = target
                                                             ' The key offset is the slot's ChildOffset plus the
                                                             ' per-target base in Catalog.DiskDataOffsets. It must come out
@@ -433,7 +433,7 @@ Friend Module LabelCache
                                                             ' Catalog.DiskDataOffsets base. Index 0 is not added here.
                                                             For mirror = 1 To Catalog.DiskMirrors(target).Count - 1
                                                                 Dim copy As New BlockLocation()
-                                                                copy.CompressionCode = headPointer.ObjectKind
+                                                                copy.CompressionCode = headPointer.CompressionMethod
                                                                 copy.DiskNumber = Catalog.DiskMirrors(target)(mirror)
                                                                 copy.DiskOffset = slot.ChildOffset + Catalog.DiskDataOffsets(Catalog.DiskMirrors(target)(mirror))
                                                                 children.Add(copy)

@@ -70,11 +70,11 @@ Friend NotInheritable Class NativeMethods
     End Function
 
     <DllImport("Native", EntryPoint:="fl4f", CallingConvention:=CallingConvention.Cdecl)>
-    Friend Shared Sub Fl4f(data As Byte(), length As Integer, ByRef acc0 As ULong, ByRef acc1 As ULong, ByRef acc2 As ULong, ByRef acc3 As ULong, ByRef acc4 As ULong, ByRef acc5 As ULong)
+    Friend Shared Sub Fletcher4Folded(data As Byte(), length As Integer, ByRef acc0 As ULong, ByRef acc1 As ULong, ByRef acc2 As ULong, ByRef acc3 As ULong, ByRef acc4 As ULong, ByRef acc5 As ULong)
     End Sub
 
     ''' <summary>
-    ''' Unlike Fl4f, this starts at data(offset), so offset + length must stay within data.
+    ''' Unlike Fletcher4Folded, this starts at data(offset), so offset + length must stay within data.
     ''' </summary>
     <DllImport("Native", EntryPoint:="fl4fp", CallingConvention:=CallingConvention.Cdecl)>
     Friend Shared Sub Fl4fp(data As Byte(), offset As Integer, length As Integer, ByRef acc0 As ULong, ByRef acc1 As ULong, ByRef acc2 As ULong, ByRef acc3 As ULong, ByRef acc4 As ULong, ByRef acc5 As ULong)
@@ -209,22 +209,22 @@ Friend NotInheritable Class NativeMethods
     ''' the same entry for an unmanaged source.
     ''' </summary>
     <DllImport("Native", EntryPoint:="dd4", CallingConvention:=CallingConvention.Cdecl)>
-    Friend Shared Function Dd4(source As Byte(), dest As Byte(), ByRef sourcePos As Integer, ByRef destPos As Integer, sourceLength As Integer, destLength As Integer) As Integer
+    Friend Shared Function Lz4Decompress(source As Byte(), dest As Byte(), ByRef sourcePos As Integer, ByRef destPos As Integer, sourceLength As Integer, destLength As Integer) As Integer
     End Function
 
     <DllImport("Native", EntryPoint:="dd4", CallingConvention:=CallingConvention.Cdecl)>
-    Friend Shared Function Dd4(source As IntPtr, dest As Byte(), ByRef sourcePos As Integer, ByRef destPos As Integer, sourceLength As Integer, destLength As Integer) As Integer
+    Friend Shared Function Lz4Decompress(source As IntPtr, dest As Byte(), ByRef sourcePos As Integer, ByRef destPos As Integer, sourceLength As Integer, destLength As Integer) As Integer
     End Function
 
     ''' <summary>
     ''' Decompressor.Decompress uses this for ZLE, passing roundedDestLen as destLength.
     ''' </summary>
     <DllImport("Native", EntryPoint:="dd3", CallingConvention:=CallingConvention.Cdecl)>
-    Friend Shared Function Dd3(source As Byte(), dest As Byte(), sourceLength As Integer, destLength As Integer) As Integer
+    Friend Shared Function ZleDecompress(source As Byte(), dest As Byte(), sourceLength As Integer, destLength As Integer) As Integer
     End Function
 
     <DllImport("Native", EntryPoint:="dd3", CallingConvention:=CallingConvention.Cdecl)>
-    Friend Shared Function Dd3(source As IntPtr, dest As IntPtr, sourceLength As Integer, destLength As Integer) As Integer
+    Friend Shared Function ZleDecompress(source As IntPtr, dest As IntPtr, sourceLength As Integer, destLength As Integer) As Integer
     End Function
 
     <DllImport("Native", EntryPoint:="irec", CallingConvention:=CallingConvention.Cdecl)>
@@ -252,9 +252,8 @@ Friend NotInheritable Class NativeMethods
     ''' not its size. Any platform other than Windows or Linux throws UnsupportedPlatformException.
     ''' </summary>
     Friend Shared Function Compare(ptr1 As IntPtr, ptr2 As IntPtr, count As IntPtr) As Integer
-        Dim platform As PlatformFiles.PlatformKind = PlatformFiles._platform
         Dim result As Integer
-        Select Case platform
+        Select Case PlatformFiles._platform
             Case PlatformFiles.PlatformKind.Windows
                 result = MemCmpWindows(ptr1, ptr2, count)
             Case PlatformFiles.PlatformKind.Linux
@@ -266,9 +265,8 @@ Friend NotInheritable Class NativeMethods
     End Function
 
     Friend Shared Function Compare(buf1 As Byte(), buf2 As Byte(), count As IntPtr) As Integer
-        Dim platform As PlatformFiles.PlatformKind = PlatformFiles._platform
         Dim result As Integer
-        Select Case platform
+        Select Case PlatformFiles._platform
             Case PlatformFiles.PlatformKind.Windows
                 result = MemCmpWindows(buf1, buf2, count)
             Case PlatformFiles.PlatformKind.Linux
@@ -280,9 +278,8 @@ Friend NotInheritable Class NativeMethods
     End Function
 
     Friend Shared Function FillBools(dest As Boolean(), value As Integer, count As Integer) As IntPtr
-        Dim platform As PlatformFiles.PlatformKind = PlatformFiles._platform
         Dim result As IntPtr
-        Select Case platform
+        Select Case PlatformFiles._platform
             Case PlatformFiles.PlatformKind.Windows
                 result = MemSetBools(dest, value, count)
             Case PlatformFiles.PlatformKind.Linux
@@ -298,9 +295,8 @@ Friend NotInheritable Class NativeMethods
     ''' (0x01010101).
     ''' </summary>
     Friend Shared Function FillInts(dest As Integer(), value As Integer, count As Integer) As IntPtr
-        Dim platform As PlatformFiles.PlatformKind = PlatformFiles._platform
         Dim result As IntPtr
-        Select Case platform
+        Select Case PlatformFiles._platform
             Case PlatformFiles.PlatformKind.Windows
                 result = MemSetInts(dest, value, count)
             Case PlatformFiles.PlatformKind.Linux
@@ -315,9 +311,8 @@ Friend NotInheritable Class NativeMethods
     ''' count is in bytes: clearing 10 Longs needs 80, and value &amp;HFF gives -1 in every element.
     ''' </summary>
     Friend Shared Function FillLongs(dest As Long(), value As Integer, count As Integer) As IntPtr
-        Dim platform As PlatformFiles.PlatformKind = PlatformFiles._platform
         Dim result As IntPtr
-        Select Case platform
+        Select Case PlatformFiles._platform
             Case PlatformFiles.PlatformKind.Windows
                 result = MemSetLongs(dest, value, count)
             Case PlatformFiles.PlatformKind.Linux
@@ -332,9 +327,8 @@ Friend NotInheritable Class NativeMethods
     ''' Same byte-count rule as the other fills; this is the one with a Linux path through libc.
     ''' </summary>
     Friend Shared Function FillBytes(dest As Byte(), value As Integer, count As Integer) As IntPtr
-        Dim platform As PlatformFiles.PlatformKind = PlatformFiles._platform
         Dim result As IntPtr
-        Select Case platform
+        Select Case PlatformFiles._platform
             Case PlatformFiles.PlatformKind.Windows
                 result = MemSetBytes(dest, value, count)
             Case PlatformFiles.PlatformKind.Linux

@@ -385,7 +385,7 @@ Partial Module ObjectScanner
                 Dim block As BlockRecord = AllBlocks(id)
                 ' Blocks without a pointer or with embedded data have no device to read from and
                 ' fall into group 0.
-                If block.Pointer IsNot Nothing AndAlso Not block.Pointer.HasData() Then device = block.Pointer.GetAddress(0).DeviceId
+                If block.Pointer IsNot Nothing AndAlso Not block.Pointer.NeedsNoDiskRead() Then device = block.Pointer.GetAddress(0).DeviceId
                 Dim group As List(Of Integer) = Nothing
                 If Not GroupedByDevice.TryGetValue(device, group) Then
                     group = New List(Of Integer)(PendingIds.Count)
@@ -880,7 +880,7 @@ Partial Module ObjectScanner
     Private Sub StoreMetadata(ByVal blockIndex As Integer, ByVal block As BlockRecord, ByVal metadata As BlockMetadataStore.BlockMetadata)
         metadata.FirstObjectId = FirstObjectId
         If block.Pointer IsNot Nothing Then
-            metadata.LogicalSize = block.Pointer.GetLogicalSize()
+            metadata.LogicalSize = block.Pointer.GetStoredSize()
         Else
             metadata.IsComplete = True
         End If
@@ -951,7 +951,7 @@ Partial Module ObjectScanner
             ' no entries.
             If BlockPointer.TryReadFromCache(buffer, 0) OrElse BlockPointer.TryRepairFromMirror(buffer, 0) Then
 
-                Array.Copy(buffer.Data, 0L, LeafBuffer, 0L, buffer.Pointer.GetPhysicalSize())
+                Array.Copy(buffer.Data, 0L, LeafBuffer, 0L, buffer.Pointer.GetDecompressedSize())
 
                 ' The ZAP kind is read only from the first block. Later blocks are parsed with
                 ' that same kind, since they are leaves without that header.

@@ -761,13 +761,13 @@ Partial Friend NotInheritable Class PackedFileStore
     End Function
 
     Private Shared Sub FillBuffer(buffer As Byte(), offset As Long, count As Long)
-        If FillPattern.cbd.Length = 0 Then
+        If FillPattern.PatternBytes.Length = 0 Then
             NativeMethods.ZeroFill(buffer, CInt(offset), CInt(count))
         Else
             Dim patternIndex As Integer = 0
             For position As Long = offset To offset + count - 1
-                buffer(CInt(position)) = FillPattern.cbd(patternIndex)
-                patternIndex = (patternIndex + 1) Mod FillPattern.cbd.Length
+                buffer(CInt(position)) = FillPattern.PatternBytes(patternIndex)
+                patternIndex = (patternIndex + 1) Mod FillPattern.PatternBytes.Length
             Next
         End If
     End Sub

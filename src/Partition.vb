@@ -220,7 +220,7 @@ Public NotInheritable Class Partition
     End Function
 
     ''' <summary>
-    ''' When the flag is true, the child is what FillPattern.cbo builds from disk.GetSourcePath(). Otherwise
+    ''' When the flag is true, the child is what FillPattern.OpenDiskImage builds from disk.GetSourcePath(). Otherwise
     ''' the child is the disk itself, so reads go straight to it.
     ''' </summary>
     Friend Shared Function Create(offset As Long, size As Long, disk As DiskImage, reopenDisk As Boolean) As Partition
@@ -229,7 +229,7 @@ Public NotInheritable Class Partition
         result.StartOffset = offset
         result.Length = size
         If reopenDisk Then
-            result.GetChildren().Add(FillPattern.cbo(disk.GetSourcePath(), DiskImage.AccessMode.None))
+            result.GetChildren().Add(FillPattern.OpenDiskImage(disk.GetSourcePath(), DiskImage.AccessMode.None))
         Else
             result.GetChildren().Add(disk)
         End If

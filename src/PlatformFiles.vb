@@ -16,8 +16,8 @@ Friend Module PlatformFiles
     ''' </summary>
     Sub New()
         If _platform = PlatformKind.Windows Then
-            NativeMethods2.dzr(NativeMethods2.ErrorMode.FailCriticalErrors)
-            NativeMethods2.dzb(1UI)
+            Kernel32Methods.SetErrorMode(Kernel32Methods.ErrorMode.FailCriticalErrors)
+            Kernel32Methods.SetProcessDEPPolicy(1UI)
         End If
     End Sub
 
@@ -31,7 +31,7 @@ Friend Module PlatformFiles
         ' is any zero return from the native call.
         Select Case _platform
             Case PlatformKind.Windows
-                Return 0 <> NativeMethods2.dyv(StringTable.bea(2078605466) & dirName, IntPtr.Zero)
+                Return 0 <> Kernel32Methods.CreateDirectory(StringTable.bea(2078605466) & dirName, IntPtr.Zero)
             Case PlatformKind.Linux
                 If Directory.Exists(dirName) Then   'does an existing directory count?
                     Return False
@@ -54,7 +54,7 @@ Friend Module PlatformFiles
         Select Case _platform
             Case PlatformKind.Windows
                 ' The same prefix as the other Windows calls is prepended to the path.
-                Dim attributes As UInt32 = NativeMethods2.dyw(StringTable.bea(2078605466) & dirName)
+                Dim attributes As UInt32 = Kernel32Methods.GetFileAttributes(StringTable.bea(2078605466) & dirName)
                 If attributes = &HFFFFFFFFUI Then
                     Return False    'path does not exist or the file system is not available
                 ElseIf (attributes And &H10UI) <> 0 Then
@@ -81,27 +81,27 @@ Friend Module PlatformFiles
         Select Case _platform
             Case PlatformKind.Windows
                 Dim lookingForFileName As String = StringTable.bea(2078605466) & Utilities.HostQueryLabel(rootPath) & StringTable.bea(2078618804)   'prepend path to the drive and look for all files
-                Dim findData As New NativeMethods2.FindData
-                Dim findHandle As IntPtr = NativeMethods2.eab(lookingForFileName, findData)
+                Dim findData As New Kernel32Methods.FindData
+                Dim findHandle As IntPtr = Kernel32Methods.FindFirstFile(lookingForFileName, findData)
                 ' If the handle equals the failure sentinel, the dictionary stays empty and no
                 ' handle is closed.
-                If findHandle.ToInt64 <> NativeMethods2.InvalidHandleValue.ToInt64 Then
+                If findHandle.ToInt64 <> Kernel32Methods.InvalidHandleValue.ToInt64 Then
 
                     Dim fileSize As Int64
                     Do
-                        fileSize = findData.ebc
+                        fileSize = findData.FileLength
                         ' Attribute bit 16 marks a directory, which is recorded as -1 instead of a
                         ' size.
-                        If (findData.eaq And 16UI) <> 0 Then
+                        If (findData.dwFileAttributes And 16UI) <> 0 Then
                             fileSize = -1
                         End If
 
                         ' Both names are stored uppercased with the same size, so lookups must
                         ' uppercase too. A repeated name keeps the last entry.
-                        If Not String.IsNullOrEmpty(findData.eba) Then fileSizes(findData.eba.ToUpperInvariant) = fileSize
-                        If Not String.IsNullOrEmpty(findData.ebb) Then fileSizes(findData.ebb.ToUpperInvariant) = fileSize
-                    Loop While NativeMethods2.eac(findHandle, findData)
-                    NativeMethods2.ead(findHandle)
+                        If Not String.IsNullOrEmpty(findData.cFileName) Then fileSizes(findData.cFileName.ToUpperInvariant) = fileSize
+                        If Not String.IsNullOrEmpty(findData.cAlternateFileName) Then fileSizes(findData.cAlternateFileName.ToUpperInvariant) = fileSize
+                    Loop While Kernel32Methods.FindNextFile(findHandle, findData)
+                    Kernel32Methods.FindClose(findHandle)
                 End If
             Case PlatformKind.Linux
                 ' Linux listing always throws.

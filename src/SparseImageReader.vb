@@ -80,9 +80,9 @@ Friend NotInheritable Class SparseImageReader
         End Get
     End Property
 
-    Friend Overrides ReadOnly Property ImageType As NativeMethods2.MediaKind
+    Friend Overrides ReadOnly Property ImageType As Kernel32Methods.MediaKind
         Get
-            Return NativeMethods2.MediaKind.NTFS
+            Return Kernel32Methods.MediaKind.NTFS
         End Get
     End Property
 
@@ -157,13 +157,13 @@ Friend NotInheritable Class SparseImageReader
         ' The whole requested region is filled before returning False. For example, a 3-byte
         ' pattern repeats as 0,1,2,0,1,2 across the buffer. An empty pattern gives zeros.
         If outOfRange Then
-            If FillPattern.cbd.Length = 0 Then
+            If FillPattern.PatternBytes.Length = 0 Then
                 NativeMethods.ZeroFill(buffer, bufferOffset, CInt(count))
             Else
                 Dim patternIndex As Integer = 0
                 For i As Long = bufferOffset To bufferOffset + count - 1
-                    buffer(CInt(i)) = FillPattern.cbd(patternIndex)
-                    patternIndex = (patternIndex + 1) Mod FillPattern.cbd.Length
+                    buffer(CInt(i)) = FillPattern.PatternBytes(patternIndex)
+                    patternIndex = (patternIndex + 1) Mod FillPattern.PatternBytes.Length
                 Next
             End If
             Return False

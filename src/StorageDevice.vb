@@ -83,9 +83,9 @@ Friend NotInheritable Class StorageDevice
     ''' CType does not check the byte against the enum, so an undefined status value comes back
     ''' unchanged as a MediaKind.
     ''' </summary>
-    Friend Overrides ReadOnly Property ImageType As NativeMethods2.MediaKind
+    Friend Overrides ReadOnly Property ImageType As Kernel32Methods.MediaKind
         Get
-        ImageType = CType(_mediaKind, NativeMethods2.MediaKind)
+        ImageType = CType(_mediaKind, Kernel32Methods.MediaKind)
         End Get
     End Property
 

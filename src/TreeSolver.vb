@@ -138,7 +138,7 @@ Friend Module TreeSolver
             ' tried only after the cache fails. The expected size is PointersPerBlock * 128, for
             ' example 8 * 128 = 1024.
             If (bw._results(ptr_item).pointer IsNot Nothing AndAlso
-                  bw._results(ptr_item).pointer.GetPhysicalSize() <> this_object.PointersPerBlock * 128L) OrElse
+                  bw._results(ptr_item).pointer.GetDecompressedSize() <> this_object.PointersPerBlock * 128L) OrElse
                 (Not BlockPointer.TryReadFromCache(bw._results(ptr_item), ptr_item) AndAlso Not BlockPointer.TryRepairFromMirror(bw._results(ptr_item), ptr_item)) Then
 
               bw._states(ptr_item) = Catalog.BlockStatus.Bad

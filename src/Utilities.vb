@@ -648,11 +648,11 @@ Exit_Function:
         Const FILE_SHARE_WRITE As UInteger = 2
         Const GENERIC_READ As UInteger = &H80000000UI
         Const OPEN_EXISTING As UInteger = 3
-        Dim h As IntPtr = NativeMethods2.CreateFile("" & name, GENERIC_READ, FILE_SHARE_READ + FILE_SHARE_WRITE, IntPtr.Zero, OPEN_EXISTING, 0, IntPtr.Zero)
-        If h = NativeMethods2.InvalidHandleValue Then
+        Dim h As IntPtr = Kernel32Methods.CreateFile("" & name, GENERIC_READ, FILE_SHARE_READ + FILE_SHARE_WRITE, IntPtr.Zero, OPEN_EXISTING, 0, IntPtr.Zero)
+        If h = Kernel32Methods.InvalidHandleValue Then
           Return False
         Else
-          NativeMethods2.CloseHandle(h)
+          Kernel32Methods.CloseHandle(h)
           Return True
         End If
       Case PlatformFiles.PlatformKind.Linux

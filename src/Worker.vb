@@ -77,7 +77,7 @@ Friend Module Worker
             Progress.ObjectSlotsFound = 0
             Progress.ObjectSetsScanned = 0
             For Each path As String In CStr(poolName).Split(IO.Path.PathSeparator)
-                Dim disk As DiskImage = FillPattern.cbo(path, DiskImage.AccessMode.None)
+                Dim disk As DiskImage = FillPattern.OpenDiskImage(path, DiskImage.AccessMode.None)
                 If disk Is Nothing Then Throw New IO.FileNotFoundException(Nothing, path)
                 Catalog.PoolDisks.Add(disk)
                 Progress.DiskBytesRead.Add(0)
@@ -192,15 +192,15 @@ Friend Module Worker
 
         Dim seen As New HashSet(Of ULong)
         For Each pointer As BlockPointer In NameValueListReader.rootPointers
-            If Not seen.Add(pointer.FillCount) Then Continue For
+            If Not seen.Add(pointer.BirthTxg) Then Continue For
             For index As Integer = 0 To pointer.GetAddressCount() - 1
                 Dim address As Catalog.DiskAddress = pointer.GetAddress(index)
                 Dim device As Catalog.TopLevelDevice = Nothing
                 If address.AllocatedSize = 0 OrElse Not Catalog.Devices.TryGetValue(address.DeviceId, device) Then Continue For
-                Dim slot As Catalog.DeviceColumn = Catalog.MapColumns(address.Offset * 512L, pointer.GetLogicalSize(), device.ChildCount, device.ParityCount, device.GetSectorShift()).First(Function(s) s.ParityFlag = 0)
+                Dim slot As Catalog.DeviceColumn = Catalog.MapColumns(address.Offset * 512L, pointer.GetStoredSize(), device.ChildCount, device.ParityCount, device.GetSectorShift()).First(Function(s) s.ParityFlag = 0)
                 Dim target As Integer = CInt(device.ChildDisks(slot.ChildIndex))
                 If target < 0 Then Continue For
-                DependencyIndex.PendingChunks.Add(New BlockLocation With {.CompressionCode = pointer.ObjectKind, .DiskNumber = target, .DiskOffset = slot.ChildOffset + Catalog.DiskDataOffsets(target)})
+                DependencyIndex.PendingChunks.Add(New BlockLocation With {.CompressionCode = pointer.CompressionMethod, .DiskNumber = target, .DiskOffset = slot.ChildOffset + Catalog.DiskDataOffsets(target)})
                 Exit For
             Next
         Next

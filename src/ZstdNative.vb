@@ -108,7 +108,7 @@ Friend NotInheritable Class ZstdNative
   ''' <summary>
   ''' Used here only as the lock around context creation and setup.
   ''' </summary>
-  Private Shared allpools As New List(Of IntPtr)
+  Private Shared ContextLock As New List(Of IntPtr)
 
   ''' <summary>
   ''' Reads an 8-byte header at ipos, then decodes the payload after it. Returns the decoded byte
@@ -132,15 +132,15 @@ Friend NotInheritable Class ZstdNative
     If (complen_24 \ 10000) <> 1 Then Return -1
     If complen_24 > 10406 Then Return -1
 
-    Dim zsd As IntPtr
+    Dim dctx As IntPtr
     ' Each call gets its own context, freed in the Finally, so contexts are never shared between
     ' threads.
-    SyncLock allpools
-      zsd = ZstdCreateDCtx()
+    SyncLock ContextLock
+      dctx = ZstdCreateDCtx()
       ' Mode 3 resets both session and parameters before the format is set.
-      ZstdDCtxReset(zsd, 3)
+      ZstdDCtxReset(dctx, 3)
       ' Format 1 is the magicless frame format, so the payload carries no 4-byte magic number.
-      ZstdDCtxSetFormat(zsd, 1)
+      ZstdDCtxSetFormat(dctx, 1)
     End SyncLock
 
     ' Pinned so the pointer passed to native code stays valid while the GC runs.
@@ -153,12 +153,11 @@ Friend NotInheritable Class ZstdNative
       Array.Clear(output, 0, declen)
       ' declen is the output capacity. A frame that decodes to more bytes returns an error instead
       ' of overrunning output.
-      Dim som As Long = CLng(ZstdDecompressDCtx(zsd, output, CType(declen, UIntPtr), inputPtr, CType(complen, UIntPtr)))
-      Return som 'return the count of decoded bytes	
+      Return CLng(ZstdDecompressDCtx(dctx, output, CType(declen, UIntPtr), inputPtr, CType(complen, UIntPtr))) 'return the count of decoded bytes
     Finally
       ' Both are released on success and on exception.
       pinnedInput.Free()
-      ZstdFreeDCtx(zsd)
+      ZstdFreeDCtx(dctx)
     End Try
 
   End Function

@@ -94,13 +94,13 @@ Public Class BlocksTests
         Assert.False(pointer.GetAddress(0).IsGang)
         Assert.Equal(0, pointer.Level)
         Assert.Equal(11, CInt(pointer.ObjectType))
-        Assert.Equal(ChecksumInfo.ChecksumKind.ZIO_CHECKSUM_FLETCHER_4, pointer.CompressionType)
-        Assert.Equal(Catalog.CompressionType.ZIO_COMPRESS_LZJB, pointer.ObjectKind)
+        Assert.Equal(ChecksumInfo.ChecksumKind.ZIO_CHECKSUM_FLETCHER_4, pointer.ChecksumMethod)
+        Assert.Equal(Catalog.CompressionType.ZIO_COMPRESS_LZJB, pointer.CompressionMethod)
         ' The program's physical size is zdb's L (the size once decompressed), its logical size zdb's P.
-        Assert.Equal(&H800L, pointer.GetPhysicalSize())
-        Assert.Equal(&H200L, pointer.GetLogicalSize())
-        ' FillCount holds the birth txg (the scanner reads it as such).
-        Assert.Equal(26UL, pointer.FillCount)
+        Assert.Equal(&H800L, pointer.GetDecompressedSize())
+        Assert.Equal(&H200L, pointer.GetStoredSize())
+        ' BirthTxg holds the birth txg (the scanner reads it as such).
+        Assert.Equal(26UL, pointer.BirthTxg)
         Assert.Equal(New UInt64() {&H129BF7C255UL, &H6E7ADE2FBB7UL, &H15256243AFCE1UL, &H2C821E72F91BF0UL}, pointer.DataChecksum)
         Assert.Equal(Catalog.DataSecurity.Plain, pointer.Security)
         Assert.False(pointer.IsEmbedded OrElse pointer.IsHole())
@@ -114,7 +114,7 @@ Public Class BlocksTests
     <InlineData(&H45600, "0:2be00:13800", 3, 30000)> ' lzjb
     <InlineData(&H5CE00, "0:47c00:ca00", 10, 40000)> ' gzip-6
     Public Sub FileBlockOfThePoolReadsBackAndValidates(indirectOffset As Integer, firstAddress As String, method As Integer, last As Integer)
-        disk = FillPattern.cbo(PoolImage(), DiskImage.AccessMode.None)
+        disk = FillPattern.OpenDiskImage(PoolImage(), DiskImage.AccessMode.None)
         Catalog.PoolDisks.Add(disk)
         Catalog.DiskDataOffsets = New Long() {4194304L}
         Dim device As New Catalog.TopLevelDevice(Catalog.VdevKind.Simple, 1, 512)
@@ -131,8 +131,8 @@ Public Class BlocksTests
         ' Its first pointer is zdb's "0 L0 <firstAddress> 20000L/...P".
         Dim pointer As BlockPointer = BlockPointer.Decode(indirect, 0, True)
         Assert.Equal(firstAddress, pointer.GetAddress(0).ToString())
-        Assert.Equal(CType(method, Catalog.CompressionType), pointer.ObjectKind)
-        Assert.Equal(&H20000L, pointer.GetPhysicalSize())
+        Assert.Equal(CType(method, Catalog.CompressionType), pointer.CompressionMethod)
+        Assert.Equal(&H20000L, pointer.GetDecompressedSize())
 
         Dim block As Catalog.BlockRead = pointer.PrepareRead()
         disk.ProcessQueuedReads()
@@ -229,7 +229,7 @@ Public Class BlocksTests
         ' A control byte of eight literal flags, then the eight literals.
         Dim lzjb As Byte() = {0, 65, 66, 67, 68, 69, 70, 71, 72}
         Dim lzDest(7) As Byte
-        Assert.Equal(NativeLz4.Lz4Status.Ok, LzDecompressor.Decompress(lzjb, 0, lzDest, lzjb.Length, lzDest.Length))
+        Assert.Equal(NativeLz4.Lz4Status.Ok, LzjbDecompressor.Decompress(lzjb, 0, lzDest, lzjb.Length, lzDest.Length))
         Assert.Equal(lzjb.Skip(1), lzDest)
     End Sub
 

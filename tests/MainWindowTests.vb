@@ -125,7 +125,7 @@ Public Class MainWindowTests
         File.WriteAllBytes(image, New Byte(1048575) {})
         Try
             Catalog.PoolDisks.Clear()
-            Catalog.PoolDisks.Add(FillPattern.cbo(image, DiskImage.AccessMode.None))
+            Catalog.PoolDisks.Add(FillPattern.OpenDiskImage(image, DiskImage.AccessMode.None))
             Progress.DiskBytesRead.Clear()
             Progress.DiskBytesRead.Add(524288L)
             Progress.DiskBytesSearched.Clear()

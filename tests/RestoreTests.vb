@@ -348,7 +348,7 @@ Public Class RestoreTests
                 source.CopyTo(copy)
             End Using
 
-            disk = FillPattern.cbo(Image, DiskImage.AccessMode.Source)
+            disk = FillPattern.OpenDiskImage(Image, DiskImage.AccessMode.Source)
             Catalog.PoolDisks.Add(disk)
             WorkerPool.StartWorkers()
             ' The label keys are hidden, so the single disk is put in as device 0 by hand.

@@ -55,7 +55,7 @@ Public Class ScannerTests
     ''' Opens the image as the pool's only disk, with the block reader threads the scan runs on.
     ''' </summary>
     Private Shared Sub OpenDisk(image As String)
-        Catalog.PoolDisks.Add(FillPattern.cbo(image, DiskImage.AccessMode.None))
+        Catalog.PoolDisks.Add(FillPattern.OpenDiskImage(image, DiskImage.AccessMode.None))
         ' The worker threads run until the program ends, so they are started once.
         If Not workersStarted Then WorkerPool.StartWorkers()
         workersStarted = True
@@ -132,8 +132,8 @@ Public Class ScannerTests
 
         ' The uberblocks of the first label's ring, each with its object set pointer; the newest
         ' (txg 26) points at the pool's object set, at 0:84a00 as zdb -uuu prints it.
-        Dim newest As BlockPointer = NameValueListReader.rootPointers.OrderByDescending(Function(p) p.FillCount).First()
-        Assert.Equal(26UL, newest.FillCount)
+        Dim newest As BlockPointer = NameValueListReader.rootPointers.OrderByDescending(Function(p) p.BirthTxg).First()
+        Assert.Equal(26UL, newest.BirthTxg)
         Assert.Equal("0:84a00:200", newest.GetAddress(0).ToString())
         ' The disk is its own mirror group and its data starts after the labels and boot area.
         Assert.Equal(New Integer() {0}, Catalog.DiskMirrors(0).ToArray())
@@ -154,7 +154,7 @@ Public Class ScannerTests
         Assert.Equal(New Long() {0, 131072}, extents.Select(Function(b) b.Offset).ToArray())
         Assert.Equal(New Long() {131072, 131072}, extents.Select(Function(b) b.Length).ToArray())
         Assert.All(extents, Sub(b) Assert.Equal(Catalog.BlockStatus.Good, b.Status))
-        Assert.All(extents, Sub(b) Assert.Equal(Catalog.CompressionType.ZIO_COMPRESS_GZIP_6, b.Pointer.ObjectKind))
+        Assert.All(extents, Sub(b) Assert.Equal(Catalog.CompressionType.ZIO_COMPRESS_GZIP_6, b.Pointer.CompressionMethod))
     End Sub
 
     <Fact>
@@ -268,7 +268,7 @@ Public Class ScannerTests
         label.CopyTo(data, 16384)
         Dim image As String = Path.Combine(folder, "disk" & Catalog.PoolDisks.Count & ".img")
         IO.File.WriteAllBytes(image, data)
-        Catalog.PoolDisks.Add(FillPattern.cbo(image, DiskImage.AccessMode.None))
+        Catalog.PoolDisks.Add(FillPattern.OpenDiskImage(image, DiskImage.AccessMode.None))
     End Sub
 
     Private Shared Function Members(ParamArray guids As ULong()) As Byte()()

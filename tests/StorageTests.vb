@@ -2,7 +2,7 @@ Imports System.Reflection
 Imports System.Threading
 
 ''' <summary>
-''' The readers of disks, images and partitions, through FillPattern.cbo, Partition.ScanDisk,
+''' The readers of disks, images and partitions, through FillPattern.OpenDiskImage, Partition.ScanDisk,
 ''' WorkerPool.QueueWork with DiskImage.ProcessQueuedReads and the readers' own ReadSectors, on images the tests write.
 ''' </summary>
 Public Class StorageTests
@@ -13,20 +13,20 @@ Public Class StorageTests
 
     Public Sub New()
         Directory.CreateDirectory(folder)
-        FillPattern.cbd = New Byte() {}
+        FillPattern.PatternBytes = New Byte() {}
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         For Each image As DiskImage In opened
             image.Unmount()
         Next
-        FillPattern.cbd = New Byte() {}
+        FillPattern.PatternBytes = New Byte() {}
         Catalog.PoolDisks.Clear()
         Directory.Delete(folder, True)
     End Sub
 
     Private Function Open(path As String, Optional mode As DiskImage.AccessMode = DiskImage.AccessMode.None) As DiskImage
-        Dim image As DiskImage = FillPattern.cbo(path, mode)
+        Dim image As DiskImage = FillPattern.OpenDiskImage(path, mode)
         If image IsNot Nothing Then opened.Add(image)
         Return image
     End Function
@@ -106,7 +106,7 @@ Public Class StorageTests
         Assert.False(disk.ReadSectors(4094, buffer, 4, 1, 0))
         Assert.Equal(New Byte() {9, 0, 0, 0, 0, 9}, buffer)
 
-        FillPattern.cbd = New Byte() {1, 2, 3}
+        FillPattern.PatternBytes = New Byte() {1, 2, 3}
         Assert.False(disk.ReadSectors(-1, buffer, 5, 0, 0))
         Assert.Equal(New Byte() {1, 2, 3, 1, 2, 9}, buffer)
     End Sub
@@ -234,7 +234,7 @@ Public Class StorageTests
             Assert.True(image.IsRangeZero(4096, 4096))
             Assert.False(image.IsRangeZero(4000, 200))
 
-            FillPattern.cbd = New Byte() {7}
+            FillPattern.PatternBytes = New Byte() {7}
             Assert.False(image.ReadSectors(16380, buffer, 8, 0, 0))
             Assert.Equal(7, buffer(7))
 
@@ -340,7 +340,7 @@ Public Class StorageTests
     End Function
 
     ''' <summary>
-    ''' FillPattern.cbo takes a .vdev as PackedFileStore, but OpenSource finds the segment files
+    ''' FillPattern.OpenDiskImage takes a .vdev as PackedFileStore, but OpenSource finds the segment files
     ''' through the hidden Utilities.HostQueryLabel and then stops ("The VDEV block size is
     ''' invalid."), so the segments are attached and the buffers sized as OpenSource does.
     ''' </summary>

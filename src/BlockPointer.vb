@@ -4,12 +4,12 @@ Friend NotInheritable Class BlockPointer
    Friend Shared ReadOnly Empty As New BlockPointer
 
    Private Address0, Address1, Address2 As Catalog.DiskAddress
-   Friend FillCount As UInt64 = 0
+   Friend BirthTxg As UInt64 = 0
    Friend Checksum As Wide128
-   Friend PhysicalBirth As UInt64
-   Friend LogicalSizeUnits, PhysicalSizeUnits As Int64
-   Friend ObjectKind As Catalog.CompressionType
-   Friend CompressionType As ChecksumInfo.ChecksumKind
+   Friend ChecksumWord1 As UInt64
+   Friend StoredSizeUnits, DecompressedSizeUnits As Int64
+   Friend CompressionMethod As Catalog.CompressionType
+   Friend ChecksumMethod As ChecksumInfo.ChecksumKind
    Friend ObjectType As Catalog.ObjectType
    Friend Level As Integer
    Friend IsDeduplicated As Boolean
@@ -21,11 +21,11 @@ Friend NotInheritable Class BlockPointer
    Friend SavedBirth As UInt64
    Friend SavedChecksumWord As UInt32
    Friend Birth As UInt64
-   Friend Salt As UInt64
-   Friend Iv As UInt64
-   Friend FolderedChecksum As UInt64
+   Friend MacWord0 As UInt64
+   Friend MacWord1 As UInt64
+   Friend MaskedPropertiesWord As UInt64
    ''' <summary>
-   ''' The four checksum words of the block's data (0x60 to 0x7F; word 1 is PhysicalBirth's), which
+   ''' The four checksum words of the block's data (0x60 to 0x7F; word 1 is ChecksumWord1's), which
    ''' Catalog.TopLevelDevice.Validate compares.
    ''' </summary>
    Friend DataChecksum() As UInt64
@@ -85,19 +85,19 @@ Friend NotInheritable Class BlockPointer
       Return Checksum = other.Checksum
    End Function
 
-   Public Function GetLogicalSize() As Int64
+   Public Function GetStoredSize() As Int64
       If IsEmbedded Then
-         Return LogicalSizeUnits
+         Return StoredSizeUnits
       Else
-         Return LogicalSizeUnits * 512
+         Return StoredSizeUnits * 512
       End If
    End Function
 
-   Public Function GetPhysicalSize() As Int64
+   Public Function GetDecompressedSize() As Int64
       If IsEmbedded Then
-         Return PhysicalSizeUnits
+         Return DecompressedSizeUnits
       Else
-         Return PhysicalSizeUnits * 512
+         Return DecompressedSizeUnits * 512
       End If
    End Function
 
@@ -153,13 +153,13 @@ Friend NotInheritable Class BlockPointer
       Dim word As UInt64
       Dim levelBits As Integer
 
-      ' Properties word layout: bits 0-15 physical size, 16-31 logical size, 32-39 ObjectKind,
-      ' 40-47 CompressionType, 48-55 ObjectType, and 56-63 the level byte with its flag bits.
+      ' Properties word layout: bits 0-15 physical size, 16-31 logical size, 32-39 CompressionMethod,
+      ' 40-47 ChecksumMethod, 48-55 ObjectType, and 56-63 the level byte with its flag bits.
       word = ReadUInt64LE(data, CInt(offset + &H30))
-      PhysicalSizeUnits = CLng(word And &HFFFFUL)
-      LogicalSizeUnits = CLng((word >> &H10) And &HFFFFUL)
-      ObjectKind = CType((word >> &H20) And &HFFUL, Catalog.CompressionType)
-      CompressionType = CType((word >> &H28) And &HFFUL, ChecksumInfo.ChecksumKind)
+      DecompressedSizeUnits = CLng(word And &HFFFFUL)
+      StoredSizeUnits = CLng((word >> &H10) And &HFFFFUL)
+      CompressionMethod = CType((word >> &H20) And &HFFUL, Catalog.CompressionType)
+      ChecksumMethod = CType((word >> &H28) And &HFFUL, ChecksumInfo.ChecksumKind)
       ObjectType = CType((word >> &H30) And &HFFUL, Catalog.ObjectType)
       Level = CInt((word >> &H38) And &HFFUL)
 
@@ -184,9 +184,9 @@ Friend NotInheritable Class BlockPointer
             End Select
          End If
       End If
-      IsEmbedded = (ObjectKind And Catalog.CompressionType.EmbeddedFlag) <> 0
+      IsEmbedded = (CompressionMethod And Catalog.CompressionType.EmbeddedFlag) <> 0
 
-      FillCount = ReadUInt64LE(data, CInt(offset + &H50))
+      BirthTxg = ReadUInt64LE(data, CInt(offset + &H50))
 
       If computeChecksum Then NativeMethods.MD5Calc(data, CInt(offset), 128, Checksum.Low, Checksum.High)
 
@@ -198,11 +198,11 @@ Friend NotInheritable Class BlockPointer
             ' Embedded sizes are in bytes, not sectors. The low 25 bits hold the physical size
             ' minus one, and bits 25 to 31 hold the payload length minus one, capped at the 112
             ' bytes the record can carry.
-            PhysicalSizeUnits = CLng(word And &H1FFFFFFUL) + 1
-            LogicalSizeUnits = Math.Min((word >> 25 And 127) + 1, 112)
-            ObjectKind = CType(ObjectKind And (Not Catalog.CompressionType.EmbeddedFlag), Catalog.CompressionType)
+            DecompressedSizeUnits = CLng(word And &H1FFFFFFUL) + 1
+            StoredSizeUnits = Math.Min((word >> 25 And 127) + 1, 112)
+            CompressionMethod = CType(CompressionMethod And (Not Catalog.CompressionType.EmbeddedFlag), Catalog.CompressionType)
 
-            Dim remaining As Int64 = Math.Min(LogicalSizeUnits, 112L)
+            Dim remaining As Int64 = Math.Min(StoredSizeUnits, 112L)
             ReDim EmbeddedData(CInt(remaining - 1))
 
             Dim wordIndex As Integer = 0
@@ -225,19 +225,19 @@ Friend NotInheritable Class BlockPointer
          Address1.Read(data, offset + 16)
          Address2.Read(data, offset + 32)
 
-         ObjectKind = CType(ObjectKind And (Not Catalog.CompressionType.EmbeddedFlag), Catalog.CompressionType)
+         CompressionMethod = CType(CompressionMethod And (Not Catalog.CompressionType.EmbeddedFlag), Catalog.CompressionType)
 
          ' Only non-embedded pointers drop the flag bits. An embedded pointer's Level keeps its
          ' 0x80, 0x40 and 0x20 bits.
          Level = levelBits
          ' Stored sizes are counts of 512-byte sectors minus one. A stored 7 becomes 8, which
-         ' GetLogicalSize turns into 4096 bytes.
-         LogicalSizeUnits += 1
-         PhysicalSizeUnits += 1
+         ' GetStoredSize turns into 4096 bytes.
+         StoredSizeUnits += 1
+         DecompressedSizeUnits += 1
 
-         PhysicalBirth = ReadUInt64LE(data, CInt(offset + &H68))
-         IsHoleWritten = (PhysicalBirth = 0 AndAlso Address0.AllocatedSize = 0)
-         DataChecksum = New UInt64() {ReadUInt64LE(data, CInt(offset + &H60)), PhysicalBirth, _
+         ChecksumWord1 = ReadUInt64LE(data, CInt(offset + &H68))
+         IsHoleWritten = (ChecksumWord1 = 0 AndAlso Address0.AllocatedSize = 0)
+         DataChecksum = New UInt64() {ReadUInt64LE(data, CInt(offset + &H60)), ChecksumWord1, _
             ReadUInt64LE(data, CInt(offset + &H70)), ReadUInt64LE(data, CInt(offset + &H78))}
 
          If Security <> Catalog.DataSecurity.Plain Then
@@ -245,14 +245,14 @@ Friend NotInheritable Class BlockPointer
             SavedBirth = ReadUInt64LE(data, CInt(offset + &H28))
             SavedChecksumWord = BitConverter.ToUInt32(data, CInt(offset + &H58 + 4))
             Birth = ReadUInt64LE(data, CInt(offset + &H20))
-            Salt = ReadUInt64LE(data, CInt(offset + &H70))
-            Iv = ReadUInt64LE(data, CInt(offset + &H78))
+            MacWord0 = ReadUInt64LE(data, CInt(offset + &H70))
+            MacWord1 = ReadUInt64LE(data, CInt(offset + &H78))
 
-            ' The mask clears bits 40 to 47 (the CompressionType byte) and bit 62 (the 0x40 flag
+            ' The mask clears bits 40 to 47 (the ChecksumMethod byte) and bit 62 (the 0x40 flag
             ' of the level byte), and keeps the rest of the properties word.
-            FolderedChecksum = word And &HBFFF00FFFFFFFFFFUL
+            MaskedPropertiesWord = word And &HBFFF00FFFFFFFFFFUL
 
-            CompressionType = CType(CompressionType Or ChecksumInfo.ChecksumKind.ZIO_CHECKSUM_FOLDED, ChecksumInfo.ChecksumKind)
+            ChecksumMethod = CType(ChecksumMethod Or ChecksumInfo.ChecksumKind.ZIO_CHECKSUM_FOLDED, ChecksumInfo.ChecksumKind)
 
          End If
 
@@ -264,7 +264,7 @@ Friend NotInheritable Class BlockPointer
       Dim text As New System.Text.StringBuilder
       Dim index As Integer
 
-      text.AppendFormat(StringTable.Lookup(2078620023), PhysicalSizeUnits, LogicalSizeUnits, ObjectKind, CompressionType, ObjectType, Level, PhysicalBirth, Checksum)
+      text.AppendFormat(StringTable.Lookup(2078620023), DecompressedSizeUnits, StoredSizeUnits, CompressionMethod, ChecksumMethod, ObjectType, Level, ChecksumWord1, Checksum)
       text.AppendFormat(StringTable.Lookup(2078620315), Security, IsEncryptedFlag, EmbeddedData, IsDeduplicated)
 
       For index = 0 To 2
@@ -281,7 +281,7 @@ Friend NotInheritable Class BlockPointer
       If Security <> Catalog.DataSecurity.Plain Then Return 2 Else Return 3
    End Function
 
-   Friend Function HasData() As Boolean
+   Friend Function NeedsNoDiskRead() As Boolean
       Return IsEmbedded OrElse IsHoleWritten
    End Function
 
@@ -292,9 +292,9 @@ Friend NotInheritable Class BlockPointer
    Friend Function PrepareRead() As Catalog.BlockRead
       ' Blocks over 64 MiB (67108864 bytes) in either size are not read, and an empty block is
       ' returned.
-      If GetPhysicalSize() > 67108864 Then Return Catalog.NewBlock(Nothing)
-      If GetLogicalSize() > 67108864 Then Return Catalog.NewBlock(Nothing)
-      If Not Catalog.SupportedCompression(CInt(ObjectKind)) Or IsEmbedded Then Return Catalog.NewBlock(Me)
+      If GetDecompressedSize() > 67108864 Then Return Catalog.NewBlock(Nothing)
+      If GetStoredSize() > 67108864 Then Return Catalog.NewBlock(Nothing)
+      If Not Catalog.SupportedCompression(CInt(CompressionMethod)) Or IsEmbedded Then Return Catalog.NewBlock(Me)
       If BlockMetadataStore.GetStatus(Me) = Catalog.BlockStatus.Bad Then Return Catalog.NewBlock(Nothing)
 
       Dim index As Integer
@@ -315,7 +315,7 @@ Friend NotInheritable Class BlockPointer
       If address.AllocatedSize = 0 Then Return False
       ' A copy whose byte position (Offset times 512) is negative is treated as unreadable.
       If address.Offset * 512 < 0 Then Return False
-      If Not Catalog.Devices.ContainsKey(CLng(address.DeviceId)) Then Return False
+      If Not Catalog.Devices.ContainsKey(address.DeviceId) Then Return False
       Return True
 
    End Function
@@ -329,9 +329,9 @@ Friend NotInheritable Class BlockPointer
 
       Trace.Assert(address.AllocatedSize <> 0)
       Trace.Assert(address.Offset * 512 >= 0)
-      Trace.Assert(Catalog.Devices.ContainsKey(CLng(address.DeviceId)))
+      Trace.Assert(Catalog.Devices.ContainsKey(address.DeviceId))
 
-      device = Catalog.Devices(CLng(address.DeviceId))
+      device = Catalog.Devices(address.DeviceId)
 
       If address.IsGang Then
 
@@ -346,7 +346,7 @@ Friend NotInheritable Class BlockPointer
 
       Else
 
-         block = device.ReadBlock(address.Offset * 512, Me, GetLogicalSize())
+         block = device.ReadBlock(address.Offset * 512, Me, GetStoredSize())
 
       End If
 
@@ -364,17 +364,17 @@ Friend NotInheritable Class BlockPointer
 
       pointer = block.Pointer
 
-      Trace.Assert(block.Data.Length >= pointer.GetPhysicalSize, StringTable.Lookup(2078620391))
+      Trace.Assert(block.Data.Length >= pointer.GetDecompressedSize, StringTable.Lookup(2078620391))
 
       ' Is the type known?
-      If Not Catalog.SupportedCompression(CInt(pointer.ObjectKind)) Then Return False
+      If Not Catalog.SupportedCompression(CInt(pointer.CompressionMethod)) Then Return False
 
       ' An embedded pointer is checked only by decompressing its stored payload. It passes only if
       ' the output is exactly the physical size.
       If pointer.IsEmbedded Then
 
-         Return Decompressor.Decompress(pointer.ObjectKind, pointer.EmbeddedData, block.Data, CInt(pointer.GetPhysicalSize)) = _
-            pointer.GetPhysicalSize
+         Return Decompressor.Decompress(pointer.CompressionMethod, pointer.EmbeddedData, block.Data, CInt(pointer.GetDecompressedSize)) = _
+            pointer.GetDecompressedSize
 
       Else
 
@@ -390,16 +390,16 @@ Friend NotInheritable Class BlockPointer
 
             If address.AllocatedSize = 0 Then Continue For
 
-            If Not Catalog.Devices.TryGetValue(CLng(address.DeviceId), device) Then Continue For
+            If Not Catalog.Devices.TryGetValue(address.DeviceId, device) Then Continue For
 
             ' A failed validation ends the loop, so only the first copy with a known device is
             ' checked here. Verify then falls back to TryRepairFromMirror for the others.
             If Not device.Validate(block, mode) Then Exit For
 
             BlockMetadataStore.SetStatus(pointer, Catalog.BlockStatus.Good)
-            Return Decompressor.Decompress(pointer.ObjectKind, block.RawData, block.Data, _
-               CInt(pointer.GetPhysicalSize)) = _
-               pointer.GetPhysicalSize
+            Return Decompressor.Decompress(pointer.CompressionMethod, block.RawData, block.Data, _
+               CInt(pointer.GetDecompressedSize)) = _
+               pointer.GetDecompressedSize
 
          Next index
 
@@ -417,10 +417,10 @@ Friend NotInheritable Class BlockPointer
 
       pointer = block.Pointer
 
-      Trace.Assert(block.Data.Length >= pointer.GetPhysicalSize, StringTable.Lookup(2078620391))
+      Trace.Assert(block.Data.Length >= pointer.GetDecompressedSize, StringTable.Lookup(2078620391))
 
       ' Is the type known?
-      If Not Catalog.SupportedCompression(CInt(pointer.ObjectKind)) Then Return False
+      If Not Catalog.SupportedCompression(CInt(pointer.CompressionMethod)) Then Return False
 
       If pointer.IsEmbedded Then
          Return False
@@ -455,7 +455,7 @@ Friend NotInheritable Class BlockPointer
                If pointer.IsAddressReadable(index) Then
 
                   copy = pointer.ReadCopy(index)
-                  Dim device As Catalog.TopLevelDevice = Catalog.Devices(CLng(address.DeviceId))
+                  Dim device As Catalog.TopLevelDevice = Catalog.Devices(address.DeviceId)
 
                   Try
 
@@ -466,8 +466,8 @@ Friend NotInheritable Class BlockPointer
 
                      ' Verify all live copies of the block.
                      If device.Validate(copy, mode) AndAlso _
-                        Decompressor.Decompress(pointer.ObjectKind, copy.RawData, block.Data, _
-                           CInt(pointer.GetPhysicalSize)) = pointer.GetPhysicalSize Then
+                        Decompressor.Decompress(pointer.CompressionMethod, copy.RawData, block.Data, _
+                           CInt(pointer.GetDecompressedSize)) = pointer.GetDecompressedSize Then
 
                         BlockMetadataStore.SetStatus(pointer, Catalog.BlockStatus.Good)
                         Return True
@@ -496,25 +496,25 @@ Friend NotInheritable Class BlockPointer
 
       ' Rejected pointers fill the first min(buffer length, physical size) bytes before returning
       ' False.
-      If Not Catalog.SupportedCompression(CInt(ObjectKind)) Then
-         NativeMethods.FillBytes(buffer, 0, CInt(Math.Min(CLng(buffer.Length), GetPhysicalSize())))
+      If Not Catalog.SupportedCompression(CInt(CompressionMethod)) Then
+         NativeMethods.FillBytes(buffer, 0, CInt(Math.Min(CLng(buffer.Length), GetDecompressedSize())))
          Return False
       End If
 
-      If Not Catalog.SupportedKinds(CInt(CompressionType)) Then
-         NativeMethods.FillBytes(buffer, 0, CInt(Math.Min(CLng(buffer.Length), GetPhysicalSize())))
+      If Not Catalog.SupportedKinds(CInt(ChecksumMethod)) Then
+         NativeMethods.FillBytes(buffer, 0, CInt(Math.Min(CLng(buffer.Length), GetDecompressedSize())))
          Return False
       End If
 
       ' A buffer shorter than the physical size is filled over its whole length, and the read
       ' fails.
-      If buffer.Length < GetPhysicalSize() Then
+      If buffer.Length < GetDecompressedSize() Then
          NativeMethods.FillBytes(buffer, 0, buffer.Length)
          Return False
       End If
 
-      If IsEmbedded Then Return Decompressor.Decompress(ObjectKind, EmbeddedData, buffer, CInt(GetPhysicalSize())) = _
-         GetPhysicalSize()
+      If IsEmbedded Then Return Decompressor.Decompress(CompressionMethod, EmbeddedData, buffer, CInt(GetDecompressedSize())) = _
+         GetDecompressedSize()
       If BlockMetadataStore.GetStatus(Me) = Catalog.BlockStatus.Bad Then Return False
 
       ' ReadLock serializes copy reads across TryRepairFromMirror, TryReadValidated and
@@ -525,12 +525,12 @@ Friend NotInheritable Class BlockPointer
          For index = 0 To GetAddressCount() - 1
             Dim address As Catalog.DiskAddress = GetAddress(index)
             If IsAddressReadable(index) Then
-               Dim device As Catalog.TopLevelDevice = Catalog.Devices(CLng(address.DeviceId))
+               Dim device As Catalog.TopLevelDevice = Catalog.Devices(address.DeviceId)
                Dim copy As Catalog.BlockRead = ReadCopy(index)
                Try
                   WorkerPool.RunCycle()
                   If device.Validate(copy, 0) AndAlso _
-                     Decompressor.Decompress(ObjectKind, copy.RawData, buffer, CInt(GetPhysicalSize())) = GetPhysicalSize() Then
+                     Decompressor.Decompress(CompressionMethod, copy.RawData, buffer, CInt(GetDecompressedSize())) = GetDecompressedSize() Then
                      BlockMetadataStore.SetStatus(Me, Catalog.BlockStatus.Good)
                      Return True
                   End If
@@ -542,7 +542,7 @@ Friend NotInheritable Class BlockPointer
       End SyncLock
 
       BlockMetadataStore.SetStatus(Me, Catalog.BlockStatus.Bad)
-      NativeMethods.FillBytes(buffer, 0, CInt(Math.Min(CLng(buffer.Length), GetPhysicalSize())))
+      NativeMethods.FillBytes(buffer, 0, CInt(Math.Min(CLng(buffer.Length), GetDecompressedSize())))
       Return False
 
    End Function
@@ -555,7 +555,7 @@ Friend NotInheritable Class BlockPointer
 
       result = Catalog.BlockStatus.Unknown
 
-      If Not Catalog.SupportedCompression(CInt(ObjectKind)) Then
+      If Not Catalog.SupportedCompression(CInt(CompressionMethod)) Then
          result = Catalog.BlockStatus.Bad
          Return Nothing
       End If
@@ -566,7 +566,7 @@ Friend NotInheritable Class BlockPointer
          Return Nothing
       End If
 
-      If Not Catalog.SupportedKinds(CInt(CompressionType)) Then
+      If Not Catalog.SupportedKinds(CInt(ChecksumMethod)) Then
          result = Catalog.BlockStatus.Bad
          Return Nothing
       End If

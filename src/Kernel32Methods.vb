@@ -4,7 +4,7 @@ Imports System.Runtime.InteropServices
 ''' The Windows calls the program makes itself (kernel32). Path arguments are UTF-16 (the W entry
 ''' points). Off Windows the library is the stand-in built from stubs/native/kernel32.c.
 ''' </summary>
-Friend NotInheritable Class NativeMethods2
+Friend NotInheritable Class Kernel32Methods
 
     ''' <summary>
     ''' What a failed CreateFile or FindFirstFile returns.
@@ -27,11 +27,11 @@ Friend NotInheritable Class NativeMethods2
     End Enum
 
     ''' <summary>
-    ''' WIN32_FIND_DATAW. The size is stored high part first, so ebc puts the two halves together.
+    ''' WIN32_FIND_DATAW. The size is stored high part first, so FileLength puts the two halves together.
     ''' </summary>
     <StructLayout(LayoutKind.Sequential, CharSet:=CharSet.Unicode)>
     Friend Structure FindData
-        Friend eaq As UInteger
+        Friend dwFileAttributes As UInteger
         Friend ftCreationTime As ComTypes.FILETIME
         Friend ftLastAccessTime As ComTypes.FILETIME
         Friend ftLastWriteTime As ComTypes.FILETIME
@@ -40,11 +40,11 @@ Friend NotInheritable Class NativeMethods2
         Friend dwReserved0 As UInteger
         Friend dwReserved1 As UInteger
         <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=260)>
-        Friend eba As String
+        Friend cFileName As String
         <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=14)>
-        Friend ebb As String
+        Friend cAlternateFileName As String
 
-        Friend ReadOnly Property ebc As Long
+        Friend ReadOnly Property FileLength As Long
             Get
                 Return (CLng(nFileSizeHigh) << 32) Or CLng(nFileSizeLow)
             End Get
@@ -52,31 +52,31 @@ Friend NotInheritable Class NativeMethods2
     End Structure
 
     <DllImport("kernel32", EntryPoint:="SetErrorMode")>
-    Friend Shared Function dzr(ByVal mode As ErrorMode) As ErrorMode
+    Friend Shared Function SetErrorMode(ByVal mode As ErrorMode) As ErrorMode
     End Function
 
     <DllImport("kernel32", EntryPoint:="SetProcessDEPPolicy")>
-    Friend Shared Function dzb(ByVal flags As UInteger) As Boolean
+    Friend Shared Function SetProcessDEPPolicy(ByVal flags As UInteger) As Boolean
     End Function
 
     <DllImport("kernel32", EntryPoint:="CreateDirectoryW", CharSet:=CharSet.Unicode, SetLastError:=True)>
-    Friend Shared Function dyv(ByVal path As String, ByVal securityAttributes As IntPtr) As Integer
+    Friend Shared Function CreateDirectory(ByVal path As String, ByVal securityAttributes As IntPtr) As Integer
     End Function
 
     <DllImport("kernel32", EntryPoint:="GetFileAttributesW", CharSet:=CharSet.Unicode, SetLastError:=True)>
-    Friend Shared Function dyw(ByVal path As String) As UInteger
+    Friend Shared Function GetFileAttributes(ByVal path As String) As UInteger
     End Function
 
     <DllImport("kernel32", EntryPoint:="FindFirstFileW", CharSet:=CharSet.Unicode, SetLastError:=True)>
-    Friend Shared Function eab(ByVal fileName As String, ByRef data As FindData) As IntPtr
+    Friend Shared Function FindFirstFile(ByVal fileName As String, ByRef data As FindData) As IntPtr
     End Function
 
     <DllImport("kernel32", EntryPoint:="FindNextFileW", CharSet:=CharSet.Unicode, SetLastError:=True)>
-    Friend Shared Function eac(ByVal findHandle As IntPtr, ByRef data As FindData) As Boolean
+    Friend Shared Function FindNextFile(ByVal findHandle As IntPtr, ByRef data As FindData) As Boolean
     End Function
 
     <DllImport("kernel32", EntryPoint:="FindClose", SetLastError:=True)>
-    Friend Shared Function ead(ByVal findHandle As IntPtr) As Boolean
+    Friend Shared Function FindClose(ByVal findHandle As IntPtr) As Boolean
     End Function
 
     <DllImport("kernel32", EntryPoint:="CreateFileW", CharSet:=CharSet.Unicode, SetLastError:=True)>
