@@ -293,7 +293,7 @@ Friend Module ArchiveWriter
 
   End Function
 
-  Friend Sub ResolveAndQueue(record As CacheRecord, folder As String, fileName As String, container As Catalog.Container, usedNames As Dictionary(Of String, Long))
+  Friend Sub ResolveAndQueue(record As FileRecord, folder As String, fileName As String, container As Catalog.Container, usedNames As Dictionary(Of String, Long))
     Dim name, note As String
     Dim action As RestoreOptionsDialog.ConflictPolicy
     Dim baseName, extension As String
@@ -306,7 +306,7 @@ Friend Module ArchiveWriter
     If container Is Nothing Then
       DiagnosticLogger.LogMessage(StringTable.bea(2078606491), fileName)
       SyncLock CurrentJob
-        CurrentJob.ProgressBytes += record.Offset
+        CurrentJob.ProgressBytes += record.FileLength
       End SyncLock
     Else
       If CurrentJob.CancelRequested Then
@@ -330,7 +330,7 @@ Friend Module ArchiveWriter
         extension = String.Empty
       End If
 
-      sourceName = record.Source.GetDisplayName() & Path.DirectorySeparatorChar & record.Range.GetPath() & Path.DirectorySeparatorChar & fileName
+      sourceName = record.Source.GetDisplayName() & Path.DirectorySeparatorChar & record.ParentFolder.GetPath() & Path.DirectorySeparatorChar & fileName
 
       name = fileName
       action = CurrentJob.ExistingAction
@@ -378,7 +378,7 @@ Friend Module ArchiveWriter
             attempt += 1
             name = baseName & StringTable.bea(2078606744) & attempt.ToString() & StringTable.bea(2078606737) & extension
           Loop
-          usedNames.Add(name.ToUpperInvariant(), record.Offset)
+          usedNames.Add(name.ToUpperInvariant(), record.FileLength)
           DiagnosticLogger.LogMessage(StringTable.bea(2078606729), folder & name)
           If CurrentJob.LogWriter IsNot Nothing Then
             If attempt <> 0 Then
@@ -394,7 +394,7 @@ Friend Module ArchiveWriter
           End If
           ' A skipped file still counts its full length toward progress.
           SyncLock CurrentJob
-            CurrentJob.ProgressBytes += record.Offset
+            CurrentJob.ProgressBytes += record.FileLength
           End SyncLock
           Exit Sub
         Case RestoreOptionsDialog.ConflictPolicy.Overwrite
@@ -405,16 +405,16 @@ Friend Module ArchiveWriter
       End Select
 
       name = folder & name
-      usedNames(name.ToUpperInvariant()) = record.Offset
+      usedNames(name.ToUpperInvariant()) = record.FileLength
       QueueFile(record, container, name)
     End If
 
   End Sub
 
-  Private Sub QueueFile(record As CacheRecord, container As Catalog.Container, targetPath As String)
+  Private Sub QueueFile(record As FileRecord, container As Catalog.Container, targetPath As String)
     ' This flushes before adding the file if it would push the batch past the memory threshold or
     ' the batch already holds 10000 files.
-    If _QueuedBytes + record.Offset > _MemoryThreshold Or _PendingFiles.Count >= _MaxPendingFiles Then
+    If _QueuedBytes + record.FileLength > _MemoryThreshold Or _PendingFiles.Count >= _MaxPendingFiles Then
       ProcessPendingFiles()
       Trace.Assert(_PendingFiles.Count = 0, StringTable.bea(2078606682))
     End If
@@ -433,7 +433,7 @@ Friend Module ArchiveWriter
 
     ' Files larger than the memory threshold, and every file when tail or full verification is on,
     ' skip batching and are written straight away.
-    If record.Offset > _MemoryThreshold Or verify Then
+    If record.FileLength > _MemoryThreshold Or verify Then
       ' This waits for any queued batch write to finish before WriteDirect takes over
       ' _OutputStream. The second wait covers the idle flag that the synchronous WritePendingFiles
       ' call resets and sets again.
@@ -451,7 +451,7 @@ Friend Module ArchiveWriter
     _PendingFiles.Add(pending)
     ' Each file counts as at least 1024 bytes here, so a batch of many empty files still reaches
     ' the threshold.
-    _QueuedBytes += Math.Max(record.Offset, 1024L)
+    _QueuedBytes += Math.Max(record.FileLength, 1024L)
   End Sub
 
   Private Sub ProcessPendingFiles()
@@ -464,7 +464,7 @@ Friend Module ArchiveWriter
 
     totalBytes = 0
     For i = 0 To _PendingFiles.Count - 1
-      totalBytes += _PendingFiles(i).Entry.Offset
+      totalBytes += _PendingFiles(i).Entry.FileLength
     Next
 
     DiagnosticLogger.LogMessage(StringTable.bea(2078606677), _PendingFiles.Count, Formatter.FormatSize(totalBytes))
@@ -554,7 +554,7 @@ Friend Module ArchiveWriter
 
     totalBytes = 0
     For i = 0 To _WritingFiles.Count - 1
-      totalBytes += _WritingFiles(i).Entry.Offset
+      totalBytes += _WritingFiles(i).Entry.FileLength
     Next
 
     DiagnosticLogger.LogMessage(StringTable.bea(2078607048), _WritingFiles.Count, Formatter.FormatSize(totalBytes))
@@ -565,11 +565,11 @@ Friend Module ArchiveWriter
         pending = _WritingFiles(i)
         Try
           _OutputStream = Nothing
-          _OutputStream = New RestoreFiles.OutputFile(pending.DestinationPath, FileMode.Create, FileAccess.Write, New Date(CLng(pending.Entry.Length)), New Date(CLng(pending.Entry.Checksum)))
-          remaining = pending.Entry.Offset
+          _OutputStream = New RestoreFiles.OutputFile(pending.DestinationPath, FileMode.Create, FileAccess.Write, New Date(CLng(pending.Entry.ModifiedTicks)), New Date(CLng(pending.Entry.CreationTicks)))
+          remaining = pending.Entry.FileLength
           For j = 0 To pending.Blocks.Count - 1
             Dim block As BlockRecord = pending.Blocks(j)
-            ' Blocks are clipped so that no more than the file's length (Entry.Offset) is written.
+            ' Blocks are clipped so that no more than the file's length (Entry.FileLength) is written.
             ' Any blocks left after that length is reached are ignored.
             _WriteLength = Math.Min(block.Length, remaining)
             If block.Status = Catalog.BlockStatus.Bad Then
@@ -697,7 +697,7 @@ Friend Module ArchiveWriter
     _ChunksWritten.Set()
   End Sub
 
-  Private Sub WriteDirect(record As CacheRecord, container As Catalog.Container, targetPath As String)
+  Private Sub WriteDirect(record As FileRecord, container As Catalog.Container, targetPath As String)
     DiagnosticLogger.LogMessage(StringTable.bea(2078607322), targetPath)
     Dim remaining As Long
     Dim chunk As WriteChunk
@@ -705,10 +705,10 @@ Friend Module ArchiveWriter
     Try
       _OutputStream = Nothing
       _ChunkWriteError = Nothing
-      _OutputStream = New RestoreFiles.OutputFile(targetPath, FileMode.Create, FileAccess.Write, New Date(CLng(record.Length)), New Date(CLng(record.Checksum)))
-      remaining = record.Offset
+      _OutputStream = New RestoreFiles.OutputFile(targetPath, FileMode.Create, FileAccess.Write, New Date(CLng(record.ModifiedTicks)), New Date(CLng(record.CreationTicks)))
+      remaining = record.FileLength
       ' The size limit here is 4 TiB.
-      _BlockReader.StartObject(container, record.Offset < 4398046511104L)
+      _BlockReader.StartObject(container, record.FileLength < 4398046511104L)
 
       Do While remaining > 0
         chunk = New WriteChunk()
@@ -793,7 +793,7 @@ Friend Module ArchiveWriter
   End Sub
 
   Private Class PendingFile
-    Friend Entry As CacheRecord
+    Friend Entry As FileRecord
     Friend Source As Catalog.Container
     Friend DestinationPath As String
     Friend Blocks As New List(Of BlockRecord)

@@ -21,7 +21,7 @@ Partial Module Catalog
     ''' <summary>
     ''' The datasets found, one per row of the main window's list.
     ''' </summary>
-    Friend Archives As New List(Of CacheEntry)
+    Friend Archives As New List(Of DatasetEntry)
     ''' <summary>
     ''' Name and creation time per dataset index (one slot per DependencyIndex.Chunks entry).
     ''' </summary>
@@ -291,7 +291,7 @@ Partial Module Catalog
     End Class
 
     ''' <summary>
-    ''' What the window shows and restores: a dataset (CacheEntry) or one of its folders
+    ''' What the window shows and restores: a dataset (DatasetEntry) or one of its folders
     ''' (CatalogNode), with its check state and the bytes of its checked files.
     ''' </summary>
     Friend MustInherit Class ArchiveItem
@@ -330,14 +330,14 @@ Partial Module Catalog
 
     ''' <summary>
     ''' One folder of a dataset's tree: its subfolders, and its files as record ids into
-    ''' CacheRecord.Pool with their names (NameTable index, or minus the object id when unnamed)
+    ''' FileRecord.Pool with their names (NameTable index, or minus the object id when unnamed)
     ''' and their check flags.
     ''' </summary>
     Friend NotInheritable Class CatalogNode
         Inherits ArchiveItem
 
         Friend Id As Long
-        Friend Owner As CacheEntry
+        Friend Owner As DatasetEntry
         Friend Children As New List(Of CatalogNode)
         Friend RecordIds As New List(Of Integer)
         Friend NameIds As New List(Of Integer)
@@ -466,7 +466,7 @@ Partial Module Catalog
             CheckedBytes = 0
             For i As Integer = 0 To RecordIds.Count - 1
                 If IsFileChecked(i) Then
-                    CheckedBytes += CacheRecord.Pool(RecordIds(i)).Offset
+                    CheckedBytes += FileRecord.Pool(RecordIds(i)).FileLength
                     anyChecked = True
                 Else
                     anyUnchecked = True
@@ -504,7 +504,7 @@ Partial Module Catalog
             MaxDepth = 0
             For i As Integer = 0 To RecordIds.Count - 1
                 If NameIds(i) < 0 Then UnnamedFileCount += 1 Else NamedFileCount += 1
-                Dim length As Long = CacheRecord.Pool(RecordIds(i)).Offset
+                Dim length As Long = FileRecord.Pool(RecordIds(i)).FileLength
                 FileBytes += length
                 LargestFileBytes = Math.Max(LargestFileBytes, length)
             Next
@@ -580,12 +580,12 @@ Partial Module Catalog
             Next
             For i As Integer = 0 To RecordIds.Count - 1
                 If Not IsFileChecked(i) Then Continue For
-                Dim record As CacheRecord = CacheRecord.Pool(RecordIds(i))
+                Dim record As FileRecord = FileRecord.Pool(RecordIds(i))
                 Dim source As Container = ObjectScanner.FindObjectAt(CInt(record.Id \ 512UL), 512, blocks, Nothing)
-                If source IsNot Nothing Then source.FileLength = record.Offset
+                If source IsNot Nothing Then source.FileLength = record.FileLength
                 ArchiveWriter.ResolveAndQueue(record, folder, FileNameAt(i), source, usedNames)
                 files += 1
-                bytes += record.Offset
+                bytes += record.FileLength
             Next
             For Each child As CatalogNode In Children
                 If child.StoredCheckState <> CheckStateValue.Unchecked Then child.Restore(folder & Utilities.SanitizeFileName(child.GetDisplayName()), blocks, files, bytes)

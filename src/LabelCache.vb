@@ -74,7 +74,7 @@ Friend Module LabelCache
 
         For index = 0 To Catalog.Archives.Count - 1
             If Catalog.Archives(index) IsNot Nothing Then
-                Dim entry As CacheEntry = Catalog.Archives(index)
+                Dim entry As DatasetEntry = Catalog.Archives(index)
                 Dim labelIndex As Integer = entry.ParseIndex()
                 ' labelIndex must lie within the chunk count used to size Catalog.DatasetLabels.
                 If Catalog.DatasetLabels(labelIndex) IsNot Nothing Then

@@ -2,7 +2,7 @@ Imports System.Threading
 
 Partial Module ObjectScanner
     Private OutOfRangeRefs As Boolean
-    Private CurrentSnapshot As CacheEntry
+    Private CurrentSnapshot As DatasetEntry
     Private RootNode As Catalog.CatalogNode
     Private BlockCount As Integer
     Private ProcessedCount As Integer
@@ -54,7 +54,7 @@ Partial Module ObjectScanner
     Private CombinedNodes As New Dictionary(Of Integer, Catalog.CatalogNode)
     Private ObjectNames As New SparseArray(Of Integer)
     Private ObjectParents As New SparseArray(Of Integer)
-    Friend ReadOnly ActiveSnapshots As New HashSet(Of CacheEntry)
+    Friend ReadOnly ActiveSnapshots As New HashSet(Of DatasetEntry)
     Private PendingMetadata(-1) As BlockMetadataStore.BlockMetadata
     Private BlockDone(-1) As Boolean
     Private SpareRecords As New SparseArray(Of Integer)
@@ -90,7 +90,7 @@ Partial Module ObjectScanner
     ''' checksum errors are ignored. Object ids come from byte offsets in 512-byte slots: a block at
     ''' offset 16384 with length 16384 holds objects 32 to 63.
     ''' </summary>
-    Private Function ProcessBlock(ByVal blockIndex As Integer, ByVal block As BlockRecord, ByVal buffer As Catalog.BlockRead, ByVal readFailed As Boolean, ByVal snapshot As CacheEntry) As Boolean
+    Private Function ProcessBlock(ByVal blockIndex As Integer, ByVal block As BlockRecord, ByVal buffer As Catalog.BlockRead, ByVal readFailed As Boolean, ByVal snapshot As DatasetEntry) As Boolean
         If block.Pointer Is Nothing Then Return block.Status = Catalog.BlockStatus.Good Or AppSettings.IgnoreChecksumErrors
 
         If readFailed Then Return AppSettings.IgnoreChecksumErrors
@@ -265,22 +265,22 @@ Partial Module ObjectScanner
     ''' record is dropped. Ids are dense, because each new id is the pool count before the append.
     ''' </summary>
     Private Function RegisterRecord(ByVal offset As Long, ByVal obj As Catalog.Container, ByVal key As Wide128) As Integer
-        Dim record As New CacheRecord
+        Dim record As New FileRecord
         record.Id = CULng(offset)
-        record.Offset = obj.FileLength
-        record.Length = obj.ModifiedTicks
-        record.Checksum = obj.CreationTicks
+        record.FileLength = obj.FileLength
+        record.ModifiedTicks = obj.ModifiedTicks
+        record.CreationTicks = obj.CreationTicks
         Dim recordId As Integer
-        SyncLock CacheRecord.Pool
-            If CacheRecord.RankMap.TryGetValue(key, recordId) Then Return recordId
-            recordId = CInt(CacheRecord.Pool.GetCount())
-            CacheRecord.RankMap.Add(key, recordId)
-            CacheRecord.Pool.Append(record)
+        SyncLock FileRecord.Pool
+            If FileRecord.RankMap.TryGetValue(key, recordId) Then Return recordId
+            recordId = CInt(FileRecord.Pool.GetCount())
+            FileRecord.RankMap.Add(key, recordId)
+            FileRecord.Pool.Append(record)
         End SyncLock
         ' This logs on every 100000th id returned, showing the pool size in millions and virtual
         ' memory in GiB.
         If recordId Mod 100000 = 0 Then
-            DiagnosticLogger.LogMessage(StringTable.Get(2078640546), CacheRecord.Pool.GetCount() / 1000000.0, Process.GetCurrentProcess().VirtualMemorySize64 / 1024.0 / 1024.0 / 1024.0)
+            DiagnosticLogger.LogMessage(StringTable.Get(2078640546), FileRecord.Pool.GetCount() / 1000000.0, Process.GetCurrentProcess().VirtualMemorySize64 / 1024.0 / 1024.0 / 1024.0)
         End If
         Return recordId
     End Function
@@ -458,7 +458,7 @@ Partial Module ObjectScanner
         If TotalObjects < 2 Then Return
         If AllBlocks.Count = 0 Then Return
 
-        Dim snapshot As New CacheEntry
+        Dim snapshot As New DatasetEntry
         TrackEnter(StringTable.Get(2078652684))
         Try
             Catalog.Container.Cache.Clear()
@@ -837,9 +837,9 @@ Partial Module ObjectScanner
         Dim recordId As Integer = ObjectToRecord(objectId)
         If recordId = 0 Then Return
 
-        Dim record As CacheRecord = CacheRecord.Pool(recordId)
+        Dim record As FileRecord = FileRecord.Pool(recordId)
         If record.Source Is Nothing Then
-            Trace.Assert(record.Range Is Nothing, StringTable.Get(2078647487))
+            Trace.Assert(record.ParentFolder Is Nothing, StringTable.Get(2078647487))
             record.Source = CurrentSnapshot
             Return
         End If
@@ -868,7 +868,7 @@ Partial Module ObjectScanner
         Next
     End Sub
 
-    Private Sub AssignOwners(ByVal snapshot As CacheEntry)
+    Private Sub AssignOwners(ByVal snapshot As DatasetEntry)
         CurrentSnapshot = snapshot
         ParallelLoop.RunRange(StringTable.Get(2078647467), 0, UsedRanges.RangeCount(), AddressOf AssignRangeOwners, ParallelLoop.ExecutionMode.Default)
         CurrentSnapshot = Nothing
@@ -1157,7 +1157,7 @@ Partial Module ObjectScanner
     ''' siblings share them. A parent of 0 or a self-parent goes to Secondary, and the root id goes
     ''' to the primary node. Recursion stops at a node that already has a parent.
     ''' </summary>
-    Private Sub LinkToParent(ByVal node As Catalog.CatalogNode, ByVal snapshot As CacheEntry)
+    Private Sub LinkToParent(ByVal node As Catalog.CatalogNode, ByVal snapshot As DatasetEntry)
         If node Is Nothing Then Return
         If node.GetParent() IsNot Nothing Then Return
         If node Is snapshot.GetPrimary() Then Return
@@ -1248,14 +1248,14 @@ Partial Module ObjectScanner
                 ' name table indexes.
                 If nameId = 0 Then nameId = -objectId
 
-                CacheRecord.Pool(recordId).Range = node
+                FileRecord.Pool(recordId).ParentFolder = node
                 node.RecordIds.Add(recordId)
                 node.NameIds.Add(nameId)
             Next
         Next
     End Sub
 
-    Private Sub BuildTree(ByVal snapshot As CacheEntry)
+    Private Sub BuildTree(ByVal snapshot As DatasetEntry)
         Trace.Assert(CombinedNodes.Count = 0)
         RootNode = snapshot.GetPrimary()
         ParallelLoop.Release(ParallelLoop.BeginRangeSplit(StringTable.Get(2078647522), 0, Utilities.ProcessorCount, AddressOf BuildNodesForSlot, ParallelLoop.ExecutionMode.Default))
@@ -1285,7 +1285,7 @@ Partial Module ObjectScanner
         Next
     End Sub
 
-    Private Sub AttachOrphans(ByVal snapshot As CacheEntry)
+    Private Sub AttachOrphans(ByVal snapshot As DatasetEntry)
         For Each node As Catalog.CatalogNode In CombinedNodes.Values
             If node.GetParent() IsNot Nothing Then Continue For
             If node Is snapshot.Secondary Then Continue For
@@ -1485,13 +1485,13 @@ Partial Module ObjectScanner
         Dim objectId As Integer = FirstObjectId + index
         ' ChunkBuffers holds one buffer per slot and only grows. ProcessBlock always passes slot
         ' 0.
-        Dim buffer As Byte() = CacheRecord.ChunkBuffers(slot)
+        Dim buffer As Byte() = FileRecord.ChunkBuffers(slot)
         Dim length As Long = obj.PointerCount * 128
         length = Math.Min(length, data.Length - position - 64L) + 40L
 
         If buffer.Length < length Then
             ReDim buffer(CInt(length - 1L))
-            CacheRecord.ChunkBuffers(slot) = buffer
+            FileRecord.ChunkBuffers(slot) = buffer
         End If
 
         Array.Copy(data, position + 64L, buffer, 40L, length - 40L)
@@ -1520,7 +1520,7 @@ Partial Module ObjectScanner
         Dim block As BlockRecord = AllBlocks(blockId)
         Dim metadata As BlockMetadataStore.BlockMetadata
         Dim complete As Boolean
-        Dim record As CacheRecord
+        Dim record As FileRecord
         Dim firstObject As Long = block.Offset \ 512
 
         If block.Pointer Is Nothing Then
@@ -1542,22 +1542,22 @@ Partial Module ObjectScanner
         End If
 
         If metadata.IsComplete = False Then
-            ' Record-only metadata becomes complete once every record has a Source and a Range
+            ' Record-only metadata becomes complete once every record has a Source and a ParentFolder
             ' whose NameIndex is not negative. Its entries are then dropped.
             If metadata.NameEntries Is Nothing AndAlso metadata.RecordEntries IsNot Nothing Then
                 complete = True
                 For i As Integer = 0 To metadata.RecordEntries.Length - 1
                     Dim recordId As Integer = CInt(metadata.RecordEntries(i) And &HFFFFFFFFL)
-                    record = CacheRecord.Pool(recordId)
+                    record = FileRecord.Pool(recordId)
                     If record.Source Is Nothing Then
                         complete = False
                         Exit For
                     End If
-                    If record.Range Is Nothing Then
+                    If record.ParentFolder Is Nothing Then
                         complete = False
                         Exit For
                     End If
-                    If record.Range.NameIndex < 0 Then
+                    If record.ParentFolder.NameIndex < 0 Then
                         complete = False
                         Exit For
                     End If
@@ -1584,7 +1584,7 @@ Partial Module ObjectScanner
     ''' <summary>
     ''' Orders by the root's txg, then by Generation, which holds the dataset index.
     ''' </summary>
-    Private Function CompareSnapshots(ByVal first As CacheEntry, ByVal second As CacheEntry) As Integer
+    Private Function CompareSnapshots(ByVal first As DatasetEntry, ByVal second As DatasetEntry) As Integer
         Dim result As Integer = first.Meta.Txg.CompareTo(second.Meta.Txg)
         If result <> 0 Then Return result
         Return first.Generation.CompareTo(second.Generation)

@@ -338,7 +338,7 @@ Public Class RestoreTests
 
         Friend ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "restore-tests-" & Guid.NewGuid().ToString("N"))
         Friend ReadOnly Image As String = Path.Combine(Folder, "pool.img")
-        Friend ReadOnly Dataset As CacheEntry
+        Friend ReadOnly Dataset As DatasetEntry
         Private ReadOnly disk As DiskImage
 
         Public Sub New()
@@ -367,7 +367,7 @@ Public Class RestoreTests
             ObjectScanner.FallbackBlocks.Clear()
             Catalog.DatasetLabels.Add(Nothing)
             ObjectScanner.ScanDataset(0, root)
-            Dataset = CType(Catalog.Archives.Single(), CacheEntry)
+            Dataset = CType(Catalog.Archives.Single(), DatasetEntry)
             ' The master node's key for the root folder is hidden, so the root folder and all below it
             ' hang under Secondary: that is the part a restore of the dataset takes.
             Dataset.Secondary.SetCheckState(Catalog.CheckStateValue.Checked, True)

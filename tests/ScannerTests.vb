@@ -96,7 +96,7 @@ Public Class ScannerTests
     ''' Loads a dataset's root object and scans the dataset as its only one (index 0), the way the
     ''' scan passes join TryLoadObject and ScanDataset.
     ''' </summary>
-    Private Shared Function ScanOnlyDataset(root As Catalog.Container) As CacheEntry
+    Private Shared Function ScanOnlyDataset(root As Catalog.Container) As DatasetEntry
         Catalog.DatasetLabels.Add(Nothing)
         Assert.True(ObjectScanner.TryLoadObject(root))
         ObjectScanner.AllBlocks.Clear()
@@ -111,7 +111,7 @@ Public Class ScannerTests
     End Function
 
     Private Shared Function FileSize(node As Catalog.CatalogNode, index As Integer) As Long
-        Return CacheRecord.Pool(node.RecordIds(index)).Offset
+        Return FileRecord.Pool(node.RecordIds(index)).FileLength
     End Function
 
 #End Region
@@ -184,7 +184,7 @@ Public Class ScannerTests
         OpenDisk(PoolImage())
         UseDiskAsDevice0()
 
-        Dim dataset As CacheEntry = ScanOnlyDataset(ObjectSetRoot(CompObjectSet))
+        Dim dataset As DatasetEntry = ScanOnlyDataset(ObjectSetRoot(CompObjectSet))
 
         Assert.Empty(dataset.GetPrimary().Children)
         Dim top As Catalog.CatalogNode = Assert.Single(dataset.Secondary.Children)
@@ -527,7 +527,7 @@ Public Class ScannerTests
         OpenDisk(image)
         UseDiskAsDevice0()
 
-        Dim dataset As CacheEntry = ScanOnlyDataset(root)
+        Dim dataset As DatasetEntry = ScanOnlyDataset(root)
 
         Dim top As Catalog.CatalogNode = dataset.GetPrimary()
         Assert.Equal(2L, top.Id)
@@ -575,7 +575,7 @@ Public Class ScannerTests
     ''' <summary>
     ''' A folder with files b (50) and a (100) and a folder deep with c (25), under the root.
     ''' </summary>
-    Private Shared Function NestedFolders(dataset As CacheEntry) As Catalog.CatalogNode()
+    Private Shared Function NestedFolders(dataset As DatasetEntry) As Catalog.CatalogNode()
         Dim root As Catalog.CatalogNode = dataset.GetPrimary()
         root.Owner = dataset
         Dim docs As New Catalog.CatalogNode With {.Id = 5, .Owner = dataset}
@@ -587,8 +587,8 @@ Public Class ScannerTests
         root.Children.Add(docs)
         docs.Children.Add(deep)
         For Each file As Tuple(Of Catalog.CatalogNode, String, Long) In {Tuple.Create(docs, "b", 50L), Tuple.Create(docs, "a", 100L), Tuple.Create(deep, "c", 25L)}
-            CacheRecord.Pool.Append(New CacheRecord With {.Offset = file.Item3, .Range = file.Item1})
-            file.Item1.RecordIds.Add(CInt(CacheRecord.Pool.GetCount() - 1))
+            FileRecord.Pool.Append(New FileRecord With {.FileLength = file.Item3, .ParentFolder = file.Item1})
+            file.Item1.RecordIds.Add(CInt(FileRecord.Pool.GetCount() - 1))
             file.Item1.NameIds.Add(NameTable.Intern(file.Item2))
         Next
         Return {root, docs, deep}
@@ -600,7 +600,7 @@ Public Class ScannerTests
     ''' </summary>
     <Fact>
     Public Sub CheckStatesPropagateAndSizesAddUp()
-        Dim dataset As New CacheEntry()
+        Dim dataset As New DatasetEntry()
         Dim nodes As Catalog.CatalogNode() = NestedFolders(dataset)
         Dim root As Catalog.CatalogNode = nodes(0), docs As Catalog.CatalogNode = nodes(1), deep As Catalog.CatalogNode = nodes(2)
 
@@ -626,7 +626,7 @@ Public Class ScannerTests
     ''' </summary>
     <Fact>
     Public Sub SortingFilesKeepsTheirCheckMarks()
-        Dim dataset As New CacheEntry()
+        Dim dataset As New DatasetEntry()
         Dim docs As Catalog.CatalogNode = NestedFolders(dataset)(1)
         docs.OverrideDefaultStateAt(0, True, True)
 

@@ -2,12 +2,12 @@ Imports System.IO
 Imports System.Runtime.InteropServices
 
 <StructLayout(LayoutKind.Sequential, Pack:=1)>
-Friend NotInheritable Class CacheRecord
-  Friend Source As CacheEntry = Nothing
-  Friend Range As Catalog.CatalogNode = Nothing
-  Friend Offset As Long
-  Friend Length As ULong
-  Friend Checksum As ULong
+Friend NotInheritable Class FileRecord
+  Friend Source As DatasetEntry = Nothing
+  Friend ParentFolder As Catalog.CatalogNode = Nothing
+  Friend FileLength As Long
+  Friend ModifiedTicks As ULong
+  Friend CreationTicks As ULong
   Friend Id As ULong
   Friend Slot As Integer = -1
   Friend IsDirty As Boolean
@@ -20,7 +20,7 @@ Friend NotInheritable Class CacheRecord
   ''' </summary>
   Private Shared HeaderBuffer As Byte() = New Byte(Marshal.SizeOf(Of NativeHeader)(HeaderTemplate) - 1) {}
   Friend Shared ReadOnly Registry As New BlockRecord()
-  Friend Shared DefaultSource As CacheEntry = Nothing
+  Friend Shared DefaultSource As DatasetEntry = Nothing
   Friend Shared ReadOnly Registrations As New List(Of BlockRecord)()
   Friend Shared LastIndex As Long = -1L
   Friend Shared EmptyBytes As Byte() = New Byte(-1) {}
@@ -28,7 +28,7 @@ Friend NotInheritable Class CacheRecord
   ''' <summary>
   ''' The seed is a one-element array whose only element is Nothing.
   ''' </summary>
-  Friend Shared Pool As New AppendOnlyList(Of CacheRecord)(DirectCast(New CacheRecord(0) {}, IEnumerable(Of CacheRecord)))
+  Friend Shared Pool As New AppendOnlyList(Of FileRecord)(DirectCast(New FileRecord(0) {}, IEnumerable(Of FileRecord)))
   Friend Shared ReadOnly RankMap As New PartitionedDictionary(Of Wide128, Integer)()
 
   Friend Sub Save(ByVal stream As Stream)
@@ -38,12 +38,12 @@ Friend NotInheritable Class CacheRecord
     ResourceCache.GetStore().bbq(ResourceCache.GetResourceStream(), "gtgiER+^1;", args)
   End Sub
 
-  Friend Shared Function Load(ByVal stream As Stream) As CacheRecord
+  Friend Shared Function Load(ByVal stream As Stream) As FileRecord
     Dim args As Object() = New Object(0) {}
     args(0) = stream
     ' DirectCast fails with InvalidCastException if the store returns any other type; Nothing
     ' passes through.
-    Return DirectCast(ResourceCache.GetStore().arq(ResourceCache.GetResourceStream(), "gu$uGL=t;0", args), CacheRecord)
+    Return DirectCast(ResourceCache.GetStore().arq(ResourceCache.GetResourceStream(), "gu$uGL=t;0", args), FileRecord)
   End Function
 
   Public Overrides Function ToString() As String
