@@ -1,24 +1,24 @@
 ''' <summary>
 ''' Yields every item of each set in list order, so an item held by two sets appears twice.
 ''' </summary>
-Friend NotInheritable Class FlattenedSet(Of T)
-  Implements IEnumerable(Of T)
+Friend NotInheritable Class FlattenedSet(Of T0)
+  Implements IEnumerable(Of T0)
 
-  Private ReadOnly sets As New List(Of HashSet(Of T))
+  Private ReadOnly sets As New List(Of HashSet(Of T0))
 
   Friend Sub Clear()
     sets.Clear()
   End Sub
 
   Friend NotInheritable Class FlattenedSetEnumerator
-    Implements IEnumerator(Of T)
+    Implements IEnumerator(Of T0)
 
-    Friend Owner As FlattenedSet(Of T)
+    Friend Owner As FlattenedSet(Of T0)
     Friend Index As Integer = -1
-    Friend CurrentSet As IEnumerator(Of T) = Nothing
-    Friend CurrentItem As T = Nothing
+    Friend CurrentSet As IEnumerator(Of T0) = Nothing
+    Friend CurrentItem As T0 = Nothing
 
-    Public ReadOnly Property Current As T Implements IEnumerator(Of T).Current
+    Public ReadOnly Property Current As T0 Implements IEnumerator(Of T0).Current
       Get
         Return CurrentItem
       End Get
@@ -67,7 +67,7 @@ Friend NotInheritable Class FlattenedSet(Of T)
 
   End Class
 
-  Public Function GetEnumerator() As IEnumerator(Of T) Implements IEnumerable(Of T).GetEnumerator
+  Public Function GetEnumerator() As IEnumerator(Of T0) Implements IEnumerable(Of T0).GetEnumerator
     Dim enumerator As New FlattenedSetEnumerator
     enumerator.Owner = Me
     Return enumerator

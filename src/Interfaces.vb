@@ -19,18 +19,18 @@ End Interface
 ''' Shadows GetSource to return the typed holder. A caller going through ISourceBase gets only the
 ''' untyped IStatefulValue.
 ''' </summary>
-Friend Interface IGenericProvider(Of T)
+Friend Interface IGenericProvider(Of T0)
     Inherits ISourceBase
-    Shadows Function GetSource() As IValueHolder(Of T)
+    Shadows Function GetSource() As IValueHolder(Of T0)
 End Interface
 
 Friend Interface ISourceBase
     Function GetSource() As IStatefulValue
 End Interface
 
-Friend Interface IValueHolder(Of T)
+Friend Interface IValueHolder(Of T0)
     Inherits IStatefulValue, IInvalidatable
-    Shadows Function GetValue() As T
+    Shadows Function GetValue() As T0
 End Interface
 
 Friend Interface IStatefulValue
