@@ -323,7 +323,7 @@ Partial Module Catalog
         Friend MustOverride Function GetChildItems() As IEnumerable(Of ArchiveItem)
         ''' <summary>
         ''' Restores the checked files below the item into restorePath through
-        ''' ArchiveWriter.ResolveAndQueue, counting files and bytes.
+        ''' RestoreWriter.ResolveAndQueue, counting files and bytes.
         ''' </summary>
         Friend MustOverride Sub RestoreChecked(ByVal restorePath As String, ByRef files As Long, ByRef bytes As Long)
     End Class
@@ -583,7 +583,7 @@ Partial Module Catalog
                 Dim record As FileRecord = FileRecord.Pool(RecordIds(i))
                 Dim source As Container = ObjectScanner.FindObjectAt(CInt(record.Id \ 512UL), 512, blocks, Nothing)
                 If source IsNot Nothing Then source.FileLength = record.FileLength
-                ArchiveWriter.ResolveAndQueue(record, folder, FileNameAt(i), source, usedNames)
+                RestoreWriter.ResolveAndQueue(record, folder, FileNameAt(i), source, usedNames)
                 files += 1
                 bytes += record.FileLength
             Next

@@ -29,7 +29,7 @@ Friend NotInheritable Class FileRecord
   ''' The seed is a one-element array whose only element is Nothing.
   ''' </summary>
   Friend Shared Pool As New AppendOnlyList(Of FileRecord)(DirectCast(New FileRecord(0) {}, IEnumerable(Of FileRecord)))
-  Friend Shared ReadOnly RankMap As New PartitionedDictionary(Of Wide128, Integer)()
+  Friend Shared ReadOnly RecordIdByChecksum As New PartitionedDictionary(Of Wide128, Integer)()
 
   Friend Sub Save(ByVal stream As Stream)
     Dim args As Object() = New Object(1) {}

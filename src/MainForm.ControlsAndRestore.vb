@@ -155,7 +155,7 @@ Partial Class MainForm
     Private Sub OnSaveClick(sender As Object, e As EventArgs) Handles SaveMenuItem.Click
         Using dlg As New RestoreOptionsDialog
             If dlg.ShowDialog(Me) <> DialogResult.OK Then Return
-            Dim job As ArchiveWriter.ExtractJob = dlg.Job
+            Dim job As RestoreWriter.ExtractJob = dlg.Job
             For Each item As Catalog.ArchiveItem In Catalog.Archives
                 If item.GetCheckState() <> Catalog.CheckStateValue.Unchecked Then
                     job.Items.Add(item)
@@ -163,9 +163,9 @@ Partial Class MainForm
                 End If
             Next
             job.ProgressReporter = New ProgressHelper.ProgressTracker(SaveMenuItem.Text, Catalog.PoolDisks)
-            ArchiveWriter.CurrentJob = job
+            RestoreWriter.CurrentJob = job
         End Using
-        Call New Threading.Thread(AddressOf ArchiveWriter.ExtractAll) With {.IsBackground = True}.Start()
+        Call New Threading.Thread(AddressOf RestoreWriter.ExtractAll) With {.IsBackground = True}.Start()
         ShowPage(AuditJob)
         UpdateTimer.Start()
     End Sub
@@ -183,7 +183,7 @@ Partial Class MainForm
     End Sub
 
     Private Sub OnAbortRestoreClick(sender As Object, e As EventArgs) Handles AbortButton.Click
-        ArchiveWriter.CurrentJob.CancelRequested = True
+        RestoreWriter.CurrentJob.CancelRequested = True
     End Sub
 
     ''' <summary>
@@ -361,11 +361,11 @@ Partial Class MainForm
     End Sub
 
     Private Sub OnUpdateTimerTick(sender As Object, e As EventArgs) Handles UpdateTimer.Tick
-        _transferManager.ShowTransferRate(DetailLabel, Nothing)
+        _transferRateDisplay.ShowTransferRate(DetailLabel, Nothing)
         ' All job fields below are read while holding the job's lock, so they match each other as
         ' long as the writer takes the same lock.
-        SyncLock ArchiveWriter.CurrentJob
-            With ArchiveWriter.CurrentJob
+        SyncLock RestoreWriter.CurrentJob
+            With RestoreWriter.CurrentJob
                 Dim bar As System.Windows.Forms.ProgressBar = TotalProgress
                 ' Double division keeps the fraction, for example 250 of 1000 bytes gives 0.25.
                 ' A job with no bytes yet counts as 0.
@@ -404,7 +404,7 @@ Partial Class MainForm
                 Dim mode As String = String.Empty
                 ' Every ConflictPolicy value must have a case here, because any other value
                 ' throws. A new policy needs its own text added.
-                Select Case ArchiveWriter.CurrentJob.ExistingAction
+                Select Case RestoreWriter.CurrentJob.ExistingAction
                     Case RestoreOptionsDialog.ConflictPolicy.Overwrite
                         mode = StringTable.bea(2078635988)
                     Case RestoreOptionsDialog.ConflictPolicy.Skip
@@ -417,7 +417,7 @@ Partial Class MainForm
                 ' This joins the conflict text and the merge text into one mode string.
                 mode &= StringTable.bea(2078635901)
                 ' Every MergeMode value must have a case here, because any other value throws.
-                Select Case ArchiveWriter.CurrentJob.Output
+                Select Case RestoreWriter.CurrentJob.Output
                     Case RestoreOptionsDialog.MergeMode.SeparateObjectSets
                         mode &= StringTable.bea(2078635860)
                     Case RestoreOptionsDialog.MergeMode.MergeObjectSets

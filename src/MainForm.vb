@@ -44,7 +44,7 @@ Partial Public Class MainForm
     End Sub
 
     Private Sub RefreshProgressBars(ByVal sender As Object, ByVal e As EventArgs) Handles RefreshTimer.Tick
-        _transferManager.ShowTransferRate(GetEtaLabel(), Nothing)
+        _transferRateDisplay.ShowTransferRate(GetEtaLabel(), Nothing)
         Dim overallRatio As Double
         Dim fileRatio As Double
         Dim primaryRatio As Double
@@ -340,7 +340,7 @@ Partial Public Class MainForm
         ResourceCache.GetStore().bbq(ResourceCache.GetResourceStream(), "gu$uG&)#\8", New Object() {Me})
     End Sub
 
-    Private Sub OnActionsButtonClick(ByVal sender As Object, ByVal e As EventArgs) Handles CancelActionButton.Click
+    Private Sub OnBeforeSaveMenuOpening(ByVal sender As Object, ByVal e As EventArgs) Handles CancelActionButton.Click
         ' Saving is offered only when the summed size is positive.
         GetSaveMenuItem().Enabled = _totalBytes > 0
         Utilities.ShowMenuBelow(GetCancelButton(), GetContextMenu())
@@ -695,7 +695,7 @@ Partial Public Class MainForm
     '''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
 
     Private _totalBytes As Long
-    Private _transferManager As TransferManager
+    Private _transferRateDisplay As TransferRateDisplay
 
     Private _trackerList As List(Of String)
     Private _defaultTrackers As String()

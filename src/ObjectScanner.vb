@@ -272,9 +272,9 @@ Partial Module ObjectScanner
         record.CreationTicks = obj.CreationTicks
         Dim recordId As Integer
         SyncLock FileRecord.Pool
-            If FileRecord.RankMap.TryGetValue(key, recordId) Then Return recordId
+            If FileRecord.RecordIdByChecksum.TryGetValue(key, recordId) Then Return recordId
             recordId = CInt(FileRecord.Pool.GetCount())
-            FileRecord.RankMap.Add(key, recordId)
+            FileRecord.RecordIdByChecksum.Add(key, recordId)
             FileRecord.Pool.Append(record)
         End SyncLock
         ' This logs on every 100000th id returned, showing the pool size in millions and virtual

@@ -1,7 +1,7 @@
 Imports System.IO
 Imports System.Threading
 
-Friend Module ArchiveWriter
+Friend Module RestoreWriter
 
   Friend CurrentJob As ExtractJob
   ''' <summary>
