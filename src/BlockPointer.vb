@@ -153,7 +153,7 @@ Friend NotInheritable Class BlockPointer
       Dim word As UInt64
       Dim levelBits As Integer
 
-      ' Properties word layout: bits 0-15 physical size, 16-31 logical size, 32-39 CompressionMethod,
+      ' Properties word layout: bits 0-15 decompressed size, 16-31 stored size, 32-39 CompressionMethod,
       ' 40-47 ChecksumMethod, 48-55 ObjectType, and 56-63 the level byte with its flag bits.
       word = ReadUInt64LE(data, CInt(offset + &H30))
       DecompressedSizeUnits = CLng(word And &HFFFFUL)
@@ -195,7 +195,7 @@ Friend NotInheritable Class BlockPointer
          IsHoleWritten = False
 
          If readEmbedded Then
-            ' Embedded sizes are in bytes, not sectors. The low 25 bits hold the physical size
+            ' Embedded sizes are in bytes, not sectors. The low 25 bits hold the decompressed size
             ' minus one, and bits 25 to 31 hold the payload length minus one, capped at the 112
             ' bytes the record can carry.
             DecompressedSizeUnits = CLng(word And &H1FFFFFFUL) + 1
@@ -370,7 +370,7 @@ Friend NotInheritable Class BlockPointer
       If Not Catalog.SupportedCompression(CInt(pointer.CompressionMethod)) Then Return False
 
       ' An embedded pointer is checked only by decompressing its stored payload. It passes only if
-      ' the output is exactly the physical size.
+      ' the output is exactly the decompressed size.
       If pointer.IsEmbedded Then
 
          Return Decompressor.Decompress(pointer.CompressionMethod, pointer.EmbeddedData, block.Data, CInt(pointer.GetDecompressedSize)) = _
@@ -494,7 +494,7 @@ Friend NotInheritable Class BlockPointer
    Friend Function TryReadValidated(buffer() As Byte) As Boolean
       Dim index As Integer
 
-      ' Rejected pointers fill the first min(buffer length, physical size) bytes before returning
+      ' Rejected pointers fill the first min(buffer length, decompressed size) bytes before returning
       ' False.
       If Not Catalog.SupportedCompression(CInt(CompressionMethod)) Then
          NativeMethods.FillBytes(buffer, 0, CInt(Math.Min(CLng(buffer.Length), GetDecompressedSize())))
@@ -506,7 +506,7 @@ Friend NotInheritable Class BlockPointer
          Return False
       End If
 
-      ' A buffer shorter than the physical size is filled over its whole length, and the read
+      ' A buffer shorter than the decompressed size is filled over its whole length, and the read
       ' fails.
       If buffer.Length < GetDecompressedSize() Then
          NativeMethods.FillBytes(buffer, 0, buffer.Length)
@@ -521,7 +521,7 @@ Friend NotInheritable Class BlockPointer
       ' ReadFallback.
       SyncLock ReadLock
          ' Unlike PrepareRead, each readable copy is tried in turn until one validates with mode 0
-         ' and decompresses to exactly the physical size.
+         ' and decompresses to exactly the decompressed size.
          For index = 0 To GetAddressCount() - 1
             Dim address As Catalog.DiskAddress = GetAddress(index)
             If IsAddressReadable(index) Then

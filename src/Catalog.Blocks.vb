@@ -115,7 +115,7 @@ Partial Module Catalog
 
     ''' <summary>
     ''' A block read: the bytes as read from disk (RawData, Length of them asked for) and the bytes
-    ''' once decompressed (Data, at least the pointer's physical size).
+    ''' once decompressed (Data, at least the pointer's decompressed size).
     ''' </summary>
     Friend NotInheritable Class BlockRead
         Friend Pointer As BlockPointer
@@ -127,7 +127,7 @@ Partial Module Catalog
     End Class
 
     ''' <summary>
-    ''' A block that needs no read: Data holds the pointer's physical size when there is a pointer.
+    ''' A block that needs no read: Data holds the pointer's decompressed size when there is a pointer.
     ''' </summary>
     Friend Function NewBlock(pointer As BlockPointer) As BlockRead
         Dim block As New BlockRead
@@ -342,7 +342,7 @@ Partial Module Catalog
         End Function
 
         ''' <summary>
-        ''' Checks RawData (the pointer's logical size of it) against the pointer's four checksum
+        ''' Checks RawData (the pointer's stored size of it) against the pointer's four checksum
         ''' words. With the folded flag, words 2 and 3 hold a MAC: only words 0 and 1 are compared,
         ''' and for fletcher sums they hold word 0 xor word 2 and word 1 xor word 3.
         ''' </summary>

@@ -148,7 +148,7 @@ Friend Module DiagnosticLogger
 
   ''' <summary>Format a trace line, prepending the time stamp</summary>
   Private Function FormatTraceLine(Format As String, Arg0 As Object, Arg1 As Object, Arg2 As Object, Arg3 As Object, Arg4 As Object, Arg5 As Object, Arg6 As Object, Arg7 As Object, Arg8 As Object, Arg9 As Object) As String
-    Dim line As String
+    Dim Signature As String
     Try
       Dim timeStamp As String
       Dim Detail As String
@@ -160,13 +160,13 @@ Friend Module DiagnosticLogger
         timeStamp = String.Format(StringTable.bea(2078624209), ts.Days, ts.Hours, ts.Minutes, ts.Seconds, ts.Milliseconds, System.Threading.Thread.CurrentThread.ManagedThreadId)
       End If
       Detail = String.Format(Format, Arg0, Arg1, Arg2, Arg3, Arg4, Arg5, Arg6, Arg7, Arg8, Arg9)
-      line = timeStamp & Detail
+      Signature = timeStamp & Detail
     Catch ex As Exception
       ' A bad format string or bad arguments produce a line describing the error rather than an
       ' exception, so logging calls never throw from here.
-      line = String.Format(StringTable.bea(2078624038), ex.Message, Format, ex.StackTrace)
+      Signature = String.Format(StringTable.bea(2078624038), ex.Message, Format, ex.StackTrace)
     End Try
-    Return line
+    Return Signature
   End Function
 
   ''' <summary>Write a trace line to the log file, if available</summary>
@@ -188,7 +188,7 @@ Friend Module DiagnosticLogger
   ''' <param name="Format">Format string</param>
   Friend Sub LogPrefixedMessage(Format As String, Arg0 As Object, Arg1 As Object, Arg2 As Object, Arg3 As Object, Arg4 As Object, Arg5 As Object, Arg6 As Object, Arg7 As Object, Arg8 As Object, Arg9 As Object)
     '   Prepend time stamp, and emit message
-    Dim line As String = FormatTraceLine(StringTable.bea(2078624226) & Format, Arg0, Arg1, Arg2, Arg3, Arg4, Arg5, Arg6, Arg7, Arg8, Arg9)
+    Dim Signature As String = FormatTraceLine(StringTable.bea(2078624226) & Format, Arg0, Arg1, Arg2, Arg3, Arg4, Arg5, Arg6, Arg7, Arg8, Arg9)
     Try
       ' The line is formatted a second time inside WriteTraceLine, with a new Date.Now, so the
       ' file copy and the buffered copy can differ in their time stamps by a few milliseconds.
@@ -201,7 +201,7 @@ Friend Module DiagnosticLogger
     SyncLock TraceBuffer
       ' TraceBuffer has its own lock, separate from LogLock, so two threads can put their lines in
       ' a different order in the file than in the buffer.
-      TraceBuffer.AppendLine(line)
+      TraceBuffer.AppendLine(Signature)
     End SyncLock
   End Sub
 
@@ -209,7 +209,7 @@ Friend Module DiagnosticLogger
   ''' <param name="Format">Format string</param>
   Friend Sub LogMessage(Format As String, Optional Arg0 As Object = Nothing, Optional Arg1 As Object = Nothing, Optional Arg2 As Object = Nothing, Optional Arg3 As Object = Nothing, Optional Arg4 As Object = Nothing, Optional Arg5 As Object = Nothing, Optional Arg6 As Object = Nothing, Optional Arg7 As Object = Nothing, Optional Arg8 As Object = Nothing, Optional Arg9 As Object = Nothing)
     '   Prepend time stamp, and emit message
-    Dim line As String = FormatTraceLine(Format, Arg0, Arg1, Arg2, Arg3, Arg4, Arg5, Arg6, Arg7, Arg8, Arg9)
+    Dim Signature As String = FormatTraceLine(Format, Arg0, Arg1, Arg2, Arg3, Arg4, Arg5, Arg6, Arg7, Arg8, Arg9)
     Try
       WriteTraceLine(Format, Arg0, Arg1, Arg2, Arg3, Arg4, Arg5, Arg6, Arg7, Arg8, Arg9)
     Catch
@@ -218,7 +218,7 @@ Friend Module DiagnosticLogger
     '
     '   Accumulate trace list
     SyncLock TraceBuffer
-      TraceBuffer.AppendLine(line)
+      TraceBuffer.AppendLine(Signature)
     End SyncLock
   End Sub
 

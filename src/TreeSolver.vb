@@ -36,7 +36,7 @@ Friend Module TreeSolver
           Onto_queue(this_object, p._children(i), this_level + 1)
         Next
       Else
-        'Block is a leaf so add to TreeRoots
+        'Block is a leaf so add to queue
         blocks_pending_decode.Add(p)
       End If
     End If
@@ -134,7 +134,7 @@ Friend Module TreeSolver
           'Construct BLOCK at leaf level
           If bw._results(ptr_item) IsNot Nothing Then
 
-            ' OrElse short-circuits: a wrong physical size skips both reads, and the mirror is
+            ' OrElse short-circuits: a wrong decompressed size skips both reads, and the mirror is
             ' tried only after the cache fails. The expected size is PointersPerBlock * 128, for
             ' example 8 * 128 = 1024.
             If (bw._results(ptr_item).pointer IsNot Nothing AndAlso

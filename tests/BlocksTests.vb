@@ -96,7 +96,7 @@ Public Class BlocksTests
         Assert.Equal(11, CInt(pointer.ObjectType))
         Assert.Equal(ChecksumInfo.ChecksumKind.ZIO_CHECKSUM_FLETCHER_4, pointer.ChecksumMethod)
         Assert.Equal(Catalog.CompressionType.ZIO_COMPRESS_LZJB, pointer.CompressionMethod)
-        ' The program's physical size is zdb's L (the size once decompressed), its logical size zdb's P.
+        ' The program's decompressed size is zdb's L, its stored size zdb's P.
         Assert.Equal(&H800L, pointer.GetDecompressedSize())
         Assert.Equal(&H200L, pointer.GetStoredSize())
         ' BirthTxg holds the birth txg (the scanner reads it as such).
