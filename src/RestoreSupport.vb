@@ -85,16 +85,3 @@ Friend Module ProcessFinalizer
   End Sub
 
 End Module
-
-''' <summary>
-''' The program's My host: the computer it runs on.
-''' </summary>
-Friend Module MyProjectHost
-
-  Private ReadOnly _computer As New Microsoft.VisualBasic.Devices.Computer()
-
-  Friend Function GetComputer() As Microsoft.VisualBasic.Devices.Computer
-    Return _computer
-  End Function
-
-End Module

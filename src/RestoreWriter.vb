@@ -34,7 +34,7 @@ Friend Module RestoreWriter
   ''' The threshold is the larger of 128 MiB and 1/64 of physical memory. For example, 16 GiB of RAM
   ''' gives 256 MiB, while 4 GiB gives only 64 MiB, so 128 MiB applies.
   ''' </summary>
-  Private ReadOnly _MemoryThreshold As Long = Math.Max(128 * 1048576L, CLng(MyProjectHost.GetComputer().Info.TotalPhysicalMemory) \ 64L)
+  Private ReadOnly _MemoryThreshold As Long = Math.Max(128 * 1048576L, CLng(My.Computer.Info.TotalPhysicalMemory) \ 64L)
   Private ReadOnly _MaxPendingFiles As Integer = 10000
   Private _SolveContainers As New List(Of Catalog.Container)
   Private _SolveBlocks As New List(Of List(Of BlockRecord))
