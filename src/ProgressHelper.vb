@@ -132,7 +132,7 @@ Friend Module ProgressHelper
                         thisCpu = diffThisCpu / attemptDurationSeconds
                     Catch 'NaN oder MinValue oder .. führen zu Overflow
                     End Try
-                    Dim dis As String = String.Format(StringTable.bea(2078649749), Formatter.FormatSize(readRate), cpuPercent, thisCpu) 'Progress mit Geschwindigkeit ausgeben
+                    Dim rateText As String = String.Format(StringTable.bea(2078649749), Formatter.FormatSize(readRate), cpuPercent, thisCpu) 'Progress mit Geschwindigkeit ausgeben
                     ' Baselines reset only after a logged sample, so each rate spans exactly one
                     ' logged interval.
                     dieseRunde = Date.Now
@@ -142,10 +142,10 @@ Friend Module ProgressHelper
                     ' A Nothing parameter compares equal to String.Empty in VB, so it takes the
                     ' shorter format.
                     If DMS_Parameter <> String.Empty Then
-                        DiagnosticLogger.LogMessage(progName & StringTable.bea(2078649837), wholePercent, projectedTotalMinutes, DMS_Parameter, dis, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing) 'DMS ausgeben.
+                        DiagnosticLogger.LogMessage(progName & StringTable.bea(2078649837), wholePercent, projectedTotalMinutes, DMS_Parameter, rateText, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing) 'DMS ausgeben.
                         Return
                     End If
-                    DiagnosticLogger.LogMessage(progName & StringTable.bea(2078649642), wholePercent, projectedTotalMinutes, dis, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing) 'DMS ausgeben.
+                    DiagnosticLogger.LogMessage(progName & StringTable.bea(2078649642), wholePercent, projectedTotalMinutes, rateText, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing) 'DMS ausgeben.
                 End If
             End SyncLock
         End Sub

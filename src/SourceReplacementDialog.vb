@@ -11,8 +11,8 @@ Friend Class SourceReplacementDialog
     Private ReadOnly sourceLabel As New Label()
     Private ReadOnly pathBox As New TextBox()
     Private ReadOnly browseButton As New Button()
-    Private ReadOnly acceptButton2 As New Button()
-    Private ReadOnly cancelButton2 As New Button()
+    Private ReadOnly useButton As New Button()
+    Private ReadOnly skipSourceButton As New Button()
 
     Friend Sub New()
         Text = "Source not responding"
@@ -26,17 +26,17 @@ Friend Class SourceReplacementDialog
         pathBox.SetBounds(12, 52, 372, 23)
         browseButton.SetBounds(392, 51, 76, 25)
         browseButton.Text = "Browse..."
-        acceptButton2.SetBounds(312, 86, 76, 25)
-        acceptButton2.Text = "Use"
-        cancelButton2.SetBounds(392, 86, 76, 25)
-        cancelButton2.Text = "Skip"
-        cancelButton2.DialogResult = DialogResult.Cancel
-        Controls.AddRange(New Control() {sourceLabel, pathBox, browseButton, acceptButton2, cancelButton2})
-        AcceptButton = acceptButton2
-        CancelButton = cancelButton2
+        useButton.SetBounds(312, 86, 76, 25)
+        useButton.Text = "Use"
+        skipSourceButton.SetBounds(392, 86, 76, 25)
+        skipSourceButton.Text = "Skip"
+        skipSourceButton.DialogResult = DialogResult.Cancel
+        Controls.AddRange(New Control() {sourceLabel, pathBox, browseButton, useButton, skipSourceButton})
+        AcceptButton = useButton
+        CancelButton = skipSourceButton
 
         AddHandler browseButton.Click, AddressOf OnBrowse
-        AddHandler acceptButton2.Click, AddressOf OnAccept
+        AddHandler useButton.Click, AddressOf OnAccept
     End Sub
 
     Protected Overrides Sub OnShown(e As EventArgs)
