@@ -9,7 +9,7 @@ Friend NotInheritable Class BlockPointer
    Friend ChecksumWord1 As UInt64
    Friend StoredSizeUnits, DecompressedSizeUnits As Int64
    Friend CompressionMethod As Catalog.CompressionType
-   Friend ChecksumMethod As ChecksumInfo.ChecksumKind
+   Friend ChecksumMethod As ChildWriter.CompressionKind
    Friend ObjectType As Catalog.ObjectType
    Friend Level As Integer
    Friend IsDeduplicated As Boolean
@@ -26,7 +26,7 @@ Friend NotInheritable Class BlockPointer
    Friend MaskedPropertiesWord As UInt64
    ''' <summary>
    ''' The four checksum words of the block's data (0x60 to 0x7F; word 1 is ChecksumWord1's), which
-   ''' Catalog.TopLevelDevice.Validate compares.
+   ''' Catalog.Dnode.Validate compares.
    ''' </summary>
    Friend DataChecksum() As UInt64
 
@@ -159,7 +159,7 @@ Friend NotInheritable Class BlockPointer
       DecompressedSizeUnits = CLng(word And &HFFFFUL)
       StoredSizeUnits = CLng((word >> &H10) And &HFFFFUL)
       CompressionMethod = CType((word >> &H20) And &HFFUL, Catalog.CompressionType)
-      ChecksumMethod = CType((word >> &H28) And &HFFUL, ChecksumInfo.ChecksumKind)
+      ChecksumMethod = CType((word >> &H28) And &HFFUL, ChildWriter.CompressionKind)
       ObjectType = CType((word >> &H30) And &HFFUL, Catalog.ObjectType)
       Level = CInt((word >> &H38) And &HFFUL)
 
@@ -184,7 +184,7 @@ Friend NotInheritable Class BlockPointer
             End Select
          End If
       End If
-      IsEmbedded = (CompressionMethod And Catalog.CompressionType.EmbeddedFlag) <> 0
+      IsEmbedded = (CompressionMethod And Catalog.CompressionType.DMU_OT_NEWTYPE) <> 0
 
       BirthTxg = ReadUInt64LE(data, CInt(offset + &H50))
 
@@ -200,7 +200,7 @@ Friend NotInheritable Class BlockPointer
             ' bytes the record can carry.
             DecompressedSizeUnits = CLng(word And &H1FFFFFFUL) + 1
             StoredSizeUnits = Math.Min((word >> 25 And 127) + 1, 112)
-            CompressionMethod = CType(CompressionMethod And (Not Catalog.CompressionType.EmbeddedFlag), Catalog.CompressionType)
+            CompressionMethod = CType(CompressionMethod And (Not Catalog.CompressionType.DMU_OT_NEWTYPE), Catalog.CompressionType)
 
             Dim remaining As Int64 = Math.Min(StoredSizeUnits, 112L)
             ReDim EmbeddedData(CInt(remaining - 1))
@@ -225,7 +225,7 @@ Friend NotInheritable Class BlockPointer
          Address1.Read(data, offset + 16)
          Address2.Read(data, offset + 32)
 
-         CompressionMethod = CType(CompressionMethod And (Not Catalog.CompressionType.EmbeddedFlag), Catalog.CompressionType)
+         CompressionMethod = CType(CompressionMethod And (Not Catalog.CompressionType.DMU_OT_NEWTYPE), Catalog.CompressionType)
 
          ' Only non-embedded pointers drop the flag bits. An embedded pointer's Level keeps its
          ' 0x80, 0x40 and 0x20 bits.
@@ -252,7 +252,7 @@ Friend NotInheritable Class BlockPointer
             ' of the level byte), and keeps the rest of the properties word.
             MaskedPropertiesWord = word And &HBFFF00FFFFFFFFFFUL
 
-            ChecksumMethod = CType(ChecksumMethod Or ChecksumInfo.ChecksumKind.ZIO_CHECKSUM_FOLDED, ChecksumInfo.ChecksumKind)
+            ChecksumMethod = CType(ChecksumMethod Or ChildWriter.CompressionKind.ZIO_CHECKSUM_FOLDED, ChildWriter.CompressionKind)
 
          End If
 
@@ -289,7 +289,7 @@ Friend NotInheritable Class BlockPointer
       Return Not IsEmbedded AndAlso IsHoleWritten
    End Function
 
-   Friend Function PrepareRead() As Catalog.BlockRead
+   Friend Function PrepareRead() As Catalog.BlockChecksum
       ' Blocks over 64 MiB (67108864 bytes) in either size are not read, and an empty block is
       ' returned.
       If GetDecompressedSize() > 67108864 Then Return Catalog.NewBlock(Nothing)
@@ -320,10 +320,10 @@ Friend NotInheritable Class BlockPointer
 
    End Function
 
-   Private Function ReadCopy(index As Integer) As Catalog.BlockRead
-      Dim block As Catalog.BlockRead = Nothing
+   Private Function ReadCopy(index As Integer) As Catalog.BlockChecksum
+      Dim block As Catalog.BlockChecksum = Nothing
       Dim address As Catalog.DiskAddress
-      Dim device As Catalog.TopLevelDevice
+      Dim device As Catalog.Dnode
 
       address = GetAddress(index)
 
@@ -356,7 +356,7 @@ Friend NotInheritable Class BlockPointer
 
    End Function
 
-   Friend Shared Function TryReadFromCache(block As Catalog.BlockRead, mode As Integer) As Boolean
+   Friend Shared Function TryReadFromCache(block As Catalog.BlockChecksum, mode As Integer) As Boolean
       Dim pointer As BlockPointer
 
       If block.IsGang Then Return block.GangValid
@@ -386,7 +386,7 @@ Friend NotInheritable Class BlockPointer
          For index As Integer = 0 To pointer.GetAddressCount - 1 Step 1
 
             Dim address As Catalog.DiskAddress = pointer.GetAddress(index)
-            Dim device As Catalog.TopLevelDevice = Nothing
+            Dim device As Catalog.Dnode = Nothing
 
             If address.AllocatedSize = 0 Then Continue For
 
@@ -409,7 +409,7 @@ Friend NotInheritable Class BlockPointer
 
    End Function
 
-   Friend Shared Function TryRepairFromMirror(block As Catalog.BlockRead, mode As Integer) As Boolean
+   Friend Shared Function TryRepairFromMirror(block As Catalog.BlockChecksum, mode As Integer) As Boolean
       Dim pointer As BlockPointer
       Dim index As Integer
 
@@ -443,7 +443,7 @@ Friend NotInheritable Class BlockPointer
 
          SyncLock ReadLock
 
-            Dim copy As Catalog.BlockRead
+            Dim copy As Catalog.BlockChecksum
 
             ' This loop starts after the first readable copy found above, which is the copy
             ' PrepareRead reads. If no copy was readable, index already equals the address count,
@@ -455,7 +455,7 @@ Friend NotInheritable Class BlockPointer
                If pointer.IsAddressReadable(index) Then
 
                   copy = pointer.ReadCopy(index)
-                  Dim device As Catalog.TopLevelDevice = Catalog.Devices(address.DeviceId)
+                  Dim device As Catalog.Dnode = Catalog.Devices(address.DeviceId)
 
                   Try
 
@@ -525,8 +525,8 @@ Friend NotInheritable Class BlockPointer
          For index = 0 To GetAddressCount() - 1
             Dim address As Catalog.DiskAddress = GetAddress(index)
             If IsAddressReadable(index) Then
-               Dim device As Catalog.TopLevelDevice = Catalog.Devices(address.DeviceId)
-               Dim copy As Catalog.BlockRead = ReadCopy(index)
+               Dim device As Catalog.Dnode = Catalog.Devices(address.DeviceId)
+               Dim copy As Catalog.BlockChecksum = ReadCopy(index)
                Try
                   WorkerPool.RunCycle()
                   If device.Validate(copy, 0) AndAlso _
@@ -551,7 +551,7 @@ Friend NotInheritable Class BlockPointer
    ''' Do not allow aggregate recovery when dealing with opportunistic
    ''' data.  Instead, simply use the data for what it is worth.
    ''' </summary>
-   Friend Function ReadFallback(ByRef result As Catalog.BlockStatus) As Catalog.BlockRead
+   Friend Function ReadFallback(ByRef result As Catalog.BlockStatus) As Catalog.BlockChecksum
 
       result = Catalog.BlockStatus.Unknown
 
@@ -598,7 +598,7 @@ Friend NotInheritable Class BlockPointer
 
    End Function
 
-   Friend Shared Function Verify(block As Catalog.BlockRead, mode As Integer) As Catalog.BlockStatus
+   Friend Shared Function Verify(block As Catalog.BlockChecksum, mode As Integer) As Catalog.BlockStatus
 
       Trace.Assert(block IsNot Nothing)
 

@@ -8,10 +8,10 @@ Partial Module Catalog
     ''' Top-level devices by their id in the pool configuration, which is the device number of a
     ''' block address.
     ''' </summary>
-    Friend Devices As New Dictionary(Of Long, TopLevelDevice)
+    Friend Devices As New Dictionary(Of Long, Dnode)
 
     ''' <summary>
-    ''' Compression codes of the properties word. EmbeddedFlag is the embedded-data flag that
+    ''' Compression codes of the properties word. DMU_OT_NEWTYPE is the embedded-data flag that
     ''' shares the byte with them.
     ''' </summary>
     Friend Enum CompressionType
@@ -29,7 +29,7 @@ Partial Module Catalog
         ZIO_COMPRESS_ZLE = 14
         ZIO_COMPRESS_LZ4 = 15
         ZIO_COMPRESS_ZSTD = 16
-        EmbeddedFlag = &H80
+        DMU_OT_NEWTYPE = &H80
     End Enum
 
     ''' <summary>
@@ -81,7 +81,7 @@ Partial Module Catalog
     ''' One column of a block on a top-level device: ChildIndex is the child column, ChildOffset the byte offset on
     ''' that child, ParityFlag 0 for a data column and 1 for a parity column, Size the bytes it holds.
     ''' </summary>
-    Friend Structure DeviceColumn
+    Friend Structure ObjectSlot
         Friend ChildIndex As Integer
         Friend ChildOffset As Long
         Friend ParityFlag As Integer
@@ -117,7 +117,7 @@ Partial Module Catalog
     ''' A block read: the bytes as read from disk (RawData, Length of them asked for) and the bytes
     ''' once decompressed (Data, at least the pointer's decompressed size).
     ''' </summary>
-    Friend NotInheritable Class BlockRead
+    Friend NotInheritable Class BlockChecksum
         Friend Pointer As BlockPointer
         Friend Data() As Byte
         Friend RawData() As Byte
@@ -129,8 +129,8 @@ Partial Module Catalog
     ''' <summary>
     ''' A block that needs no read: Data holds the pointer's decompressed size when there is a pointer.
     ''' </summary>
-    Friend Function NewBlock(pointer As BlockPointer) As BlockRead
-        Dim block As New BlockRead
+    Friend Function NewBlock(pointer As BlockPointer) As BlockChecksum
+        Dim block As New BlockChecksum
 
         block.Pointer = pointer
         If pointer IsNot Nothing Then block.Data = RentBuffer(CInt(pointer.GetDecompressedSize()))
@@ -140,7 +140,7 @@ Partial Module Catalog
     ''' <summary>
     ''' Returns a block's buffers to BufferPool. Releasing the same block again does nothing.
     ''' </summary>
-    Friend Sub ReleaseResidual(block As BlockRead)
+    Friend Sub ReleaseResidual(block As BlockChecksum)
         If block Is Nothing Then Return
 
         SyncLock BufferPool.PoolLock
@@ -171,12 +171,12 @@ Partial Module Catalog
     End Function
 
     ''' <summary>
-    ''' Checksum kinds that TopLevelDevice.Validate checks, with or without the folded flag.
+    ''' Checksum kinds that Dnode.Validate checks, with or without the folded flag.
     ''' </summary>
     Friend Function SupportedKinds(kind As Integer) As Boolean
-        Select Case CType(kind And Not ChecksumInfo.ChecksumKind.ZIO_CHECKSUM_FOLDED, ChecksumInfo.ChecksumKind)
-            Case ChecksumInfo.ChecksumKind.ZIO_CHECKSUM_OFF, ChecksumInfo.ChecksumKind.ZIO_CHECKSUM_FLETCHER_2,
-                 ChecksumInfo.ChecksumKind.ZIO_CHECKSUM_FLETCHER_4, ChecksumInfo.ChecksumKind.ZIO_CHECKSUM_SHA256
+        Select Case CType(kind And Not ChildWriter.CompressionKind.ZIO_CHECKSUM_FOLDED, ChildWriter.CompressionKind)
+            Case ChildWriter.CompressionKind.ZIO_CHECKSUM_OFF, ChildWriter.CompressionKind.ZIO_CHECKSUM_FLETCHER_2,
+                 ChildWriter.CompressionKind.ZIO_CHECKSUM_FLETCHER_4, ChildWriter.CompressionKind.ZIO_CHECKSUM_SHA256
                 Return True
         End Select
         Return False
@@ -200,8 +200,8 @@ Partial Module Catalog
     ''' parity columns and sector shift. Parity columns come first; the data columns after them hold
     ''' the block in order. A device without parity gives one data column at the offset itself.
     ''' </summary>
-    Friend Function MapColumns(offset As Long, size As Long, columns As Integer, parity As Integer, shift As Integer) As List(Of DeviceColumn)
-        Dim slots As New List(Of DeviceColumn)
+    Friend Function MapColumns(offset As Long, size As Long, columns As Integer, parity As Integer, shift As Integer) As List(Of ObjectSlot)
+        Dim slots As New List(Of ObjectSlot)
         Dim unit As Long = 1L << shift
         Dim firstSector As Long = offset >> shift
         Dim sectors As Long = (size + unit - 1L) >> shift
@@ -214,7 +214,7 @@ Partial Module Catalog
         Dim usedColumns As Long = If(rows = 0, longColumns, CLng(columns))
 
         For c As Integer = 0 To CInt(usedColumns) - 1
-            Dim slot As DeviceColumn
+            Dim slot As ObjectSlot
             slot.ChildIndex = firstColumn + c
             slot.ChildOffset = rowOffset
             If slot.ChildIndex >= columns Then
@@ -229,8 +229,8 @@ Partial Module Catalog
         ' With single parity, every other megabyte swaps the parity column with the first data
         ' column, so parity is spread over all children.
         If parity = 1 AndAlso slots.Count > 1 AndAlso (offset And (1L << 20)) <> 0 Then
-            Dim parityColumn As DeviceColumn = slots(0)
-            Dim dataColumn As DeviceColumn = slots(1)
+            Dim parityColumn As ObjectSlot = slots(0)
+            Dim dataColumn As ObjectSlot = slots(1)
             Dim swapped As Integer = parityColumn.ChildIndex
             Dim swappedOffset As Long = parityColumn.ChildOffset
             parityColumn.ChildIndex = dataColumn.ChildIndex
@@ -248,7 +248,7 @@ Partial Module Catalog
     ''' One top-level device of the pool: ParityCount its kind (the parity count), ChildCount its child count,
     ''' ChildDisks the disk index in PoolDisks of each child (-1 when missing).
     ''' </summary>
-    Friend NotInheritable Class TopLevelDevice
+    Friend NotInheritable Class Dnode
         ''' <summary>
         ''' Bytes asked for by ReadBlock and the number of ReadBlock calls, since the last report.
         ''' </summary>
@@ -280,13 +280,13 @@ Partial Module Catalog
         ''' Queues the read of size bytes at a device offset into RawData. The bytes are there after
         ''' the next WorkerPool.RunCycle. Children that are missing are not read.
         ''' </summary>
-        Friend Function ReadBlock(offset As Long, pointer As BlockPointer, size As Long) As BlockRead
-            Dim block As BlockRead = NewBlock(pointer)
-            Dim slots As List(Of DeviceColumn) = MapColumns(offset, size, ChildCount, ParityCount, GetSectorShift())
+        Friend Function ReadBlock(offset As Long, pointer As BlockPointer, size As Long) As BlockChecksum
+            Dim block As BlockChecksum = NewBlock(pointer)
+            Dim slots As List(Of ObjectSlot) = MapColumns(offset, size, ChildCount, ParityCount, GetSectorShift())
             Dim position As Long = 0
 
             ' The data columns may hold more than size: the block rounded up to whole sectors.
-            For Each slot As DeviceColumn In slots
+            For Each slot As ObjectSlot In slots
                 If slot.ParityFlag = 0 Then position += slot.Size
             Next
 
@@ -296,7 +296,7 @@ Partial Module Catalog
             Threading.Interlocked.Increment(RequestCount)
 
             position = 0
-            For Each slot As DeviceColumn In slots
+            For Each slot As ObjectSlot In slots
                 If slot.ParityFlag <> 0 Then Continue For
                 Dim disk As Integer = CInt(ChildDisks(slot.ChildIndex))
                 If disk >= 0 Then WorkerPool.QueueWork(disk, slot.ChildOffset + DiskDataOffsets(disk), slot.Size, block.RawData, position)
@@ -311,7 +311,7 @@ Partial Module Catalog
         ''' name, checks the joined bytes against the gang block's own pointer and decompresses them
         ''' into Data.
         ''' </summary>
-        Friend Function ReadGang(block As BlockRead) As Boolean
+        Friend Function ReadGang(block As BlockChecksum) As Boolean
             Dim pointer As BlockPointer = block.Pointer
             Dim joined() As Byte = RentBuffer(CInt(pointer.GetStoredSize()))
             Dim position As Long = 0
@@ -320,7 +320,7 @@ Partial Module Catalog
                 Dim member As BlockPointer = BlockPointer.Decode(block.RawData, index * 128, True)
                 If member Is BlockPointer.Empty OrElse member.IsHole() Then Continue For
 
-                Dim part As BlockRead = member.PrepareRead()
+                Dim part As BlockChecksum = member.PrepareRead()
                 WorkerPool.RunCycle()
                 Try
                     If Not (BlockPointer.TryReadFromCache(part, 0) OrElse BlockPointer.TryRepairFromMirror(part, 0)) Then Return False
@@ -346,19 +346,19 @@ Partial Module Catalog
         ''' words. With the folded flag, words 2 and 3 hold a MAC: only words 0 and 1 are compared,
         ''' and for fletcher sums they hold word 0 xor word 2 and word 1 xor word 3.
         ''' </summary>
-        Friend Function Validate(block As BlockRead, mode As Integer) As Boolean
+        Friend Function Validate(block As BlockChecksum, mode As Integer) As Boolean
             Dim pointer As BlockPointer = block.Pointer
             If pointer Is Nothing OrElse block.RawData Is Nothing OrElse pointer.DataChecksum Is Nothing Then Return False
 
-            Dim folded As Boolean = (pointer.ChecksumMethod And ChecksumInfo.ChecksumKind.ZIO_CHECKSUM_FOLDED) <> 0
+            Dim folded As Boolean = (pointer.ChecksumMethod And ChildWriter.CompressionKind.ZIO_CHECKSUM_FOLDED) <> 0
             Dim size As Integer = CInt(Math.Min(pointer.GetStoredSize(), block.RawData.Length))
             Dim words(3) As UInt64
 
-            Select Case CType(pointer.ChecksumMethod And Not ChecksumInfo.ChecksumKind.ZIO_CHECKSUM_FOLDED, ChecksumInfo.ChecksumKind)
-                Case ChecksumInfo.ChecksumKind.ZIO_CHECKSUM_OFF
+            Select Case CType(pointer.ChecksumMethod And Not ChildWriter.CompressionKind.ZIO_CHECKSUM_FOLDED, ChildWriter.CompressionKind)
+                Case ChildWriter.CompressionKind.ZIO_CHECKSUM_OFF
                     Return True
 
-                Case ChecksumInfo.ChecksumKind.ZIO_CHECKSUM_FLETCHER_2
+                Case ChildWriter.CompressionKind.ZIO_CHECKSUM_FLETCHER_2
                     For index As Integer = 0 To size - 16 Step 16
                         words(0) = AddWrapped(words(0), BitConverter.ToUInt64(block.RawData, index))
                         words(1) = AddWrapped(words(1), BitConverter.ToUInt64(block.RawData, index + 8))
@@ -370,7 +370,7 @@ Partial Module Catalog
                         words(1) = words(1) Xor words(3)
                     End If
 
-                Case ChecksumInfo.ChecksumKind.ZIO_CHECKSUM_FLETCHER_4
+                Case ChildWriter.CompressionKind.ZIO_CHECKSUM_FLETCHER_4
                     Dim foldedLow, foldedHigh As UInt64
                     NativeMethods.Fletcher4Folded(block.RawData, size, words(0), words(1), words(2), words(3), foldedLow, foldedHigh)
                     If folded Then
@@ -378,7 +378,7 @@ Partial Module Catalog
                         words(1) = foldedHigh
                     End If
 
-                Case ChecksumInfo.ChecksumKind.ZIO_CHECKSUM_SHA256
+                Case ChildWriter.CompressionKind.ZIO_CHECKSUM_SHA256
                     Dim digest() As Byte
                     Using hash As Security.Cryptography.SHA256 = Security.Cryptography.SHA256.Create()
                         digest = hash.ComputeHash(block.RawData, 0, size)

@@ -21,11 +21,11 @@ Partial Module Catalog
     ''' <summary>
     ''' The datasets found, one per row of the main window's list.
     ''' </summary>
-    Friend Archives As New List(Of DatasetEntry)
+    Friend Archives As New List(Of CacheEntry)
     ''' <summary>
     ''' Name and creation time per dataset index (one slot per DependencyIndex.Chunks entry).
     ''' </summary>
-    Friend DatasetLabels As New List(Of LabelCache.DatasetLabel)
+    Friend DatasetLabels As New List(Of LabelCache.LocationEntry)
     ''' <summary>
     ''' Pending chunks done by the naming pass; it resumes from here.
     ''' </summary>
@@ -81,7 +81,7 @@ Partial Module Catalog
     ''' <summary>
     ''' Returns every buffer of the list; Nothing entries are passed over. The caller clears the list.
     ''' </summary>
-    Friend Sub ReleaseBuffers(ByVal buffers As List(Of BlockRead))
+    Friend Sub ReleaseBuffers(ByVal buffers As List(Of BlockChecksum))
         For i As Integer = 0 To buffers.Count - 1
             If buffers(i) IsNot Nothing Then ReleaseResidual(buffers(i))
         Next
@@ -126,7 +126,7 @@ Partial Module Catalog
         ''' <summary>
         ''' Where a dataset root was read from; Nothing for objects parsed out of a block.
         ''' </summary>
-        Friend Reference As BlockLocation
+        Friend Reference As ChildRef
         Friend ParentId As Long
         Friend Flags As ULong
         ''' <summary>
@@ -269,7 +269,7 @@ Partial Module Catalog
         ''' that it fills), and its first object is the root. When the block cannot be read, the
         ''' root has no blocks.
         ''' </summary>
-        Friend Shared Function ReadRoot(ByVal reference As BlockLocation) As Container
+        Friend Shared Function ReadRoot(ByVal reference As ChildRef) As Container
             Dim result As Container = Nothing
             Dim raw As Byte() = New Byte(4095) {}
             If reference.DiskNumber >= 0 AndAlso reference.DiskNumber < PoolDisks.Count AndAlso PoolDisks(reference.DiskNumber).ReadSectors(reference.DiskOffset, raw, raw.Length, 0, 0) Then
@@ -291,7 +291,7 @@ Partial Module Catalog
     End Class
 
     ''' <summary>
-    ''' What the window shows and restores: a dataset (DatasetEntry) or one of its folders
+    ''' What the window shows and restores: a dataset (CacheEntry) or one of its folders
     ''' (CatalogNode), with its check state and the bytes of its checked files.
     ''' </summary>
     Friend MustInherit Class ArchiveItem
@@ -323,21 +323,21 @@ Partial Module Catalog
         Friend MustOverride Function GetChildItems() As IEnumerable(Of ArchiveItem)
         ''' <summary>
         ''' Restores the checked files below the item into restorePath through
-        ''' RestoreWriter.ResolveAndQueue, counting files and bytes.
+        ''' ArchiveWriter.ResolveAndQueue, counting files and bytes.
         ''' </summary>
         Friend MustOverride Sub RestoreChecked(ByVal restorePath As String, ByRef files As Long, ByRef bytes As Long)
     End Class
 
     ''' <summary>
     ''' One folder of a dataset's tree: its subfolders, and its files as record ids into
-    ''' FileRecord.Pool with their names (NameTable index, or minus the object id when unnamed)
+    ''' CacheRecord.Pool with their names (NameTable index, or minus the object id when unnamed)
     ''' and their check flags.
     ''' </summary>
     Friend NotInheritable Class CatalogNode
         Inherits ArchiveItem
 
         Friend Id As Long
-        Friend Owner As DatasetEntry
+        Friend Owner As CacheEntry
         Friend Children As New List(Of CatalogNode)
         Friend RecordIds As New List(Of Integer)
         Friend NameIds As New List(Of Integer)
@@ -466,7 +466,7 @@ Partial Module Catalog
             CheckedBytes = 0
             For i As Integer = 0 To RecordIds.Count - 1
                 If IsFileChecked(i) Then
-                    CheckedBytes += FileRecord.Pool(RecordIds(i)).FileLength
+                    CheckedBytes += CacheRecord.Pool(RecordIds(i)).FileLength
                     anyChecked = True
                 Else
                     anyUnchecked = True
@@ -504,7 +504,7 @@ Partial Module Catalog
             MaxDepth = 0
             For i As Integer = 0 To RecordIds.Count - 1
                 If NameIds(i) < 0 Then UnnamedFileCount += 1 Else NamedFileCount += 1
-                Dim length As Long = FileRecord.Pool(RecordIds(i)).FileLength
+                Dim length As Long = CacheRecord.Pool(RecordIds(i)).FileLength
                 FileBytes += length
                 LargestFileBytes = Math.Max(LargestFileBytes, length)
             Next
@@ -580,10 +580,10 @@ Partial Module Catalog
             Next
             For i As Integer = 0 To RecordIds.Count - 1
                 If Not IsFileChecked(i) Then Continue For
-                Dim record As FileRecord = FileRecord.Pool(RecordIds(i))
+                Dim record As CacheRecord = CacheRecord.Pool(RecordIds(i))
                 Dim source As Container = ObjectScanner.FindObjectAt(CInt(record.Id \ 512UL), 512, blocks, Nothing)
                 If source IsNot Nothing Then source.FileLength = record.FileLength
-                RestoreWriter.ResolveAndQueue(record, folder, FileNameAt(i), source, usedNames)
+                ArchiveWriter.ResolveAndQueue(record, folder, FileNameAt(i), source, usedNames)
                 files += 1
                 bytes += record.FileLength
             Next
@@ -682,7 +682,7 @@ Partial Module Catalog
             Dim children As BlockPointer() = BlockMetadataStore.GetIndirectPointers(pointer)
             If children IsNot Nothing AndAlso children.Length = Source.PointersPerBlock Then Return children
             children = Nothing
-            Dim buffer As BlockRead = pointer.PrepareRead()
+            Dim buffer As BlockChecksum = pointer.PrepareRead()
             WorkerPool.RunCycle()
             Try
                 If pointer.GetDecompressedSize() = Source.PointersPerBlock * 128L AndAlso (BlockPointer.TryReadFromCache(buffer, 0) OrElse BlockPointer.TryRepairFromMirror(buffer, 0)) Then

@@ -38,7 +38,7 @@ Friend Module Decompressor
                 End If
 
             Case Catalog.CompressionType.ZIO_COMPRESS_LZJB
-                LzjbDecompressor.Decompress(buf, 0, dest, buf.Length, roundedDestLen)
+                LzDecompressor.Decompress(buf, 0, dest, buf.Length, roundedDestLen)
                 Return roundedDestLen
 
             Case Catalog.CompressionType.ZIO_COMPRESS_ZLE

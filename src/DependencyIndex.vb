@@ -1,7 +1,7 @@
 Friend Module DependencyIndex
-  Friend Chunks As New List(Of BlockLocation)()
+  Friend Chunks As New List(Of ChildRef)()
   Friend ChunkIds As New List(Of ULong)()
-  Friend PendingChunks As New List(Of BlockLocation)()
+  Friend PendingChunks As New List(Of ChildRef)()
   Friend ChunkLinks As New PartitionedDictionary(Of ULong, List(Of Wide128))()
   Friend ForwardLinks As New PartitionedDictionary(Of Wide128, List(Of Wide128))()
   Friend BackLinks As New PartitionedDictionary(Of Wide128, List(Of Wide128))()

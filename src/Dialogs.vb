@@ -91,7 +91,7 @@ Friend NotInheritable Class NameListDialog
 End Class
 
 ''' <summary>
-''' The password box of PasswordDialog, under its title.
+''' The password box of ConfirmDialog, under its title.
 ''' </summary>
 Friend NotInheritable Class PasswordPanel
     Inherits UserControl

@@ -10,7 +10,7 @@ Public MustInherit Class DiskImage
     ''' <summary>
     ''' How a source is opened. None lets FillPattern.OpenDiskImage choose the usual read mode.
     ''' </summary>
-    Friend Enum AccessMode
+    Friend Enum EntryType
         None
         Source
         Destination
@@ -130,7 +130,7 @@ Public MustInherit Class DiskImage
         End Get
     End Property
 
-    Friend Overridable Sub Open(fileName As String, mode As AccessMode, context As IoContext, size As Long, parent As DiskImage)
+    Friend Overridable Sub Open(fileName As String, mode As EntryType, context As IoContext, size As Long, parent As DiskImage)
     End Sub
 
     Friend Overridable Sub Mount()
@@ -277,7 +277,7 @@ Friend MustInherit Class DeviceBase
     ''' Opens the device or file read-only. Windows device names (\\.\...) need CreateFile; any
     ''' other path opens as a file. The capacity is where the stream ends.
     ''' </summary>
-    Protected Sub OpenDevice(path As String, mode As AccessMode, context As IoContext, size As Long, parent As DiskImage)
+    Protected Sub OpenDevice(path As String, mode As EntryType, context As IoContext, size As Long, parent As DiskImage)
         thePath = path
         If path.StartsWith("\\.\") Then
             Const FILE_SHARE_READ As UInteger = 1

@@ -13,13 +13,13 @@ Friend Module FillPattern
     ''' StorageDevice, a .vdev file as a PackedFileStore, and with ReadOnlyNormal a sparse map as
     ''' a SparseImageReader. None opens for reading. Nothing when the source is not there.
     ''' </summary>
-    Friend Function OpenDiskImage(path As String, mode As DiskImage.AccessMode) As DiskImage
+    Friend Function OpenDiskImage(path As String, mode As DiskImage.EntryType) As DiskImage
         If String.IsNullOrEmpty(path) Then
             Return Nothing
         End If
 
         Dim image As DiskImage
-        If mode = DiskImage.AccessMode.ReadOnlyNormal Then
+        If mode = DiskImage.EntryType.ReadOnlyNormal Then
             image = New SparseImageReader()
         ElseIf path.StartsWith("\\.\") OrElse path.StartsWith("/dev/") Then
             image = New StorageDevice()
@@ -28,8 +28,8 @@ Friend Module FillPattern
         Else
             image = New StorageDevice()
         End If
-        If mode = DiskImage.AccessMode.None Then
-            mode = DiskImage.AccessMode.Source
+        If mode = DiskImage.EntryType.None Then
+            mode = DiskImage.EntryType.Source
         End If
 
         image.thePath = path

@@ -7,7 +7,7 @@ Friend Module LabelCache
     ''' Module-level buffers and lists are reused between calls and cleared before each use, so two
     ''' calls must not run at once.
     ''' </summary>
-    Private dirBonus As New DirectoryBonus()
+    Private dirBonus As New DataBlock()
     Private headPointer As New BlockPointer()
     Private sectorBuffer As Byte() = New Byte(511) {}
     Private blockList As New List(Of BlockRecord)()
@@ -74,11 +74,11 @@ Friend Module LabelCache
 
         For index = 0 To Catalog.Archives.Count - 1
             If Catalog.Archives(index) IsNot Nothing Then
-                Dim entry As DatasetEntry = Catalog.Archives(index)
+                Dim entry As CacheEntry = Catalog.Archives(index)
                 Dim labelIndex As Integer = entry.ParseIndex()
                 ' labelIndex must lie within the chunk count used to size Catalog.DatasetLabels.
                 If Catalog.DatasetLabels(labelIndex) IsNot Nothing Then
-                    Dim location As DatasetLabel = Catalog.DatasetLabels(labelIndex)
+                    Dim location As LocationEntry = Catalog.DatasetLabels(labelIndex)
                     DiagnosticLogger.LogMessage(StringTable.bea(2078650617), location.NameTableId, labelIndex, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
                     Dim name As String
@@ -160,7 +160,7 @@ Friend Module LabelCache
                 DiagnosticLogger.LogMessage(StringTable.bea(2078650549), attrName, values(attr), BitConverter.ToString(raw(attr)), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
                 If attrName = StringTable.bea(2078650423) Then
-                    ChecksumInfo.SetRootValue(raw(attr))
+                    ChildWriter.SetRootValue(raw(attr))
                 End If
 
                 If attrName = StringTable.bea(2078650391) OrElse attrName = StringTable.bea(2078650495) Then
@@ -377,21 +377,21 @@ Friend Module LabelCache
                                         ' start in sectorBuffer.
                                         headPointer.Populate(sectorBuffer, headObj.BonusOffset + 128, False, True)
 
-                                        Dim location As New DatasetLabel()
+                                        Dim location As New LocationEntry()
                                         location.NameTableId = NameTable.Intern(objectName)
                                         location.TimeTicks = createdTicks
 
-                                        Dim children As New List(Of BlockLocation)()
+                                        Dim children As New List(Of ChildRef)()
                                         For addressIndex = 0 To headPointer.GetAddressCount() - 1
                                             Dim address As Catalog.DiskAddress = headPointer.GetAddress(addressIndex)
                                             ' Addresses with a zero fqy or a zero fqw are skipped.
                                             If address.AllocatedSize <> 0 AndAlso address.Offset <> 0L Then
-                                                Dim device As Catalog.TopLevelDevice = Nothing
+                                                Dim device As Catalog.Dnode = Nothing
                                                 If Catalog.Devices.TryGetValue(address.DeviceId, device) Then
                                                     ' fqw counts 512-byte sectors, so multiplying by 512
                                                     ' gives a byte offset. For example, fqw = 100 gives
                                                     ' 51200.
-                                                    Dim slots As List(Of Catalog.DeviceColumn) = Catalog.MapColumns(address.Offset * 512L, headPointer.GetStoredSize(), device.ChildCount, device.ParityCount, device.GetSectorShift())
+                                                    Dim slots As List(Of Catalog.ObjectSlot) = Catalog.MapColumns(address.Offset * 512L, headPointer.GetStoredSize(), device.ChildCount, device.ParityCount, device.GetSectorShift())
 
                                                     ' A slot whose ParityFlag is 0 counts as primary. With
                                                     ' exactly one primary, every slot is used and slots
@@ -408,7 +408,7 @@ Friend Module LabelCache
                                                     Next
 
                                                     For s = 0 To slots.Count - 1
-                                                        Dim slot As Catalog.DeviceColumn = slots(s)
+                                                        Dim slot As Catalog.ObjectSlot = slots(s)
                                                         If primaryCount = 1 OrElse CInt(slots(s).ParityFlag) = 0 Then
                                                             Dim target As Integer = CInt(device.ChildDisks(CInt(slot.ChildIndex)))
                                                             If target < 0 Then
@@ -418,7 +418,7 @@ Friend Module LabelCache
                                                                 Exit For
                                                             End If
 
-                                                            Dim first As New BlockLocation()
+                                                            Dim first As New ChildRef()
                                                             first.CompressionCode = headPointer.CompressionMethod
                                                             first.DiskNumber = target
                                                             ' The key offset is the slot's ChildOffset plus the
@@ -432,7 +432,7 @@ Friend Module LabelCache
                                                             ' each get their own reference, offset by their own
                                                             ' Catalog.DiskDataOffsets base. Index 0 is not added here.
                                                             For mirror = 1 To Catalog.DiskMirrors(target).Count - 1
-                                                                Dim copy As New BlockLocation()
+                                                                Dim copy As New ChildRef()
                                                                 copy.CompressionCode = headPointer.CompressionMethod
                                                                 copy.DiskNumber = Catalog.DiskMirrors(target)(mirror)
                                                                 copy.DiskOffset = slot.ChildOffset + Catalog.DiskDataOffsets(Catalog.DiskMirrors(target)(mirror))
@@ -449,13 +449,13 @@ Friend Module LabelCache
                                         Next
 
                                         For c = 0 To children.Count - 1
-                                            Dim BlockLocation As BlockLocation = children(c)
+                                            Dim ChildRef As ChildRef = children(c)
                                             ' The key is built from the device index and the
                                             ' absolute byte offset.
-                                            Dim key As New Wide128(CULng(BlockLocation.DiskNumber), CULng(BlockLocation.DiskOffset))
+                                            Dim key As New Wide128(CULng(ChildRef.DiskNumber), CULng(ChildRef.DiskOffset))
                                             Dim labelIndex As Integer
                                             If locationIndex.TryGetValue(key, labelIndex) Then
-                                                ' One DatasetLabel instance is stored for every
+                                                ' One LocationEntry instance is stored for every
                                                 ' chunk this dataset reaches. A later dataset that
                                                 ' reaches the same chunk replaces it.
                                                 Catalog.DatasetLabels(labelIndex) = location
@@ -532,7 +532,7 @@ Friend Module LabelCache
     ''' the on-disk layout. CreationSeconds supplies the creation time and HeadObjectId the head object number.
     ''' </summary>
     <StructLayout(LayoutKind.Explicit, Pack:=1)>
-    Private NotInheritable Class DirectoryBonus
+    Private NotInheritable Class DataBlock
         <FieldOffset(0)> Friend CreationSeconds As ULong
         <FieldOffset(8)> Friend HeadObjectId As ULong
         <FieldOffset(16)> Friend Length As ULong
@@ -555,12 +555,12 @@ Friend Module LabelCache
     ''' <summary>
     ''' Two entries are equal when their NameTableId matches; TimeTicks does not take part.
     ''' </summary>
-    Friend NotInheritable Class DatasetLabel
+    Friend NotInheritable Class LocationEntry
         Friend NameTableId As Integer
         Friend TimeTicks As ULong
 
         Public Overrides Function Equals(obj As Object) As Boolean
-            Dim other As DatasetLabel = CType(obj, DatasetLabel)
+            Dim other As LocationEntry = CType(obj, LocationEntry)
             If NameTableId <> other.NameTableId Then
                 Return False
             Else

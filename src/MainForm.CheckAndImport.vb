@@ -188,7 +188,7 @@ Partial Public NotInheritable Class MainForm
                         End If
 
                         ' get node by id
-                        Dim rec As Catalog.CatalogNode = FileRecord.Pool(uid).ParentFolder
+                        Dim rec As Catalog.CatalogNode = CacheRecord.Pool(uid).ParentFolder
 
                         ' check if we got something
                         If rec Is Nothing Then

@@ -2,7 +2,7 @@ Partial Class MainForm
     Inherits System.Windows.Forms.Form
 
     Friend WithEvents Job As CellTable
-    Friend WithEvents Session As SourcePickerControl
+    Friend WithEvents Session As CopySession
     Friend WithEvents StartButton As System.Windows.Forms.Button
     Friend WithEvents SourceJob As CellTable
     Friend WithEvents MainSplitter As System.Windows.Forms.SplitContainer
@@ -22,13 +22,13 @@ Partial Class MainForm
     Friend WithEvents PrimaryJob As CellTable
     Friend WithEvents PauseButton As System.Windows.Forms.Button
     Friend WithEvents FolderDialog As System.Windows.Forms.FolderBrowserDialog
-    Friend WithEvents ProgressTracker As StartPageLabel
+    Friend WithEvents ProgressTracker As ProgressLabel
     Friend WithEvents PrimaryProgress As System.Windows.Forms.ProgressBar
     Friend WithEvents PrimaryLabel As System.Windows.Forms.Label
     Friend WithEvents SecondaryProgress As System.Windows.Forms.ProgressBar
     Friend WithEvents SecondaryLabel As System.Windows.Forms.Label
     Friend WithEvents DetailSplitter As System.Windows.Forms.SplitContainer
-    Friend WithEvents DatasetList As DatasetListView
+    Friend WithEvents DatasetList As FileListPanel
     Friend WithEvents NameColumn As System.Windows.Forms.ColumnHeader
     Friend WithEvents SizeColumn As System.Windows.Forms.ColumnHeader
     Friend WithEvents DateColumn As System.Windows.Forms.ColumnHeader
@@ -155,7 +155,7 @@ Partial Class MainForm
     Private Sub OnSaveClick(sender As Object, e As EventArgs) Handles SaveMenuItem.Click
         Using dlg As New RestoreOptionsDialog
             If dlg.ShowDialog(Me) <> DialogResult.OK Then Return
-            Dim job As RestoreWriter.ExtractJob = dlg.Job
+            Dim job As ArchiveWriter.ExtractJob = dlg.Job
             For Each item As Catalog.ArchiveItem In Catalog.Archives
                 If item.GetCheckState() <> Catalog.CheckStateValue.Unchecked Then
                     job.Items.Add(item)
@@ -163,9 +163,9 @@ Partial Class MainForm
                 End If
             Next
             job.ProgressReporter = New ProgressHelper.ProgressTracker(SaveMenuItem.Text, Catalog.PoolDisks)
-            RestoreWriter.CurrentJob = job
+            ArchiveWriter.CurrentJob = job
         End Using
-        Call New Threading.Thread(AddressOf RestoreWriter.ExtractAll) With {.IsBackground = True}.Start()
+        Call New Threading.Thread(AddressOf ArchiveWriter.ExtractAll) With {.IsBackground = True}.Start()
         ShowPage(AuditJob)
         UpdateTimer.Start()
     End Sub
@@ -183,7 +183,7 @@ Partial Class MainForm
     End Sub
 
     Private Sub OnAbortRestoreClick(sender As Object, e As EventArgs) Handles AbortButton.Click
-        RestoreWriter.CurrentJob.CancelRequested = True
+        ArchiveWriter.CurrentJob.CancelRequested = True
     End Sub
 
     ''' <summary>
@@ -228,7 +228,7 @@ Partial Class MainForm
         GetSaveMenuItem().Enabled = _totalBytes > 0
     End Sub
 
-    Friend Function GetDatasetList() As DatasetListView
+    Friend Function GetDatasetList() As FileListPanel
         Return DatasetList
     End Function
 
@@ -361,11 +361,11 @@ Partial Class MainForm
     End Sub
 
     Private Sub OnUpdateTimerTick(sender As Object, e As EventArgs) Handles UpdateTimer.Tick
-        _transferRateDisplay.ShowTransferRate(DetailLabel, Nothing)
+        _transferManager.ShowTransferRate(DetailLabel, Nothing)
         ' All job fields below are read while holding the job's lock, so they match each other as
         ' long as the writer takes the same lock.
-        SyncLock RestoreWriter.CurrentJob
-            With RestoreWriter.CurrentJob
+        SyncLock ArchiveWriter.CurrentJob
+            With ArchiveWriter.CurrentJob
                 Dim bar As System.Windows.Forms.ProgressBar = TotalProgress
                 ' Double division keeps the fraction, for example 250 of 1000 bytes gives 0.25.
                 ' A job with no bytes yet counts as 0.
@@ -404,7 +404,7 @@ Partial Class MainForm
                 Dim mode As String = String.Empty
                 ' Every ConflictPolicy value must have a case here, because any other value
                 ' throws. A new policy needs its own text added.
-                Select Case RestoreWriter.CurrentJob.ExistingAction
+                Select Case ArchiveWriter.CurrentJob.ExistingAction
                     Case RestoreOptionsDialog.ConflictPolicy.Overwrite
                         mode = StringTable.bea(2078635988)
                     Case RestoreOptionsDialog.ConflictPolicy.Skip
@@ -417,7 +417,7 @@ Partial Class MainForm
                 ' This joins the conflict text and the merge text into one mode string.
                 mode &= StringTable.bea(2078635901)
                 ' Every MergeMode value must have a case here, because any other value throws.
-                Select Case RestoreWriter.CurrentJob.Output
+                Select Case ArchiveWriter.CurrentJob.Output
                     Case RestoreOptionsDialog.MergeMode.SeparateObjectSets
                         mode &= StringTable.bea(2078635860)
                     Case RestoreOptionsDialog.MergeMode.MergeObjectSets

@@ -44,7 +44,7 @@ Partial Public Class MainForm
     End Sub
 
     Private Sub RefreshProgressBars(ByVal sender As Object, ByVal e As EventArgs) Handles RefreshTimer.Tick
-        _transferRateDisplay.ShowTransferRate(GetEtaLabel(), Nothing)
+        _transferManager.ShowTransferRate(GetEtaLabel(), Nothing)
         Dim overallRatio As Double
         Dim fileRatio As Double
         Dim primaryRatio As Double
@@ -274,7 +274,7 @@ Partial Public Class MainForm
 
             If GetDatasetList().SelectedIndices.Count = 0 Then Return
 
-            Dim entry As DatasetEntry = CType(GetDatasetList().Items(GetDatasetList().SelectedIndices(0)).Tag, DatasetEntry)
+            Dim entry As CacheEntry = CType(GetDatasetList().Items(GetDatasetList().SelectedIndices(0)).Tag, CacheEntry)
             Dim rootNode As New TreeNode
             FillTreeNode(rootNode, entry.GetPrimary())
 
@@ -360,7 +360,7 @@ Partial Public Class MainForm
         Next
         For index = 0 To node.RecordIds.Count - 1
             If Not checkedOnly OrElse node.IsFileChecked(index) Then
-                Dim obj As FileRecord = FileRecord.Pool(node.RecordIds(index))
+                Dim obj As CacheRecord = CacheRecord.Pool(node.RecordIds(index))
                 Dim objSize As Long = obj.FileLength
                 Dim objModifDate As ULong = obj.ModifiedTicks
                 Dim objCreationTicks As ULong = obj.CreationTicks
@@ -390,7 +390,7 @@ Partial Public Class MainForm
             Try
                 file.WriteLine(StringTable.bea(2078607891))
                 For listIdx As Integer = 0 To GetDatasetList().Items.Count - 1
-                    Dim dataset = DirectCast(GetDatasetList().Items(listIdx).Tag, DatasetEntry)
+                    Dim dataset = DirectCast(GetDatasetList().Items(listIdx).Tag, CacheEntry)
                     Dim datasetPath As String = dataset.GetDisplayName()
                     WriteNodeReport(file, datasetPath, dataset.Meta.Txg, dataset.GetPrimary(), String.Empty, checkedOnly)
                 Next
@@ -463,7 +463,7 @@ Partial Public Class MainForm
         ' click, selection and export handlers.
         Dim listItem As New ListViewItem
         e.Item = listItem
-        Dim entry As DatasetEntry = Catalog.Archives(e.ItemIndex)
+        Dim entry As CacheEntry = Catalog.Archives(e.ItemIndex)
         listItem.Tag = entry
         listItem.Text = entry.Meta.Txg.ToString(StringTable.bea(2078617569))
         listItem.SubItems.Add(entry.GetDisplayName())
@@ -521,8 +521,8 @@ Partial Public Class MainForm
         End SyncLock
 
         recordCount = 0
-        SyncLock FileRecord.Pool
-            recordCount = FileRecord.Pool.GetCount()
+        SyncLock CacheRecord.Pool
+            recordCount = CacheRecord.Pool.GetCount()
         End SyncLock
         ' Below 10000 the count is shown as is. Below 1000000 it is passed in thousands, and
         ' otherwise in millions: 250000 becomes 250.0 and 3500000 becomes 3.5.
@@ -695,7 +695,7 @@ Partial Public Class MainForm
     '''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
 
     Private _totalBytes As Long
-    Private _transferRateDisplay As TransferRateDisplay
+    Private _transferManager As TransferManager
 
     Private _trackerList As List(Of String)
     Private _defaultTrackers As String()

@@ -8,14 +8,14 @@ End Class
 ''' <summary>
 ''' The list of found datasets. It runs in virtual mode: its rows are built on request.
 ''' </summary>
-Friend Class DatasetListView
+Friend Class FileListPanel
     Inherits ListView
 End Class
 
 ''' <summary>
 ''' The label that heads the start page.
 ''' </summary>
-Friend Class StartPageLabel
+Friend Class ProgressLabel
     Inherits Label
 End Class
 
@@ -39,7 +39,7 @@ End Class
 ''' <summary>
 ''' The source part of the start page, with its four display switches.
 ''' </summary>
-Friend Class SourcePickerControl
+Friend Class CopySession
     Inherits UserControl
 
     Private _exz, _eyg, _exu, _exs As Boolean

@@ -37,8 +37,8 @@ Public NotInheritable Class NameValueListReader
 	Private Shared diskByGuid As New Dictionary(Of ULong, Integer)
 	Private Shared currentDisk As Integer
 	Private Shared spareValue As ULong
-	Private Shared entries As New List(Of DeviceEntry)
-	Private Shared currentEntry As DeviceEntry
+	Private Shared entries As New List(Of ListEntry)
+	Private Shared currentEntry As ListEntry
 	Friend Shared rootPointers As New List(Of BlockPointer)
 
 	Private Shared Sub WriteLog(format As String, Optional arg0 As Object = Nothing, Optional arg1 As Object = Nothing, Optional arg2 As Object = Nothing, Optional arg3 As Object = Nothing, Optional arg4 As Object = Nothing, Optional arg5 As Object = Nothing, Optional arg6 As Object = Nothing, Optional arg7 As Object = Nothing, Optional arg8 As Object = Nothing, Optional arg9 As Object = Nothing)
@@ -167,7 +167,7 @@ Public NotInheritable Class NameValueListReader
 						End If
 					Case DataType.DATA_TYPE_NVLIST
 						If depth = 1 Then
-							currentEntry = New DeviceEntry()
+							currentEntry = New ListEntry()
 						End If
 						WriteLog(StringTable.bea(2078615685), name)
 						ParseList(data, offset, depth + 1)
@@ -176,7 +176,7 @@ Public NotInheritable Class NameValueListReader
 						End If
 					Case DataType.DATA_TYPE_NVLIST_ARRAY
 						If depth = 1 Then
-							currentEntry = New DeviceEntry()
+							currentEntry = New ListEntry()
 						End If
 						For index As Integer = 0 To CInt(elementCount - 1)
 							If offset >= CUInt(data.Length) Then
@@ -222,7 +222,7 @@ Public NotInheritable Class NameValueListReader
 		Next
 
 		Dim seen As New HashSet(Of String)()
-		Dim uniqueEntries As New List(Of DeviceEntry)()
+		Dim uniqueEntries As New List(Of ListEntry)()
 		For i As Integer = 0 To entries.Count - 1
 			If entries(i).Children.Count <> 0 AndAlso Not seen.Contains(entries(i).ToString()) Then
 				uniqueEntries.Add(entries(i))
@@ -245,7 +245,7 @@ Public NotInheritable Class NameValueListReader
 		Next
 
 		For i As Integer = 0 To entries.Count - 1
-			Dim entry As DeviceEntry = entries(i)
+			Dim entry As ListEntry = entries(i)
 			Select Case entry.TypeName
 				Case StringTable.bea(2078615743)
 					kind = Catalog.VdevKind.Simple
@@ -274,7 +274,7 @@ Public NotInheritable Class NameValueListReader
 			If kind = 0 Then
 				width = 1
 			End If
-			Dim node As New Catalog.TopLevelDevice(kind, width, 1 << CInt(entry.SizeShift))
+			Dim node As New Catalog.Dnode(kind, width, 1 << CInt(entry.SizeShift))
 			For c As Integer = 0 To entry.Children.Count - 1
 				Dim disk As Integer = 0
 				If diskByGuid.TryGetValue(entry.Children(c), disk) Then
@@ -289,7 +289,7 @@ Public NotInheritable Class NameValueListReader
 			Catalog.Devices(CLng(entry.DeviceNumber)) = node
 		Next
 
-		For Each pair As KeyValuePair(Of Long, Catalog.TopLevelDevice) In Catalog.Devices
+		For Each pair As KeyValuePair(Of Long, Catalog.Dnode) In Catalog.Devices
 			WriteLog(StringTable.bea(2078615967), pair.Key, pair.Value)
 		Next
 
@@ -299,8 +299,8 @@ Public NotInheritable Class NameValueListReader
 		Next
 	End Sub
 
-	Private NotInheritable Class DeviceEntry
-		Implements IComparable(Of DeviceEntry)
+	Private NotInheritable Class ListEntry
+		Implements IComparable(Of ListEntry)
 
 		Friend DeviceNumber As ULong
 		Friend Children As New List(Of ULong)
@@ -316,7 +316,7 @@ Public NotInheritable Class NameValueListReader
 			Return text
 		End Function
 
-		Public Function CompareTo(other As DeviceEntry) As Integer Implements IComparable(Of DeviceEntry).CompareTo
+		Public Function CompareTo(other As ListEntry) As Integer Implements IComparable(Of ListEntry).CompareTo
 			Return Me.DeviceNumber.CompareTo(other.DeviceNumber)
 		End Function
 	End Class

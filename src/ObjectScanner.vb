@@ -2,11 +2,11 @@ Imports System.Threading
 
 Partial Module ObjectScanner
     Private OutOfRangeRefs As Boolean
-    Private CurrentSnapshot As DatasetEntry
+    Private CurrentSnapshot As CacheEntry
     Private RootNode As Catalog.CatalogNode
     Private BlockCount As Integer
     Private ProcessedCount As Integer
-    Private CurrentBuffer As Catalog.BlockRead
+    Private CurrentBuffer As Catalog.BlockChecksum
     Private RootObjectId As Integer
     Private MaxTxg As ULong
     Private FirstObjectId As Integer
@@ -23,16 +23,16 @@ Partial Module ObjectScanner
     ''' </summary>
     Friend DeferredBlockIds(-1) As List(Of Integer)
     Private BatchBlocks As List(Of BlockRecord) = New List(Of BlockRecord)()
-    Private BatchBuffers As List(Of Catalog.BlockRead) = New List(Of Catalog.BlockRead)()
+    Private BatchBuffers As List(Of Catalog.BlockChecksum) = New List(Of Catalog.BlockChecksum)()
     Private BatchReadFailed As List(Of Boolean) = New List(Of Boolean)()
     Private UsedRanges As New RangeIndex
     Private SortedIds As New List(Of Integer)
     Private GroupBlocks As List(Of List(Of BlockRecord)) = New List(Of List(Of BlockRecord))
-    Private GroupBuffers As List(Of List(Of Catalog.BlockRead)) = New List(Of List(Of Catalog.BlockRead))
+    Private GroupBuffers As List(Of List(Of Catalog.BlockChecksum)) = New List(Of List(Of Catalog.BlockChecksum))
     Friend FlushSignal As New AutoResetEvent(False)
     Private ReadOnly AttributeLock As Formatter.LockHandle = New Formatter.LockHandle()
     Private ReadOnly AttrBlocks As List(Of BlockRecord) = New List(Of BlockRecord)()
-    Private ReadOnly AttrBuffers As List(Of Catalog.BlockRead) = New List(Of Catalog.BlockRead)()
+    Private ReadOnly AttrBuffers As List(Of Catalog.BlockChecksum) = New List(Of Catalog.BlockChecksum)()
     Private LeafBuffer(-1) As Byte
     Private LeafNames As List(Of String) = New List(Of String)
     Private LeafValues As List(Of ULong) = New List(Of ULong)
@@ -54,7 +54,7 @@ Partial Module ObjectScanner
     Private CombinedNodes As New Dictionary(Of Integer, Catalog.CatalogNode)
     Private ObjectNames As New SparseArray(Of Integer)
     Private ObjectParents As New SparseArray(Of Integer)
-    Friend ReadOnly ActiveSnapshots As New HashSet(Of DatasetEntry)
+    Friend ReadOnly ActiveSnapshots As New HashSet(Of CacheEntry)
     Private PendingMetadata(-1) As BlockMetadataStore.BlockMetadata
     Private BlockDone(-1) As Boolean
     Private SpareRecords As New SparseArray(Of Integer)
@@ -90,7 +90,7 @@ Partial Module ObjectScanner
     ''' checksum errors are ignored. Object ids come from byte offsets in 512-byte slots: a block at
     ''' offset 16384 with length 16384 holds objects 32 to 63.
     ''' </summary>
-    Private Function ProcessBlock(ByVal blockIndex As Integer, ByVal block As BlockRecord, ByVal buffer As Catalog.BlockRead, ByVal readFailed As Boolean, ByVal snapshot As DatasetEntry) As Boolean
+    Private Function ProcessBlock(ByVal blockIndex As Integer, ByVal block As BlockRecord, ByVal buffer As Catalog.BlockChecksum, ByVal readFailed As Boolean, ByVal snapshot As CacheEntry) As Boolean
         If block.Pointer Is Nothing Then Return block.Status = Catalog.BlockStatus.Good Or AppSettings.IgnoreChecksumErrors
 
         If readFailed Then Return AppSettings.IgnoreChecksumErrors
@@ -265,22 +265,22 @@ Partial Module ObjectScanner
     ''' record is dropped. Ids are dense, because each new id is the pool count before the append.
     ''' </summary>
     Private Function RegisterRecord(ByVal offset As Long, ByVal obj As Catalog.Container, ByVal key As Wide128) As Integer
-        Dim record As New FileRecord
+        Dim record As New CacheRecord
         record.Id = CULng(offset)
         record.FileLength = obj.FileLength
         record.ModifiedTicks = obj.ModifiedTicks
         record.CreationTicks = obj.CreationTicks
         Dim recordId As Integer
-        SyncLock FileRecord.Pool
-            If FileRecord.RecordIdByChecksum.TryGetValue(key, recordId) Then Return recordId
-            recordId = CInt(FileRecord.Pool.GetCount())
-            FileRecord.RecordIdByChecksum.Add(key, recordId)
-            FileRecord.Pool.Append(record)
+        SyncLock CacheRecord.Pool
+            If CacheRecord.RecordIdByChecksum.TryGetValue(key, recordId) Then Return recordId
+            recordId = CInt(CacheRecord.Pool.GetCount())
+            CacheRecord.RecordIdByChecksum.Add(key, recordId)
+            CacheRecord.Pool.Append(record)
         End SyncLock
         ' This logs on every 100000th id returned, showing the pool size in millions and virtual
         ' memory in GiB.
         If recordId Mod 100000 = 0 Then
-            DiagnosticLogger.LogMessage(StringTable.Get(2078640546), FileRecord.Pool.GetCount() / 1000000.0, Process.GetCurrentProcess().VirtualMemorySize64 / 1024.0 / 1024.0 / 1024.0)
+            DiagnosticLogger.LogMessage(StringTable.Get(2078640546), CacheRecord.Pool.GetCount() / 1000000.0, Process.GetCurrentProcess().VirtualMemorySize64 / 1024.0 / 1024.0 / 1024.0)
         End If
         Return recordId
     End Function
@@ -420,7 +420,7 @@ Partial Module ObjectScanner
 
     Private Sub ReadBatchBlock(ByVal index As Integer, ByVal slot As Integer)
         Dim block As BlockRecord = BatchBlocks(index)
-        Dim buffer As Catalog.BlockRead = BatchBuffers(index)
+        Dim buffer As Catalog.BlockChecksum = BatchBuffers(index)
         If Not BlockPointer.TryReadFromCache(buffer, slot) AndAlso Not BlockPointer.TryRepairFromMirror(buffer, slot) Then BatchReadFailed(index) = True
     End Sub
 
@@ -458,7 +458,7 @@ Partial Module ObjectScanner
         If TotalObjects < 2 Then Return
         If AllBlocks.Count = 0 Then Return
 
-        Dim snapshot As New DatasetEntry
+        Dim snapshot As New CacheEntry
         TrackEnter(StringTable.Get(2078652684))
         Try
             Catalog.Container.Cache.Clear()
@@ -629,7 +629,7 @@ Partial Module ObjectScanner
         DiagnosticLogger.LogMessage(StringTable.Get(2078653044), datasetIndex, snapshot.GetDisplayName(), 0, Now.Subtract(startTime).TotalSeconds, Formatter.FormatSize(DiskImage.GetTotalBytesRead(Catalog.PoolDisks) - counterAtStart), Formatter.FormatSize(bytesRead), ActiveSnapshots.Count, CDbl(ProcessedCount) / CDbl(BlockCount))
 
         If Catalog.DatasetLabels(datasetIndex) IsNot Nothing Then
-            Dim location As LabelCache.DatasetLabel = Catalog.DatasetLabels(datasetIndex)
+            Dim location As LabelCache.LocationEntry = Catalog.DatasetLabels(datasetIndex)
             snapshot.Prefix = LookupName(location.NameTableId)
             ' The label time is used when no txg was found.
             If snapshot.Timestamp = 0 Then snapshot.Timestamp = location.TimeTicks
@@ -680,7 +680,7 @@ Partial Module ObjectScanner
         ' group list belongs to objects(i).
         Do While GroupBlocks.Count < objects.Count
             GroupBlocks.Add(New List(Of BlockRecord))
-            GroupBuffers.Add(New List(Of Catalog.BlockRead))
+            GroupBuffers.Add(New List(Of Catalog.BlockChecksum))
             NameGroups.Add(New List(Of String))
             ValueGroups.Add(New List(Of ULong))
             BytesGroups.Add(New List(Of Byte()))
@@ -837,7 +837,7 @@ Partial Module ObjectScanner
         Dim recordId As Integer = ObjectToRecord(objectId)
         If recordId = 0 Then Return
 
-        Dim record As FileRecord = FileRecord.Pool(recordId)
+        Dim record As CacheRecord = CacheRecord.Pool(recordId)
         If record.Source Is Nothing Then
             Trace.Assert(record.ParentFolder Is Nothing, StringTable.Get(2078647487))
             record.Source = CurrentSnapshot
@@ -868,7 +868,7 @@ Partial Module ObjectScanner
         Next
     End Sub
 
-    Private Sub AssignOwners(ByVal snapshot As DatasetEntry)
+    Private Sub AssignOwners(ByVal snapshot As CacheEntry)
         CurrentSnapshot = snapshot
         ParallelLoop.RunRange(StringTable.Get(2078647467), 0, UsedRanges.RangeCount(), AddressOf AssignRangeOwners, ParallelLoop.ExecutionMode.Default)
         CurrentSnapshot = Nothing
@@ -928,15 +928,15 @@ Partial Module ObjectScanner
         Return total + 1
     End Function
 
-    Private Sub ReadAttributeBlocks(ByVal blocks As List(Of BlockRecord), ByVal buffers As List(Of Catalog.BlockRead), ByVal names As List(Of String), ByVal values As List(Of ULong), ByVal data As List(Of Byte()))
+    Private Sub ReadAttributeBlocks(ByVal blocks As List(Of BlockRecord), ByVal buffers As List(Of Catalog.BlockChecksum), ByVal names As List(Of String), ByVal values As List(Of ULong), ByVal data As List(Of Byte()))
         Trace.Assert(values Is Nothing OrElse values.Count = names.Count, StringTable.Get(2078647442))
         Trace.Assert(data Is Nothing OrElse data.Count = names.Count, StringTable.Get(2078647425))
         Trace.Assert(blocks.Count = buffers.Count, StringTable.Get(2078647536))
 
-        Dim kind As ZapBlockType
+        Dim kind As FeatureFlag
         For i As Integer = 0 To blocks.Count - 1
             Dim block As BlockRecord = blocks(i)
-            Dim buffer As Catalog.BlockRead = buffers(i)
+            Dim buffer As Catalog.BlockChecksum = buffers(i)
             ' A Nothing buffer means the block had no pointer or its attributes were already
             ' appended from the cache.
             If buffer Is Nothing Then Continue For
@@ -955,15 +955,15 @@ Partial Module ObjectScanner
 
                 ' The ZAP kind is read only from the first block. Later blocks are parsed with
                 ' that same kind, since they are leaves without that header.
-                If i = 0 Then kind = CType(BitConverter.ToUInt64(LeafBuffer, 0), ZapBlockType)
+                If i = 0 Then kind = CType(BitConverter.ToUInt64(LeafBuffer, 0), FeatureFlag)
 
                 LeafNames.Clear()
                 LeafValues.Clear()
                 LeafBytes.Clear()
                 Select Case kind
-                    Case ZapBlockType.ZapHeader
+                    Case FeatureFlag.ZapHeader
                         ParseFatZap(LeafBuffer, CInt(block.Length), LeafNames, LeafValues, LeafBytes)
-                    Case ZapBlockType.ZapMicro
+                    Case FeatureFlag.ZapMicro
                         ParseMicroZap(LeafBuffer, CInt(block.Length), LeafNames, LeafValues, LeafBytes)
                 End Select
 
@@ -1157,7 +1157,7 @@ Partial Module ObjectScanner
     ''' siblings share them. A parent of 0 or a self-parent goes to Secondary, and the root id goes
     ''' to the primary node. Recursion stops at a node that already has a parent.
     ''' </summary>
-    Private Sub LinkToParent(ByVal node As Catalog.CatalogNode, ByVal snapshot As DatasetEntry)
+    Private Sub LinkToParent(ByVal node As Catalog.CatalogNode, ByVal snapshot As CacheEntry)
         If node Is Nothing Then Return
         If node.GetParent() IsNot Nothing Then Return
         If node Is snapshot.GetPrimary() Then Return
@@ -1248,14 +1248,14 @@ Partial Module ObjectScanner
                 ' name table indexes.
                 If nameId = 0 Then nameId = -objectId
 
-                FileRecord.Pool(recordId).ParentFolder = node
+                CacheRecord.Pool(recordId).ParentFolder = node
                 node.RecordIds.Add(recordId)
                 node.NameIds.Add(nameId)
             Next
         Next
     End Sub
 
-    Private Sub BuildTree(ByVal snapshot As DatasetEntry)
+    Private Sub BuildTree(ByVal snapshot As CacheEntry)
         Trace.Assert(CombinedNodes.Count = 0)
         RootNode = snapshot.GetPrimary()
         ParallelLoop.Release(ParallelLoop.BeginRangeSplit(StringTable.Get(2078647522), 0, Utilities.ProcessorCount, AddressOf BuildNodesForSlot, ParallelLoop.ExecutionMode.Default))
@@ -1285,7 +1285,7 @@ Partial Module ObjectScanner
         Next
     End Sub
 
-    Private Sub AttachOrphans(ByVal snapshot As DatasetEntry)
+    Private Sub AttachOrphans(ByVal snapshot As CacheEntry)
         For Each node As Catalog.CatalogNode In CombinedNodes.Values
             If node.GetParent() IsNot Nothing Then Continue For
             If node Is snapshot.Secondary Then Continue For
@@ -1485,13 +1485,13 @@ Partial Module ObjectScanner
         Dim objectId As Integer = FirstObjectId + index
         ' ChunkBuffers holds one buffer per slot and only grows. ProcessBlock always passes slot
         ' 0.
-        Dim buffer As Byte() = FileRecord.ChunkBuffers(slot)
+        Dim buffer As Byte() = CacheRecord.ChunkBuffers(slot)
         Dim length As Long = obj.PointerCount * 128
         length = Math.Min(length, data.Length - position - 64L) + 40L
 
         If buffer.Length < length Then
             ReDim buffer(CInt(length - 1L))
-            FileRecord.ChunkBuffers(slot) = buffer
+            CacheRecord.ChunkBuffers(slot) = buffer
         End If
 
         Array.Copy(data, position + 64L, buffer, 40L, length - 40L)
@@ -1520,7 +1520,7 @@ Partial Module ObjectScanner
         Dim block As BlockRecord = AllBlocks(blockId)
         Dim metadata As BlockMetadataStore.BlockMetadata
         Dim complete As Boolean
-        Dim record As FileRecord
+        Dim record As CacheRecord
         Dim firstObject As Long = block.Offset \ 512
 
         If block.Pointer Is Nothing Then
@@ -1548,7 +1548,7 @@ Partial Module ObjectScanner
                 complete = True
                 For i As Integer = 0 To metadata.RecordEntries.Length - 1
                     Dim recordId As Integer = CInt(metadata.RecordEntries(i) And &HFFFFFFFFL)
-                    record = FileRecord.Pool(recordId)
+                    record = CacheRecord.Pool(recordId)
                     If record.Source Is Nothing Then
                         complete = False
                         Exit For
@@ -1584,7 +1584,7 @@ Partial Module ObjectScanner
     ''' <summary>
     ''' Orders by the root's txg, then by Generation, which holds the dataset index.
     ''' </summary>
-    Private Function CompareSnapshots(ByVal first As DatasetEntry, ByVal second As DatasetEntry) As Integer
+    Private Function CompareSnapshots(ByVal first As CacheEntry, ByVal second As CacheEntry) As Integer
         Dim result As Integer = first.Meta.Txg.CompareTo(second.Meta.Txg)
         If result <> 0 Then Return result
         Return first.Generation.CompareTo(second.Generation)

@@ -16,7 +16,7 @@ Partial Friend NotInheritable Class PackedFileStore
     Private targetStream As System.IO.FileStream
     Private sourceKind As StoreFormat
 
-    Private openMode As DiskImage.AccessMode
+    Private openMode As DiskImage.EntryType
     Private targetBase As String
     Private mediaCount As Integer = 0
     Private uncompressedBytes As Long
@@ -28,7 +28,7 @@ Partial Friend NotInheritable Class PackedFileStore
     Private chunkStart As Long = 0
     Private ReadOnly chunkBuffer(262143) As Byte
     Private ReadOnly chunkPositions As New List(Of Long)
-    Private ReadOnly sectionHeader As New SectionDescriptor With {.Type = "ZFS_REC_DS_01"}
+    Private ReadOnly sectionHeader As New ChunkHeader With {.Type = "ZFS_REC_DS_01"}
     Private sectionPosition As Long
 
     Friend Overrides ReadOnly Property Summary As String
@@ -93,7 +93,7 @@ Partial Friend NotInheritable Class PackedFileStore
         Dim stream As System.IO.FileStream
         Dim position As Long
         Dim buffer As Byte() = New Byte(128 - 1) {}
-        Dim header As SectionDescriptor
+        Dim header As ChunkHeader
         Dim ranges As RangeIndex
 
         If sourceFiles.Length <= fileIndex Then
@@ -121,7 +121,7 @@ Partial Friend NotInheritable Class PackedFileStore
         ' Find ZFS labels
         '
         position = 13
-        header = New SectionDescriptor
+        header = New ChunkHeader
         ranges = New RangeIndex
         While position + 76 < stream.Length
             stream.Seek(position, System.IO.SeekOrigin.Begin)
@@ -138,7 +138,7 @@ Partial Friend NotInheritable Class PackedFileStore
                 Case "ZFS_REC_BLS_03",
                      "ZFS_REC_BLS_04"
 
-                    Dim index As VolumeSection = New VolumeSection
+                    Dim index As IndexHeader = New IndexHeader
                     stream.Seek(position + 76, System.IO.SeekOrigin.Begin)
                     stream.Read(buffer, 0, System.Runtime.InteropServices.Marshal.SizeOf(index))
 
@@ -373,7 +373,7 @@ Partial Friend NotInheritable Class PackedFileStore
             System.Diagnostics.Trace.Assert(targetStream Is Nothing)
             targetStream = CreateMedia(0)
 
-            Dim index As New VolumeSection
+            Dim index As New IndexHeader
             With index
                 .BytesPerSector = 512
                 .SectorsPerChunk = 64
@@ -381,7 +381,7 @@ Partial Friend NotInheritable Class PackedFileStore
                 .ChunkCount = CUInt(size \ 262144)
             End With
 
-            Dim header As New SectionDescriptor
+            Dim header As New ChunkHeader
             header.Type = "ZFS_REC_BLS_04"
             header.DataSize = System.Runtime.InteropServices.Marshal.SizeOf(index)
             header.NextOffset = targetStream.Position + 76 + System.Runtime.InteropServices.Marshal.SizeOf(index)
@@ -422,14 +422,14 @@ Partial Friend NotInheritable Class PackedFileStore
         End If
     End Sub
 
-    Friend Overrides Sub Open(fileName As String, mode As DiskImage.AccessMode, context As DiskImage.IoContext, size As Long, parent As DiskImage)
+    Friend Overrides Sub Open(fileName As String, mode As DiskImage.EntryType, context As DiskImage.IoContext, size As Long, parent As DiskImage)
         openMode = mode
 
         Select Case mode
-            Case DiskImage.AccessMode.Source
+            Case DiskImage.EntryType.Source
                 OpenSource(fileName)
 
-            Case DiskImage.AccessMode.Destination
+            Case DiskImage.EntryType.Destination
                 CreateDestination(fileName,
                                   size)
 
@@ -440,12 +440,12 @@ Partial Friend NotInheritable Class PackedFileStore
 
     Friend Overrides Sub Unmount()
         Select Case openMode
-            Case DiskImage.AccessMode.Source
+            Case DiskImage.EntryType.Source
                 For Each stream As System.IO.FileStream In sourceFiles
                     stream.Close()
                 Next
 
-            Case DiskImage.AccessMode.Destination
+            Case DiskImage.EntryType.Destination
                 If targetStream IsNot Nothing Then
                     FlushBuffer()
                     WriteChunkTable()
@@ -469,7 +469,7 @@ Partial Friend NotInheritable Class PackedFileStore
 
         SyncLock StreamLock
 
-            If Not IsRequestInRange(offset, buffer, count, bufferOffset, DiskImage.AccessMode.Source) Then
+            If Not IsRequestInRange(offset, buffer, count, bufferOffset, DiskImage.EntryType.Source) Then
                 FillBuffer(buffer, bufferOffset, count)
                 Return False
             End If
@@ -600,7 +600,7 @@ Partial Friend NotInheritable Class PackedFileStore
                   table,
                   table.Length - 4)
 
-        Dim tableHeader As New SectionDescriptor
+        Dim tableHeader As New ChunkHeader
         tableHeader.Type = "ZFS_REC_DS_RAW"
         tableHeader.DataSize = table.Length
         tableHeader.NextOffset = targetStream.Length + table.Length + 76
@@ -733,7 +733,7 @@ Partial Friend NotInheritable Class PackedFileStore
         End Get
     End Property
 
-    Private Function IsRequestInRange(offset As Long, buffer As Byte(), count As Long, bufferOffset As Long, mode As DiskImage.AccessMode) As Boolean
+    Private Function IsRequestInRange(offset As Long, buffer As Byte(), count As Long, bufferOffset As Long, mode As DiskImage.EntryType) As Boolean
         Dim size As Long = UncompressedSize
         Dim outOfRange As Boolean
 
@@ -751,7 +751,7 @@ Partial Friend NotInheritable Class PackedFileStore
         End If
 
         If outOfRange Then
-            If mode = DiskImage.AccessMode.Source Then
+            If mode = DiskImage.EntryType.Source Then
                 FillBuffer(buffer, bufferOffset, count)
             End If
             Return False
@@ -873,7 +873,7 @@ Partial Friend NotInheritable Class PackedFileStore
     End Class
 
     <Runtime.InteropServices.StructLayout(Runtime.InteropServices.LayoutKind.Explicit, Pack:=1)>
-    Private NotInheritable Class SectionDescriptor
+    Private NotInheritable Class ChunkHeader
         <Runtime.InteropServices.FieldOffset(0)>
         <Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.ByValTStr, SizeConst:=16)>
         Friend [Type] As String
@@ -912,7 +912,7 @@ Partial Friend NotInheritable Class PackedFileStore
     End Class
 
     <Runtime.InteropServices.StructLayout(Runtime.InteropServices.LayoutKind.Explicit, Pack:=1)>
-    Private NotInheritable Class VolumeSection
+    Private NotInheritable Class IndexHeader
         <Runtime.InteropServices.FieldOffset(0)>
         Private ReadOnly Version As UInteger = &H1UI
 

@@ -229,7 +229,7 @@ Public NotInheritable Class Partition
         result.StartOffset = offset
         result.Length = size
         If reopenDisk Then
-            result.GetChildren().Add(FillPattern.OpenDiskImage(disk.GetSourcePath(), DiskImage.AccessMode.None))
+            result.GetChildren().Add(FillPattern.OpenDiskImage(disk.GetSourcePath(), DiskImage.EntryType.None))
         Else
             result.GetChildren().Add(disk)
         End If

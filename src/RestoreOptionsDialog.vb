@@ -3,7 +3,7 @@ Imports System.IO
 ''' <summary>
 ''' The restore options: the destination folder, whether the checked entries share it, what happens
 ''' to a file that is already there, and what unreadable ranges are padded with. On OK the choices
-''' are in Job, which RestoreWriter reads as CurrentJob once the items are added.
+''' are in Job, which ArchiveWriter reads as CurrentJob once the items are added.
 ''' </summary>
 Friend NotInheritable Class RestoreOptionsDialog
     Inherits Form
@@ -38,7 +38,7 @@ Friend NotInheritable Class RestoreOptionsDialog
         Damaged
     End Enum
 
-    Friend ReadOnly Job As New RestoreWriter.ExtractJob()
+    Friend ReadOnly Job As New ArchiveWriter.ExtractJob()
 
     Private ReadOnly _layout As New TableLayoutPanel With {.Dock = DockStyle.Fill, .ColumnCount = 3, .AutoSize = True}
     Private ReadOnly _folderText As New TextBox With {.Dock = DockStyle.Fill}
@@ -98,7 +98,7 @@ Friend NotInheritable Class RestoreOptionsDialog
     End Sub
 
     Private Sub OnOkClick(ByVal sender As Object, ByVal e As EventArgs) Handles _okButton.Click
-        ' RestoreWriter joins folder and names by plain concatenation, so the root ends with a
+        ' ArchiveWriter joins folder and names by plain concatenation, so the root ends with a
         ' separator.
         Dim root As String = Path.GetFullPath(_folderText.Text.Trim())
         If Not root.EndsWith(Path.DirectorySeparatorChar) Then root &= Path.DirectorySeparatorChar

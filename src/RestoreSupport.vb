@@ -51,7 +51,7 @@ End Module
 ''' Writes into a label how fast the pool's disks are read: the bytes read since the previous
 ''' call, per second.
 ''' </summary>
-Friend NotInheritable Class TransferRateDisplay
+Friend NotInheritable Class TransferManager
 
   Private Shared _lastTime As Date = Date.Now
   Private Shared _lastBytes As Long = 0

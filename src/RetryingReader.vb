@@ -66,7 +66,7 @@ Friend Module RetryingReader
                         Dim LastPath As String = String.Empty
                         If RepairHelper.WaitForSourceToReturn(container, LastPath) Then
                             Thread.Sleep(1000)
-                            Replace = FillPattern.OpenDiskImage(container.GetSourcePath(), DiskImage.AccessMode.None)
+                            Replace = FillPattern.OpenDiskImage(container.GetSourcePath(), DiskImage.EntryType.None)
                             If Not Replace Is Nothing Then
                                 ' The old container gets Unmount before being replaced, and the loop
                                 ' retries the read on the new one.
@@ -75,14 +75,14 @@ Friend Module RetryingReader
                                 Continue While
                             End If
                             Thread.Sleep(2000)
-                            Replace = FillPattern.OpenDiskImage(container.GetSourcePath(), DiskImage.AccessMode.None)
+                            Replace = FillPattern.OpenDiskImage(container.GetSourcePath(), DiskImage.EntryType.None)
                             If Not Replace Is Nothing Then
                                 container.Unmount()
                                 container = Replace
                                 Continue While
                             End If
                             Thread.Sleep(5000)
-                            Replace = FillPattern.OpenDiskImage(container.GetSourcePath(), DiskImage.AccessMode.None)
+                            Replace = FillPattern.OpenDiskImage(container.GetSourcePath(), DiskImage.EntryType.None)
                             If Not Replace Is Nothing Then
                                 container.Unmount()
                                 container = Replace

@@ -27,7 +27,7 @@ End Class
 ''' Where a block was found: its compression, the disk (index into Catalog.PoolDisks) and the byte
 ''' offset on that disk.
 ''' </summary>
-Friend NotInheritable Class BlockLocation
+Friend NotInheritable Class ChildRef
     Friend CompressionCode As Catalog.CompressionType
     Friend DiskNumber As Integer
     Friend DiskOffset As Long
@@ -36,7 +36,7 @@ End Class
 ''' <summary>
 ''' The kind word at the start of a name/value list's first block.
 ''' </summary>
-Friend Enum ZapBlockType As ULong
+Friend Enum FeatureFlag As ULong
     ZapHeader = &H8000000000000001UL
     ZapMicro = &H8000000000000003UL
 End Enum

@@ -152,7 +152,7 @@ Public NotInheritable Class SearchForm
                     Next
 
                 Case SearchScope.SubFile
-                    Dim selectedEntry As DatasetEntry = Nothing
+                    Dim selectedEntry As CacheEntry = Nothing
                     ' The list's selected index is used directly as an index into Catalog.Archives.
                     ' Anything other than exactly one selection shows a message.
                     If MainWindow.Instance.GetDatasetList().SelectedIndices.Count = 1 Then selectedEntry = Catalog.Archives(MainWindow.Instance.GetDatasetList().SelectedIndices.Item(0))
@@ -273,16 +273,16 @@ Public NotInheritable Class SearchForm
                             ' Slot is read as a fill percent. Empty needs 0, Incomplete needs
                             ' anything but 0 and 100, Complete needs 100 or more, and Unknown
                             ' needs exactly -1. For example, 50 passes only Incomplete and Any.
-                            Percent = FileRecord.Pool(TestFileIdx).Slot
+                            Percent = CacheRecord.Pool(TestFileIdx).Slot
                             If Percent <> 0 Then GoTo NextFile
                         Case SizeFilter.Incomplete
-                            Percent = FileRecord.Pool(TestFileIdx).Slot
+                            Percent = CacheRecord.Pool(TestFileIdx).Slot
                             If Percent = 0 Or Percent = 100 Then GoTo NextFile
                         Case SizeFilter.Complete
-                            Percent = FileRecord.Pool(TestFileIdx).Slot
+                            Percent = CacheRecord.Pool(TestFileIdx).Slot
                             If Percent < 100 Then GoTo NextFile
                         Case SizeFilter.Unknown
-                            Percent = FileRecord.Pool(TestFileIdx).Slot
+                            Percent = CacheRecord.Pool(TestFileIdx).Slot
                             If Percent <> -1 Then GoTo NextFile
                         Case SizeFilter.Any
                             'Fine...
@@ -316,7 +316,7 @@ NextFile:
             ' 350. A child skipped by the EntryName gate adds its earlier total.
             For Index As Integer = 0 To folder.RecordIds.Count - 1
                 If folder.IsFileChecked(Index) Then
-                    folder.CheckedBytes += FileRecord.Pool(folder.RecordIds(Index)).FileLength
+                    folder.CheckedBytes += CacheRecord.Pool(folder.RecordIds(Index)).FileLength
                     anyChecked = True
                 Else
                     anyUnchecked = True

@@ -57,7 +57,7 @@ Friend Class SourceReplacementDialog
     End Sub
 
     Private Sub OnAccept(sender As Object, e As EventArgs)
-        Replacement = FillPattern.OpenDiskImage(pathBox.Text, DiskImage.AccessMode.None)
+        Replacement = FillPattern.OpenDiskImage(pathBox.Text, DiskImage.EntryType.None)
         If Replacement Is Nothing Then
             MessageBox.Show(Me, String.Format("""{0}"" cannot be opened.", pathBox.Text), Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
             Return

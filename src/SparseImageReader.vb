@@ -87,12 +87,12 @@ Friend NotInheritable Class SparseImageReader
     End Property
 
     Friend Overrides Sub Open(ByVal filePath As String, _
-                         ByVal openMode As DiskImage.AccessMode, _
+                         ByVal openMode As DiskImage.EntryType, _
                          ByVal context As DiskImage.IoContext, _
                          ByVal size As Long, _
                          ByVal parent As DiskImage)
         ' Only read-only opening is supported.
-        System.Diagnostics.Trace.Assert(openMode = DiskImage.AccessMode.ReadOnlyNormal)
+        System.Diagnostics.Trace.Assert(openMode = DiskImage.EntryType.ReadOnlyNormal)
 
         Me.thePath = filePath
 

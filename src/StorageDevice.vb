@@ -89,7 +89,7 @@ Friend NotInheritable Class StorageDevice
         End Get
     End Property
 
-    Friend Overrides Sub Open(ByVal devicePath As String, ByVal mode As DiskImage.AccessMode, ByVal context As DiskImage.IoContext, ByVal size As Long, ByVal parent As DiskImage)
+    Friend Overrides Sub Open(ByVal devicePath As String, ByVal mode As DiskImage.EntryType, ByVal context As DiskImage.IoContext, ByVal size As Long, ByVal parent As DiskImage)
         _devicePath = devicePath
         Call OpenDevice(devicePath, mode, context, size, parent)
     End Sub

@@ -411,7 +411,7 @@ Friend Module TreeSolver
     Friend _spec As Catalog.Container
     Private _count As Int32
     Friend Expanded As Boolean
-    Friend _results As Catalog.BlockRead() = New Catalog.BlockRead(-1) {}
+    Friend _results As Catalog.BlockChecksum() = New Catalog.BlockChecksum(-1) {}
     Friend _children As BlockTreeNode() = New BlockTreeNode(-1) {}
     Friend _states As Catalog.BlockStatus() = New Catalog.BlockStatus(-1) {}
     Friend _level As Int32
@@ -437,7 +437,7 @@ Friend Module TreeSolver
         _blocks = New BlockPointer(GetCount() - 1) {}
       End If
       If _results.Length < GetCount() Then
-        _results = New Catalog.BlockRead(GetCount() - 1) {}
+        _results = New Catalog.BlockChecksum(GetCount() - 1) {}
       End If
       If _states.Length < GetCount() Then
         _states = New Catalog.BlockStatus(GetCount() - 1) {}

@@ -77,7 +77,7 @@ Friend Module Worker
             Progress.ObjectSlotsFound = 0
             Progress.ObjectSetsScanned = 0
             For Each path As String In CStr(poolName).Split(IO.Path.PathSeparator)
-                Dim disk As DiskImage = FillPattern.OpenDiskImage(path, DiskImage.AccessMode.None)
+                Dim disk As DiskImage = FillPattern.OpenDiskImage(path, DiskImage.EntryType.None)
                 If disk Is Nothing Then Throw New IO.FileNotFoundException(Nothing, path)
                 Catalog.PoolDisks.Add(disk)
                 Progress.DiskBytesRead.Add(0)
@@ -156,7 +156,7 @@ Friend Module Worker
                         Dim first As Catalog.Container = Catalog.Container.Parse(header, 0, Catalog.Container.ReadMode.Normal, False)
                         If first Is Nothing OrElse first.Kind <> Catalog.ObjectType.DMU_OT_DNODE Then Continue For
 
-                        Dim root As Catalog.Container = Catalog.Container.ReadRoot(New BlockLocation With {.CompressionCode = code, .DiskNumber = disk, .DiskOffset = position + offset})
+                        Dim root As Catalog.Container = Catalog.Container.ReadRoot(New ChildRef With {.CompressionCode = code, .DiskNumber = disk, .DiskOffset = position + offset})
                         Dim id As ULong = first.block_pointers(0).Checksum.Low
                         Dim links As List(Of Wide128) = Nothing
                         If Not DependencyIndex.ChunkLinks.TryGetValue(id, links) Then
@@ -195,12 +195,12 @@ Friend Module Worker
             If Not seen.Add(pointer.BirthTxg) Then Continue For
             For index As Integer = 0 To pointer.GetAddressCount() - 1
                 Dim address As Catalog.DiskAddress = pointer.GetAddress(index)
-                Dim device As Catalog.TopLevelDevice = Nothing
+                Dim device As Catalog.Dnode = Nothing
                 If address.AllocatedSize = 0 OrElse Not Catalog.Devices.TryGetValue(address.DeviceId, device) Then Continue For
-                Dim slot As Catalog.DeviceColumn = Catalog.MapColumns(address.Offset * 512L, pointer.GetStoredSize(), device.ChildCount, device.ParityCount, device.GetSectorShift()).First(Function(s) s.ParityFlag = 0)
+                Dim slot As Catalog.ObjectSlot = Catalog.MapColumns(address.Offset * 512L, pointer.GetStoredSize(), device.ChildCount, device.ParityCount, device.GetSectorShift()).First(Function(s) s.ParityFlag = 0)
                 Dim target As Integer = CInt(device.ChildDisks(slot.ChildIndex))
                 If target < 0 Then Continue For
-                DependencyIndex.PendingChunks.Add(New BlockLocation With {.CompressionCode = pointer.CompressionMethod, .DiskNumber = target, .DiskOffset = slot.ChildOffset + Catalog.DiskDataOffsets(target)})
+                DependencyIndex.PendingChunks.Add(New ChildRef With {.CompressionCode = pointer.CompressionMethod, .DiskNumber = target, .DiskOffset = slot.ChildOffset + Catalog.DiskDataOffsets(target)})
                 Exit For
             Next
         Next

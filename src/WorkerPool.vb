@@ -54,10 +54,10 @@ Friend Module WorkerPool
     Next
     ' Adding 1 to the divisor avoids division by zero when RequestCount is 0; with RequestedBytes = 10 and RequestCount = 4,
     ' the logged value is 2.
-    DiagnosticLogger.LogMessage(StringTable.bea(2078647965), Catalog.TopLevelDevice.RequestedBytes / (Catalog.TopLevelDevice.RequestCount + 1L), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+    DiagnosticLogger.LogMessage(StringTable.bea(2078647965), Catalog.Dnode.RequestedBytes / (Catalog.Dnode.RequestCount + 1L), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
     ' Zeroing the counters makes each report cover only the period since the last one.
-    Catalog.TopLevelDevice.RequestedBytes = 0L
-    Catalog.TopLevelDevice.RequestCount = 0L
+    Catalog.Dnode.RequestedBytes = 0L
+    Catalog.Dnode.RequestCount = 0L
   End Sub
 
   Friend Sub CompleteAll()

@@ -4,7 +4,7 @@ Imports System.Runtime.InteropServices
 ''' <summary>
 ''' Block pointers, checksums and decompression: BlockPointer.Decode on the shared pool image
 ''' (tests/data/pool.img.gz, made with zfs-fuse), the read path PrepareRead / TryReadFromCache with
-''' TopLevelDevice.Validate, and Decompressor for every method it offers.
+''' Dnode.Validate, and Decompressor for every method it offers.
 ''' </summary>
 Public Class BlocksTests
     Implements IDisposable
@@ -94,7 +94,7 @@ Public Class BlocksTests
         Assert.False(pointer.GetAddress(0).IsGang)
         Assert.Equal(0, pointer.Level)
         Assert.Equal(11, CInt(pointer.ObjectType))
-        Assert.Equal(ChecksumInfo.ChecksumKind.ZIO_CHECKSUM_FLETCHER_4, pointer.ChecksumMethod)
+        Assert.Equal(ChildWriter.CompressionKind.ZIO_CHECKSUM_FLETCHER_4, pointer.ChecksumMethod)
         Assert.Equal(Catalog.CompressionType.ZIO_COMPRESS_LZJB, pointer.CompressionMethod)
         ' The program's decompressed size is zdb's L, its stored size zdb's P.
         Assert.Equal(&H800L, pointer.GetDecompressedSize())
@@ -114,10 +114,10 @@ Public Class BlocksTests
     <InlineData(&H45600, "0:2be00:13800", 3, 30000)> ' lzjb
     <InlineData(&H5CE00, "0:47c00:ca00", 10, 40000)> ' gzip-6
     Public Sub FileBlockOfThePoolReadsBackAndValidates(indirectOffset As Integer, firstAddress As String, method As Integer, last As Integer)
-        disk = FillPattern.OpenDiskImage(PoolImage(), DiskImage.AccessMode.None)
+        disk = FillPattern.OpenDiskImage(PoolImage(), DiskImage.EntryType.None)
         Catalog.PoolDisks.Add(disk)
         Catalog.DiskDataOffsets = New Long() {4194304L}
-        Dim device As New Catalog.TopLevelDevice(Catalog.VdevKind.Simple, 1, 512)
+        Dim device As New Catalog.Dnode(Catalog.VdevKind.Simple, 1, 512)
         device.ChildDisks(0) = 0
         Catalog.Devices(0) = device
 
@@ -134,7 +134,7 @@ Public Class BlocksTests
         Assert.Equal(CType(method, Catalog.CompressionType), pointer.CompressionMethod)
         Assert.Equal(&H20000L, pointer.GetDecompressedSize())
 
-        Dim block As Catalog.BlockRead = pointer.PrepareRead()
+        Dim block As Catalog.BlockChecksum = pointer.PrepareRead()
         disk.ProcessQueuedReads()
         Try
             Assert.True(BlockPointer.TryReadFromCache(block, 0))
@@ -171,9 +171,9 @@ Public Class BlocksTests
         BitConverter.GetBytes(w1).CopyTo(record, &H68)
         BitConverter.GetBytes(w2).CopyTo(record, &H70)
         BitConverter.GetBytes(w3).CopyTo(record, &H78)
-        Dim block As Catalog.BlockRead = Catalog.NewBlock(BlockPointer.Decode(record, 0, True))
+        Dim block As Catalog.BlockChecksum = Catalog.NewBlock(BlockPointer.Decode(record, 0, True))
         block.RawData = data
-        Dim device As New Catalog.TopLevelDevice(Catalog.VdevKind.Simple, 1, 512)
+        Dim device As New Catalog.Dnode(Catalog.VdevKind.Simple, 1, 512)
 
         Assert.True(device.Validate(block, 0))
         data(9) = CByte(data(9) Xor &H10)
@@ -229,7 +229,7 @@ Public Class BlocksTests
         ' A control byte of eight literal flags, then the eight literals.
         Dim lzjb As Byte() = {0, 65, 66, 67, 68, 69, 70, 71, 72}
         Dim lzDest(7) As Byte
-        Assert.Equal(NativeLz4.Lz4Status.Ok, LzjbDecompressor.Decompress(lzjb, 0, lzDest, lzjb.Length, lzDest.Length))
+        Assert.Equal(NativeLz4.Lz4Status.Ok, LzDecompressor.Decompress(lzjb, 0, lzDest, lzjb.Length, lzDest.Length))
         Assert.Equal(lzjb.Skip(1), lzDest)
     End Sub
 

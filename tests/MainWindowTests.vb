@@ -5,7 +5,7 @@ Public Class MainWindowTests
     Implements IDisposable
 
     Private ReadOnly _window As MainForm
-    Private ReadOnly _entry As New DatasetEntry With {.Prefix = "pool/data", .Meta = New Catalog.Container()}
+    Private ReadOnly _entry As New CacheEntry With {.Prefix = "pool/data", .Meta = New Catalog.Container()}
     Private ReadOnly _docs As New Catalog.CatalogNode With {.Id = 5}
 
     ''' <summary>
@@ -32,8 +32,8 @@ Public Class MainWindowTests
     End Sub
 
     Private Shared Sub AddFile(folder As Catalog.CatalogNode, name As String, size As Long)
-        FileRecord.Pool.Append(New FileRecord With {.FileLength = size, .ParentFolder = folder})
-        folder.RecordIds.Add(CInt(FileRecord.Pool.GetCount() - 1))
+        CacheRecord.Pool.Append(New CacheRecord With {.FileLength = size, .ParentFolder = folder})
+        folder.RecordIds.Add(CInt(CacheRecord.Pool.GetCount() - 1))
         folder.NameIds.Add(NameTable.Intern(name))
     End Sub
 
@@ -125,7 +125,7 @@ Public Class MainWindowTests
         File.WriteAllBytes(image, New Byte(1048575) {})
         Try
             Catalog.PoolDisks.Clear()
-            Catalog.PoolDisks.Add(FillPattern.OpenDiskImage(image, DiskImage.AccessMode.None))
+            Catalog.PoolDisks.Add(FillPattern.OpenDiskImage(image, DiskImage.EntryType.None))
             Progress.DiskBytesRead.Clear()
             Progress.DiskBytesRead.Add(524288L)
             Progress.DiskBytesSearched.Clear()

@@ -2,7 +2,7 @@ Imports System.IO.Compression
 Imports System.Threading
 
 ''' <summary>
-''' The restore: RestoreWriter.ExtractAll, on its own thread as the main window starts it, writes
+''' The restore: ArchiveWriter.ExtractAll, on its own thread as the main window starts it, writes
 ''' the checked files of a dataset that the scan found on the shared pool image
 ''' (tests/data/pool.img.gz: testpool's /docs/readme.txt and /docs/sub/data.bin); the rules for
 ''' files already there, the padding of unreadable ranges and cancelling; and the progress page.
@@ -19,19 +19,19 @@ Public Class RestoreTests
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        Array.Clear(RestoreWriter.DamagedBuffer, 0, RestoreWriter.DamagedBuffer.Length)
+        Array.Clear(ArchiveWriter.DamagedBuffer, 0, ArchiveWriter.DamagedBuffer.Length)
         If Directory.Exists(target) Then Directory.Delete(target, True)
     End Sub
 
     ''' <summary>
     ''' Runs the job on a thread of its own, as OnSaveClick does, until ExtractAll ends.
     ''' </summary>
-    Private Function Run(job As RestoreWriter.ExtractJob) As RestoreWriter.ExtractJob
+    Private Function Run(job As ArchiveWriter.ExtractJob) As ArchiveWriter.ExtractJob
         If job.DestinationRoot Is Nothing Then job.DestinationRoot = target
         job.Items.Add(pool.Dataset.Secondary)
         job.TotalBytes = pool.Dataset.Secondary.GetSize()
-        RestoreWriter.CurrentJob = job
-        Dim worker As New Thread(AddressOf RestoreWriter.ExtractAll) With {.IsBackground = True}
+        ArchiveWriter.CurrentJob = job
+        Dim worker As New Thread(AddressOf ArchiveWriter.ExtractAll) With {.IsBackground = True}
         worker.Start()
         Assert.True(worker.Join(60000))
         Assert.True(job.Finished)
@@ -65,7 +65,7 @@ Public Class RestoreTests
     ''' </summary>
     <Fact>
     Public Sub CheckedFilesOfTheScannedDatasetAreWrittenWithTheirBytes()
-        Dim job As RestoreWriter.ExtractJob
+        Dim job As ArchiveWriter.ExtractJob
         Using dialog As New RestoreOptionsDialog
             dialog.Show()
             CType(dialog.Controls(0), TableLayoutPanel).GetControlFromPosition(1, 0).Text = target
@@ -94,20 +94,20 @@ Public Class RestoreTests
     ''' </summary>
     <Fact>
     Public Sub SkipKeepsOnlyFilesThatPassTheVerify()
-        Run(New RestoreWriter.ExtractJob With {.ExistingAction = RestoreOptionsDialog.ConflictPolicy.Overwrite})
+        Run(New ArchiveWriter.ExtractJob With {.ExistingAction = RestoreOptionsDialog.ConflictPolicy.Overwrite})
         Dim readme As String = Restored("readme.txt")
         Dim data As String = Restored("data.bin")
         IO.File.WriteAllText(readme, "HELLO POOL" & vbLf)
         IO.File.WriteAllBytes(data, New Byte(99) {})
 
-        Run(New RestoreWriter.ExtractJob With {.VerifyMode = RestoreOptionsDialog.VerifyLevel.NameSize, .FailedAction = RestoreOptionsDialog.ConflictPolicy.Rename})
+        Run(New ArchiveWriter.ExtractJob With {.VerifyMode = RestoreOptionsDialog.VerifyLevel.NameSize, .FailedAction = RestoreOptionsDialog.ConflictPolicy.Rename})
         Assert.Single(Directory.GetFiles(Path.GetDirectoryName(readme)))
         Assert.Equal(100L, New FileInfo(data).Length)
         Assert.Equal(DataBin(), IO.File.ReadAllBytes(Beside(data)))
 
         IO.File.Delete(Beside(data))
         IO.File.WriteAllBytes(data, DataBin())
-        Run(New RestoreWriter.ExtractJob With {.VerifyMode = RestoreOptionsDialog.VerifyLevel.All, .FailedAction = RestoreOptionsDialog.ConflictPolicy.Rename})
+        Run(New ArchiveWriter.ExtractJob With {.VerifyMode = RestoreOptionsDialog.VerifyLevel.All, .FailedAction = RestoreOptionsDialog.ConflictPolicy.Rename})
         Assert.Equal("HELLO POOL" & vbLf, IO.File.ReadAllText(readme))
         Assert.Equal("hello pool" & vbLf, IO.File.ReadAllText(Beside(readme)))
         Assert.Single(Directory.GetFiles(Path.GetDirectoryName(data)))
@@ -120,11 +120,11 @@ Public Class RestoreTests
     <InlineData(CInt(RestoreOptionsDialog.ConflictPolicy.Rename))>
     <InlineData(CInt(RestoreOptionsDialog.ConflictPolicy.Overwrite))>
     Public Sub ExistingFilesAreRenamedOrOverwritten(policy As Integer)
-        Run(New RestoreWriter.ExtractJob With {.ExistingAction = RestoreOptionsDialog.ConflictPolicy.Overwrite})
+        Run(New ArchiveWriter.ExtractJob With {.ExistingAction = RestoreOptionsDialog.ConflictPolicy.Overwrite})
         Dim readme As String = Restored("readme.txt")
         IO.File.WriteAllText(readme, "old")
 
-        Run(New RestoreWriter.ExtractJob With {.ExistingAction = CType(policy, RestoreOptionsDialog.ConflictPolicy)})
+        Run(New ArchiveWriter.ExtractJob With {.ExistingAction = CType(policy, RestoreOptionsDialog.ConflictPolicy)})
         If policy = RestoreOptionsDialog.ConflictPolicy.Rename Then
             Assert.Equal("old", IO.File.ReadAllText(readme))
             Assert.Equal("hello pool" & vbLf, IO.File.ReadAllText(Beside(readme)))
@@ -148,7 +148,7 @@ Public Class RestoreTests
         docs.NameIds.Add(NameTable.Intern("README.TXT"))
         docs.OverrideDefaultStateAt(docs.RecordIds.Count - 1, True, True)
         Try
-            Run(New RestoreWriter.ExtractJob With {.ExistingAction = RestoreOptionsDialog.ConflictPolicy.Overwrite})
+            Run(New ArchiveWriter.ExtractJob With {.ExistingAction = RestoreOptionsDialog.ConflictPolicy.Overwrite})
         Finally
             docs.RecordIds.RemoveAt(docs.RecordIds.Count - 1)
             docs.NameIds.RemoveAt(docs.NameIds.Count - 1)
@@ -170,7 +170,7 @@ Public Class RestoreTests
     <InlineData(CInt(RestoreOptionsDialog.ConflictPolicy.Overwrite))>
     <InlineData(CInt(RestoreOptionsDialog.ConflictPolicy.Skip))>
     Public Sub AFileThatCannotBeWrittenIsReportedAsFailed(policy As Integer)
-        Run(New RestoreWriter.ExtractJob With {.ExistingAction = RestoreOptionsDialog.ConflictPolicy.Overwrite})
+        Run(New ArchiveWriter.ExtractJob With {.ExistingAction = RestoreOptionsDialog.ConflictPolicy.Overwrite})
         Dim readme As String = Restored("readme.txt")
         Dim data As String = Restored("data.bin")
         For Each file As String In {readme, data}
@@ -180,7 +180,7 @@ Public Class RestoreTests
         Dim trace As System.Text.StringBuilder = CType(GetType(DiagnosticLogger).GetField("TraceBuffer", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), System.Text.StringBuilder)
         Dim before As Integer = trace.Length
         Try
-            Dim job As RestoreWriter.ExtractJob = Run(New RestoreWriter.ExtractJob With {.ExistingAction = CType(policy, RestoreOptionsDialog.ConflictPolicy), .VerifyMode = RestoreOptionsDialog.VerifyLevel.All, .FailedAction = RestoreOptionsDialog.ConflictPolicy.Overwrite})
+            Dim job As ArchiveWriter.ExtractJob = Run(New ArchiveWriter.ExtractJob With {.ExistingAction = CType(policy, RestoreOptionsDialog.ConflictPolicy), .VerifyMode = RestoreOptionsDialog.VerifyLevel.All, .FailedAction = RestoreOptionsDialog.ConflictPolicy.Overwrite})
 
             Dim failed As String = StringTable.bea(2078606872)
             Dim logged As String = trace.ToString(before, trace.Length - before)
@@ -203,12 +203,12 @@ Public Class RestoreTests
         Dim blocks As New List(Of BlockRecord)
         TreeSolver.SolveRoot(pool.Dataset.Meta, blocks, False)
         Dim pointer As BlockPointer = ObjectScanner.FindObjectAt(8, 512, blocks, Nothing).block_pointers(0)
-        For index As Integer = 0 To RestoreWriter.DamagedBuffer.Length - 1
-            RestoreWriter.DamagedBuffer(index) = CByte(index Mod 251)
+        For index As Integer = 0 To ArchiveWriter.DamagedBuffer.Length - 1
+            ArchiveWriter.DamagedBuffer(index) = CByte(index Mod 251)
         Next
         Flip(100)
         Try
-            Run(New RestoreWriter.ExtractJob With {.PaddingStyle = CType(padding, RestoreOptionsDialog.PaddingMode), .VerifyMode = CType(verify, RestoreOptionsDialog.VerifyLevel)})
+            Run(New ArchiveWriter.ExtractJob With {.PaddingStyle = CType(padding, RestoreOptionsDialog.PaddingMode), .VerifyMode = CType(verify, RestoreOptionsDialog.VerifyLevel)})
         Finally
             ' The block is good again, and the program forgets that it was bad.
             Flip(100)
@@ -216,7 +216,7 @@ Public Class RestoreTests
         End Try
 
         Dim expected(19999) As Byte
-        If padding = RestoreOptionsDialog.PaddingMode.Damaged Then Array.Copy(RestoreWriter.DamagedBuffer, expected, expected.Length)
+        If padding = RestoreOptionsDialog.PaddingMode.Damaged Then Array.Copy(ArchiveWriter.DamagedBuffer, expected, expected.Length)
         Assert.Equal(expected, IO.File.ReadAllBytes(Restored("data.bin")))
         Assert.Equal("hello pool" & vbLf, IO.File.ReadAllText(Restored("readme.txt")))
     End Sub
@@ -240,7 +240,7 @@ Public Class RestoreTests
     Public Sub CancellingStopsBeforeTheNextFile()
         Directory.CreateDirectory(target)
         Dim log As New CancellingLog(Path.Combine(target, "restore.log"))
-        Dim job As RestoreWriter.ExtractJob = Run(New RestoreWriter.ExtractJob With {.LogWriter = log})
+        Dim job As ArchiveWriter.ExtractJob = Run(New ArchiveWriter.ExtractJob With {.LogWriter = log})
 
         Assert.True(job.CancelRequested)
         Assert.Equal("hello pool" & vbLf, IO.File.ReadAllText(Restored("readme.txt")))
@@ -258,7 +258,7 @@ Public Class RestoreTests
         Directory.CreateDirectory(target)
         IO.File.WriteAllText(Path.Combine(target, "file"), String.Empty)
         Dim log As New StreamWriter(Path.Combine(target, "restore.log"))
-        Dim job As RestoreWriter.ExtractJob = Run(New RestoreWriter.ExtractJob With {.DestinationRoot = Path.Combine(target, "file", "out") & Path.DirectorySeparatorChar, .LogWriter = log})
+        Dim job As ArchiveWriter.ExtractJob = Run(New ArchiveWriter.ExtractJob With {.DestinationRoot = Path.Combine(target, "file", "out") & Path.DirectorySeparatorChar, .LogWriter = log})
 
         Assert.Null(job.LogWriter)
         Assert.Empty(Directory.GetFiles(target, "readme.txt", SearchOption.AllDirectories))
@@ -276,7 +276,7 @@ Public Class RestoreTests
 
         Public Overrides Sub WriteLine(format As String, ParamArray arg() As Object)
             MyBase.WriteLine(format, arg)
-            RestoreWriter.CurrentJob.CancelRequested = True
+            ArchiveWriter.CurrentJob.CancelRequested = True
         End Sub
     End Class
 
@@ -291,8 +291,8 @@ Public Class RestoreTests
         window.Show()
         Try
             Dim tick As Reflection.MethodInfo = GetType(MainForm).GetMethod("OnUpdateTimerTick", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
-            Dim job As New RestoreWriter.ExtractJob With {.TotalBytes = 4000, .ProgressBytes = 1000, .Label = "restoring", .ExistingAction = RestoreOptionsDialog.ConflictPolicy.Skip, .Output = RestoreOptionsDialog.MergeMode.MergeObjectSets, .ProgressReporter = New ProgressHelper.ProgressTracker("restore", Catalog.PoolDisks)}
-            RestoreWriter.CurrentJob = job
+            Dim job As New ArchiveWriter.ExtractJob With {.TotalBytes = 4000, .ProgressBytes = 1000, .Label = "restoring", .ExistingAction = RestoreOptionsDialog.ConflictPolicy.Skip, .Output = RestoreOptionsDialog.MergeMode.MergeObjectSets, .ProgressReporter = New ProgressHelper.ProgressTracker("restore", Catalog.PoolDisks)}
+            ArchiveWriter.CurrentJob = job
             window.UpdateTimer.Start()
             Dim bar As ProgressBar = window.TotalProgress
 
@@ -338,7 +338,7 @@ Public Class RestoreTests
 
         Friend ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "restore-tests-" & Guid.NewGuid().ToString("N"))
         Friend ReadOnly Image As String = Path.Combine(Folder, "pool.img")
-        Friend ReadOnly Dataset As DatasetEntry
+        Friend ReadOnly Dataset As CacheEntry
         Private ReadOnly disk As DiskImage
 
         Public Sub New()
@@ -348,17 +348,17 @@ Public Class RestoreTests
                 source.CopyTo(copy)
             End Using
 
-            disk = FillPattern.OpenDiskImage(Image, DiskImage.AccessMode.Source)
+            disk = FillPattern.OpenDiskImage(Image, DiskImage.EntryType.Source)
             Catalog.PoolDisks.Add(disk)
             WorkerPool.StartWorkers()
             ' The label keys are hidden, so the single disk is put in as device 0 by hand.
-            Dim device As New Catalog.TopLevelDevice(Catalog.VdevKind.Simple, 1, 512)
+            Dim device As New Catalog.Dnode(Catalog.VdevKind.Simple, 1, 512)
             device.ChildDisks(0) = 0
             Catalog.Devices(0) = device
             Catalog.DiskDataOffsets = New Long() {4194304L}
             Catalog.DiskMirrors = New List(Of Integer)() {New List(Of Integer) From {0}}
 
-            Dim reference As New BlockLocation With {.CompressionCode = Catalog.CompressionType.ZIO_COMPRESS_LZJB, .DiskNumber = 0, .DiskOffset = ObjectSetOffset}
+            Dim reference As New ChildRef With {.CompressionCode = Catalog.CompressionType.ZIO_COMPRESS_LZJB, .DiskNumber = 0, .DiskOffset = ObjectSetOffset}
             Dim root As Catalog.Container = Catalog.Container.ReadRoot(reference)
             ' As the scan pass joins them: the root's blocks, and nothing left from an earlier run.
             ObjectScanner.TryLoadObject(root)
@@ -367,7 +367,7 @@ Public Class RestoreTests
             ObjectScanner.FallbackBlocks.Clear()
             Catalog.DatasetLabels.Add(Nothing)
             ObjectScanner.ScanDataset(0, root)
-            Dataset = CType(Catalog.Archives.Single(), DatasetEntry)
+            Dataset = CType(Catalog.Archives.Single(), CacheEntry)
             ' The master node's key for the root folder is hidden, so the root folder and all below it
             ' hang under Secondary: that is the part a restore of the dataset takes.
             Dataset.Secondary.SetCheckState(Catalog.CheckStateValue.Checked, True)
@@ -384,7 +384,7 @@ Public Class RestoreTests
             Catalog.Devices.Clear()
             Catalog.Archives.Clear()
             Catalog.DatasetLabels.Clear()
-            RestoreWriter.CurrentJob = Nothing
+            ArchiveWriter.CurrentJob = Nothing
             Directory.Delete(Folder, True)
         End Sub
     End Class

@@ -55,7 +55,7 @@ Public Class ScannerTests
     ''' Opens the image as the pool's only disk, with the block reader threads the scan runs on.
     ''' </summary>
     Private Shared Sub OpenDisk(image As String)
-        Catalog.PoolDisks.Add(FillPattern.OpenDiskImage(image, DiskImage.AccessMode.None))
+        Catalog.PoolDisks.Add(FillPattern.OpenDiskImage(image, DiskImage.EntryType.None))
         ' The worker threads run until the program ends, so they are started once.
         If Not workersStarted Then WorkerPool.StartWorkers()
         workersStarted = True
@@ -66,7 +66,7 @@ Public Class ScannerTests
     ''' its keys not hidden texts.
     ''' </summary>
     Private Shared Sub UseDiskAsDevice0()
-        Dim device As New Catalog.TopLevelDevice(Catalog.VdevKind.Simple, 1, 512)
+        Dim device As New Catalog.Dnode(Catalog.VdevKind.Simple, 1, 512)
         device.ChildDisks(0) = 0
         Catalog.Devices(0) = device
         Catalog.DiskDataOffsets = New Long() {DataStart}
@@ -78,7 +78,7 @@ Public Class ScannerTests
     ''' on disk), as the scan reads it.
     ''' </summary>
     Private Shared Function ObjectSetRoot(offset As Long) As Catalog.Container
-        Dim reference As New BlockLocation()
+        Dim reference As New ChildRef()
         reference.CompressionCode = Catalog.CompressionType.ZIO_COMPRESS_LZJB
         reference.DiskNumber = 0
         reference.DiskOffset = DataStart + offset
@@ -96,7 +96,7 @@ Public Class ScannerTests
     ''' Loads a dataset's root object and scans the dataset as its only one (index 0), the way the
     ''' scan passes join TryLoadObject and ScanDataset.
     ''' </summary>
-    Private Shared Function ScanOnlyDataset(root As Catalog.Container) As DatasetEntry
+    Private Shared Function ScanOnlyDataset(root As Catalog.Container) As CacheEntry
         Catalog.DatasetLabels.Add(Nothing)
         Assert.True(ObjectScanner.TryLoadObject(root))
         ObjectScanner.AllBlocks.Clear()
@@ -111,7 +111,7 @@ Public Class ScannerTests
     End Function
 
     Private Shared Function FileSize(node As Catalog.CatalogNode, index As Integer) As Long
-        Return FileRecord.Pool(node.RecordIds(index)).FileLength
+        Return CacheRecord.Pool(node.RecordIds(index)).FileLength
     End Function
 
 #End Region
@@ -184,7 +184,7 @@ Public Class ScannerTests
         OpenDisk(PoolImage())
         UseDiskAsDevice0()
 
-        Dim dataset As DatasetEntry = ScanOnlyDataset(ObjectSetRoot(CompObjectSet))
+        Dim dataset As CacheEntry = ScanOnlyDataset(ObjectSetRoot(CompObjectSet))
 
         Assert.Empty(dataset.GetPrimary().Children)
         Dim top As Catalog.CatalogNode = Assert.Single(dataset.Secondary.Children)
@@ -268,7 +268,7 @@ Public Class ScannerTests
         label.CopyTo(data, 16384)
         Dim image As String = Path.Combine(folder, "disk" & Catalog.PoolDisks.Count & ".img")
         IO.File.WriteAllBytes(image, data)
-        Catalog.PoolDisks.Add(FillPattern.OpenDiskImage(image, DiskImage.AccessMode.None))
+        Catalog.PoolDisks.Add(FillPattern.OpenDiskImage(image, DiskImage.EntryType.None))
     End Sub
 
     Private Shared Function Members(ParamArray guids As ULong()) As Byte()()
@@ -287,7 +287,7 @@ Public Class ScannerTests
 
         NameValueListReader.ResolveEntries()
 
-        Dim device As Catalog.TopLevelDevice = Assert.Single(Catalog.Devices).Value
+        Dim device As Catalog.Dnode = Assert.Single(Catalog.Devices).Value
         Assert.Equal(7L, Catalog.Devices.Keys.Single())
         Assert.Equal(Catalog.VdevKind.Simple, device.ParityCount)
         Assert.Equal(New Long() {0}, device.ChildDisks)
@@ -308,7 +308,7 @@ Public Class ScannerTests
 
         NameValueListReader.ResolveEntries()
 
-        Dim device As Catalog.TopLevelDevice = Catalog.Devices(2)
+        Dim device As Catalog.Dnode = Catalog.Devices(2)
         Assert.Equal(1, CInt(device.ParityCount))
         Assert.Equal(3, device.ChildCount)
         Assert.Equal(New Long() {-1, 1, 0}, device.ChildDisks)
@@ -342,7 +342,7 @@ Public Class ScannerTests
             BitConverter.GetBytes(CULng(sectors)).CopyTo(pointer, 0)
             BitConverter.GetBytes(CULng(nextSector)).CopyTo(pointer, 8)
             Dim properties As ULong = CULng(sectors - 1) Or CULng(sectors - 1) << 16 Or CULng(Catalog.CompressionType.ZIO_COMPRESS_OFF) << 32 Or
-                CULng(ChecksumInfo.ChecksumKind.ZIO_CHECKSUM_SHA256) << 40 Or CULng(type) << 48 Or CULng(level) << 56
+                CULng(ChildWriter.CompressionKind.ZIO_CHECKSUM_SHA256) << 40 Or CULng(type) << 48 Or CULng(level) << 56
             BitConverter.GetBytes(properties).CopyTo(pointer, &H30)
             BitConverter.GetBytes(5UL).CopyTo(pointer, &H50)
             Dim digest As Byte()
@@ -490,7 +490,7 @@ Public Class ScannerTests
 
     Private Shared Function Microzap(ParamArray entries As KeyValuePair(Of String, Long)()) As Byte()
         Dim data(511) As Byte
-        BitConverter.GetBytes(CULng(ZapBlockType.ZapMicro)).CopyTo(data, 0)
+        BitConverter.GetBytes(CULng(FeatureFlag.ZapMicro)).CopyTo(data, 0)
         For i As Integer = 0 To entries.Length - 1
             BitConverter.GetBytes(entries(i).Value).CopyTo(data, 64 + i * 64)
             System.Text.Encoding.UTF8.GetBytes(entries(i).Key).CopyTo(data, 64 + i * 64 + 14)
@@ -527,7 +527,7 @@ Public Class ScannerTests
         OpenDisk(image)
         UseDiskAsDevice0()
 
-        Dim dataset As DatasetEntry = ScanOnlyDataset(root)
+        Dim dataset As CacheEntry = ScanOnlyDataset(root)
 
         Dim top As Catalog.CatalogNode = dataset.GetPrimary()
         Assert.Equal(2L, top.Id)
@@ -575,7 +575,7 @@ Public Class ScannerTests
     ''' <summary>
     ''' A folder with files b (50) and a (100) and a folder deep with c (25), under the root.
     ''' </summary>
-    Private Shared Function NestedFolders(dataset As DatasetEntry) As Catalog.CatalogNode()
+    Private Shared Function NestedFolders(dataset As CacheEntry) As Catalog.CatalogNode()
         Dim root As Catalog.CatalogNode = dataset.GetPrimary()
         root.Owner = dataset
         Dim docs As New Catalog.CatalogNode With {.Id = 5, .Owner = dataset}
@@ -587,8 +587,8 @@ Public Class ScannerTests
         root.Children.Add(docs)
         docs.Children.Add(deep)
         For Each file As Tuple(Of Catalog.CatalogNode, String, Long) In {Tuple.Create(docs, "b", 50L), Tuple.Create(docs, "a", 100L), Tuple.Create(deep, "c", 25L)}
-            FileRecord.Pool.Append(New FileRecord With {.FileLength = file.Item3, .ParentFolder = file.Item1})
-            file.Item1.RecordIds.Add(CInt(FileRecord.Pool.GetCount() - 1))
+            CacheRecord.Pool.Append(New CacheRecord With {.FileLength = file.Item3, .ParentFolder = file.Item1})
+            file.Item1.RecordIds.Add(CInt(CacheRecord.Pool.GetCount() - 1))
             file.Item1.NameIds.Add(NameTable.Intern(file.Item2))
         Next
         Return {root, docs, deep}
@@ -600,7 +600,7 @@ Public Class ScannerTests
     ''' </summary>
     <Fact>
     Public Sub CheckStatesPropagateAndSizesAddUp()
-        Dim dataset As New DatasetEntry()
+        Dim dataset As New CacheEntry()
         Dim nodes As Catalog.CatalogNode() = NestedFolders(dataset)
         Dim root As Catalog.CatalogNode = nodes(0), docs As Catalog.CatalogNode = nodes(1), deep As Catalog.CatalogNode = nodes(2)
 
@@ -626,7 +626,7 @@ Public Class ScannerTests
     ''' </summary>
     <Fact>
     Public Sub SortingFilesKeepsTheirCheckMarks()
-        Dim dataset As New DatasetEntry()
+        Dim dataset As New CacheEntry()
         Dim docs As Catalog.CatalogNode = NestedFolders(dataset)(1)
         docs.OverrideDefaultStateAt(0, True, True)
 

@@ -25,7 +25,7 @@ Public Class StorageTests
         Directory.Delete(folder, True)
     End Sub
 
-    Private Function Open(path As String, Optional mode As DiskImage.AccessMode = DiskImage.AccessMode.None) As DiskImage
+    Private Function Open(path As String, Optional mode As DiskImage.EntryType = DiskImage.EntryType.None) As DiskImage
         Dim image As DiskImage = FillPattern.OpenDiskImage(path, mode)
         If image IsNot Nothing Then opened.Add(image)
         Return image
@@ -217,7 +217,7 @@ Public Class StorageTests
         Dim dataFile As String = StringTable.bea(2078622535)
         IO.File.WriteAllBytes(dataFile, pages)
         Try
-            Dim image As DiskImage = Open(WriteFile("sparse.map", map), DiskImage.AccessMode.ReadOnlyNormal)
+            Dim image As DiskImage = Open(WriteFile("sparse.map", map), DiskImage.EntryType.ReadOnlyNormal)
 
             Assert.IsType(Of SparseImageReader)(image)
             Assert.Equal(16384L, image.UncompressedSize)
@@ -354,7 +354,7 @@ Public Class StorageTests
         Dim lengths = DirectCast(t.GetField("chunkLengths", bf).GetValue(store), List(Of Long))
         t.GetField("rawBuffer", bf).SetValue(store, New Byte(CInt(lengths.Max()) - 1) {})
         t.GetField("inflateBuffer", bf).SetValue(store, New Byte(blockSize - 1) {})
-        t.GetField("openMode", bf).SetValue(store, DiskImage.AccessMode.Source)
+        t.GetField("openMode", bf).SetValue(store, DiskImage.EntryType.Source)
         opened.Add(store)
         Return store
     End Function
@@ -421,7 +421,7 @@ Public Class StorageTests
         Next
         Try
             Dim written As New PackedFileStore()
-            written.Open(Path.Combine(folder, stem & ".vdev"), DiskImage.AccessMode.Destination, Nothing, plain.Length, Nothing)
+            written.Open(Path.Combine(folder, stem & ".vdev"), DiskImage.EntryType.Destination, Nothing, plain.Length, Nothing)
             Assert.True(written.WriteSectors(0, plain, plain.Length, 0, 0))
             written.Unmount()
 

@@ -68,7 +68,7 @@ Public Class WorkerTests
 
         Assert.Equal(19, DependencyIndex.Chunks.Count)
         Assert.Equal(DependencyIndex.Chunks.Count, DependencyIndex.ChunkIds.Count)
-        Dim newest As BlockLocation = DependencyIndex.Chunks(0)
+        Dim newest As ChildRef = DependencyIndex.Chunks(0)
         Assert.Equal(Catalog.CompressionType.ZIO_COMPRESS_LZJB, newest.CompressionCode)
         Assert.Equal(&H484A00L, newest.DiskOffset)
         Assert.Equal(26UL, Catalog.Container.ReadRoot(newest).Txg)

@@ -1,7 +1,7 @@
 Imports System.IO
 Imports System.Threading
 
-Friend Module RestoreWriter
+Friend Module ArchiveWriter
 
   Friend CurrentJob As ExtractJob
   ''' <summary>
@@ -39,7 +39,7 @@ Friend Module RestoreWriter
   Private _SolveContainers As New List(Of Catalog.Container)
   Private _SolveBlocks As New List(Of List(Of BlockRecord))
   Private _VerifyBlocks As New List(Of BlockRecord)
-  Private _VerifyChecksums As New List(Of Catalog.BlockRead)
+  Private _VerifyChecksums As New List(Of Catalog.BlockChecksum)
   Private _ChunksFilling As New List(Of WriteChunk)
   Private _ChunksWriting As New List(Of WriteChunk)
   Private _ChunkWriterBusy As Boolean = False
@@ -293,7 +293,7 @@ Friend Module RestoreWriter
 
   End Function
 
-  Friend Sub ResolveAndQueue(record As FileRecord, folder As String, fileName As String, container As Catalog.Container, usedNames As Dictionary(Of String, Long))
+  Friend Sub ResolveAndQueue(record As CacheRecord, folder As String, fileName As String, container As Catalog.Container, usedNames As Dictionary(Of String, Long))
     Dim name, note As String
     Dim action As RestoreOptionsDialog.ConflictPolicy
     Dim baseName, extension As String
@@ -411,7 +411,7 @@ Friend Module RestoreWriter
 
   End Sub
 
-  Private Sub QueueFile(record As FileRecord, container As Catalog.Container, targetPath As String)
+  Private Sub QueueFile(record As CacheRecord, container As Catalog.Container, targetPath As String)
     ' This flushes before adding the file if it would push the batch past the memory threshold or
     ' the batch already holds 10000 files.
     If _QueuedBytes + record.FileLength > _MemoryThreshold Or _PendingFiles.Count >= _MaxPendingFiles Then
@@ -513,7 +513,7 @@ Friend Module RestoreWriter
 
       Parallel.For(0, _VerifyBlocks.Count,
         Sub(blockIndex As Integer)
-          Dim verifyChecksum As Catalog.BlockRead = _VerifyChecksums(blockIndex)
+          Dim verifyChecksum As Catalog.BlockChecksum = _VerifyChecksums(blockIndex)
           Dim verifyBlock As BlockRecord = _VerifyBlocks(blockIndex)
           ' The block is marked Good if its data comes from the cache or can be repaired from a
           ' mirror; otherwise it is marked Bad.
@@ -697,7 +697,7 @@ Friend Module RestoreWriter
     _ChunksWritten.Set()
   End Sub
 
-  Private Sub WriteDirect(record As FileRecord, container As Catalog.Container, targetPath As String)
+  Private Sub WriteDirect(record As CacheRecord, container As Catalog.Container, targetPath As String)
     DiagnosticLogger.LogMessage(StringTable.bea(2078607322), targetPath)
     Dim remaining As Long
     Dim chunk As WriteChunk
@@ -793,15 +793,15 @@ Friend Module RestoreWriter
   End Sub
 
   Private Class PendingFile
-    Friend Entry As FileRecord
+    Friend Entry As CacheRecord
     Friend Source As Catalog.Container
     Friend DestinationPath As String
     Friend Blocks As New List(Of BlockRecord)
-    Friend Checksums As New List(Of Catalog.BlockRead)
+    Friend Checksums As New List(Of Catalog.BlockChecksum)
   End Class
 
   Private Class WriteChunk
-    Friend Checksum As Catalog.BlockRead
+    Friend Checksum As Catalog.BlockChecksum
     Friend Block As BlockRecord
     Friend Length As Long
     Friend Damaged As Boolean

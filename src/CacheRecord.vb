@@ -2,8 +2,8 @@ Imports System.IO
 Imports System.Runtime.InteropServices
 
 <StructLayout(LayoutKind.Sequential, Pack:=1)>
-Friend NotInheritable Class FileRecord
-  Friend Source As DatasetEntry = Nothing
+Friend NotInheritable Class CacheRecord
+  Friend Source As CacheEntry = Nothing
   Friend ParentFolder As Catalog.CatalogNode = Nothing
   Friend FileLength As Long
   Friend ModifiedTicks As ULong
@@ -20,7 +20,7 @@ Friend NotInheritable Class FileRecord
   ''' </summary>
   Private Shared HeaderBuffer As Byte() = New Byte(Marshal.SizeOf(Of NativeHeader)(HeaderTemplate) - 1) {}
   Friend Shared ReadOnly Registry As New BlockRecord()
-  Friend Shared DefaultSource As DatasetEntry = Nothing
+  Friend Shared DefaultSource As CacheEntry = Nothing
   Friend Shared ReadOnly Registrations As New List(Of BlockRecord)()
   Friend Shared LastIndex As Long = -1L
   Friend Shared EmptyBytes As Byte() = New Byte(-1) {}
@@ -28,7 +28,7 @@ Friend NotInheritable Class FileRecord
   ''' <summary>
   ''' The seed is a one-element array whose only element is Nothing.
   ''' </summary>
-  Friend Shared Pool As New AppendOnlyList(Of FileRecord)(DirectCast(New FileRecord(0) {}, IEnumerable(Of FileRecord)))
+  Friend Shared Pool As New AppendOnlyList(Of CacheRecord)(DirectCast(New CacheRecord(0) {}, IEnumerable(Of CacheRecord)))
   Friend Shared ReadOnly RecordIdByChecksum As New PartitionedDictionary(Of Wide128, Integer)()
 
   Friend Sub Save(ByVal stream As Stream)
@@ -38,12 +38,12 @@ Friend NotInheritable Class FileRecord
     ResourceCache.GetStore().bbq(ResourceCache.GetResourceStream(), "gtgiER+^1;", args)
   End Sub
 
-  Friend Shared Function Load(ByVal stream As Stream) As FileRecord
+  Friend Shared Function Load(ByVal stream As Stream) As CacheRecord
     Dim args As Object() = New Object(0) {}
     args(0) = stream
     ' DirectCast fails with InvalidCastException if the store returns any other type; Nothing
     ' passes through.
-    Return DirectCast(ResourceCache.GetStore().arq(ResourceCache.GetResourceStream(), "gu$uGL=t;0", args), FileRecord)
+    Return DirectCast(ResourceCache.GetStore().arq(ResourceCache.GetResourceStream(), "gu$uGL=t;0", args), CacheRecord)
   End Function
 
   Public Overrides Function ToString() As String

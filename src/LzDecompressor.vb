@@ -1,4 +1,4 @@
-Module LzjbDecompressor
+Module LzDecompressor
 Private errorLogged As Boolean = False
 
 Friend Function Decompress(source As Byte(), sourceOffset As Integer, destination As Byte(), sourceLength As Integer, destinationLength As Integer) As NativeLz4.Lz4Status

@@ -1,4 +1,4 @@
-Public NotInheritable Class HeaderlessTabControl
+Public NotInheritable Class FilteredTabControl
     Inherits TabControl
 
     Protected Overrides Sub WndProc(ByRef m As Message)

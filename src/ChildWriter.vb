@@ -1,13 +1,13 @@
 ''' <summary>
 ''' Checksum kinds of the properties word, and a value the pool's root directory hands on.
 ''' </summary>
-Friend Module ChecksumInfo
+Friend Module ChildWriter
 
     ''' <summary>
     ''' Checksum codes of the properties word. ZIO_CHECKSUM_FOLDED sits above them all and marks a
     ''' pointer whose checksum words 2 and 3 hold a MAC.
     ''' </summary>
-    Friend Enum ChecksumKind
+    Friend Enum CompressionKind
         ZIO_CHECKSUM_OFF = 2
         ZIO_CHECKSUM_FLETCHER_2 = 6
         ZIO_CHECKSUM_FLETCHER_4 = 7

@@ -1,4 +1,4 @@
-Public NotInheritable Class PasswordDialog
+Public NotInheritable Class ConfirmDialog
 
     ''' <summary>
     ''' The designer code sets no icon, so the application icon is applied on load.

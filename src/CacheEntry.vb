@@ -5,7 +5,7 @@ Imports System.Globalization
 ''' Secondary for objects whose parent chain ends nowhere), its name and time, and the system
 ''' attribute tables it was read with.
 ''' </summary>
-Friend NotInheritable Class DatasetEntry
+Friend NotInheritable Class CacheEntry
     Inherits Catalog.ArchiveItem
 
     Friend Meta As Catalog.Container
